@@ -1,7 +1,8 @@
 Imports System.Text
 Imports com.tradevan.qrutil
 
-Public Class BKInvoice
+Partial Public Module bmINVLib
+Public Class InvPrinter
     Public InvPrintPort As String
     Public InvPrintType As String
     Public InvType As String
@@ -193,7 +194,7 @@ Err_Proc:
         Dim lsHead(4) As String
         Dim li As Integer
         Dim lsSecNo As String
-        Dim lsFullDate As String = bmBase.FormatFS(Now, "yyyy-MM-dd HH:mm:ss")
+        Dim lsFullDate As String = bmBase.FormatFS(IIf(msFileDate = "", Now, msFileDate), "yyyy-MM-dd HH:mm:ss")
         Dim lsDTuple As String = ""
         Dim lsInvDate2 As String
         Dim lvInvTotal As Object
@@ -1250,3 +1251,4 @@ Err_Proc:
         GoTo Exit_Proc
     End Sub
 End Class
+End Module

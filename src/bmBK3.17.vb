@@ -97,7 +97,7 @@ Partial Module bmBK3
         FitsDB.goFC.Execute(vSQL, vRecAffected)
 
         'UCardLog2
-        If DBTableExists(bmADODB.gCnt, "UCardLog2") Then
+        If DBTableExists(goFC, "UCardLog2") Then
             vTableName = "UCardLog2" : vSQL = "DELETE FROM " & vTableName
             vSQL = vSQL & " WHERE OPDate = " & FitsDB.goFC.QuotDate(vTxnDate)
             FitsDB.goFC.Execute(vSQL, vRecAffected)

@@ -4,13 +4,6 @@ Imports System.Math
 Imports System.IO
 
 Partial Module bmBK3
-    ''' <summary>
-    ''' gOPDate supplies the year and term for the invoice batch, and gPOSID prefixes the invoice
-    ''' log messages.
-    ''' </summary>
-    Public gOPDate As String
-    Public gStoreID As String
-    Public gPOSID As String
 
     '功能：清除超過KeeyDays的點單資料(含帳單記錄檔)
     Sub ClearOrderByDays(piKeeyDays As Integer)

@@ -15,6 +15,9 @@ Partial Module bmBK3
     Public gsStartPOS As String
     Public gsTableService As String
     Public gsServerID As String
+    ''' <summary>
+    ''' "Y" makes GetTblSeq use the single shared key "OH".
+    ''' </summary>
     Public gsSingleSEQ As String
     Public goFC_IDMENU As FitsConnection
     Public gvConvUTF8 As String
@@ -34,6 +37,9 @@ Partial Module bmBK3
     Public gvICType As String
     Public gvPrintPackALL As String
     Public gvFreeDrinkSet As String
+    ''' <summary>
+    ''' "2" selects half-up rounding in TrimAmtFS for the "#,##0" format.
+    ''' </summary>
     Public gvCalAmtMode As String
     Public gvInvELog As String
     Public gvHideCheckNo As String
@@ -80,6 +86,10 @@ Partial Module bmBK3
     Public gvHideTimeMark As Object
     Public gvOpenTableFirst As Object
     Public gvPrintCheckSort As Object
+    ''' <summary>
+    ''' gOPDate supplies the year and term for the invoice batch, and gPOSID prefixes the invoice
+    ''' log messages.
+    ''' </summary>
     Public gOPDate As String = ""
     Public gStoreID As String = ""
     Public gvNoByDate As String = ""

@@ -4,21 +4,6 @@ Imports System.IO 'StreamReader
 Partial Module bmBK3
 
 
-    ''' <summary>
-    ''' "Y" makes GetTblSeq use the single shared key "OH".
-    ''' </summary>
-    Public gsSingleSEQ As String
-    ''' <summary>
-    ''' "2" selects half-up rounding in TrimAmtFS for the "#,##0" format.
-    ''' </summary>
-    Public gvCalAmtMode As String
-
-    'Ver 2.7.7 統一發票年月(IP,BE)
-    Public gOPDate As String
-    '商家資料(IP)
-    Public gStoreID As String
-    Public gPOSID As String
-
     'Ver 2.7.7 統一發票年月(IP,BE)
     Public Function getInvYearTerm(ByVal psInvDate As String, _
                                 ByRef psYear As String, ByRef psTerm As String) As Boolean

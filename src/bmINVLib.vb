@@ -110,7 +110,7 @@ Module bmINVLib
         Else
             viInvTailJump = CInt(ValFS(vSetValue))
         End If
-        poInvPrn.piInvHeadSKip = viInvTailJump
+        poInvPrn.piInvTailJump = viInvTailJump
 
         poInvPrn.InvE_D = gvInvE_D
 Exit Sub

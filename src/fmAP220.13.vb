@@ -1,9 +1,6 @@
 Partial Public Class fmAP220
     Inherits System.Windows.Forms.Form
 
-    Private Const fg1_UserID As Integer = 19
-    Private Const FG1_POSID As Integer = 20
-
     Private Sub cmdGenInvoice_Click(sender As System.Object, e As System.EventArgs) Handles cmdGenInvoice.Click
         On Error GoTo ERR1
 

@@ -10,14 +10,8 @@ Partial Public Class fmAP220
     Private msLINEPAYCode As String = ""
 
     '@FG1@
-    Private Const FG1_PayAmt3 As Integer = 17
-    ''' <summary>
-    ''' These indexes follow the OCHECK select list built in InitPageGrid, counting from 0: PayAmt3
-    ''' is 17, PayAmt4 18, CustNo 22, RNo 25. Change them together with that list.
-    ''' </summary>
-    Private Const FG1_PayAmt4 As Integer = 18
-    Private Const FG1_CustNo As Integer = 22
-    Private Const FG1_RNo As Integer = 25
+    ' The FG1_ indexes (fmAP220.vb) follow the OCHECK select list built in InitPageGrid, counting
+    ' from 0: PayAmt3 is 17, PayAmt4 18, CustNo 22, RNo 25. Change them together with that list.
 
     Private _currentDate As Date = Now '系統目前的日期
     Private _buttonList As New List(Of Button)

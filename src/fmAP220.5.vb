@@ -4,8 +4,6 @@ Imports ADODB
 Partial Public Class fmAP220
     Inherits System.Windows.Forms.Form
 
-    Private Const FG1_Remark = 21
-
     Private Sub cmdDelete_Click(sender As System.Object, e As System.EventArgs) Handles cmdDelete.Click
         Dim vDDSrcProcDate As String
         Dim vCancelR As String

@@ -7,7 +7,7 @@ Partial Public Class fmEDC
     ''' or for any error after the old files are deleted.
     ''' </summary>
     Private Function WriteEDCData(ByVal pvEDCType As String, ByVal pvAmt As String _
-                                , ByVal pvHGCardNo As String, ByVal pvApprCode As String) As Object
+                                , Optional ByVal pvHGCardNo As String = "", Optional ByVal pvApprCode As String = "") As Object
         ' Kill raises an error when the file does not exist, so errors are ignored until both
         ' deletes have run.
         On Error Resume Next
