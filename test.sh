@@ -4,13 +4,13 @@
 set -e
 cd "$(dirname "$0")"
 . scripts/prepare.sh
-bash db/load.sh ap220_test
+bash db/load.sh "${AP7_TEST_DB:-ap220_test}"
 . scripts/standins.sh
 dotnet build tests/AP220.Tests/AP220.Tests.vbproj -nologo -v q -clp:ErrorsOnly
 RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 set +e
-(cd run && HOME="$HOME_RUN" AP7_DB=ap220_test timeout 3000 xvfb-run -a mono "$RUNNER" \
-  ../EXE/AP220.Tests.dll -noshadow -parallel none -noautoreporters) 2>&1 | tee run/test.log
+(cd run && HOME="$HOME_RUN" AP7_DB="${AP7_TEST_DB:-ap220_test}" timeout 3000 xvfb-run -a mono "$RUNNER" \
+  ../EXE/AP220.Tests.dll -noshadow -parallel none -noautoreporters "$@") 2>&1 | tee run/test.log
 rc=${PIPESTATUS[0]}
 set -e
 total=$(grep -o 'Total: [0-9]*' run/test.log | tail -1 | grep -o '[0-9]*')

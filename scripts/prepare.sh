@@ -39,7 +39,7 @@ reg() {
   local d="$RUN/home/.mono/registry/CurrentUser/software/vb and vba program settings/${1,,}/${2,,}"
   mkdir -p "$d"
   [ -f "$d/values.xml" ] || echo "<values>" > "$d/values.xml"
-  sed -i "/name=\"$3\"/d; /<\/values>/d" "$d/values.xml"
+  perl -0pi -e "s{<value name=\"$3\"\\s[^>]*>[^<]*</value>\\s*}{}; s{</values>\\s*}{}" "$d/values.xml"
   printf '<value name="%s" type="string">%s</value>\n</values>\n' "$3" "$4" >> "$d/values.xml"
 }
 reg SYS AP7 WorkDir "$RUN/C:/APClient"

@@ -40,6 +40,7 @@ bgstart() {
   local name=$1
   shift
   if ! alive "$name"; then
+    pkill -f -- "--as $name|$name.exe" || true   # one left by another checkout holds the port
     (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
     echo $! >"$RUN/$name.pid"
   fi

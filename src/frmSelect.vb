@@ -84,9 +84,9 @@ Public Class frmSelect
     ''' change nothing.
     ''' </summary>
     Public Function PickRST(ByVal pRS As FitsRS, ByVal psColDef As String, ByVal psTitle As String, ByVal pbX As Boolean, ByVal piY As Integer) As Boolean
-        On Error GoTo ErrHand
         Dim liCol As Integer
         Dim lsLine As String
+        On Error GoTo ErrHand
         PickRST = False
         Text = If(psTitle = "", _T("資料明細", ""), psTitle)
         fgList.Rows = 1
