@@ -33,6 +33,9 @@ Public Class FitsGrid
 
     Public Property Item(ByVal piRow As Integer, ByVal piCol As Integer) As Object
         Get
+            ' A row past the end reads as empty: fmAP301 lists a fixed number of rows of a list
+            ' that may be shorter.
+            If piRow >= mvFG.Rows Then Return ""
             Return mvFG(piRow, piCol)
         End Get
         Set(ByVal value As Object)
