@@ -80,6 +80,7 @@ Partial Public Class fmAP301
                 vSQL &= "  From ProdRPT p inner join menuitem m"
                 vSQL &= "  on ( p.ProdDate = " & goFC.QuotDate(lcProdDate)
                 vSQL &= "      and p.itemname = m.itemname )"
+                vSQL &= "  Where ProdRPT.RNo = p.RNo"
                 goFC.Execute(vSQL)
                 lcMemo = "補上ProdRPT.Price"
             End If
