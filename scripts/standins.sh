@@ -5,7 +5,8 @@
 #   it from: C:\ECR\ and C:\ECR2\ (card terminal bridges, stored-value terminal), C:\CTK\CTK.EXE,
 #   C:\GoBK\ (and C:\LorveRo\, where fmAP301 looks) notify.exe and ddpost.exe, App.Path (EXE/)
 #   APSendHQ.exe BKInvoice.exe BKPrintInv.exe InvPost.exe, and the invoice folder (InvE_Dir);
-#   `taskkill` goes on PATH ($RUN/bin), where VB Shell looks for it;
+#   `taskkill` and `xdg-open` (the desktop's viewer of OpenTxtFile) go on PATH ($RUN/bin), where
+#   VB Shell looks for them;
 # - starts once, in the background, with their pid in $RUN/<name>.pid: the AP7 cloud on
 #   127.0.0.1:3456 and :3600, the card terminal of the serial line COM3 on 127.0.0.1:9301 (bmBase
 #   reaches COMn through AP7_COM<n>), and the receipt printer PrinterStub on 127.0.0.1:9100 (jobs
@@ -30,8 +31,10 @@ if [ -n "$inve" ]; then
   mkdir -p "$inve" && cp -f "$OUTSIDE" "$inve/InvPost.exe"
 fi
 mkdir -p "$RUN/bin"
-printf '#!/bin/sh\nexec mono "%s" --as taskkill "$@"\n' "$OUTSIDE" > "$RUN/bin/taskkill"
-chmod +x "$RUN/bin/taskkill"
+for n in taskkill xdg-open; do
+  printf '#!/bin/sh\nexec mono "%s" --as %s "$@"\n' "$OUTSIDE" "$n" > "$RUN/bin/$n"
+  chmod +x "$RUN/bin/$n"
+done
 case ":$PATH:" in *":$RUN/bin:"*) ;; *) export PATH="$RUN/bin:$PATH" ;; esac
 
 # bgstart NAME COMMAND...: runs COMMAND in $RUN in the background unless $RUN/NAME.pid is alive

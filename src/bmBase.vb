@@ -690,10 +690,10 @@ ErrHand:
         End Using
     End Function
 
-    ''' <summary>Opens the text file (a log) in the desktop's viewer.</summary>
+    ''' <summary>Opens the text file (a log) in the desktop's viewer: xdg-open (Mono cannot shell-open a document).</summary>
     Public Sub OpenTxtFile(ByVal psFile As String)
         On Error GoTo ErrHand
-        Process.Start(New ProcessStartInfo(MapPath(psFile)) With {.UseShellExecute = True})
+        StartCmd("xdg-open", """" & MapPath(psFile) & """", 1)
 EndFunc:
         Exit Sub
 ErrHand:

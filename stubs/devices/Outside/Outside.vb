@@ -7,7 +7,7 @@
 '   InvPost, BKInvoice                       the e-invoice programs (Invoice.vb)
 '   EDCTerm <port>                           the card terminal on a serial line (EdcTerm.vb)
 '   AP7Cloud <port>...                       the vendor cloud (AP7Cloud.vb)
-'   any other name (notify, ddpost, APSendHQ, taskkill, BKPrintInv): records its arguments.
+'   any other name (notify, ddpost, APSendHQ, taskkill, xdg-open, BKPrintInv): records its arguments.
 ' Every run appends a line to <name>.log in the working folder.
 Module Outside
     Public gsName As String       ' the name it runs as, without extension
