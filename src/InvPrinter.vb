@@ -7,6 +7,13 @@ Partial Public Module bmINVLib
         Public InvE_RemarkLine As String = ""   '明細的備註行
         Private msFileDate As String = ""       '證明聯印的開立時間, ""=現在
 
+        'The print code (BKInvoice.vb) counts printer columns with Encoding.Default, which is the
+        'ANSI code page Big5 on the Windows it was written for but UTF-8 under Mono.
+        Private NotInheritable Class Encoding
+            Public Shared ReadOnly [Default] As System.Text.Encoding = TextBig5()
+            Public Shared ReadOnly UTF8 As System.Text.Encoding = System.Text.Encoding.UTF8
+        End Class
+
         '電子發票證明聯 (T70E2); psFileDate = 發票開立時間
         Public Function PrintInv_T70E2(ByVal plsItems As List(Of String), ByVal pbReprint As Boolean, ByVal psFileDate As String) As Boolean
             msFileDate = psFileDate
