@@ -41,7 +41,7 @@ bgstart() {
   shift
   if ! alive "$name"; then
     pkill -f -- "--as $name|$name.exe" || true   # one left by another checkout holds the port
-    (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
+    (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1 3>&- 4>&- 5>&- 6>&- 7>&- 8>&- 9>&-) &
     echo $! >"$RUN/$name.pid"
   fi
 }
