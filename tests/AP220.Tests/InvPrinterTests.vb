@@ -18,7 +18,7 @@ Public Class InvPrinterTests
     ' The printer job (file name without extension) written since pdFrom whose bytes hold psMark.
     Private Shared Function PrinterJob(ByVal pdFrom As Date, ByVal psMark As String) As String
         For liTry As Integer = 1 To 50
-            For Each lsFile As String In Directory.GetFiles("printer", "*.txt")
+            For Each lsFile As String In Directory.GetFiles(Path.Combine(App.Path, "..", "run", "printer"), "*.txt")
                 If File.GetLastWriteTime(lsFile) >= pdFrom.AddSeconds(-1) AndAlso
                    mvBig5.GetString(File.ReadAllBytes(Path.ChangeExtension(lsFile, ".bin"))).Contains(psMark) Then
                     Return Path.ChangeExtension(lsFile, Nothing)
