@@ -41,7 +41,10 @@ bgstart() {
   shift
   if ! alive "$name"; then
     pkill -f -- "--as $name|$name.exe" || true   # one left by another checkout holds the port
-    (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
+    # closes the descriptors it inherits (the test lock of `flock`: a stand-in holding it would
+    # keep every later test run waiting)
+    (cd "$RUN" && for fd in /proc/$BASHPID/fd/*; do fd=${fd##*/}; [ "$fd" -le 2 ] || [ "$fd" = 255 ] || eval "exec $fd>&-"; done
+     HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
     echo $! >"$RUN/$name.pid"
   fi
 }
