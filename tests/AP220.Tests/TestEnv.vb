@@ -2,14 +2,18 @@ Imports AP220
 
 ''' <summary>
 ''' The program's own start, run once for all tests against the test database (test.sh sets
-''' AP7_DB=ap220_test), and the helpers the tests share.
+''' AP7_DB=ap220_test): AP220's, or psProgID's (AP209, AP301) for a run of that program alone;
+''' and the helpers the tests share.
 ''' </summary>
 Public Module TestEnv
     Private mbStarted As Boolean
 
-    Public Sub Start()
+    Public Sub Start(Optional ByVal psProgID As String = "AP220")
         If mbStarted Then Return
-        App.EXEName = "AP220"
+        ' The runner moves into the folder of the test assembly: back to the working folder run/
+        ' that test.sh chose, where the program's C:\... paths and its stand-ins' files are.
+        IO.Directory.SetCurrentDirectory(IO.Path.Combine(App.Path, "..", "run"))
+        App.EXEName = psProgID
         InitAP7Prog(True)
         mbStarted = True
     End Sub
