@@ -12,6 +12,7 @@ INSERT INTO xxPARAM (ParamID, ParamName, ParamValue) VALUES
     ('InvType', '發票聯式', '2'),
     ('DailyNoClear', '日結保留未結訂單', 'N'),
     ('BakPath', '備份目錄', 'C:\BK35_SD'),
+    ('BKsendBHQ', '日結回傳總部', 'Y'),
     ('EDCNoPrompt', '刷卡機不提示', 'Y'),
     ('AP7Host', 'AP7主機', '127.0.0.1'),
     ('AP7Port', 'AP7埠號', '3456'),

@@ -70,7 +70,7 @@ Public Class DayEndTests
     ''' <summary>Lines a stand-in logged (run/&lt;name&gt;.log, "yyyy/MM/dd HH:mm:ss TAB text") from pdSince on.</summary>
     Private Shared Function LoggedSince(ByVal psName As String, ByVal pdSince As Date) As String()
         If Not File.Exists(psName & ".log") Then Return New String() {}
-        Return File.ReadAllLines(psName & ".log").Where(Function(l) l.Length > 20 AndAlso CDate(Left(l, 19)) >= pdSince.AddSeconds(-1)).ToArray()
+        Return File.ReadAllLines(psName & ".log").Where(Function(l) l.Length >= 19 AndAlso CDate(Left(l, 19)) >= pdSince.AddSeconds(-1)).ToArray()
     End Function
 
     Private Shared Function FindButton(ByVal poParent As Control, ByVal psName As String) As Button
@@ -285,7 +285,7 @@ Public Class DayEndTests
         Dim lsRNo As String = Value("SELECT RNo FROM MENUITEM WHERE ItemName = '滷肉飯'")
         File.WriteAllText(lsDat & "PC20030510.TXT", "TypeNo,ItemNo,ItemName,ItemType,Price1,Price2,Price3,KPtype,OpenCode,ItemCode,Remark,CtrlFlag,AvailTime" & vbCrLf &
                           "91,1,滷肉飯,碗,60,0,0,A,,,,," & vbCrLf & "91,1,雞肉飯,碗,55,0,0,A,,,,," & vbCrLf, New Text.UTF8Encoding(False))
-        SetParams("OPDate=" & CLOSE_DAY, "BKsendBHQ=Y", "HolidayCheck=Y", "VIPPointRate=100", "CustApp=SELLAVIA", "DailyAutoShift=Y")
+        SetParams("OPDate=" & CLOSE_DAY, "HolidayCheck=Y", "VIPPointRate=100", "CustApp=SELLAVIA", "DailyAutoShift=Y")
         SaveSetting("AP7", "IP", "EDC_Type", "台新400")
         SaveSetting("BK3", "SYS", "InvE", "Y")
         SaveSetting("BK3", "BKSendBHQ", "chkSendHostIP2", "Y")
@@ -329,7 +329,7 @@ Public Class DayEndTests
             Assert.StartsWith("5003", File.ReadAllText(lsRun & "/C:/ECR/In.dat"))
             Assert.Contains(vbTab & "2003-05-09", LoggedSince("ddpost", ldStart).Last())
         Finally
-            For Each lsParam As String In {"BKsendBHQ", "HolidayCheck", "HolidayN", "VIPPointRate", "CustApp", "DailyAutoShift"}
+            For Each lsParam As String In {"HolidayCheck", "HolidayN", "VIPPointRate", "CustApp", "DailyAutoShift"}
                 Sql("DELETE FROM xxPARAM WHERE ParamID = @p0", lsParam)
             Next
             SetParams("OPDate=" & lsDay, "UseInvE=N")
@@ -360,7 +360,7 @@ Public Class DayEndTests
         AddBill("DN1", 200, 0)
         Sql("INSERT INTO ORDERH (OrderPID, OrderDate, AreaNo, TblNo, TblName, OrderAmt) VALUES ('C4-9', '2003-06-02', 3, 4, 'C4', 150)")
         Sql("INSERT INTO ORDERI (OrderPID, OrderDate, TblName, TypeNo, ListNo, ItemName, Qty, Amt) VALUES ('C4-9', '2003-06-02', 'C4', 1, 1, '水餃', 1, 150)")
-        SetParams("OPDate=2003/06/02", "DailyNoClear=Y", "BKsendBHQ=Y")
+        SetParams("OPDate=2003/06/02", "DailyNoClear=Y")
         SaveSetting("BK3", "BKSendBHQ", "chkAutoSilentSend", "")
         Try
             Assert.True(RunClose("J69_J78_CarryModeKeepsOpenOrdersForTheNextDayAndAPSendHQUploads", lsShown), lsShown)
@@ -370,7 +370,7 @@ Public Class DayEndTests
             Assert.Equal("2003/06/03", Value("SELECT ParamValue FROM xxPARAM WHERE ParamID = 'OPDate'"))
             Assert.NotEmpty(LoggedSince("APSendHQ", ldStart))
         Finally
-            Sql("DELETE FROM ORDERH WHERE TblName = 'C4'; DELETE FROM ORDERI WHERE TblName = 'C4'; DELETE FROM xxPARAM WHERE ParamID IN ('DailyNoClear', 'BKsendBHQ')")
+            Sql("DELETE FROM ORDERH WHERE TblName = 'C4'; DELETE FROM ORDERI WHERE TblName = 'C4'; DELETE FROM xxPARAM WHERE ParamID = 'DailyNoClear'")
             SetParams("OPDate=" & lsDay)
             SaveSetting("BK3", "BKSendBHQ", "chkAutoSilentSend", "Y")
             File.Delete(App.Path & "/../DAT/DDMenu_S001.TXT")
