@@ -377,4 +377,44 @@ Public Class DayEndTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' DORRALIO with e-invoices: the voided invoice of this POS goes to InvE_Dir\Void for InvPost
+    ''' DU before the close, and after the upload the menu the head office left for the next day
+    ''' (SS file in the FTP download folder) is loaded.
+    ''' </summary>
+    <Fact>
+    Public Sub J68_J78_DorralioSendsVoidedInvoicesAndLoadsTheHeadOfficeMenu()
+        If CloseHere() Then Return
+        TestEnv.Start()
+        Dim lsRun As String = Directory.GetCurrentDirectory()
+        Dim lsDay As String = Value("SELECT ParamValue FROM xxPARAM WHERE ParamID = 'OPDate'")
+        Dim lsInvDir As String = GetSetting("BK3", "IP", "InvE_Dir", "")
+        Dim ldStart As Date = Now
+        Dim lsShown As String = ""
+        For Each lsTable As String In {"OCHECK", "ORDERH", "ORDERI", "INVOICE"}
+            Sql("DELETE FROM " & lsTable & " WHERE OPDate IS NULL")
+        Next
+        AddBill("DR1", 100, 0)
+        Sql("INSERT INTO INVOICE (CheckNo, InvDate, InvNo, DelMark, POSID) VALUES ('DR1', '2003-07-01', 'DR00000001', 'X', 'WS01')")
+        Directory.CreateDirectory(lsRun & "/C:/InvE/Void")
+        File.WriteAllText(lsRun & "/ftp/download/SS20030702_S001.TXT", "TABLECSV_MENUTYPE" & vbCrLf & "TypeNo,TypeName" & vbCrLf & "92,'麵類'" & vbCrLf)
+        SetParams("OPDate=2003/07/01", "CustApp=DORRALIO")
+        SaveSetting("BK3", "SYS", "InvE", "Y")
+        SaveSetting("BK3", "IP", "InvE_Dir", "C:\InvE")
+        Try
+            Assert.True(RunClose("J68_J78_DorralioSendsVoidedInvoicesAndLoadsTheHeadOfficeMenu", lsShown), lsShown)
+            Assert.Contains(LoggedSince("InvPost", ldStart), Function(l) l.Contains("sent Void/DR00000001.TXT 2003/07/01,"))
+            Assert.Equal("麵類", Value("SELECT TypeName FROM MENUTYPE WHERE TypeNo = 92"))
+            Assert.True(File.Exists(App.Path & "/../DAT/SS20030702_S001_OK.TXT"))
+        Finally
+            Sql("DELETE FROM xxPARAM WHERE ParamID = 'CustApp'")
+            SetParams("OPDate=" & lsDay, "UseInvE=N")
+            SaveSetting("BK3", "SYS", "InvE", "")
+            SaveSetting("BK3", "IP", "InvE_Dir", lsInvDir)
+            For Each lsFile As String In {"SS20030702_S001_OK.TXT", "SS20030702_S001.TXT", "DDMenu_S001.TXT"}
+                File.Delete(App.Path & "/../DAT/" & lsFile)
+            Next
+        End Try
+    End Sub
+
 End Class
