@@ -153,7 +153,7 @@ Public Class DayEndTests
             Sql("DELETE FROM " & lsTable & " WHERE OPDate IS NULL")
         Next
         Using loFm = OpenAP209()
-            Assert.Equal("0|0", loFm.txtOCheckCount.Text & "|" & loFm.txtOrderHCount.Text)
+            Assert.Equal(gOPDate & "|0|0", loFm.txtOpDate.Text & "|" & loFm.txtOCheckCount.Text & "|" & loFm.txtOrderHCount.Text)
             Answers("frmMsg.cmdOK")
             loFm.cmdExec.PerformClick()
             Assert.StartsWith("沒有交易資料, 無法進行日結!", mlsShown.Last())
