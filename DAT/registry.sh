@@ -8,3 +8,10 @@ reg BKSENDBHQ FTP GetDir download
 reg BK3 BKSendBHQ chkPassiveMode Y
 reg BK3 BKSendBHQ chkAutoSilentSend Y
 reg SYS ID UserID admin
+# Card terminal (fmEDC): the type the day-end settles, and the DIRECT terminal on COM3 (AP7_COM3):
+# a 144-character request with the 12-digit amount at 34 (ProcCardPay, and the stand-in EDCTerm)
+reg AP7 IP EDC_Type 台新400
+reg AP7 EDC Port COM3
+reg AP7 EDC PortSetting 7E1
+reg AP7 EDC EDCAmountPos 34
+reg AP7 EDC EDCAmountLen 12

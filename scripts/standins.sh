@@ -16,7 +16,7 @@ for d in ECR ECR2 CTK GoBK LorveRo APClient; do mkdir -p "$RUN/C:/$d"; done
 # bmSVC reads C:\ecr\ecr_out.dat: the lower-case folder is the same folder
 [ -e "$RUN/C:/ecr" ] || ln -s ECR "$RUN/C:/ecr"
 for d in ECR ECR2; do
-  for n in ecr.exe ECRTool.exe ecr200.exe vti.exe SystexEcr.EXE; do cp -f "$OUTSIDE" "$RUN/C:/$d/$n"; done
+  for n in ecr.exe ECRTool.exe ecr200.exe vti.exe SystexEcr.EXE ECR32.exe; do cp -f "$OUTSIDE" "$RUN/C:/$d/$n"; done
 done
 cp -f "$OUTSIDE" "$RUN/C:/CTK/CTK.EXE"
 for n in notify.exe ddpost.exe; do cp -f "$OUTSIDE" "$RUN/C:/GoBK/$n"; done

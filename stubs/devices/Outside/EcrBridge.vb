@@ -1,5 +1,5 @@
 ' Stands in for the bank card terminal bridge programs in C:\ECR\ (and C:\ECR2\): ecr.exe,
-' ECR.exe, ECRTool.exe, ecr200.exe, vti.exe, SystexEcr.EXE, and for the stored-value card
+' ECR.exe, ECRTool.exe, ecr200.exe, vti.exe, SystexEcr.EXE, ECR32.exe, and for the stored-value card
 ' terminal program C:\ECR\ECR.EXE. It answers the newest request file in its own folder (names in
 ' any letter case):
 '   In.dat -> Out.dat, InData.dat -> OutData.dat, ecr_in.dat -> ecr_out.dat
@@ -89,6 +89,7 @@ ErrHand:
             Case pbEcrIn And Len(psReq) = 600 : lsKind = "SYSTEX" : liAmtPos = 5 : liCard = 25 : liCardLen = 20 : liAppr = 116 : liResp = 1 : lsOK = "00000000"
             Case lsPre = "01  " And IsNumeric(Mid(psReq, 30, 1)) : lsKind = "UB400" : liAmtPos = 30 : liAmtLen = 10 : liAppr = 52 : liApprLen = 6 : liResp = 58
             Case Len(psReq) = 600 And (lsPre = "0101" Or lsPre = "3110" Or lsPre = "4111" Or lsPre = "5112") : lsKind = "ESUN" : liApprLen = 6 : liResp = 64
+            Case Len(psReq) = 252 : lsKind = "STD" : liApprLen = 6 : liResp = 76      ' ECR32 (遠百AS)
             Case Else : lsKind = "STD"
         End Select
         ldAmt = Val(Mid(psReq, liAmtPos, liAmtLen)) / IIf(liAmtLen = 12, 100, 1)

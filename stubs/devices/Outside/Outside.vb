@@ -2,7 +2,7 @@
 ' console program acts as the program whose file name it is started under (scripts/standins.sh
 ' copies it to C:\CTK\CTK.EXE, C:\ECR\ecr.exe, C:\GoBK\notify.exe, ...), or as `--as NAME`:
 '   CTK                                      the payment gateway (Ctk.vb)
-'   ECR, ecr, ECRTool, ecr200, vti, SystexEcr the card terminal bridges and the stored-value
+'   ECR, ecr, ECRTool, ecr200, vti, SystexEcr, ECR32 the card terminal bridges and the stored-value
 '                                            terminal (EcrBridge.vb)
 '   InvPost, BKInvoice                       the e-invoice programs (Invoice.vb)
 '   EDCTerm <port>                           the card terminal on a serial line (EdcTerm.vb)
@@ -27,7 +27,7 @@ Module Outside
         End If
         Select Case LCase(gsName)
             Case "ctk" : Main = CTK_Main()
-            Case "ecr", "ecrtool", "ecr200", "vti", "systexecr" : Main = ECR_Main()
+            Case "ecr", "ecrtool", "ecr200", "vti", "systexecr", "ecr32" : Main = ECR_Main()
             Case "invpost" : Main = InvPost_Main()
             Case "bkinvoice" : Main = BKInvoice_Main()
             Case "edcterm" : Main = EDCTerm_Main()

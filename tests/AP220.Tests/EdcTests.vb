@@ -1,0 +1,81 @@
+Imports AP220
+
+''' <summary>
+''' The card terminal component fmEDC, as callers reach it (New fmEDC and its public Proc*), against
+''' the stand-ins: the bridge programs in C:\ECR\ and C:\ECR2\, the serial terminal on COM3
+''' (registry AP7\EDC\*, DAT/registry.sh). They approve with "A" + the last five whole digits of
+''' the amount and decline an amount ending in 51.
+''' </summary>
+Public Class EdcTests
+
+    <Fact>
+    Public Sub SerialCardSaleReturnsTheApprovalOfTheAmountAndADeclineItsCode()
+        TestEnv.Start()
+        Dim loEDC As New fmEDC, lsCard As String = "", lsAppr As String = "", lsResp As String = ""
+        TestEnv.Answer("frmMsg", "cmdOK")
+        Assert.True(loEDC.ProcCardPay("DIRECT", 1234, lsCard, lsAppr, lsResp))
+        Assert.Equal({"4311950000001234", "A01234", "0000"}, {lsCard, lsAppr, lsResp})
+        lsResp = ""
+        Assert.False(loEDC.ProcCardPay("DIRECT", 1251, lsCard, lsAppr, lsResp))
+        Assert.Equal("0051", lsResp)
+    End Sub
+
+    <Fact>
+    Public Sub CardSaleThroughEachBankProgramReturnsTheApprovalOfTheAmount()
+        TestEnv.Start()
+        Dim loEDC As New fmEDC, loData As fmEDC.UDT_EDCData_EXT, lsCard As String = ""
+        ' ecr.exe, ECRTool.exe, vti.exe, ECR32.exe
+        For Each lsType As String In {"台新400", "合庫UK", "聯邦VTI", "遠百AS"}
+            Assert.True(loEDC.ProcEDC(lsType, 2345, lsCard, loData), lsType & ": " & loData.ErrorMsg)
+            Assert.Equal({"4311950000001234", "A02345"}, {lsCard, Trim(loData.ApprCode)})
+        Next
+        Assert.True(loEDC.ProcECR2("中信400", 2346, lsCard, loData), loData.ErrorMsg)
+        Assert.Equal("A02346", Trim(loData.ApprCode))
+        ' a declined reply fails the code's read of the reply
+        Assert.False(loEDC.ProcEDC("台新400", 2351, lsCard, loData))
+        Assert.Equal("EDC刷卡機資料讀取有問題", loData.ErrorMsg)
+        ' the types of ECRCOMM.dll (a Windows DLL) end in the error handler
+        TestEnv.Answer("frmMsg", "cmdOK")
+        Assert.False(loEDC.ProcEDC("中信VF", 2345, lsCard, loData))
+    End Sub
+
+    <Fact>
+    Public Sub ETicketTerminalCreditSaleIsLoggedAndItsSlipPrints()
+        TestEnv.Start()
+        Dim loEDC As New fmEDC, loData As fmEDC.UDT_EDCData_EXT
+        Assert.True(loEDC.ProcEDC_EXT("聯信電票", fmEDC.EXT_TxnType.CreditCard, "3456", loData), loData.ErrorMsg)
+        Try
+            Assert.Equal({"0000", "A03456"}, {loData.RespCode, loData.ApprCode})
+            Dim loRS As FitsRS = Sql("SELECT TxnType, CardNo, TxnAmt FROM VCardLog WHERE RNo = @p0", loData.VCardLog_RNo)
+            Assert.Equal({"銷貨", "4311950000001234", "3456"}, {loRS(0) & "", loRS(1) & "", CDec(loRS(2)).ToString("0")})
+            Assert.True(New frmTM88().PrintEDCSlip("127.0.0.1:9100", loData.SlipInfo), loData.SlipInfo)
+        Finally
+            Sql("DELETE FROM VCardLog WHERE RNo = @p0", loData.VCardLog_RNo)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SettlementOfTaishin400Completes()
+        TestEnv.Start()
+        Assert.True(New fmEDC().ProcSettlement("台新400"))
+    End Sub
+
+    <Fact>
+    Public Sub InterfaceFileCheckPassesThePresentBridgeAndStopsAtAMissingFile()
+        TestEnv.Start()
+        Dim loEDC As New fmEDC
+        Assert.True(loEDC.Check_EDC_LIB("台新400"))
+        TestEnv.Answer("frmMsg", "cmdOK")
+        Assert.False(loEDC.Check_EDC_LIB("國泰世華"))            ' no C:\ECR\ECR.DAT
+    End Sub
+
+    <Fact>
+    Public Sub LeavingTheWaitWindowAsksFirstAndEndsTheSaleUnread()
+        TestEnv.Start()
+        Dim loEDC As New fmEDC, lsCard As String = "", lsAppr As String = "", lsResp As String = "x"
+        TestEnv.Answer("fmEDC", "cmdExit")
+        TestEnv.Answer("frmSure", "cmdYes")
+        Assert.False(loEDC.ProcCardPay("DIRECT", 1251, lsCard, lsAppr, lsResp))
+        Assert.Equal("", lsResp)
+    End Sub
+End Class
