@@ -9,13 +9,13 @@ Option Explicit On
 Partial Public Class fmQryOrder
     Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
         MyBase.SetVisibleCore(value)
-        If Not value AndAlso Modal Then DialogResult = System.Windows.Forms.DialogResult.Cancel
+        If Not value AndAlso Modal AndAlso DialogResult = System.Windows.Forms.DialogResult.None Then DialogResult = System.Windows.Forms.DialogResult.Cancel
     End Sub
 End Class
 
 Partial Public Class fmPayType
     Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
         MyBase.SetVisibleCore(value)
-        If Not value AndAlso Modal Then DialogResult = System.Windows.Forms.DialogResult.Cancel
+        If Not value AndAlso Modal AndAlso DialogResult = System.Windows.Forms.DialogResult.None Then DialogResult = System.Windows.Forms.DialogResult.Cancel
     End Sub
 End Class

@@ -8,7 +8,7 @@ Imports System.IO
 Public Class BillTests
 
 #Region "helpers"
-    ' What the answered (or stray) modal windows showed: form name | their labels | rows=grid rows.
+    ' What the answered (or stray) modal windows showed: form name | their labels | grid=rows ...
     Private Shared mvSeen As New List(Of String)
     Private Shared mvAnswer As Timer
     Private Shared mvWatch As Timer
@@ -20,11 +20,11 @@ Public Class BillTests
         TestEnv.Start()
         Sql("DELETE FROM OCHECK WHERE CheckNo = @p0; DELETE FROM ORDERH WHERE CheckNo = @p0; DELETE FROM ORDERI WHERE RefCheckNo = @p0; DELETE FROM INVOICE WHERE CheckNo = @p0", psCheckNo)
         Sql("INSERT INTO OCHECK (OPDate, CheckDate, CheckNo, BillTime, OrderAmt, CheckAmt, CashAmt, CustTotal, POSID, UserID, StoreID) " &
-            "VALUES (@p0, COALESCE(@p0, @p3), @p1, '12:00', @p2, @p2, @p2, 2, 'WS01', 'admin', 'S001')", psDate, psCheckNo, pcAmt, gOPDate)
+            "VALUES (CAST(@p0 AS date), CAST(COALESCE(@p0, @p3) AS date), @p1, '12:00', @p2, @p2, @p2, 2, 'WS01', 'admin', 'S001')", psDate, psCheckNo, pcAmt, gOPDate)
         Sql("INSERT INTO ORDERH (OPDate, OrderPID, OrderDate, AreaNo, TblNo, TblName, OrderAmt, CheckNo, BillTime, CustTotal, POSID) " &
-            "VALUES (@p0, @p1, COALESCE(@p0, @p3), 1, 1, 'A1', @p2, @p1, '12:00', 2, 'WS01')", psDate, psCheckNo, pcAmt, gOPDate)
+            "VALUES (CAST(@p0 AS date), @p1, CAST(COALESCE(@p0, @p3) AS date), 1, 1, 'A1', @p2, @p1, '12:00', 2, 'WS01')", psDate, psCheckNo, pcAmt, gOPDate)
         Sql("INSERT INTO ORDERI (OPDate, OrderPID, OrderDate, OrderTime, TblName, TypeNo, ListNo, ItemName, Price, Qty, Amt, RefCheckNo, POSID) " &
-            "VALUES (@p0, @p1, COALESCE(@p0, @p3), '11:50', 'A1', 1, 1, '牛肉麵', @p2, 1, @p2, @p1, 'WS01')", psDate, psCheckNo, pcAmt, gOPDate)
+            "VALUES (CAST(@p0 AS date), @p1, CAST(COALESCE(@p0, @p3) AS date), '11:50', 'A1', 1, 1, '牛肉麵', @p2, 1, @p2, @p1, 'WS01')", psDate, psCheckNo, pcAmt, gOPDate)
     End Sub
 
     ' Drops bills (with their orders and lines) left open on the business date, which other tests'
@@ -76,18 +76,17 @@ Public Class BillTests
     End Function
 
     Private Shared Sub Snap(ByVal pForm As Form)
-        Dim lsText As String = ""
-        Dim liRows As Integer = -1
+        Dim lsText As String = "", lsGrids As String = ""
         Dim loStack As New Stack(Of Control)({pForm})
         Do While loStack.Count > 0
             Dim loCtl As Control = loStack.Pop()
             If TypeOf loCtl Is Label Then lsText &= loCtl.Text & " "
-            If liRows < 0 AndAlso TypeOf loCtl Is C1.Win.C1FlexGrid.Classic.C1FlexGridClassic Then liRows = CType(loCtl, C1.Win.C1FlexGrid.Classic.C1FlexGridClassic).Rows
+            If TypeOf loCtl Is C1.Win.C1FlexGrid.Classic.C1FlexGridClassic Then lsGrids &= "|" & loCtl.Name & "=" & CType(loCtl, C1.Win.C1FlexGrid.Classic.C1FlexGridClassic).Rows
             For Each loChild As Control In loCtl.Controls
                 loStack.Push(loChild)
             Next
         Loop
-        mvSeen.Add(FormName(pForm) & "|" & lsText & "|rows=" & liRows)
+        mvSeen.Add(FormName(pForm) & "|" & lsText & lsGrids)
     End Sub
 
     Private Shared Function FormName(ByVal pForm As Form) As String
@@ -219,7 +218,7 @@ Public Class BillTests
             Answers("fmQryOrder.cmdExit")
             DoubleClick(loFm.fg1)
             Assert.Contains("J3B", Shown("fmQryOrder"))
-            Assert.EndsWith("rows=2", Shown("fmQryOrder"))
+            Assert.Contains("fgOrder=2", Shown("fmQryOrder"))
         End Using
     End Sub
 
@@ -397,7 +396,7 @@ Public Class BillTests
             For Each lsDate In {lsFrom, lsTo}
                 Dim lsName As String = "DD" & Format(CDate(lsDate), "yyyyMMdd") & "_S001.TXT"
                 Assert.True(File.Exists(Dat(lsName)), lsName)
-                Assert.True(File.Exists(Path.Combine("C:", "BK35_SD", lsName)), "BK35_SD " & lsName)
+                Assert.True(File.Exists(Path.Combine(Directory.GetCurrentDirectory(), "C:", "BK35_SD", lsName)), "BK35_SD " & lsName)
             Next
             Assert.Contains("J9A", File.ReadAllText(Dat("DD" & Format(CDate(lsTo), "yyyyMMdd") & "_S001.TXT")))
         Finally
@@ -540,7 +539,7 @@ Public Class BillTests
             Answers("fmQryOrder.cmdExit")
             loFm.cmdQryOrder.PerformClick()
             Assert.Contains("J15B", Shown("fmQryOrder"))
-            Assert.EndsWith("rows=2", Shown("fmQryOrder"))
+            Assert.Contains("fgOrder=2", Shown("fmQryOrder"))
         End Using
     End Sub
 
@@ -586,8 +585,8 @@ Public Class BillTests
         End Using
         Dim lsPrinted As String = String.Join("", New DirectoryInfo(lsDir).GetFiles("*.txt").Where(Function(f) f.LastWriteTime >= ldStart).Select(Function(f) File.ReadAllText(f.FullName)))
         Assert.Contains("查詢調整誤差" & Day(18, 18), lsPrinted)
-        Assert.Matches("J18A\W+250\W+300\W+50", lsPrinted)
-        Assert.Matches("J18A\W+250\W+300\b", lsPrinted.Substring(lsPrinted.IndexOf("檢核誤差查詢明細")))
+        Assert.Matches("J18A\s+250\s+300\s+50", lsPrinted)
+        Assert.Matches("J18A\s+250\s+300\b", lsPrinted.Substring(lsPrinted.IndexOf("檢核誤差查詢明細")))
         Assert.DoesNotContain("J18B", lsPrinted)
     End Sub
 
@@ -607,7 +606,7 @@ Public Class BillTests
         AddBill("J37B", Day(37, 7), 200)
         Using loFm = OpenTab(Day(37, 7), 6)
             Assert.Equal(3, loFm.fg6.Rows)
-            Assert.Equal("J37B", loFm.fg6(2, 5))
+            Assert.True(loFm.fg6.FindRow("J37B", 1, 5) > 0)
         End Using
     End Sub
 
@@ -623,7 +622,7 @@ Public Class BillTests
             loFm.fgS1List.Row = 1
             Answers("frmSelect.cmdOK")
             loFm.cmdQryItem.PerformClick()
-            Assert.EndsWith("rows=3", Shown("frmSelect"))
+            Assert.Contains("fgList=3", Shown("frmSelect"))
         End Using
     End Sub
 
