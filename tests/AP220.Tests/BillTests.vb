@@ -6,6 +6,7 @@ Imports System.IO
 ''' through the form's own buttons and grids. Each test works on business dates of its own.
 ''' </summary>
 Public Class BillTests
+    Implements IDisposable
 
 #Region "helpers"
     ' What the answered (or stray) modal windows showed: form name | their labels | grid=rows ...
@@ -162,6 +163,15 @@ Public Class BillTests
                 Next
             End Sub
         mvWatch.Start()
+    End Sub
+
+    ' After each test: no answer or watch left running into the next one.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each loTimer As Timer In {mvAnswer, mvWatch}
+            If loTimer IsNot Nothing Then loTimer.Stop()
+        Next
+        mvAnswer = Nothing
+        mvWatch = Nothing
     End Sub
 #End Region
 
