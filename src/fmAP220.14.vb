@@ -491,6 +491,7 @@ ErrHandler:
         vlCTK.CTK_Request = vlTknNo & "," & vlTxnAmt
         vlCTK.TxnAmt = vlTxnAmt
         vlCTK.TKNo = vlTknNo
+        vlCTK.CheckNo = vlCheckNo
 
         If vlIsCKLP Then
             vlCTK.TKAPID = "CKLP"
@@ -534,6 +535,136 @@ ExitSub:
 
 ErrHandler:
         ErrorProc("fmAP220_cmdVoidLinePay_Click")
+        Resume ExitSub
+        Resume Next
+
+    End Sub
+
+    Private Sub cmdVoid12CM_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVoid12CM.Click
+        On Error GoTo ErrHandler
+        Dim vlRow As Integer
+        Dim vlTknNo As String
+        Dim vlCheckNo As String
+        Dim vlTxnAmt As Decimal
+        Dim vlMsg As String
+        Dim vlCTK As UDT_CTK
+        vlRow = fgVCardLog.Row
+
+        If vlRow < 1 Or vlRow > fgVCardLog.Rows - 1 Then Exit Sub
+        vlTknNo = fgVCardLog.Item(vlRow, 3)
+        vlTxnAmt = Val(fgVCardLog.Item(vlRow, 4))
+        vlCheckNo = fgVCardLog.Item(vlRow, 1)
+
+        If FileExists("C:\CTK\CTK.EXE") = False Then
+            vlMsg = "未安裝C:\CTK\CTK.exe"
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        End If
+
+        vlMsg = "單號:" & vlCheckNo & vbCrLf & "金額:" & vlTxnAmt & vbCrLf
+        vlMsg = vlMsg & "確定要沖正?"
+        If frmSure.ShowMsg(vlMsg, "", True) = False Then Exit Sub
+
+        ' 12CM takes the request as written: "<card>,<amount>,<check>".
+        vlCTK = New UDT_CTK
+        vlCTK.TKAPID = "12CM"
+        vlCTK.TxnType = "CANCEL" '沖正
+        vlCTK.CTK_Request = vlTknNo & "," & vlTxnAmt & "," & vlCheckNo
+        vlCTK.TxnAmt = vlTxnAmt
+        vlCTK.TKNo = vlTknNo
+        vlCTK.CheckNo = vlCheckNo
+
+        If ProcCTK(vlCTK, False) = False Then
+            vlMsg = vlCTK.ErrorMsg
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        End If
+
+        vSQL = msSQLVCARDLOG
+        vSQL = vSQL & "   Where TxnDate = " & QuotDate(txtProcDate.Text, "")
+        vSQL = vSQL & "   Order By RNo "
+        FGLoad(fgVCardLog, vSQL)
+
+ExitSub:
+        On Error Resume Next
+        Exit Sub
+
+ErrHandler:
+        ErrorProc("fmAP220_cmdVoid12CM_Click")
+        Resume ExitSub
+        Resume Next
+
+    End Sub
+
+    Private Sub cmdVoidIPASS_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVoidIPASS.Click
+        On Error GoTo ErrHandler
+        Dim vlRow As Integer
+        Dim vlRemark As String
+        Dim vlTxnType As String
+        Dim vlTknNo As String
+        Dim vlCheckNo As String
+        Dim vlTxnAmt As Decimal
+        Dim vlMsg As String
+        Dim vlCTK As UDT_CTK
+        vlRow = fgVCardLog.Row
+
+        ' Columns as in cmdVoidLinePay: 8 Remark ("PASS:<TxnID>"), 3 CardNo, 2 TxnType, 4 TxnAmt,
+        ' 1 RefCheckNo.
+        If vlRow < 1 Or vlRow > fgVCardLog.Rows - 1 Then Exit Sub
+        vlRemark = fgVCardLog.Item(vlRow, 8)
+        vlTknNo = fgVCardLog.Item(vlRow, 3)
+        vlTxnType = fgVCardLog.Item(vlRow, 2)
+        vlTxnAmt = Val(fgVCardLog.Item(vlRow, 4))
+        vlCheckNo = fgVCardLog.Item(vlRow, 1)
+
+        If UCase(LeftFS(vlRemark, 4)) <> "PASS" Then
+            vlMsg = "並非IPASS交易"
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        End If
+
+        If UCase(vlTxnType) <> "PAYMENT" Then
+            vlMsg = "並非付款交易"
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        End If
+
+        If vlTxnAmt = 0 Then
+            vlMsg = "退款金額為零"
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        ElseIf FileExists("C:\CTK\CTK.EXE") = False Then
+            vlMsg = "未安裝C:\CTK\CTK.exe"
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        End If
+
+        ' The payment's transaction id follows "PASS:" in the remark.
+        vlCTK = New UDT_CTK
+        vlCTK.TKAPID = "PASS"
+        vlCTK.TxnType = "REFUND" '退款
+        vlCTK.CTK_Request = Mid(vlRemark, 6) & "," & vlTxnAmt
+        vlCTK.TxnAmt = vlTxnAmt
+        vlCTK.TKNo = vlTknNo
+        vlCTK.CheckNo = vlCheckNo
+
+        If ProcCTK(vlCTK, False) = False Then
+            vlMsg = vlCTK.ErrorMsg
+            frmMsg.ShowMsg(vlMsg, "", False)
+            Exit Sub
+        End If
+
+        vSQL = msSQLVCARDLOG
+        vSQL = vSQL & "   Where TxnDate = " & QuotDate(txtProcDate.Text, "")
+        vSQL = vSQL & "   Order By RNo "
+        FGLoad(fgVCardLog, vSQL)
+
+ExitSub:
+        On Error Resume Next
+        Exit Sub
+
+ErrHandler:
+        ErrorProc("fmAP220_cmdVoidIPASS_Click")
         Resume ExitSub
         Resume Next
 

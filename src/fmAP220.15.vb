@@ -292,6 +292,30 @@ L1:
         ErrorProc("cmdVCardTXN85_Click")
         Resume Next
     End Sub
+
+    Private Sub cmdVCardTXN_Click(sender As System.Object, e As System.EventArgs) Handles cmdVCardTXN.Click
+        On Error GoTo L1
+        Dim lvRow As Integer
+        lvRow = fgVCardLog.Row
+        If lvRow >= 1 And lvRow <= fgVCardLog.Rows - 1 Then
+        Else : GoTo L0
+        End If
+
+        ' Reverses the selected row whatever its type: VoidVCardLog picks 85 or 82 from it.
+        If VoidVCardLog(lvRow) = False Then GoTo L0
+
+        vSQL = msSQLVCARDLOG
+        vSQL = vSQL & "   Where TxnDate = " & goFC.QuotDate(Me.txtProcDate.Text)
+        vSQL = vSQL & "   Order By RNo "
+        GridFunc.FGLoad(fgVCardLog, vSQL)
+
+L0:
+        On Error Resume Next
+        Exit Sub
+L1:
+        ErrorProc("cmdVCardTXN_Click")
+        Resume L0
+    End Sub
     Public Function CheckOrderIItemName(ByVal pvCheckNo As String, pvItemName As String) As Boolean
         On Error GoTo L1
         Dim rsTmp As FitsRS

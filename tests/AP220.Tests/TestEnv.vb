@@ -9,6 +9,9 @@ Public Module TestEnv
 
     Public Sub Start()
         If mbStarted Then Return
+        ' The runner moves into the folder of the test assembly: back to the working folder run/
+        ' that test.sh chose, where the program's C:\... paths and its stand-ins' files are.
+        IO.Directory.SetCurrentDirectory(IO.Path.Combine(App.Path, "..", "run"))
         App.EXEName = "AP220"
         InitAP7Prog(True)
         mbStarted = True
