@@ -41,7 +41,9 @@ bgstart() {
   shift
   if ! alive "$name"; then
     pkill -f -- "--as $name|$name.exe" || true   # one left by another checkout holds the port
-    (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
+    # closes the inherited descriptors (the test lock of `flock ... ./test.sh` among them)
+    (for fd in /proc/$BASHPID/fd/*; do fd=${fd##*/}; [ "$fd" -gt 2 ] && eval "exec $fd>&-"; done
+     cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
     echo $! >"$RUN/$name.pid"
   fi
 }
