@@ -100,7 +100,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   AND i.OrderDate = " & goFC.QuotDate(vOPDate)
             End If
             '[新增]
-            vSQL &= "   AND not ( itemname like '%..' ) "
+            vSQL &= "   AND not ( i.itemname like '%..' ) "
             ' Print-all mode or an empty order time lists every round; otherwise only the round at
             ' pvOrderTime is listed.
             If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then

@@ -74,7 +74,7 @@ Partial Public Class frmTM88
         If mvChkOrderSort = "Y" Then
             fgTmp.Rows = 1
             vSQL = "Select i.OrderTime, i.StoreID, i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType "
-            vSQL = vSQL & " , i.OrderUserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
+            vSQL = vSQL & " , i.OrderUserID , i.UserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
             vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
             vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
             vSQL = vSQL & " WHERE i.OrderPID = " & bmBase.QuotStr(pvOrderPID, False)
@@ -83,13 +83,13 @@ Partial Public Class frmTM88
             Else
                 vSQL = vSQL & "   AND i.OrderDate = " & goFC.QuotDate(vOrderDate)
             End If
-            vSQL = vSQL & "   AND not ( itemname like '%..' ) "
+            vSQL = vSQL & "   AND not ( i.itemname like '%..' ) "
             If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
                 '全部項目
             Else
                 vSQL = vSQL & "   AND i.OrderTime = " & bmBase.QuotStr(pvOrderTime, False)
             End If
-            vSQL = vSQL & " Group by i.OrderTime, i.TypeNO, i.StoreID, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType, i.OrderUserID  , i.Remark"
+            vSQL = vSQL & " Group by i.OrderTime, i.TypeNO, i.StoreID, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType, i.OrderUserID  , i.Remark, i.UserID"
             vSQL = vSQL & " Order By i.OrderTime, i.TypeNO, i.StoreID, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType, i.OrderUserID  , i.Remark"
         Else
             vSQL = " SELECT *"

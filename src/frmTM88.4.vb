@@ -161,7 +161,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   AND i.OrderDate = " & goFC.QuotDate(lvOrderDate)
             End If
             ' Item names ending in ".." never reach the slip.
-            vSQL = vSQL & "   AND not ( itemname like '%..' ) "
+            vSQL = vSQL & "   AND not ( i.itemname like '%..' ) "
 
             ' Either all order times or only pvOrderTime are listed. An empty pvOrderTime also
             ' means all, which is the reprint case.
