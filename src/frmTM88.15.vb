@@ -116,7 +116,7 @@ Partial Public Class frmTM88
             Else
                 vSQL = "SELECT i.OrderUserID, i.OrderTime, i.TypeNo "
             End If
-            vSQL = vSQL & "   , i.ItemType, i.ItemName "
+            vSQL = vSQL & "   , i.ItemType, i.ItemName, i.UserID "
             vSQL = vSQL & "   , i.PriceCap, i.ServType, i.Price, i.Remark "
             vSQL = vSQL & "   , Sum(i.Qty) as Qty, Sum(i.Amt) as Amt "
             vSQL = vSQL & " FROM ORDERI i "
@@ -126,7 +126,7 @@ Partial Public Class frmTM88
             Else
                 vSQL = vSQL & "   AND OrderDate = " & goFC.QuotDate(mvOrderDate)
             End If
-            vSQL = vSQL & "   AND itemname like '%..' "
+            vSQL = vSQL & "   AND not ( itemname like '%..' ) "
             vSQL = vSQL & "   AND i.ItemType <> 'A1' "
             vSQL = vSQL & "   AND i.ItemType <> 'T1' "
             If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
@@ -138,7 +138,7 @@ Partial Public Class frmTM88
             Else
                 vSQL = vSQL & " GROUP BY i.OrderUserID, i.OrderTime, i.TypeNo "
             End If
-            vSQL = vSQL & "   , i.ItemType, i.ItemName"
+            vSQL = vSQL & "   , i.ItemType, i.ItemName, i.UserID"
             vSQL = vSQL & "   , i.PriceCap, i.ServType, i.Price, i.Remark "
             If gvCustApp = "TEA" Then
                 vSQL = vSQL & " ORDER BY i.OrderUserID, i.OrderTime, i.ItemCode , i.TypeNo , i.ItemName, i.PriceCap, i.Remark "
@@ -155,7 +155,7 @@ Partial Public Class frmTM88
             Else
                 vSQL = vSQL & "   AND OrderDate = " & goFC.QuotDate(mvOrderDate)
             End If
-            vSQL = vSQL & "   AND itemname like '%..' "
+            vSQL = vSQL & "   AND not ( itemname like '%..' ) "
             If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
                 vSQL = vSQL & "   ORDER BY FileDate, ListNo "
             Else
