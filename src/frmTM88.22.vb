@@ -360,7 +360,7 @@ Partial Public Class frmTM88
                     ' For AreaNo 91 or above, the customer is looked up by name equal to TblName.
                     ' Otherwise it is looked up by CustNo held in the order's Remark.
                     If ValFS(lrORDERH.AreaNo) >= 91 Then
-                        vSQL = "Select Tel1 , BillAddr1 , BillAddr2, Remark1 From Cust "
+                        vSQL = "Select Tel1 , Mobile , BillAddr1 , BillAddr2, Remark1 From Cust "
                         vSQL = vSQL & " Where CustName = " & QuotStr(lrORDERH.TblName, False)
 
                         lrRS = goFC.Execute(vSQL, 0)

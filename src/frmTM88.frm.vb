@@ -366,7 +366,7 @@ Partial Public Class frmTM88
                             ' what prints on the phone line.
                             If ValFS(.AreaNo) >= 91 Then
 
-                                vSQL = "Select Tel1 , BillAddr1 , BillAddr2, Remark1 From Cust "
+                                vSQL = "Select Tel1 , Mobile , BillAddr1 , BillAddr2, Remark1 From Cust "
                                 vSQL = vSQL & " Where CustName = " & QuotStr(.TblName, False)
                                 rsOrder = goFC.Execute(vSQL, 0)
                                 If Not rsOrder.EOF Then
