@@ -821,7 +821,7 @@ PrintItem:
         ' ITEM mode sums identical lines and prints one slip per group, always with index 0, so
         ' nothing is split by quantity.
         If mvSortByType = "ITEM" Then
-            vSQL = "Select i.StoreID, i.OrderUserID, i.OrderTime ,i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
+            vSQL = "Select i.StoreID, i.OrderUserID, i.OrderTime ,i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt , i.OrderPID, i.TblName, i.KSMark, i.DelMark, Min(i.RNo) as RNo, Min(i.ListNo) as ListNo "
             vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
             vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
             vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(pvOrderPID)
@@ -829,7 +829,7 @@ PrintItem:
             vSQL = vSQL & "   AND i.OrderTime = " & QuotStr(pvOrderTime)
             vSQL = vSQL & "   AND i.KPort = " & QuotStr(pvKPort)
             vSQL = vSQL & "   AND Left(i.ItemName, 1) <> '^' "
-            vSQL = vSQL & " Group by i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
+            vSQL = vSQL & " Group by i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark, i.OrderPID, i.TblName, i.KSMark, i.DelMark"
             vSQL = vSQL & " Order By i.StoreID, i.OrderUserID, i.OrderTime , i.TypeNO, mi.ItemNo, i.ItemName , i.ItemType , i.Price , i.PriceCap, i.ServType, i.RefKPType , i.Remark"
             RsOrders = FitsDB.goFC.Execute(vSQL)
             Do While RsOrders.EOF = False
