@@ -8,3 +8,8 @@ reg BKSENDBHQ FTP GetDir download
 reg BK3 BKSendBHQ chkPassiveMode Y
 reg BK3 BKSendBHQ chkAutoSilentSend Y
 reg SYS ID UserID admin
+# Slip printers (fmQryOrder, frmTM88): order slips as ESC/POS to the receipt printer stand-in,
+# kitchen lists through the VSPrinter stand-in into run/print
+reg AP7 KP OrderPrinter ORDER1
+reg AP7 KP PrintOrderESC Y
+reg AP7 KP OK_Printer KITCHEN1

@@ -32,6 +32,11 @@ dotnet build "$ROOT/src/AP220.vbproj" -nologo -v q -clp:ErrorsOnly
 
 # The working folder: drive-letter paths of the code (C:\ECR\...) live under run/C:/ (see README)
 mkdir -p "$RUN/home" "$RUN/print" "$ROOT/LOG"
+# Printer names that count as installed (frmVSPBlank.IsPrinterInstalled): the slip printers of
+# DAT/registry.sh. A name reaches the receipt printer stand-in by the rule of bmBase.IO.vb.
+for p in ORDER1 KITCHEN1; do
+  grep -qx "$p" "$RUN/print/printers.lst" 2>/dev/null || echo "$p" >> "$RUN/print/printers.lst"
+done
 for d in ECR CTK GoBK APClient BK35_SD ECR400; do mkdir -p "$RUN/C:/$d"; done
 
 # Registry keys the code reads with GetSetting (Mono keeps them under $HOME/.mono/registry)
