@@ -13,3 +13,10 @@ reg SYS ID UserID admin
 reg AP7 KP OrderPrinter ORDER1
 reg AP7 KP PrintOrderESC Y
 reg AP7 KP OK_Printer KITCHEN1
+# Card terminal (fmEDC): the type the day-end settles, and the DIRECT terminal on COM3 (AP7_COM3):
+# a 144-character request with the 12-digit amount at 34 (ProcCardPay, and the stand-in EDCTerm)
+reg AP7 IP EDC_Type 台新400
+reg AP7 EDC Port COM3
+reg AP7 EDC PortSetting 7E1
+reg AP7 EDC EDCAmountPos 34
+reg AP7 EDC EDCAmountLen 12
