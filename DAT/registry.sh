@@ -8,6 +8,11 @@ reg BKSENDBHQ FTP GetDir download
 reg BK3 BKSendBHQ chkPassiveMode Y
 reg BK3 BKSendBHQ chkAutoSilentSend Y
 reg SYS ID UserID admin
+# Slip printers (fmQryOrder, frmTM88): order slips as ESC/POS to the receipt printer stand-in,
+# kitchen lists through the VSPrinter stand-in into run/print
+reg AP7 KP OrderPrinter ORDER1
+reg AP7 KP PrintOrderESC Y
+reg AP7 KP OK_Printer KITCHEN1
 # Card terminal (fmEDC): the type the day-end settles, and the DIRECT terminal on COM3 (AP7_COM3):
 # a 144-character request with the 12-digit amount at 34 (ProcCardPay, and the stand-in EDCTerm)
 reg AP7 IP EDC_Type 台新400
