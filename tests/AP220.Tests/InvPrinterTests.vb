@@ -112,4 +112,15 @@ Public Class InvPrinterTests
                      File.ReadAllLines(Path.Combine(gWorkDir, "Inv_IN.txt"), mvBig5)(0))
         Assert.Equal(loInv.CheckNo & "|315|OK", File.ReadAllLines(Path.Combine(gWorkDir, "Inv_Out.txt"))(0))
     End Sub
+    ' setInvPrinter: the head skip and the tail jump of the xxPARAM rows each reach their own member.
+    <Fact>
+    Public Sub SetInvPrinterTakesHeadSkipAndTailJumpApart()
+        TestEnv.Start()
+        Dim loPrn As New InvPrinter
+        goFC.SetParamValue("InvHeadSkip", "2")
+        goFC.SetParamValue("InvTailJump", "5")
+        setInvPrinter("", "127.0.0.1:9100", loPrn)
+        Assert.Equal(2, loPrn.piInvHeadSKip)
+        Assert.Equal(5, loPrn.piInvTailJump)
+    End Sub
 End Class

@@ -151,7 +151,7 @@ Public Class ReportTests
             Assert.Equal("帳單印表機未設定:R83TM" & vbLf, lsMsgs)
             Assert.DoesNotContain("Device: R83TM", lsDoc)
             Assert.Contains("結帳總額 2筆 800", lsDoc)
-            File.WriteAllText(lsList, "R83TM" & vbLf)
+            File.AppendAllText(lsList, "R83TM" & vbLf)
             lsDoc = Run(AddressOf loFm.cmdPrintS.PerformClick, lsMsgs)
             Assert.Equal("", lsMsgs)
             Assert.Contains("Device: R83TM", lsDoc)
@@ -163,7 +163,7 @@ Public Class ReportTests
             Assert.Contains("單號 結帳額 備註/付款", lsDoc)
             Assert.Contains("結帳總額 800", lsDoc)
         Finally
-            File.Delete(lsList)
+            File.WriteAllLines(lsList, File.ReadAllLines(lsList).Where(Function(l) l <> "R83TM"))
             SaveSetting("AP7", "KP", "CPrinter", "")
             SaveSetting("AP7", "KP", "PrintCheck58mm", "")
         End Try
