@@ -622,6 +622,11 @@ ErrHand:
         End Try
     End Function
 
+    ''' <summary>VB's Kill with the name in any letter case, as on Windows (Mono's matches it exactly).</summary>
+    Public Sub Kill(ByVal psFile As String)
+        Microsoft.VisualBasic.FileSystem.Kill(MapPath(psFile))
+    End Sub
+
     ''' <summary>Creates the folder and its parents; True when it exists afterwards.</summary>
     Public Function MakeDirPath(ByVal psDir As String) As Boolean
         On Error Resume Next

@@ -330,7 +330,7 @@ errHandle:
                     pOutData.ApprCode = Trim(Mid(ss, 67, 9))
                     pOutData.SlipInfo = pOutData.CardNo & "|NCCC|" & GetCreditCardType(pOutData.CardNo) & "|" & _
                         Format(DateTime.Now, "yyyy/MM/dd") & " " & pOutData.TxnTime & "|" & _
-                        pOutData.ApprCode & "|" & pOutData.ROC & "|" & pOutData.TK_DeviceID
+                        pOutData.ApprCode & "|" & pOutData.ROC & "|" & pOutData.TK_DeviceID & "|" & pOutData.TxnAmt
                 Else '電票交易
                     ' For tickets, the printed card number is the whole trimmed field, without
                     ' dropping the first 6 characters.

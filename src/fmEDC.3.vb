@@ -125,7 +125,7 @@ Partial Public Class fmEDC
             Case "遠百AS"
                 x = "" '授權金額
                 sEDCType = pvEDCType
-                If WriteEDCData(sEDCType, CStr(pvCardAmt), x, "") = True Then
+                If WriteEDCData(sEDCType, CStr(pvCardAmt), x, "") = False Then
                     sMsg = "WriteEDCData錯誤"
                     pData.ErrorMsg = sMsg
                     GoTo Exit_Function

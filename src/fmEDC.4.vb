@@ -106,7 +106,7 @@ Partial Public Class fmEDC
                 Dim tmClassName As Object = ""
 
                 status = pvEDCType
-                If WriteEDCData(status, pvCardAmt, tmClassName) = True Then
+                If WriteEDCData(status, pvCardAmt, tmClassName) = False Then
                     strMsg = "WriteEDCData錯誤"
                     pData.ErrorMsg = strMsg
                     Exit Function

@@ -72,7 +72,12 @@ Public Class EdcTests
     <Fact>
     Public Sub LeavingTheWaitWindowAsksFirstAndEndsTheSaleUnread()
         TestEnv.Start()
-        Dim loEDC As New fmEDC, lsCard As String = "", lsAppr As String = "", lsResp As String = "x"
+        Dim loEDC As New fmEDC, lsCard As String = "", lsAppr As String = "", lsResp As String = ""
+        ' not confirmed: the wait goes on and takes the terminal's (declining) reply
+        TestEnv.Answer("fmEDC", "cmdExit")
+        TestEnv.Answer("frmSure", "cmdNo")
+        Assert.False(loEDC.ProcCardPay("DIRECT", 1251, lsCard, lsAppr, lsResp))
+        Assert.Equal("0051", lsResp)
         TestEnv.Answer("fmEDC", "cmdExit")
         TestEnv.Answer("frmSure", "cmdYes")
         Assert.False(loEDC.ProcCardPay("DIRECT", 1251, lsCard, lsAppr, lsResp))
