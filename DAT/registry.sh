@@ -8,3 +8,9 @@ reg BKSENDBHQ FTP GetDir download
 reg BK3 BKSendBHQ chkPassiveMode Y
 reg BK3 BKSendBHQ chkAutoSilentSend Y
 reg SYS ID UserID admin
+# Invoices: the invoice folder of InvPost.exe, run/InvE (scripts/standins.sh lays it out; an absolute
+# path, as System.IO.File.Delete, which the code calls on it, maps no drive letter), and the e-invoice
+# printer (T70E2 on the receipt-printer stand-in). BK3\SYS\InvE=Y turns e-invoices on.
+reg BK3 IP InvE_Dir "$RUN/InvE"
+reg BK3 IP InvPrintType T70E2
+reg BK3 IP InvPrintPort "127.0.0.1:9100"

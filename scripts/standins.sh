@@ -4,7 +4,8 @@
 # - copies the stand-in program (stubs/devices/Outside) under each name and folder the code starts
 #   it from: C:\ECR\ and C:\ECR2\ (card terminal bridges, stored-value terminal), C:\CTK\CTK.EXE,
 #   C:\GoBK\ (and C:\LorveRo\, where fmAP301 looks) notify.exe and ddpost.exe, App.Path (EXE/)
-#   APSendHQ.exe BKInvoice.exe BKPrintInv.exe InvPost.exe, and the invoice folder (InvE_Dir);
+#   APSendHQ.exe BKInvoice.exe BKPrintInv.exe InvPost.exe, and the invoice folder (InvE_Dir) with the
+#   subfolders the code writes into (ADD, Void, Unvoid, DISC);
 #   `taskkill` goes on PATH ($RUN/bin), where VB Shell looks for it;
 # - starts once, in the background, with their pid in $RUN/<name>.pid: the AP7 cloud on
 #   127.0.0.1:3456 and :3600, the card terminal of the serial line COM3 on 127.0.0.1:9301 (bmBase
@@ -27,7 +28,7 @@ inve=$(sed -n 's/.*name="InvE_Dir"[^>]*>\(.*\)<\/value>.*/\1/p' \
 if [ -n "$inve" ]; then
   inve="${inve//\\//}"
   case "$inve" in /*) ;; *) inve="$RUN/$inve" ;; esac
-  mkdir -p "$inve" && cp -f "$OUTSIDE" "$inve/InvPost.exe"
+  mkdir -p "$inve"/{ADD,Void,Unvoid,DISC} && cp -f "$OUTSIDE" "$inve/InvPost.exe"
 fi
 mkdir -p "$RUN/bin"
 printf '#!/bin/sh\nexec mono "%s" --as taskkill "$@"\n' "$OUTSIDE" > "$RUN/bin/taskkill"

@@ -36,7 +36,7 @@ Partial Public Class fmAP220
         mvSBNO2 = fgINV.Item(fgINV.Row, 10)
         mvSBNO1 = fgINV.Item(fgINV.Row, 11)
         mvTableNo = fgINV.Item(fgINV.Row, 16)
-        mvInvoiceID = fgINV.Item(fgINV.Row, 6)
+        mvInvoiceID = fgINV.Item(fgINV.Row, 2)
 
         ' A non-empty value in column 1 marks the invoice as already voided.
         If mvSBNO <> "" Then

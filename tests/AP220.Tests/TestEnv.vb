@@ -9,6 +9,9 @@ Public Module TestEnv
 
     Public Sub Start()
         If mbStarted Then Return
+        ' The xunit runner moves into the tests' folder (EXE/); the program runs in run/, where
+        ' test.sh starts it, its drive-letter paths (C:\InvE -> run/C:/InvE) and the stand-ins live.
+        System.IO.Directory.SetCurrentDirectory(App.Path & "/../run")
         App.EXEName = "AP220"
         InitAP7Prog(True)
         mbStarted = True
