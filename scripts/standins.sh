@@ -6,7 +6,8 @@
 #   C:\GoBK\ (and C:\LorveRo\, where fmAP301 looks) notify.exe and ddpost.exe, App.Path (EXE/)
 #   APSendHQ.exe BKInvoice.exe BKPrintInv.exe InvPost.exe, and the invoice folder (InvE_Dir) with the
 #   subfolders the code writes into (ADD, Void, Unvoid, DISC);
-#   `taskkill` goes on PATH ($RUN/bin), where VB Shell looks for it;
+#   `taskkill` and `xdg-open` (the desktop's viewer of OpenTxtFile) go on PATH ($RUN/bin), where
+#   VB Shell looks for them;
 # - starts once, in the background, with their pid in $RUN/<name>.pid: the AP7 cloud on
 #   127.0.0.1:3456 and :3600, the card terminal of the serial line COM3 on 127.0.0.1:9301 (bmBase
 #   reaches COMn through AP7_COM<n>), and the receipt printer PrinterStub on 127.0.0.1:9100 (jobs
@@ -17,7 +18,7 @@ for d in ECR ECR2 CTK GoBK LorveRo APClient; do mkdir -p "$RUN/C:/$d"; done
 # bmSVC reads C:\ecr\ecr_out.dat: the lower-case folder is the same folder
 [ -e "$RUN/C:/ecr" ] || ln -s ECR "$RUN/C:/ecr"
 for d in ECR ECR2; do
-  for n in ecr.exe ECRTool.exe ecr200.exe vti.exe SystexEcr.EXE; do cp -f "$OUTSIDE" "$RUN/C:/$d/$n"; done
+  for n in ecr.exe ECRTool.exe ecr200.exe vti.exe SystexEcr.EXE ECR32.exe; do cp -f "$OUTSIDE" "$RUN/C:/$d/$n"; done
 done
 cp -f "$OUTSIDE" "$RUN/C:/CTK/CTK.EXE"
 for n in notify.exe ddpost.exe; do cp -f "$OUTSIDE" "$RUN/C:/GoBK/$n"; done
@@ -31,8 +32,10 @@ if [ -n "$inve" ]; then
   mkdir -p "$inve"/{ADD,Void,Unvoid,DISC} && cp -f "$OUTSIDE" "$inve/InvPost.exe"
 fi
 mkdir -p "$RUN/bin"
-printf '#!/bin/sh\nexec mono "%s" --as taskkill "$@"\n' "$OUTSIDE" > "$RUN/bin/taskkill"
-chmod +x "$RUN/bin/taskkill"
+for n in taskkill xdg-open; do
+  printf '#!/bin/sh\nexec mono "%s" --as %s "$@"\n' "$OUTSIDE" "$n" > "$RUN/bin/$n"
+  chmod +x "$RUN/bin/$n"
+done
 case ":$PATH:" in *":$RUN/bin:"*) ;; *) export PATH="$RUN/bin:$PATH" ;; esac
 
 # bgstart NAME COMMAND...: runs COMMAND in $RUN in the background unless $RUN/NAME.pid is alive
@@ -42,7 +45,7 @@ bgstart() {
   shift
   if ! alive "$name"; then
     pkill -f -- "--as $name|$name.exe" || true   # one left by another checkout holds the port
-    (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1) &
+    (cd "$RUN" && HOME="$HOME_RUN" exec "$@" >"$RUN/$name.out" 2>&1 3>&- 4>&- 5>&- 6>&- 7>&- 8>&- 9>&-) &
     echo $! >"$RUN/$name.pid"
   fi
 }
