@@ -13,6 +13,8 @@ reg SYS ID UserID admin
 reg AP7 KP OrderPrinter ORDER1
 reg AP7 KP PrintOrderESC Y
 reg AP7 KP OK_Printer KITCHEN1
+# Bill printer (補印帳單, frmTM88.PrintCheckS1): bills through the VSPrinter stand-in into run/print
+reg AP7 KP BillPrinter BILL1
 # Card terminal (fmEDC): the type the day-end settles, and the DIRECT terminal on COM3 (AP7_COM3):
 # a 144-character request with the 12-digit amount at 34 (ProcCardPay, and the stand-in EDCTerm)
 reg AP7 IP EDC_Type 台新400

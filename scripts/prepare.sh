@@ -10,6 +10,8 @@ command -v mono >/dev/null || need="$need mono-complete"
 command -v xvfb-run >/dev/null || need="$need xvfb xauth"
 command -v pg_ctlcluster >/dev/null || need="$need postgresql"
 [ -d /usr/share/fonts/truetype/wqy ] || need="$need fonts-wqy-microhei"
+# Arial's metrics (Liberation Sans): the report and slip columns are measured in that font
+[ -d /usr/share/fonts/truetype/liberation ] || need="$need fonts-liberation"
 command -v vsftpd >/dev/null || [ -x /usr/sbin/vsftpd ] || need="$need vsftpd"
 if [ -n "$need" ]; then
   apt-get update -q >/dev/null
@@ -34,7 +36,7 @@ dotnet build "$ROOT/src/AP220.vbproj" -nologo -v q -clp:ErrorsOnly
 mkdir -p "$RUN/home" "$RUN/print" "$ROOT/LOG"
 # Printer names that count as installed (frmVSPBlank.IsPrinterInstalled): the slip printers of
 # DAT/registry.sh. A name reaches the receipt printer stand-in by the rule of bmBase.IO.vb.
-for p in ORDER1 KITCHEN1; do
+for p in ORDER1 KITCHEN1 BILL1; do
   grep -qx "$p" "$RUN/print/printers.lst" 2>/dev/null || echo "$p" >> "$RUN/print/printers.lst"
 done
 for d in ECR CTK GoBK APClient BK35_SD ECR400; do mkdir -p "$RUN/C:/$d"; done
@@ -54,10 +56,13 @@ export HOME_RUN="$RUN/home"
 export MONO_IOMAP=all
 export AP7_PRINT_DIR="$RUN/print"
 
-# The FTP server of the day-end upload (settings BKSENDBHQ\FTP\* point at it)
-mkdir -p /var/run/vsftpd/empty "$RUN/ftp"
-id ap7ftp >/dev/null 2>&1 || useradd -d "$RUN/ftp" -s /bin/bash ap7ftp
+# The FTP server of the day-end upload (settings BKSENDBHQ\FTP\* point at it). Its folder lies
+# outside the checkout, which may sit where ap7ftp cannot enter; run/ftp leads to it.
+FTP_DIR=/srv/ap7ftp
+mkdir -p /var/run/vsftpd/empty "$FTP_DIR/upload" "$FTP_DIR/download"
+[ -L "$RUN/ftp" ] || { rm -rf "$RUN/ftp"; ln -s "$FTP_DIR" "$RUN/ftp"; }
+id ap7ftp >/dev/null 2>&1 || useradd -d "$FTP_DIR" -s /bin/bash ap7ftp
 echo "ap7ftp:ap7ftp" | chpasswd
-usermod -d "$RUN/ftp" ap7ftp
-mkdir -p "$RUN/ftp/upload" "$RUN/ftp/download"; chown -R ap7ftp "$RUN/ftp"
-pgrep -f "vsftpd $ROOT/scripts/vsftpd.conf" >/dev/null || /usr/sbin/vsftpd "$ROOT/scripts/vsftpd.conf"
+usermod -d "$FTP_DIR" ap7ftp
+chown -R ap7ftp "$FTP_DIR"
+pgrep -f "vsftpd .*/scripts/vsftpd.conf" >/dev/null || /usr/sbin/vsftpd "$ROOT/scripts/vsftpd.conf"

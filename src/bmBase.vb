@@ -627,6 +627,15 @@ ErrHand:
         Microsoft.VisualBasic.FileSystem.Kill(MapPath(psFile))
     End Sub
 
+    ''' <summary>VB's MkDir and FileCopy on the paths as this machine finds them (MapPath).</summary>
+    Public Sub MkDir(ByVal psDir As String)
+        Microsoft.VisualBasic.FileSystem.MkDir(MapPath(psDir))
+    End Sub
+
+    Public Sub FileCopy(ByVal psSource As String, ByVal psDest As String)
+        Microsoft.VisualBasic.FileSystem.FileCopy(MapPath(psSource), MapPath(psDest))
+    End Sub
+
     ''' <summary>Creates the folder and its parents; True when it exists afterwards.</summary>
     Public Function MakeDirPath(ByVal psDir As String) As Boolean
         On Error Resume Next

@@ -156,8 +156,10 @@ Partial Public Class fmAP220
         End Select
 
         ' A same-day sale gets no reversal bill. Its bill is located in fg1 by column 3 and
-        ' deleted via cmdDelete.
+        ' deleted via cmdDelete, on the bill tab with the form enabled: a button that cannot be
+        ' selected ignores PerformClick.
         If DateDiff("d", txtProcDate.Text, bmBK3.gOPDate) = 0 Then
+            TabPage.SelectedIndex = 1
             rChkRow = fg1.FindRow(vCheckNo, 0, 3)
             If rChkRow < 1 Then
                 vMSG = "沒找到對應帳單資料"
@@ -167,6 +169,7 @@ Partial Public Class fmAP220
             fg1.Row = rChkRow
             vMSG = "當日交易, 自動作廢帳單發票"
             frmMsg.ShowMsg(vMSG, "", False)
+            Me.Enabled = True
             cmdDelete.PerformClick()
             GoTo ExitSub
         End If

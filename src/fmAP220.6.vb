@@ -31,8 +31,8 @@ Partial Public Class fmAP220
         vSeq = fg2(vRow, 15)
         vOrderPID = fg2(vRow, 4)
         vOrderAmt = ValFS(fg2(vRow, 6))
-        vBillTime = fg2(vRow, 7)
-        vRefCheckNo = fg2(vRow, 8)
+        vBillTime = fg2(vRow, 8)
+        vRefCheckNo = fg2(vRow, 7)
         vOrderRemark = fg2(vRow, 11)
 
         ' A check number means the order is paid. Paid orders are refused here and must go through

@@ -63,8 +63,8 @@ Partial Public Class fmEDC
             GridFunc.writeFGLog(fgLog, "", "")
             ' Old in.dat and out.dat files are removed so that no file from an earlier sale
             ' remains. out.dat is written again only after a reply is parsed.
-            If System.IO.File.Exists(msINFile) Then System.IO.File.Delete(msINFile)
-            If System.IO.File.Exists(msOutFile) Then System.IO.File.Delete(msOutFile)
+            If FileExists(msINFile) Then Kill(msINFile)
+            If FileExists(msOutFile) Then Kill(msOutFile)
             'write file "IN.DAT" 
             WriteIN_Dat(psEDCType, pdAmt)
             '=================================

@@ -456,30 +456,28 @@ Public Class BillTests
     <Fact>
     Public Sub J11_ReprintBillOnTheBillPrinter()
         Dim lsDir As String = Environ("AP7_PRINT_DIR")
-        Dim lsList As String = Path.Combine(lsDir, "printers.lst")
+        Dim lsPrinter As String = GetSetting("AP7", "KP", "BillPrinter", "")
         AddBill("J11A", Day(11, 11), 300)
         AddBill("J11B", Day(11, 11), 200)
         Using loFm = OpenTab(Day(11, 11), 1)
             PickRow(loFm.fg1, "J11B", 3)
-            SaveSetting("AP7", "KP", "BillPrinter", "")
-            Answers("frmMsg.cmdOK")
-            loFm.cmdPrintCheck.PerformClick()
-            Assert.Contains("沒有安裝印表機", Shown("frmMsg"))
-            Assert.Equal("補印帳單失敗:J11B", loFm.lblMsg.Text)
+            ' on the bill printer that the settings seed (DAT/registry.sh)
             Dim ldStart As Date = Now.AddSeconds(-1)
-            File.AppendAllText(lsList, "J11Printer" & vbLf)
-            SaveSetting("AP7", "KP", "BillPrinter", "J11Printer")
-            Try
-                loFm.cmdPrintCheck.PerformClick()
-            Finally
-                SaveSetting("AP7", "KP", "BillPrinter", "")
-                File.WriteAllLines(lsList, File.ReadAllLines(lsList).Where(Function(s) s <> "J11Printer"))
-            End Try
+            loFm.cmdPrintCheck.PerformClick()
             Assert.Equal("補印帳單:J11B", loFm.lblMsg.Text)
             Dim lsPrinted As String = String.Join("", New DirectoryInfo(lsDir).GetFiles("*.txt").Where(Function(f) f.LastWriteTime >= ldStart).Select(Function(f) File.ReadAllText(f.FullName)))
             Assert.Contains("單號:J11B", lsPrinted)
             Assert.Contains("補印", lsPrinted)
             Assert.Contains("牛肉麵", lsPrinted)
+            SaveSetting("AP7", "KP", "BillPrinter", "")
+            Try
+                Answers("frmMsg.cmdOK")
+                loFm.cmdPrintCheck.PerformClick()
+            Finally
+                SaveSetting("AP7", "KP", "BillPrinter", lsPrinter)
+            End Try
+            Assert.Contains("沒有安裝印表機", Shown("frmMsg"))
+            Assert.Equal("補印帳單失敗:J11B", loFm.lblMsg.Text)
         End Using
     End Sub
 
@@ -556,10 +554,11 @@ Public Class BillTests
     <Fact>
     Public Sub J17_VoidOpenTableOrder()
         TestEnv.Start()
-        Sql("DELETE FROM ORDERH WHERE OrderPID = 'J17-1'; DELETE FROM ORDERI WHERE OrderPID = 'J17-1'; DELETE FROM TBLINFO WHERE AreaNo = 17")
+        Sql("DELETE FROM ORDERH WHERE OrderPID IN ('J17-1', 'J17-2'); DELETE FROM ORDERI WHERE OrderPID = 'J17-1'; DELETE FROM TBLINFO WHERE AreaNo = 17")
         Sql("INSERT INTO ORDERH (OrderPID, OrderDate, AreaNo, TblNo, TblName, OrderAmt, CustTotal) VALUES ('J17-1', @p0, 17, 1, 'J17', 120, 2)", gOPDate)
         Sql("INSERT INTO ORDERI (OrderPID, OrderDate, TblName, ItemName, Price, Qty, Amt) VALUES ('J17-1', @p0, 'J17', '紅茶', 60, 2, 120)", gOPDate)
         Sql("INSERT INTO TBLINFO (AreaNo, TblNo, TblName, SeqCount, Status) VALUES (17, 1, 'J17', 1, 'U')")
+        Sql("INSERT INTO ORDERH (OrderPID, OrderDate, AreaNo, TblNo, TblName, OrderAmt, BillTime, CustTotal) VALUES ('J17-2', @p0, 17, 2, 'J17', 80, '12:34:56', 1)", gOPDate)
         AddBill("J17P", Nothing, 300)
         Try
             Using loFm = OpenTab(gOPDate, 2)
@@ -567,6 +566,10 @@ Public Class BillTests
                 Answers("frmMsg.cmdOK")
                 loFm.cmdDelORDERH.PerformClick()
                 Assert.Contains("已結帳收款, 請改用帳單作廢功能", Shown("frmMsg"))
+                PickRow(loFm.fg2, "J17-2", 4)
+                Answers("frmMsg.cmdOK")
+                loFm.cmdDelORDERH.PerformClick()
+                Assert.Contains("已印過帳單, 請改用帳單取消功能", Shown("frmMsg"))
                 PickRow(loFm.fg2, "J17-1", 4)
                 Answers("frmSure.cmdYes", "frmMsg.cmdOK")
                 loFm.cmdDelORDERH.PerformClick()
@@ -577,7 +580,7 @@ Public Class BillTests
             Assert.Equal("0|", Value("SELECT SeqCount || '|' || Status FROM TBLINFO WHERE AreaNo = 17"))
             Assert.Equal("300", Value("SELECT OrderAmt::int FROM ORDERH WHERE CheckNo = 'J17P'"))
         Finally
-            DropBills("J17P", "J17-1")
+            DropBills("J17P", "J17-1", "J17-2")
             Sql("DELETE FROM TBLINFO WHERE AreaNo = 17")
         End Try
     End Sub

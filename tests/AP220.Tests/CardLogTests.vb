@@ -263,6 +263,33 @@ Public Class CardLogTests
     End Sub
 
     <Fact>
+    Public Sub SameDayPaymentRefundVoidsTheBillAndItsInvoiceThroughTheVoidButton()
+        TestEnv.Start()
+        Dim lsA As String = NewNo(), loForm As fmAP220 = Nothing
+        Sql("INSERT INTO xxPARAM (ParamID, ParamName, ParamValue) VALUES ('SVCTYPE', '', 'SVC')")
+        Try
+            Dim lsRoc As String = SvcTxn(lsA, "81", 150)
+            AddBill(lsA, gOPDate, 150, 150)
+            Sql("INSERT INTO INVOICE (CheckNo, InvNo, DelMark, BNo) VALUES (@p0, @p1, '', '')", lsA, "IV" & Right(lsA, 8))
+            loForm = OpenTab(gOPDate)
+            Using loDlg As New Dialogs
+                PickLog(loForm, lsA, "81")
+                loForm.cmdVCardTXN82.PerformClick()
+                Assert.StartsWith("當日交易, 自動作廢帳單發票|", loDlg.All)
+            End Using
+            ' the reversal row, its amount then backed up by the bill's void
+            Assert.Equal("作廢:150.0000|0|" & lsRoc & "/0", Val1("SELECT Remark || '/' || TxnAmt::int FROM VCardLog WHERE RefCheckNo = @p0 AND TxnType = '82'", lsA))
+            Assert.Equal("X", Val1("SELECT DelMark FROM OCHECK WHERE CheckNo = @p0", lsA))
+            Assert.Equal("X", Val1("SELECT DelMark FROM INVOICE WHERE CheckNo = @p0", lsA))
+            Assert.Equal("(none)", Val1("SELECT CheckNo FROM OCHECK WHERE Remark = @p0", "原單號:" & lsA))
+        Finally
+            If loForm IsNot Nothing Then loForm.Dispose()
+            Clean(lsA)
+            Sql("DELETE FROM xxPARAM WHERE ParamID = 'SVCTYPE'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TwelveCMReversalSendsTheSelectedRowToCTK()
         TestEnv.Start()
         Dim lsA As String = NewNo(), lsB As String = NewNo(), loForm As fmAP220 = Nothing

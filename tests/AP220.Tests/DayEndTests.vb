@@ -274,6 +274,9 @@ Public Class DayEndTests
         For Each lsTable As String In {"OCHECK", "ORDERH", "ORDERI", "INVOICE"}
             Sql("DELETE FROM " & lsTable & " WHERE OPDate IS NULL")
         Next
+        For Each lsDir As String In {"/C:/BK35_SD/PO", "/C:/BK35_SD/IDMENU"}
+            If Directory.Exists(lsRun & lsDir) Then Directory.Delete(lsRun & lsDir, True)
+        Next
         AddBill("DE1", 300, 0)
         AddBill("DE2", 0, 500, "DEV1")
         Sql("INSERT INTO Cust (CustNo, CustName) VALUES ('DEV1', '王小明')")
@@ -282,6 +285,7 @@ Public Class DayEndTests
         Sql("INSERT INTO SHIFT (ShiftID, ShiftName, TimeB, TimeE) VALUES ('7', '早班', '06:00', '14:59'), ('8', '晚班', '15:00', '05:59')")
         Sql("INSERT INTO MENUTYPE (TypeNo, TypeName) VALUES (91, '飯類')")
         Sql("INSERT INTO MENUITEM (TypeNo, ItemNo, ItemName, Price1) VALUES (91, 1, '滷肉飯', 50)")
+        Sql("INSERT INTO PO_H (OrderNo, OrderDate, OrderType, Status) VALUES ('DEPO1', @p0, '2', 'A')", CDate(CLOSE_DAY))
         Dim lsRNo As String = Value("SELECT RNo FROM MENUITEM WHERE ItemName = '滷肉飯'")
         File.WriteAllText(lsDat & "PC20030510.TXT", "TypeNo,ItemNo,ItemName,ItemType,Price1,Price2,Price3,KPtype,OpenCode,ItemCode,Remark,CtrlFlag,AvailTime" & vbCrLf &
                           "91,1,滷肉飯,碗,60,0,0,A,,,,," & vbCrLf & "91,1,雞肉飯,碗,55,0,0,A,,,,," & vbCrLf, New Text.UTF8Encoding(False))
@@ -316,6 +320,9 @@ Public Class DayEndTests
             Assert.False(File.Exists(lsDat & "DD20030509_S001.TXT"))
             Assert.True(File.Exists(lsRun & "/C:/BK35_SD/DD20030509_S001.TXT"))
             Assert.Contains("FtpHostIP", File.ReadAllText(lsRun & "/C:/BK35_SD/Reg_" & My.Computer.Name & ".TXT", Text.Encoding.Unicode))
+            Assert.True(File.Exists(lsRun & "/C:/BK35_SD/PO/PODEPO1_S001.txt"))
+            Assert.True(File.Exists(lsRun & "/C:/BK35_SD/IDMENU/ID_APSYS.TXT"))
+            Assert.DoesNotContain(Directory.GetDirectories(lsRun), Function(d) d.Contains("\"))
             ' J72 the price-change file: one item re-priced in place, one added after the last number
             Assert.Equal(lsRNo & "|60.0000", Value("SELECT RNo || '|' || Price1 FROM MENUITEM WHERE ItemName = '滷肉飯'"))
             Assert.Equal("2", Value("SELECT ItemNo FROM MENUITEM WHERE ItemName = '雞肉飯'"))
@@ -333,11 +340,11 @@ Public Class DayEndTests
                 Sql("DELETE FROM xxPARAM WHERE ParamID = @p0", lsParam)
             Next
             SetParams("OPDate=" & lsDay, "UseInvE=N")
-            Sql("DELETE FROM SHIFT WHERE ShiftID IN ('7', '8'); DELETE FROM TBLAREA WHERE AreaNo = 9")
+            Sql("DELETE FROM SHIFT WHERE ShiftID IN ('7', '8'); DELETE FROM TBLAREA WHERE AreaNo = 9; DELETE FROM PO_H WHERE OrderNo = 'DEPO1'")
             SaveSetting("AP7", "IP", "EDC_Type", lsEDC)
             SaveSetting("BK3", "SYS", "InvE", "")
             SaveSetting("BK3", "BKSendBHQ", "chkSendHostIP2", "")
-            For Each lsFile As String In {"PC20030510.TXT", "PC20030510_OK.TXT", "DDMenu_S001.TXT"}
+            For Each lsFile As String In {"PC20030510.TXT", "PC20030510_OK.TXT", "DDMenu_S001.TXT", "PODEPO1_S001.txt"}
                 File.Delete(lsDat & lsFile)
             Next
         End Try

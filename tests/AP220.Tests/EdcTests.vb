@@ -18,6 +18,9 @@ Public Class EdcTests
         lsResp = ""
         Assert.False(loEDC.ProcCardPay("DIRECT", 1251, lsCard, lsAppr, lsResp))
         Assert.Equal("0051", lsResp)
+        ' each sale starts with a fresh request file
+        Assert.Equal(1, Split(GetFileText("C:\ECR\in.dat").TrimEnd(), vbCrLf).Length)
+        Assert.Contains("000000125100", GetFileText("C:\ECR\in.dat"))
     End Sub
 
     <Fact>
@@ -52,6 +55,11 @@ Public Class EdcTests
         Finally
             Sql("DELETE FROM VCardLog WHERE RNo = @p0", loData.VCardLog_RNo)
         End Try
+        ' a declined sale: the terminal's code, its reply kept in LOG
+        Dim ldStart As Date = Now.AddSeconds(-1)
+        Assert.False(loEDC.ProcEDC_EXT("聯信電票", fmEDC.EXT_TxnType.CreditCard, "3451", loData))
+        Assert.Equal("連線回應錯誤:0051", loData.ErrorMsg)
+        Assert.Contains(IO.Directory.GetFiles(App.Path & "/../LOG", "CHTOut_*.dat"), Function(f) IO.File.GetLastWriteTime(f) >= ldStart)
     End Sub
 
     <Fact>
