@@ -274,8 +274,12 @@ Public Class DayEndTests
         For Each lsTable As String In {"OCHECK", "ORDERH", "ORDERI", "INVOICE"}
             Sql("DELETE FROM " & lsTable & " WHERE OPDate IS NULL")
         Next
+        ' what an earlier close left: its backups, and its uploads in the FTP folder (kept across checkouts)
         For Each lsDir As String In {"/C:/BK35_SD/PO", "/C:/BK35_SD/IDMENU"}
             If Directory.Exists(lsRun & lsDir) Then Directory.Delete(lsRun & lsDir, True)
+        Next
+        For Each lsFile As String In Directory.GetFiles(lsRun & "/ftp", "*", SearchOption.AllDirectories)
+            File.Delete(lsFile)
         Next
         AddBill("DE1", 300, 0)
         AddBill("DE2", 0, 500, "DEV1")
