@@ -202,9 +202,9 @@ ErrorHandler:
 
         lvCutCode = Chr(27) & "p" & "02" & Chr(250)
         bmBase.EscP_Text(lhPrinter, lvCutCode)
-        bmBase.EscP_Close(lhPrinter)
 ExitProc:
         On Error Resume Next
+        bmBase.EscP_Close(lhPrinter)
         Exit Sub
 ErrorHandler:
         ErrorProc("bmBK3_OPENCASHDRAWER_WINDRV")
