@@ -142,8 +142,8 @@ Partial Module bmBK3
             WriteAPLog(App.EXEName, _T("點單作廢"), _T("點單桌次") & ":" & vAPNo)
             rsChk.MoveNext()
         Loop
-        ' From here on, errors are skipped. A failed ORDERI or VCARDLOG update still ends with
-        ' True.
+        ' From here on, errors are skipped. A failed ORDERI or VCARDLOG remark backup leaves
+        ' those amounts as they are and ends with False.
         On Error Resume Next
         Select Case gvCustApp
             Case "DRADAVEX"
@@ -164,23 +164,27 @@ Partial Module bmBK3
             vSQL &= " , UpdDate = " & gGetDate
             vSQL &= " WHERE RefCheckNo = " & QuotStr(vOldCheckNo)
         Else
-            vSQL = "UPDATE ORDERI SET Remark = " & QuotStr(_T("作廢") & ":") & " + CAST(Qty as Varchar) + '|' + CAST(amt as varchar) + '|' + Remark "
+            vSQL = "UPDATE ORDERI SET Remark = " & QuotStr(_T("作廢") & ":") & " + CAST(Qty as Varchar) + '|' + CAST(amt as varchar) + '|' + COALESCE(Remark, '') "
             vSQL &= " , UpdDate = " & gGetDate
             vSQL &= " WHERE RefCheckNo = " & QuotStr(vOldCheckNo)
         End If
         ' This must run before the next statement, because the remark is built from Qty and amt,
         ' which are zeroed next.
+        Err.Clear()
         goFC.Execute(vSQL, 0)
+        If Err.Number <> 0 Then GoTo ExitSub
         vSQL = "UPDATE ORDERI SET  Amt = 0 , Qty = 0 "
         vSQL &= " WHERE RefCheckNo = " & QuotStr(vOldCheckNo)
         goFC.Execute(vSQL, 0)
         If goFC.Dscp = DBType.Access Then
             vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' + CStr(TxnAmt) + '|' + CStr(TxnPoint) + '|' + Remark "
         Else
-            vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' + CAST(TxnAmt as Varchar) + '|' + CAST(TxnPoint as varchar) + '|' + Remark "
+            vSQL = "UPDATE VCARDLOG SET Remark = '" & _T("作廢") & ":' + CAST(TxnAmt as Varchar) + '|' + CAST(TxnPoint as varchar) + '|' + COALESCE(Remark, '') "
         End If
         vSQL &= " WHERE RefCheckNo = " & QuotStr(vOldCheckNo)
+        Err.Clear()
         goFC.Execute(vSQL, 0)
+        If Err.Number <> 0 Then GoTo ExitSub
         ' Runs after the remark update, for the same reason: TxnAmt and TxnPoint are read there
         ' first.
         vSQL = "UPDATE VCARDLOG SET  TxnAmt = 0 , TxnPoint = 0 "
