@@ -293,6 +293,7 @@ Partial Module bmBK3
         vSQL = vSQL & "From TK_H "
         vSQL = vSQL & " WHERE TKDateS = " & goFC.QuotDate(pvOPDate)
         vSQL = vSQL & "   and StoreID = " & bmBase.QuotStr(gStoreID)
+        Err.Clear()
         mRS = goFC.Execute(vSQL)
         If mRS.EOF = False And Err.Number = 0 Then
             Call SaveDDTable(TableName, mRS, cSVsw)
@@ -311,6 +312,7 @@ Partial Module bmBK3
         vSQL = vSQL & "   and StoreID = " & bmBase.QuotStr(gStoreID) & ")"
         vSQL = vSQL & "  or ( TKDateU = " & goFC.QuotDate(pvOPDate)
         vSQL = vSQL & "   and UStoreID = " & bmBase.QuotStr(gStoreID) & ")"
+        Err.Clear()
         mRS = goFC.Execute(vSQL)
         If mRS.EOF = False And Err.Number = 0 Then
             Call SaveDDTable(TableName, mRS, cSVsw)
@@ -326,6 +328,7 @@ Partial Module bmBK3
             vSQL = vSQL & " From UCardLog2"
             vSQL = vSQL & " WHERE OPDate = " & goFC.QuotDate(pvOPDate)
             vSQL = vSQL & " ORDER BY RNo"
+            Err.Clear()
             mRS = goFC.Execute(vSQL)
             If mRS.EOF = False And Err.Number = 0 Then
                 Call SaveDDTable(TableName, mRS, cSVsw)
@@ -342,6 +345,7 @@ Partial Module bmBK3
             vSQL = vSQL & " From UCardLog"
             vSQL = vSQL & " WHERE OPDate = " & goFC.QuotDate(pvOPDate)
             vSQL = vSQL & " ORDER BY RNo"
+            Err.Clear()
             mRS = goFC.Execute(vSQL)
             If mRS.EOF = False And Err.Number = 0 Then
                 Call SaveDDTable(TableName, mRS, cSVsw)
