@@ -207,6 +207,7 @@ ErrorHandler:
         pvSalesAmt = 0
         pvCustTotal = 0
         pvCustAvgAmt = 0
+        pvTaxAmt = 0
         pdDiscount = 0
         pdDOAmt = 0
 
@@ -274,6 +275,7 @@ ErrorHandler:
         If vShiftID <> "" Then vSQL = vSQL & "   AND c.ShiftID = " & QuotStr(vShiftID, False)
         vSQL = vSQL & "   AND i.Price < 0 "
         vSQL = vSQL & "   AND i.RefKPType <> ''  "
+        vSQL = vSQL & "   AND c.DelMark <> 'X' "
         vSQL = vSQL & "   AND Not ( i.ItemName like '支出%' ) "
         vRst = goFC.Execute(vSQL, 0)
         ' Negative-price items sum to a negative figure; multiplying by -1 reports DO, cash out
@@ -297,6 +299,7 @@ ErrorHandler:
         vSQL = vSQL & "   AND i.Price < 0 "
         If vShiftID <> "" Then vSQL = vSQL & "   AND c.ShiftID = " & QuotStr(vShiftID, False)
         vSQL = vSQL & "  AND i.ItemName Like '支出%' "
+        vSQL = vSQL & "   AND c.DelMark <> 'X' "
         vRst = goFC.Execute(vSQL, 0)
         CashOutAmt = 0
         If Not vRst.EOF Then
@@ -318,6 +321,7 @@ ErrorHandler:
         ' total above.
         vSQL = vSQL & "   AND (i.RefKPType is NULL or i.RefKPType = '' ) "
         vSQL = vSQL & "   AND Not ( i.ItemName like '支出%' ) "
+        vSQL = vSQL & "   AND c.DelMark <> 'X' "
 
         vRst = goFC.Execute(vSQL, 0)
         If Not vRst.EOF Then
@@ -339,6 +343,7 @@ ErrorHandler:
         vSQL = vSQL & "   AND i.Price > 0 "
         ' An item counts as NI when either RefKPType or ItemType is NI.
         vSQL = vSQL & "   AND (i.RefKPType = 'NI' or i.ItemType = 'NI' )"
+        vSQL = vSQL & "   AND c.DelMark <> 'X' "
 
         vRst = goFC.Execute(vSQL, 0)
         If Not vRst.EOF Then
