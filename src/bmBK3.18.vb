@@ -353,7 +353,7 @@ L1:
                 End If
             Else
                 '有同名目錄就先改名
-                My.Computer.FileSystem.RenameDirectory(lsInvEPath, "InvE_" & Format(DateTime.Now, "yyyyMMddhhmm"))
+                My.Computer.FileSystem.RenameDirectory(lsInvEPath, "InvE_" & Format(DateTime.Now, "yyyyMMddHHmm"))
                 If Not MakeDirPath(lsInvEPath) Then
                     vMsg = _T("無法建立資料夾:", "") & lsInvEPath
                     frmMsg.ShowMsg(vMsg, "", False)
@@ -515,7 +515,7 @@ L0:
         lsLine = sr.ReadLine
         sr.Close()
         lsPara = Split(lsLine, ",")
-        If lsPara.Length < 3 Then
+        If lsPara.Length < 5 Then
             vMsg = _T("檔案格式錯誤:" & lsDestPath, "")
             frmMsg.ShowMsg(vMsg, "", False)
             GoTo L1
@@ -645,7 +645,7 @@ L2:
         ' Only the single day 120 days back is removed; for example, business day 150 removes the
         ' file for day 30. Files for skipped days stay behind, and a missing file is ignored.
         ldDate = DateAdd("d", -120, CVDate(pvOPDate))
-        lPath = AddBackslash(lvPath, "\") & "InvD" & Format(ldDate, "yyyyMMdd") & ".txt"
+        lPath = AddBackslash(lvPath, "\") & "InvD" & Format(ldDate, "yyyyMMdd") & "_" & gStoreID & ".txt"
         On Error Resume Next
         Kill(lPath)
 
