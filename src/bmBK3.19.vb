@@ -51,7 +51,7 @@ Partial Module bmBK3
                 vLineCnt = 0
             End If
             vDtlItem = vFS.ReadLine()
-            If vFS.EndOfStream = True Then
+            If vDtlItem Is Nothing Then
                 Exit Do
             Else
                 vItemCnt = vItemCnt + 1
@@ -86,12 +86,14 @@ Partial Module bmBK3
 
 ErrHandle1:
         On Error Resume Next
-        vFS.Close()
+        If vFS IsNot Nothing Then vFS.Close()
         Exit Function
 
 ErrHandle:
         vMsg = "LoadInvEfile_" & vFileName & "_ERR> Line: " & vItemCnt & ", Rec: " & vLineCnt
         ErrorProc(vMsg)
+        piRecCount = vLineCnt
+        LoadBK3InvEFile = False
         GoTo ErrHandle1
         Resume Next
     End Function
