@@ -262,8 +262,7 @@ ErrorHandler:
                     End If
                 Next
                 '---
-                vLine = myReader.ReadLine
-                lineNo = lineNo + 1
+                Continue Do
             End If
             asData = Split(vLine, ",")
             For i1 = 0 To UBound(asData)
