@@ -28,6 +28,7 @@ Partial Module bmBK3
       sMailTo = goFC.Param("AP7EMail")
       Dim sMailToVo As String = goFC.Param("AP7EMail2")   'vo郵箱
       If sMailToVo <> "" Then
+        If sMailTo <> "" Then sMailTo &= "/"
         sMailTo &= sMailToVo
       End If
     End If
@@ -92,7 +93,7 @@ ExitSub:
     ' re-entering ErrorHand.
     On Error Resume Next
     oMsg.Dispose() : oMsg = Nothing
-    oSmtp = Nothing
+    oSmtp.Dispose() : oSmtp = Nothing
     Return bResult
 
 ErrorHand:
@@ -165,7 +166,7 @@ ErrorHand:
 ExitSub:
     On Error Resume Next
     oMsg.Dispose() : oMsg = Nothing
-    oSmtp = Nothing
+    oSmtp.Dispose() : oSmtp = Nothing
     Return bResult
 
 ErrorHand:
@@ -236,7 +237,7 @@ ErrorHand:
 ExitSub:
     On Error Resume Next
     oMsg.Dispose() : oMsg = Nothing
-    oSmtp = Nothing
+    oSmtp.Dispose() : oSmtp = Nothing
     Return bResult
 
 ErrorHand:
