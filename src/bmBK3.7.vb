@@ -86,6 +86,8 @@ Err_Renamed:
                 vSQL = "Delete from PO_H "
                 vSQL = vSQL & " Where OrderNO = " & QuotStr(lvOrderNO)
                 goFC.Execute(vSQL)
+            Else
+                GoTo Err_Resume
             End If
         End If
 
@@ -100,6 +102,7 @@ Err_Renamed:
         Dim lvRowno As Object = 0
         Dim field As Object
         Dim v As Object
+        Dim lvOrderNoIdx As Object = -1
 
         While Not objReader.EndOfStream
             sLine = objReader.ReadLine()
@@ -125,26 +128,28 @@ Err_Renamed:
                     lvMsg = _T("欄位定義行的格式錯誤") & ",TableName = " & lvTableName
                     GoTo Err_Resume
                 End If
-                Dim lvOrderNoIdx As Object = -1
+                lvOrderNoIdx = -1
+                lvCols = ""
                 v = Split(sLine, ",")
                 For field = 0 To UBound(v)
                     If UCase(v(field)) = "RNO" Then
                         lvOrderNoIdx = field
-                    ElseIf field = 0 Then
-                        lvCols = v(0)
+                    ElseIf lvCols = "" Then
+                        lvCols = v(field)
                     Else
                         lvCols = lvCols & "," & v(field)
                     End If
                 Next
 
-                sLine = objReader.ReadLine()
-                lvRowno += 1
+                Continue While
 
             End If
             If lvTableName = "" Then Continue While
 
             v = Split(sLine, ",")
+            sValueLine = ""
             For field = 0 To UBound(v)
+                If field = lvOrderNoIdx Then Continue For
                 If Len(v(field)) < 1 Then v(field) = "NULL"
                 If LeftFS(v(field), 1) = "#" Then
                     v(field) = Replace(v(field), "#", "'")
@@ -162,7 +167,7 @@ Err_Renamed:
                         End If
                 End Select
 
-                If field = 0 Then
+                If sValueLine = "" Then
                     sValueLine = v(field)
                 Else
                     sValueLine = sValueLine & "," & v(field)
@@ -187,6 +192,7 @@ Err_Renamed:
 Err_Resume:
         On Error Resume Next
         objReader.Close()
+        lvNext.Close()
         Exit Function
 
 Err_Renamed:
@@ -260,8 +266,7 @@ Err_Renamed:
                     End Select
 
                 Next
-                sLine = objReader.ReadLine()
-                lvRowno += 1
+                Continue While
             End If
 
             v = Split(sLine, ",")
@@ -335,6 +340,7 @@ Err_Renamed:
         getShiftName = True
 
 exit_he:
+        On Error Resume Next
         lvNext.Close()
         Exit Function
 
