@@ -6,7 +6,7 @@ Partial Module bmBK3
 	
     ''' <summary>
     ''' Exports each table, ordered by its key, to &lt;table&gt;.TXT in pvBakDir. Returns False on a
-    ''' directory, connection or runtime error.
+    ''' directory, connection, file-write or runtime error; write failures are logged.
     ''' </summary>
     Public Function DailyIDMenuBackup(ByVal pvBakDir As String) As Object
         '備份ID_MENU,ID_POGG傳至伺服器目錄
@@ -143,11 +143,21 @@ Partial Module bmBK3
         End If
 
 
-        ' True means every query ran. A failed WriteToCSV only adds to sMsgStr and does not change
-        ' the result.
-        DailyIDMenuBackup = True
+        ' True means every query ran and every WriteToCSV succeeded. Collected write messages are
+        ' logged and the result stays False.
+        If sMsgStr = "" Then
+            DailyIDMenuBackup = True
+        Else
+            WriteAPLog(App.EXEName, "DailyIDMenuBackup", sMsgStr, Nothing)
+        End If
 endFunc:
         On Error Resume Next
+        loRS = Nothing
+        loFC = Nothing
+        If Not loConn Is Nothing Then
+            If loConn.State <> 0 Then loConn.Close()
+        End If
+        loConn = Nothing
         Exit Function
 errHand:
         ErrorProc("bmBK3_DailyIDMenuBackup")
@@ -461,6 +471,7 @@ ErrHand:
                     sTest = "ALTER TABLE MatRpt ADD [Price] Money NULL "
                 End If
 
+                Err.Clear()
                 goFC.Execute(sTest, 0)
                 If Err.Number = 0 Then
                     goFC.WriteAPLog(App.EXEName, "更新MatRpt", "新增欄位:(Price)")
@@ -493,7 +504,11 @@ ErrHand:
             Err.Clear()
 
             '2018/11/15 工單編號增大
-            sTest = "Alter Table MATLIST Alter Column MatNo Varchar(24) NULL "
+            If goFC.Dscp = DBType.Postgres Then
+                sTest = "Alter Table matlist Alter Column matno TYPE varchar(24) "
+            Else
+                sTest = "Alter Table MATLIST Alter Column MatNo Varchar(24) NULL "
+            End If
 
             goFC.Execute(sTest, 0)
 
