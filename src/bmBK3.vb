@@ -147,6 +147,7 @@ Partial Module bmBK3
                     If UBound(lvRecAry) < 2 Then
                         lvLogMsg = bmBase._T("行號", "") & lvCD & bmBase._T("格式錯誤:", "") & lvRecord
                         bmBase.WriteLog(lvLogMsg)
+                        Continue Do
                     End If
                     lvKey1 = lvRecAry(1)
                     lvKey2 = lvRecAry(2)
@@ -163,6 +164,7 @@ Partial Module bmBK3
                     If UBound(lvRecAry) < 4 Then
                         lvLogMsg = bmBase._T("行號", "") & lvCD & bmBase._T("格式錯誤:", "") & lvRecord
                         bmBase.WriteLog(lvLogMsg)
+                        Continue Do
                     End If
                     lvCTX1 = lvRecAry(1)        'Code Type
                     lvCTX2 = lvRecAry(2)        'Code
