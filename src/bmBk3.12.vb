@@ -45,8 +45,8 @@ Partial Module bmBK3
         ' OrderAmt|Service|Discount|Tax|CheckAmt|CustTotal|CashAmt|PayAmt1-4|DeductAmt|MiscAmt.
         lvTmp = Mid(lvTmp, 3)
         lvData = Split(lvTmp, "|")
-        ' With fewer than 12 fields, nothing has been written yet and the check stays voided.
-        If UBound(lvData) < 11 Then
+        ' With fewer than 13 fields, nothing has been written yet and the check stays voided.
+        If UBound(lvData) < 12 Then
             vMsg = _T("OCheck備份欄位數錯誤.無法復原", "") & vbCrLf & lvTmp
             frmMsg.ShowMsg(vMsg, "", False)
             Exit Function
