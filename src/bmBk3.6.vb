@@ -192,6 +192,7 @@ ErrorHandler:
         End If
 
 CloseFile:
+        lofile.Close()
 
 ExitFunction:
         On Error Resume Next
@@ -297,7 +298,7 @@ End Function
         lsData = lfile.ReadLine
         lfile.Close()
         lsData = Trim(lsData)
-        If lsData = "" Then
+        If lsData = "" Or UBound(Split(lsData, ",")) < 4 Then
             lsMsg = _T("本批發票設定資料檔無資料,請重新取號", "")
             frmMsg.ShowMsg(lsMsg, "", False)
             GoTo ExitFunction
