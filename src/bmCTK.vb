@@ -614,7 +614,7 @@ ERR_P:
                         v_VCARDLOG.Remark = "EDEN" & ":" & puData.CTK_TxnID
                         v_VCARDLOG.CardNo = puData.TKNo
                         v_VCARDLOG.POSID = gPOSID
-                        v_VCARDLOG.TxnAmt = puData.TKPrice
+                        v_VCARDLOG.TxnAmt = puData.TxnAmt
                         v_VCARDLOG.TxnPoint = puData.Quantity
                         v_VCARDLOG.RefCheckNo = gPOSID
                         '
