@@ -707,7 +707,7 @@ ErrHandle:
         Dim lsArrMsg() As String
         Dim lbOK As Boolean = False
         Dim lsMsg As String
-        psTxnID = Format(Now, "yyMMddhhmmss")
+        psTxnID = Format(Now, "yyMMddHHmmss")
 
         psuCTK.LINE_PayInfo = ""   '20171023 CTK 會檢核是否null
         psuCTK.TKAPID = "DRADAVEX2"  'Line Service 20170929
@@ -808,14 +808,14 @@ ErrHandle:
         goFC.SQL = "select itemname, sum(Qty) as SumQty, itemcode, typeno, price from orderi where opdate is null  and refcheckno = " & QuotStr(psRec.CheckNo) & " group by itemname, itemcode, typeno, price"
         loRs = goFC.Execute
         lnCnt = 0
-        ' The net amount starts from psTxnAmt, and the price of each 5000 gift-voucher group is
-        ' subtracted once, regardless of its quantity. Example: 6200 with one such group priced
+        ' The net amount starts from psTxnAmt, and the price of each 5000 gift-voucher group,
+        ' times its quantity, is subtracted. Example: 6200 with one such voucher priced
         ' 5000 gives 1200.
         lsChecknoAmt = CInt(ValFS(psTxnAmt))
         Do Until loRs.EOF
             '扣除5000面額券
             If loRs.Item("ItemName") = "HiQ禮物券(5000面額)" Then
-                lsChecknoAmt = lsChecknoAmt - ValFS(loRs.Item("price"))
+                lsChecknoAmt = lsChecknoAmt - ValFS(loRs.Item("price")) * ValFS(loRs.Item("SumQty"))
             End If
             If loRs.Item("Itemcode") = "" Then
                 lsItemCode = "-"
@@ -823,17 +823,17 @@ ErrHandle:
                 lsItemCode = loRs.Item("ItemCode")
             End If
 
-            ' Groups whose quantity sums to zero are left out of the detail. lnCnt still counts
-            ' them, because it is incremented for every row.
+            ' Groups whose quantity sums to zero are left out of the detail. lnCnt counts only
+            ' the items written.
             If loRs.Item("SumQty") = "0" Then
             Else
                 If lnCnt > 0 Then lsData &= "@"
                 ' Each item is "name|code|typeNo|price|price|qty" and items are joined with "@";
                 ' price fills both the unit and the amount field.
                 lsData &= loRs.Item("ItemName") & "|" & lsItemCode & "|" & loRs.Item("TypeNo") & "|" & loRs.Item("Price") & "|" & loRs.Item("Price") & "|" & loRs.Item("SumQty")
+                lnCnt += 1
             End If
             loRs.MoveNext()
-            lnCnt += 1
         Loop
 
         If lsSAmt <> "0" Then
@@ -921,7 +921,7 @@ ErrHandle:
         Dim lbOK As Boolean = False
         Dim lsArrMsg() As String
         Dim lsMsg As String
-        Dim lsTxnID As String = Format(Now, "yyMMddhhmmss")
+        Dim lsTxnID As String = Format(Now, "yyMMddHHmmss")
 
         'Line Service 20170929
         Dim uCTK As UDT_CTK
@@ -1059,7 +1059,7 @@ ErrHandle:
                     If Not loRs1.EOF Then
                         lsCouponNo = loRs1.Item("Remark") & ""
                         lnRmmpoint = loRs1.Item("TxnPoint")
-                        lsTxnID = Format(Now, "yyMMddhhmmss")
+                        lsTxnID = Format(Now, "yyMMddHHmmss")
 
                         lsTxnDept = loRs1.Item("TxnDept") & ""
 
@@ -1124,7 +1124,7 @@ ErrHandle:
                             lsCouponNo = loRs1.Item("Remark") & ""
                             lsCardNo = loRs1.Item("Cardno") & ""
                             lsRQty = loRs1.Item("TxnPoint")
-                            lsTxnID = Format(Now, "yyMMddhhmmss")
+                            lsTxnID = Format(Now, "yyMMddHHmmss")
 
                             lsTxnDept = lsArrMsg(1)
 
@@ -1185,7 +1185,7 @@ ErrHandle:
                         If Not loRs1.EOF Then
                             lsCouponNo = loRs1.Item("Remark") & ""
                             lnRmmpoint = loRs1.Item("TxnPoint")
-                            lsTxnID = Format(Now, "yyMMddhhmmss")
+                            lsTxnID = NextPointTxnID()
 
                             lsTxnDept = loRs1.Item("TxnDept") & ""
 
@@ -1244,7 +1244,7 @@ ErrHandle:
             ' The total is sent negated, so 200 goes out as a POINTADD of -200 on the VIP number
             ' from OCHECK.
             lnDradaVexPoint = lnDradaVexPoint * -1
-            lsTxnID = Format(Now, "yyMMddhhmmss")
+            lsTxnID = NextPointTxnID()
 
             vSQL = "Select * FROM OCHECK "
             vSQL &= "WHERE CheckNo = " & QuotStr(lsChecknoValue)
@@ -1353,7 +1353,7 @@ ErrHandle:
             lsRemark = loRs.Item("Remark") & ""
             lsTxnDept = loRs.Item("TxnDept") & ""
             lsInvNo = loRs.Item("refcheckno") & ""
-            lsTxnDate = Format(Now, "yyMMddhhmmss")
+            lsTxnDate = Format(Now, "yyMMddHHmmss")
 
             'Line Service 20170929
             luCTK.TKAPID = "DRADAVEX2"
@@ -1452,6 +1452,18 @@ ErrExit:
 ErrHandle:
         Call ErrorProc("HIQbm_VoidFlagCheck")
         Resume ErrExit
+    End Function
+
+    Private msLastPointTxnID As String = ""
+
+    Private Function NextPointTxnID() As String
+        Dim lsID As String = Format(Now, "yyMMddHHmmss")
+        Do While lsID = msLastPointTxnID
+            System.Threading.Thread.Sleep(50)
+            lsID = Format(Now, "yyMMddHHmmss")
+        Loop
+        msLastPointTxnID = lsID
+        Return lsID
     End Function
 
 
