@@ -56,7 +56,7 @@ L0:
         Exit Function
 L1:
         ErrorProc("bmTAOD_VIPQuery_TAOD")
-        Resume Next
+        Resume L0
     End Function
 
     '取得會員Token
