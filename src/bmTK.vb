@@ -98,6 +98,8 @@ L1:
             RS1 = FitsDB.goFC.ExecuteSet(vSQL)
             If Not RS1.EOF Then
                 vCtrlFlag = RS1("CtrlFlag") & ""
+            Else
+                vCtrlFlag = ""
             End If
             Select Case vCtrlFlag
                 Case "TS" '販賣票券
@@ -157,6 +159,8 @@ L1:
             RS1 = FitsDB.goFC.ExecuteSet(vSQL)
             If Not RS1.EOF Then
                 vCtrlFlag = RS1("CtrlFlag") & ""
+            Else
+                vCtrlFlag = ""
             End If
             Select Case vCtrlFlag
                 Case "TS" '販賣票券
@@ -340,7 +344,7 @@ L0:
         Exit Sub
 L1:
         ErrorProc("cancel_SaleTK")
-        Resume Next
+        Resume L0
     End Sub
     '票券銷售Request檢核
     Private Function Check_SaleTK(ByVal psItemName As String, ByVal psTKNo As String, ByVal psQty As Decimal) As Boolean
@@ -535,6 +539,8 @@ L1:
             RS1 = FitsDB.goFC.ExecuteSet(vSQL)
             If Not RS1.EOF Then
                 vCtrlFlag = RS1("CtrlFlag") & ""
+            Else
+                vCtrlFlag = ""
             End If
             Select Case vCtrlFlag
                 Case "TS" '販賣票券
