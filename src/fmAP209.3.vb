@@ -660,7 +660,7 @@ S1:
         ' The customer export window comes from the registry. It is saved back only when the CSV
         ' write succeeds.
         vLastDate = GetSetting("AP7", "AP209", "DDCustLastDate", "")
-        If vLastDate = "" Or IsDate(vLastDate) Then
+        If vLastDate = "" Or Not IsDate(vLastDate) Then
             vSQL = "Select Count(*) as cc From Cust"
             rs = goFC.Execute(vSQL, 0)
             vTotalR = ValFS(rs("cc") & "")
@@ -876,8 +876,7 @@ S1:
             Case "SELLAVIA"
                 Dim oFmedc As New fmEDC
                 If oFmedc.ProcSettlement(sEDCType) = False Then
-                    vWaiMsg = "結帳清機失敗,請手動操作卡機"
-                    frmMsg.ShowMsg(vWaiMsg, "", False)
+                    frmMsg.ShowMsg("結帳清機失敗,請手動操作卡機", "", False)
 
                 End If
         End Select
