@@ -49,8 +49,7 @@ Partial Public Class fmAP209
                             vFld2 = vFld2 & "," & vDimDat(a)
                         End If
                     Next
-                    myrecord = rs.ReadLine
-                    mcur = mcur + 1
+                    Continue While
                 End If
                 vDimDat = Split(myrecord, ",")
                 For a = 0 To UBound(vDimDat)
@@ -85,7 +84,7 @@ ExitHere:
 
 ErrorHandler:
         Call ErrorProc("fmAP209_LoadStoreMenu")
-        Resume Next
+        Resume ExitHere
 
     End Function
 
@@ -198,6 +197,7 @@ ErrorHandler:
         Dim FtpPwd As String
         Dim chkPassiveMode As String
         Dim vCompFileName As String
+        Dim vSent As Boolean = False
 
         On Error GoTo ErrorHandler
 
@@ -246,15 +246,16 @@ ErrorHandler:
             msg = "上傳失敗:" & msg
         Else
             msg = "上傳成功"
+            vSent = True
         End If
 
         msg = vCompFileName & ":" & msg
         WriteLog(msg)
 
-        If FileExists(pvFullFileName_Back) Then
+        If vSent AndAlso FileExists(pvFullFileName_Back) Then
             File.Delete(pvFullFileName_Back)
         End If
-        If FileExists(pvFullFileName) Then
+        If vSent AndAlso FileExists(pvFullFileName) Then
             File.Move(pvFullFileName, pvFullFileName_Back)
         End If
 
