@@ -142,7 +142,7 @@ Partial Public Class fmAP209
         Exit Function
 ErrorHandler:
         ErrorProc("fmAP209_CalCustPoint")
-        Resume Next
+        Exit Function
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths
     End Function
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
@@ -168,6 +168,7 @@ ErrorHandler:
         Dim vFldData As Object
         Dim vCnt As Object
         Dim vName As Object
+        Dim vErrCnt As Integer
         vCnt = 0
         vTableName = ""
         vFldName = ""
@@ -259,7 +260,8 @@ ErrorHandler:
                     vFldValue = vFldValue & "," & vFldData(j)
                 End If
             Next j
-            vMenuFlag = UnQuot(vFldData(n))
+            vMenuFlag = ""
+            If n > -1 AndAlso n <= UBound(vFldData) Then vMenuFlag = UnQuot(vFldData(n))
             If vMenuFlag = "S1" Or vMenuFlag = "SN" Then
                 vName = vFldData(i)
                 vSQL01 = "Delete from menuitem where typeno > 10000 "
@@ -273,13 +275,16 @@ ErrorHandler:
             goFC.Execute(vSQL01)
         Loop
         vProcMsg = _T("異動類別數:") & " " & vCnt
-        ProcTCfile = True
+        ProcTCfile = (vErrCnt = 0)
         GoTo NormExit
 ErrorHandler:
         ErrorSave("ProcTCfile", "")
+        vErrCnt = vErrCnt + 1
+        If sFileTxt Is Nothing Then Resume NormExit
         Resume Next
 NormExit:
         On Error Resume Next
+        pvProcMsg = vProcMsg
         sFileTxt.Close()
         Exit Function
     End Function
