@@ -33,8 +33,8 @@ Partial Public Class fmAP209
             GoTo EndProc
         End If
 
-        ' One MENUITEM is reused for every line, so fields this line does not set, such as RNo and
-        ' ImgFile, keep the previous line's values.
+        ' One MENUITEM is reused for every line, so fields this line does not set, such as ImgFile,
+        ' keep the previous line's values. RNo is cleared before each insert.
         lrItem = New MENUITEM
         liIdx = 0 : licNt = 0 : lsProcMsg = ""
         Do Until lrRead.EndOfStream
@@ -112,6 +112,7 @@ Partial Public Class fmAP209
                 lsSQL &= " WHERE ItemCode = " & QuotStr(lrItem.ItemCode)
                 lrData = GoFC.Execute(lsSQL)
                 If lrData.EOF Then
+                    lrItem.RNo = 0
                     If lrItem.AddNew(GoFC) = False Then
                         lsMsg = bmBase._T("變價檔資料無法新增") & ", Line:" & liIdx + 1
                         bmADODB.WriteAPLog(App.EXEName, bmBase._T("變價作業"), lsMsg)
@@ -150,6 +151,7 @@ Partial Public Class fmAP209
                         liItem = ValFS(lrData("MaxNo") & "") + 1
                         lrItem.ItemNo = liItem
                     End If
+                    lrItem.RNo = 0
                     If lrItem.AddNew(GoFC) = False Then
                         lsMsg = bmBase._T("變價檔資料無法新增") & ", Line:" & liIdx + 1
                         bmADODB.WriteAPLog(App.EXEName, bmBase._T("變價作業"), lsMsg)
