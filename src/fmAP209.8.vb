@@ -280,6 +280,8 @@ ErrorHandler:
         frmB.ShowDialog()
 ExitPoint:
         On Error Resume Next
+        Me.Cursor = Cursors.Default
+        If frmB IsNot Nothing Then frmB.Dispose()
         Exit Sub
 ErrorHandler:
         ErrorProc("cmdCashList_Click")
