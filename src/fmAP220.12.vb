@@ -227,6 +227,7 @@ ErrorHandler:
         DisplblMsg(lblMsg, vMsg, 0)
 ExitHandler:
         On Error Resume Next
+        fgINV.FixedRows = 1
         Exit Sub
 ErrorHandler:
         ErrorProc("cmdSaveInv_Click")
