@@ -7,6 +7,7 @@ Partial Public Class fmAP220
         On Error GoTo L1
         Dim lvRow As Object
         lvRow = fgINV.Row
+        If lvRow < 1 Then GoTo L0
         If lvRow > 0 Then
             mvCheckNo = fgINV.Item(lvRow, 4)
             vMsg = _T("結帳單號:", "") & mvCheckNo
@@ -254,9 +255,9 @@ L1:
             frmMsg.ShowMsg(lvSQL, "", False)
             GoTo L0
         End If
-        ' The card reversal is sent before the check is read. Its result is not tested, so the
-        ' void prompt follows whether or not the reversal succeeded.
-        VoidVCardLog(lvRow)
+        ' The card reversal is sent before the check is read. If the reversal does not succeed,
+        ' the void prompt is not shown.
+        If VoidVCardLog(lvRow) = False Then GoTo L0
         vSQL = "Select * From Ocheck Where CheckNo = " & QuotStr(lvCheckNo, False)
         rsOCHECK = goFC.Execute(vSQL, 0)
 
