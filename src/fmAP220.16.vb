@@ -113,8 +113,8 @@ Partial Public Class fmAP220
                                 If frmMsg.ShowMsg(vMSG, "", False) = True Then VoidVCardLog(rChkRow - 1)
                         End Select
 
-                        vTemp = vTemp & "/" & fgVCardLog(rChkRow, 8)
-                        vNoteNo = fgVCardLog(rChkRow, 8)
+                        vTemp = vTemp & "/" & fgVCardLog(rChkRow - 1, 8)
+                        vNoteNo = fgVCardLog(rChkRow - 1, 8)
                     End If
                 End If
 
@@ -140,8 +140,8 @@ Partial Public Class fmAP220
                             If frmSure.ShowMsg(vMSG, "", True) = True Then
                                 VoidVCardLog(rChkRow + 1)
 
-                                vTemp = vTemp & "/" & fgVCardLog(rChkRow, 8)
-                                vMyID = fgVCardLog(rChkRow, 8)
+                                vTemp = vTemp & "/" & fgVCardLog(rChkRow + 1, 8)
+                                vMyID = fgVCardLog(rChkRow + 1, 8)
                             End If
 
                         End If
@@ -272,8 +272,6 @@ Next_CheckNo:
         End If
 
         ordHead.OPDate = chkInfo.OPDate
-        ordHead.AreaNo = "1"
-        ordHead.TblNo = "1"
         ordHead.CheckNo = chkInfo.CheckNo
         ordHead.OrderAmt = chkInfo.CheckAmt
         ordHead.BillTime = chkInfo.BillTime
