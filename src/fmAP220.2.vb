@@ -79,6 +79,7 @@ EH:
             lsTblNo = "99" : lsName = "折讓"
         End If
         Dim loCheck As OCHECK, loOrderH As ORDERH, loOrderI As ORDERI
+        Dim lbCheckAdded As Boolean = False
 
         '取號
         If GetTblSeq(gvNoByDate, lsAreaNo, lsTblNo, lsName, liPCLinkID) = False Then
@@ -135,13 +136,14 @@ EH:
         loCheck.CustCount03 = 0
         loCheck.CustCount04 = 0
         loCheck.DelMark = ""
-        ' Each later step runs only after the previous row is added. Nothing here removes rows
-        ' that were already written when a later step fails.
+        ' Each later step runs only after the previous row is added. When a later step fails,
+        ' the rows already written for the reversal bill are removed on exit.
         If loCheck.AddNew(goFC) = False Then
             lsMsg = _T("genVoidTXN寫入結帳檔錯誤!", "") & psCheckNo
             Call WriteLog(lsMsg)
             GoTo ExitProc
         End If
+        lbCheckAdded = True
 
         ' 點單主檔.
         loOrderH.OrderPID = lsPCLinkID
@@ -215,6 +217,15 @@ EH:
 
 ExitProc:
         On Error Resume Next
+        If genVoidTXN = False And lbCheckAdded Then
+            vSQL = "Delete From OrderI Where RefCheckNo = " & QuotStr(loCheck.CheckNo, False)
+            vSQL = vSQL & " And OrderPID = " & QuotStr(lsPCLinkID, False)
+            goFC.Execute(vSQL, 0)
+            vSQL = "Delete From OrderH Where RNo = " & loOrderH.RNo
+            goFC.Execute(vSQL, 0)
+            vSQL = "Delete From OCheck Where RNo = " & loCheck.RNo
+            goFC.Execute(vSQL, 0)
+        End If
         Exit Function
 
 EH:
