@@ -226,8 +226,8 @@ Partial Public Class fmAP220
       End If
     End If
 
-    ' Only item lines (ListNo > 0) are deleted and rewritten, so running this again does not
-    ' duplicate them. Header lines (ListNo <= 0) are kept.
+    ' Item lines (ListNo > 0), and near the end the InvPreTaxAmt and NTAmt lines at ListNo 0, are
+    ' deleted and rewritten, so running this again duplicates neither. Other header lines are kept.
     vSQL = "Delete From InvE Where InvNo = " & QuotStr(psInvNo, False)
     vSQL = vSQL & " And ListNo > 0 "
     goFC.Execute(vSQL, 0)
@@ -482,6 +482,10 @@ NextRec:
 
     loRec.InvPreTaxAmt = lcInvNoAmt2
     loRec.NTAmt = lcTotalTaxN
+
+    vSQL = "Delete From InvE Where InvNo = " & QuotStr(psInvNo, False)
+    vSQL = vSQL & " And ListNo = 0 And (LineType = 'InvPreTaxAmt' Or LineType = 'NTAmt') "
+    goFC.Execute(vSQL, 0)
 
     lobjInvE.ListNo = 0
     lobjInvE.LineType = "InvPreTaxAmt"
