@@ -311,7 +311,7 @@ SetCalendar_Error:
         fg3.ColDataType(12) = GetType(Decimal)
         fg3.ColDataType(13) = GetType(Decimal)
 
-        sCaption = _T("收支類別|收支日期|編號|收支項目|收支項目代碼|金額|作業人員|修改人員|備註說明|建檔時間|更修時間|序號", "")
+        sCaption = _T("收支類別|收支日期|編號|收支項目|收支項目代碼|金額|備註說明|作業人員|修改人員|建檔時間|更修時間|序號", "")
         sCaption = _T(sCaption, "")
         GridFunc.FGSetHeader(fg4, sCaption)
 
