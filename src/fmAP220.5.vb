@@ -224,7 +224,7 @@ Partial Public Class fmAP220
                 ' Declining here leaves every invoice untouched, but the bill steps above have
                 ' already run.
                 If bVoid Then
-                    vMsg = _T("原發票號碼:") & vbCrLf & vInvNO
+                    vMsg = _T("原發票號碼:") & vbCrLf & vInvoiceNo
                     vMsg = vMsg & _T("是否作廢?")
                     If Not frmSure.ShowMsg(vMsg) Then
                         bDisc = False
@@ -236,16 +236,16 @@ Partial Public Class fmAP220
                 If bDisc Then
                     For i As Integer = 0 To mSpaceMan.Count - 1
                         Dim item As String = mSpaceMan(i)
-                        WriteLog(_T("cmdDelete.發票作廢, 發票號碼:") & vInvNO)
+                        WriteLog(_T("cmdDelete.發票作廢, 發票號碼:") & item)
                         ' A failure for one invoice is only logged, and the loop moves on to
                         ' the next invoice.
                         If vUseInvDisc = "Y" And vSameMonth Then
                             If Not InvE_Disc(item, vDDSrcProcDate, vCheckNo) Then
-                                WriteAPLog(App.EXEName, _T("發票折讓失敗"), _T("發票號碼:") & vInvNO)
+                                WriteAPLog(App.EXEName, _T("發票折讓失敗"), _T("發票號碼:") & item)
                             End If
                         Else
                             If Not InvoiceVoid(item, False) Then
-                                WriteAPLog(App.EXEName, _T("發票作廢失敗"), _T("發票號碼:") & vInvNO)
+                                WriteAPLog(App.EXEName, _T("發票作廢失敗"), _T("發票號碼:") & item)
                             End If
                         End If
 
@@ -530,7 +530,7 @@ fg1_DblClick_Error:
 
         r = fg1.Row
 
-        If fg1.Rows >= 1 Then
+        If fg1.Rows > 1 Then
             ' The date comes from the first data row, not the selected row.
             vProcDate = fg1.Item(1, 0)
 
