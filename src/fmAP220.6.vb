@@ -50,6 +50,13 @@ Partial Public Class fmAP220
             GoTo ExitSub
         End If
 
+        ' An order whose Remark already carries the void mark has been voided and is refused.
+        If vOrderRemark = _T("點單作廢", "") Then
+            vMsg = _T("點單已作廢", "")
+            frmMsg.ShowMsg(vMsg, "", False)
+            GoTo ExitSub
+        End If
+
         vMsg = _T("確定要取消桌次點單嗎?", "")
         vMsg = vMsg & vOrderPID
         If Not frmSure.ShowMsg(vMsg, "", True) Then
@@ -69,8 +76,8 @@ Partial Public Class fmAP220
         vSQL = vSQL & " , CustCount01 = 0, CustCount02 = 0, CustCount03 = 0, CustCount04 = 0 "
         vSQL = vSQL & " , Remark = " & QuotStr(_T("點單作廢", ""), False)
         vSQL = vSQL & " , UserID = " & QuotStr(gUserID, False)
-        ' "HH:mm" is 5 characters, so the Len > 6 printed-bill test below does not block a voided
-        ' order from being voided again.
+        ' "HH:mm" is 5 characters, so the Len > 6 printed-bill test does not block a voided
+        ' order; the Remark test above keeps it from being voided again.
         vSQL = vSQL & " , BillTime = " & QuotStr(VB.Format(Now, "HH:mm"), False)
         vSQL = vSQL & " , UpdDate = " & gGetDate
         vSQL = vSQL & " Where OrderPID = " & QuotStr(vOrderPID, False)
@@ -97,8 +104,8 @@ Partial Public Class fmAP220
         goFC.Execute(vSQL, 0)
 
         ' Must run after the update above, which copied the old quantity into Remark. This step
-        ' prefixes it, so a line that had quantity 3 ends with Remark 'VOID:3' and Qty 0. Running
-        ' it again adds another prefix.
+        ' prefixes it, so a line that had quantity 3 ends with Remark 'VOID:3' and Qty 0. The
+        ' void-mark test at the top keeps an order from being voided, and prefixed, twice.
         vSQL = "UPDATE ORDERI SET Remark = 'VOID:' + Remark "
         vSQL = vSQL & " , UpdDate = " & gGetDate
         vSQL = vSQL & " WHERE OrderPID = " & QuotStr(vOrderPID, False)
