@@ -90,6 +90,15 @@ ErrHand:
         mvTrans = Nothing
     End Sub
 
+    ''' <summary>Undoes the open transaction; one that has already ended is just let go.</summary>
+    Public Sub RollbackTrans()
+        Try
+            mvTrans.Rollback()
+        Catch
+        End Try
+        mvTrans = Nothing
+    End Sub
+
     ''' <summary>SQL that Execute/ExecuteCMD run when they are given none.</summary>
     Public Property SQL As String
         Get

@@ -12,6 +12,7 @@ Partial Public Class fmAP220
     Private Sub cmdUpdateOPDate_Click(sender As Object, e As EventArgs) Handles cmdUpdateOPDate.Click
         Dim vRecCnt As Integer
         Dim vPaidAmt As Decimal
+        Dim vInTrans As Boolean
         On Error GoTo ErrHandler
         Dim vMsg As String = ""
         Dim vRow As Integer
@@ -60,6 +61,7 @@ Partial Public Class fmAP220
 
             ' Each bill gets its own transaction, so bills before a failing one stay moved.
             goFC.BeginTrans()
+            vInTrans = True
 
             '開始更新資料庫
             vSQL = "UPDATE OCHECK SET OPDate = " & goFC.QuotDate(vCheckDate)
@@ -106,6 +108,7 @@ Partial Public Class fmAP220
             vOrdLCount = vOrdLCount + vRecCnt
 
             goFC.CommitTrans()
+            vInTrans = False
 
             '寫入Log
             vMsg = _T("帳單號:", "") & vCheckNo & "->" & vCheckDate
@@ -241,6 +244,7 @@ ExitHandler:
         ' Errors are ignored here so cleanup cannot re-enter the handler and always restores the
         ' cursor and form.
         On Error Resume Next
+        If vInTrans Then goFC.RollbackTrans()
         Cursor = Cursors.Default
         Enabled = True
         Exit Sub
