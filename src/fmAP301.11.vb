@@ -30,6 +30,7 @@ Partial Public Class fmAP301
         Dim vCardCount, sCardType As Object
 
         Dim nCountX As Object
+        Dim bTotalOnly As Boolean = chkTotalOnly.Checked
 
         nTotalAmt = 0 : nCashSum = 0 : nCustSum = 0 : nCheckSum = 0
         nDeductSum = 0 : nDiscountSum = 0 : nTaxSum = 0 : nCount = 0
@@ -102,7 +103,7 @@ Partial Public Class fmAP301
 
             Call DailySum58mm(vOPDate, gStoreID)
 
-            ' This sets the checkbox itself and nothing resets it, so it stays checked after a
+            ' This sets the checkbox itself; its earlier state is put back in the cleanup after a
             ' silent run.
             If pbSilent Then
                 chkTotalOnly.Checked = True
@@ -364,6 +365,7 @@ OSref:
         ' Cleanup ignores errors so that restoring the cursor cannot raise again.
         On Error Resume Next
         Cursor = Cursors.Default
+        If pbSilent Then chkTotalOnly.Checked = bTotalOnly
         Exit Sub
 ErrorHandler:
         ' Silent runs save the error instead of showing it. Both branches go to the cleanup.
