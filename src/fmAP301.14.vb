@@ -142,8 +142,8 @@ ErrHand:
             bmADODB.vSQL &= " Where TxnDate = " & goFC.QuotDate(pvOPDate)
             bmADODB.vSQL &= "   And TxnDept = " & bmBase.QuotStr(pvStoreID)
             ' Rows are sorted by RefCheckNo so that all rows of one check sit together. The check
-            ' lookup below compares each row only with the row before it, so each check is added
-            ' to the sale total once per run of rows.
+            ' lookup below compares each sale row only with the sale row before it, so each check
+            ' is added to the sale total once per run of rows.
             bmADODB.vSQL &= " Order by RefCheckNo "
             loRs = goFC.Execute(bmADODB.vSQL)
             If loRs.EOF Then
@@ -214,7 +214,7 @@ ErrHand:
                         End If
                     End If
 
-                    lvLastRefCheckNo = lvRefCheckNo
+                    If lvTxnDscp = bmBase._T("售出") Then lvLastRefCheckNo = lvRefCheckNo
                     loRs.MoveNext()
                 Loop
 
@@ -286,7 +286,7 @@ ErrHand:
 
     Private Sub PrintProdOrder(ByVal pvOPDate As Object)
 
-        On Error Resume Next
+        On Error GoTo ErrHand
 
         Dim loRs, loRs2 As FitsRS
         Dim lvFmt As String = ""
