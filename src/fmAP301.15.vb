@@ -9,7 +9,7 @@ Partial Public Class fmAP301
 
     Private Sub PrintProdOrder_58mm(ByVal pvOPDate As Object)
 		'列出開單資料
-        On Error Resume Next
+        On Error GoTo ErrorHandler
 
         Dim oRs As FitsRS
         Dim oRs2 As FitsRS
@@ -151,7 +151,7 @@ TheExit:
 
 ErrorHandler:
         ErrorProc("fmAP301_PrintProdOrder_58mm")
-        Resume Next
+        Resume TheExit
 	End Sub
 
 	Public Function SendAR01(ByVal pvOPDate As String) As Boolean
@@ -256,7 +256,7 @@ ErrorHandler:
         If SockConnect(oSocket, vHostIP, vPort, vErrMsg, 5) = False Then
             vMsg = _T("連線錯誤", "") & ":" & vErrMsg
             frmMsg.ShowMsg(vMsg, "", False)
-            Exit Function
+            GoTo theExit
         End If
 
         oStream = oSocket.GetStream
