@@ -35,10 +35,11 @@ Partial Public Class fmAP301
         Dim iTypeQty As Integer
         Dim dbCheckAmt As Decimal
         Dim iOrderCnt, iShiftCust, iCustTotal As Integer
-        Dim dbDeductAmt, dbCheckDisc As Decimal
+        Dim dbDeductAmt, dbCheckDisc, dbDeductQty As Decimal
         Dim iDiscCnt As Integer
         Dim dbMarkdownAmt, dbMarkdownQty, dbNetAmt, dbPrepaidAmt, dbOrdAmt As Decimal
         Dim dbBillTol2, dbDiscAmt, dbDiscQty, dbOrdQty, dbVoidAmt As Decimal
+        Dim dbItemDiscAmt, dbItemDiscQty As Decimal
         Dim iVoidCnt As Integer
         Dim msFmt, stMaxInvNo, stMinInvNo As String
         Dim stNote() As String
@@ -208,6 +209,7 @@ Partial Public Class fmAP301
             End If
 
             goFC.SQL = "select sum(amt) as sumAmt" _
+             & " , sum(qty) as sumQty" _
              & " from orderI" _
              & " where price < 0" _
                          & " and refkptype = ''" _
@@ -215,6 +217,7 @@ Partial Public Class fmAP301
             oRS = goFC.Execute
             If oRS.EOF = False Then
                 dbDeductAmt = ValFS(oRS("SumAmt") & "") * -1
+                dbDeductQty = ValFS(oRS("sumQty") & "")
             End If
 
             dbPayAmt1 = 0 : dbPayAmt2 = 0 : dbPayAmt3 = 0 : dbPayAmt4 = 0
@@ -224,6 +227,8 @@ Partial Public Class fmAP301
             ' from the next query. Amounts are negated so both parts are positive.
             goFC.SQL = "select sum(qty) as sumQty" _
                                                  & " , sum(amt* -1) as sumAmt " _
+                     & " , sum(case when refkptype <> '' then qty else 0 end) as mdQty" _
+                     & " , sum(case when refkptype <> '' then amt * -1 else 0 end) as mdAmt" _
                      & " from orderi " _
                      & " where price < 0 and pricetype = 'D'" _
                                                  & "     and opdate = " & goFC.QuotDate(psOPDate)
@@ -231,6 +236,7 @@ Partial Public Class fmAP301
             If oRS.EOF = False Then
                 dbDiscAmt = ValFS(oRS("sumAmt") & "")
                 dbDiscQty = ValFS(oRS("SumQty") & "")
+                dbItemDiscAmt = ValFS(oRS("mdAmt") & "") : dbItemDiscQty = ValFS(oRS("mdQty") & "")
             End If
 
             ' Adds each discounted bill as one use, together with its discount amount.
@@ -939,7 +945,7 @@ Partial Public Class fmAP301
 
 
                 If TotalCount = 5 And oRS.EOF = False Then
-                    msAns = "其它##" & CStr(dbMarkdownQty - dbQty2) & "#" & FormatFS(dbMarkdownAmt - dbAmt2, "#,##0") & ";"
+                    msAns = "其它#" & CStr(dbDeductQty - dbQty2) & "#" & FormatFS(dbDeductAmt - dbAmt2, "#,##0") & ";"
                     .AddTable(msFmt, "", msAns, , , True)
                     TotalCount = TotalCount + 1
                     Exit Do
@@ -1174,11 +1180,11 @@ Partial Public Class fmAP301
              & " order by sum(qty) desc "
             oRS = goFC.Execute
 
-            ' The markdown totals are reduced by the discount totals here because the query above
-            ' excludes pricetype 'D' rows. This keeps the remainder in this box's "其它" row
+            ' The markdown totals are reduced by their pricetype 'D' rows because the query above
+            ' excludes them. This keeps the remainder in this box's "其它" row
             ' consistent with the rows listed. The top summary box was already printed with the
             ' unreduced figures, so this must stay after it.
-            dbMarkdownQty = dbMarkdownQty - dbDiscQty : dbMarkdownAmt = dbMarkdownAmt - dbDiscAmt
+            dbMarkdownQty = dbMarkdownQty - dbItemDiscQty : dbMarkdownAmt = dbMarkdownAmt - dbItemDiscAmt
             Do Until oRS.EOF
 
                 dbAmt = ValFS(oRS("SumAmt") & "") * -1
@@ -1190,7 +1196,7 @@ Partial Public Class fmAP301
 
                 ' Eleven named rows fit. The twelfth becomes "其它" only when more rows follow.
                 If TotalCount = 11 And oRS.EOF = False Then
-                    msAns = "其它##" & CStr(dbMarkdownQty - dbQty2) & "#" & FormatFS(dbMarkdownAmt - dbAmt2, "#,##0") & ";"
+                    msAns = "其它#" & CStr(dbMarkdownQty - dbQty2) & "#" & FormatFS(dbMarkdownAmt - dbAmt2, "#,##0") & ";"
                     .AddTable(msFmt, "", msAns, , , True)
                     TotalCount = TotalCount + 1
                     Exit Do
@@ -1336,6 +1342,7 @@ Partial Public Class fmAP301
         lbmRpt.ShowDialog()
 L0:
         On Error Resume Next
+        lbmRpt.Dispose()
         Me.Cursor = System.Windows.Forms.Cursors.Default
         Exit Sub
 ' On any error, the error is reported and control returns to L0, so the wait cursor is always
