@@ -105,7 +105,7 @@ L1:
         Dim ldTotMiscAmt As Decimal
         Dim lsDefPrinter As Object
 
-        Dim vsp As New frmVSPBlank
+        Dim vsp As frmVSPBlank = Nothing
 
         lsDate = txtDateB.Text
         ' An invalid date stops here, before any printer setup or query runs.
@@ -205,6 +205,7 @@ L1:
         vsp.vsp.EndDoc()
 
         vsp.ShowDialog()
+        If vsp IsNot Nothing Then vsp.Dispose()
 
         Me.Cursor = Cursors.Default
 
