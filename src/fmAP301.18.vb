@@ -4,7 +4,7 @@ Partial Public Class fmAP301
     Private Sub cmdPrintD1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdPrintD1.Click
         On Error GoTo L1
         Dim rsS, rsD, rsT As FitsRS
-        Dim blk As frmVSPBlank
+        Dim blk As frmVSPBlank = Nothing
         Dim s As String
         Dim vOPDate As String = txtDateB.Text
         Dim j, vAmt, vOPAmt, vCheckAmt, vCashAmt As Decimal
@@ -362,6 +362,7 @@ Partial Public Class fmAP301
 L0:
         On Error Resume Next
         Me.Cursor = Cursors.Default
+        If blk IsNot Nothing Then blk.Dispose()
         Exit Sub
 L1:
         ' After an error is reported, control returns to L0, so no preview is shown.
