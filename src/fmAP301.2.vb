@@ -131,7 +131,8 @@ ExitProc:
         Exit Function
 ErrorHandler:
         ErrorProc("fmAP301_InvAmtCheck")
-        Resume Next
+        InvAmtCheck = False
+        Resume ExitProc
     End Function
 
     Private Sub initForm()

@@ -298,8 +298,8 @@ Partial Public Class fmAP301
 
             If chkInvAmtCheck.Checked Then
                 lvStr = ""
-                ' A False result means the amounts differ, and lvStr then carries the detail
-                ' to print.
+                ' A False result means the amounts differ or the check stopped on an error, and
+                ' lvStr then carries whatever detail was collected.
                 If InvAmtCheck(pvOPDate, lvStr) = False Then
                     .Paragraph = " <<收款/發票差異檢查>>"
                     .Paragraph = lvStr
