@@ -108,7 +108,7 @@ ExitPrint:
         Exit Function
 ErrHandler:
         ErrorProc("fmAP301_PrintCashCount")
-        Resume Next
+        Resume ExitPrint
     End Function
 
     Public Structure udt_DaySum
