@@ -108,6 +108,7 @@ Partial Public Class fmAP301
                 ' The type number is inserted unquoted, as the number ValFS produced.
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.typeno = " & lvTypeNo
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.pricecap = " & QuotStr(lvPriceCap, False)
+                bmADODB.vSQL = bmADODB.vSQL & "    AND i.price = " & lvPrice
                 ' A complimentary serving is a line with a positive price but a zero amount.
                 bmADODB.vSQL = bmADODB.vSQL & "   AND ( i.Price > 0 AND i.Amt = 0 ) "
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.refCheckNo <> '' "
@@ -268,7 +269,7 @@ ErrorHandler:
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.ItemName = " & QuotStr(lvItemName, False)
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.typeno = " & lvTypeNo
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.pricecap = " & QuotStr(lvPriceCap, False)
-                ' Unlike the per-item section, the complimentary count here is also matched on
+                ' As in the per-item section, the complimentary count here is also matched on
                 ' price.
                 bmADODB.vSQL = bmADODB.vSQL & "    AND i.price = " & lvPrice
                 bmADODB.vSQL = bmADODB.vSQL & "   AND ( i.Price > 0 AND i.Amt = 0 ) "
