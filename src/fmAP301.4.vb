@@ -16,7 +16,7 @@ Partial Public Class fmAP301
         Dim loRs As FitsRS, loRs1 As FitsRS
         Dim lvCountInvoice As Integer
         Dim lvVoidAmt As Object, lvSumVoid As Object, lvCountVoid As Object
-        Dim lvSumAmt As Decimal, lvSumZeroNT As Decimal = 0
+        Dim lvSumAmt As Decimal, lvSumZeroNT As Decimal = 0, lvDayAmt As Decimal = 0
         Dim lvSumNT As Object, lvAmt As Object, lvSumNetAmt As Object
         Dim lvMinSeqNo As Object
         Dim lvMinInvNo As Object, lvMaxInvNo As Object, lvFirstInvNo As Object
@@ -208,6 +208,7 @@ Partial Public Class fmAP301
                 ' Any invoice with a non-empty DelMark is taken out of the register total, not
                 ' only those marked "X".
                 lvSumAmt = lvSumAmt - lvAmt
+                lvDayAmt = lvDayAmt + lvSumAmt
                 lvStr = _T("總計金額: ") & FormatFS(lvSumAmt, gAmtFmt)
                 .Paragraph = lvStr
                 moPrintForm.AddFGLine(lvStr)
@@ -330,6 +331,8 @@ Partial Public Class fmAP301
                 lvStr = _T("稅金: ") & FormatFS(lvSumInvSum, "#,##0")
                 moPrintForm.AddFGLine(lvStr)
                 .Paragraph = lvStr
+            Else
+                lvSumAmt = lvDayAmt
             End If
 
             lvSumCash = 0
