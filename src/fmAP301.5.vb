@@ -57,6 +57,9 @@ Partial Public Class fmAP301
 			
 			' The header prints only when there are rows, but the total line always prints,
 			' showing zeros when there are none.
+			' Every row string must give these four #-separated fields and end with ;.
+			lvTableStyle = "1700#>580#>500#>680;"
+			lvTableData1 = _T("單品項目#單價#數#金額;")
 			If moR.EOF = False Then
 				.FontBold = False
 				.FontSize = 10
@@ -64,9 +67,6 @@ Partial Public Class fmAP301
 				.Paragraph = vFTR
 				moPrintForm.AddFGLine(vFTR)
 				
-				' Every row string must give these four #-separated fields and end with ;.
-				lvTableStyle = "1700#>580#>500#>680;"
-				lvTableData1 = _T("單品項目#單價#數#金額;")
 				.AddTable(lvTableStyle, "", lvTableData1)
 				moPrintForm.AddFGLine(lvTableData1)
 			End If
@@ -99,6 +99,7 @@ Partial Public Class fmAP301
 				vSQL = vSQL & "    AND i.ItemName = " & QuotStr(moR("ItemName") & "")
 				vSQL = vSQL & "    AND i.typeno = " & pvTypeNo
 				vSQL = vSQL & "    AND i.pricecap = " & QuotStr(pvPriceCap)
+				vSQL = vSQL & "    AND i.price = " & pvPrice
 				' A portion counts as complimentary when it has a price but zero amount.
 				vSQL = vSQL & "   AND ( i.Price > 0 AND i.Amt = 0 ) "
 				vSQL = vSQL & "    AND i.refCheckNo <> '' "
