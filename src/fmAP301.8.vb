@@ -1501,7 +1501,11 @@ L90:
                         lvTempMsg = lvTempMsg & lvCheckCnt & "#"
                         lvTempMsg = lvTempMsg & lvCheckCnt2 & "#"
                     End If
-                    If gvCustApp = "A1" Then
+                    If gvCustApp = "古典" And lvCustTotal <> 0 Then
+                        lvTempMsg = lvTempMsg & FormatFS(lvAvgCheckCustTotal, "#,##0") & "#"
+                        If ValFS(lvTimeTotal) > 0 Then lvTimeRate = Int(lvSalesAmt * 100 / ValFS(lvTimeTotal) + 0.5) Else lvTimeRate = 0
+                        lvTempMsg = lvTempMsg & FormatFS(lvTimeRate, "##0") & "%;"
+                    ElseIf gvCustApp = "A1" Then
                         lvTempMsg = lvTempMsg & FormatFS(lvAvgCheckCustTotal, gAmtFmt) & ";"
                     Else
                         lvTempMsg = lvTempMsg & FormatFS(lvAvgCheckCustTotal, "#,##0") & ";"
@@ -1960,7 +1964,7 @@ L83:
 
                     If lvBillAmt > 0 Then
                         lvPercent = lvBillDiscount / lvBillAmt
-                        If lvPercent > lvPayAmt Then
+                        If lvBillDiscount / lvBillAmt > 1 - lvDiscPercent Then
 
                             ' The header is printed once, before the first qualifying check,
                             ' and only if a check qualifies.
