@@ -444,6 +444,7 @@ Continue_Next:
                 vSQL = vSQL & "   and PayType <> '3'"
                 vSQL = vSQL & "   and PayType <> '4'"
                 vSQL = vSQL & "   and PayType <> 'X'"
+                vSQL = vSQL & "   AND delmark <> 'X'"
                 vSQL = vSQL & " group by paytype "
                 vSQL = vSQL & " order by PayType"
                 rsQuot = goFC.Execute(vSQL, 0)
@@ -475,6 +476,7 @@ Continue_Next:
             vSQL = vSQL & "  FROM ORDERI i LEFT JOIN OCHECK c ON i.Refcheckno = c.checkno "
             vSQL = vSQL & "  Where i.OPDate = " & goFC.QuotDate(iobj_billtime)
             vSQL = vSQL & "  AND c.BillTime <> '' "
+            vSQL = vSQL & "  AND c.delmark <> 'X' "
             vSQL = vSQL & "  AND Left(i.ItemName, 3) = '振興券' "
             vSQL = vSQL & "  AND i.price < 0 "
             rsQuot = goFC.Execute(vSQL, 0)
