@@ -141,7 +141,7 @@ Partial Public Class fmEDC
         ' number.
         If pvResponseCode <> "0000" Then
             pvCardNo = ""
-            WriteLog("EDC回應碼錯誤:[" & inData & "]")
+            WriteLog("EDC回應碼錯誤:[" & pvResponseCode & "]")
             Exit Function
         End If
 
@@ -149,17 +149,17 @@ Partial Public Class fmEDC
         sTEMP = New String("0", 19)
         If pvCardNo = sTEMP Then
             pvCardNo = ""
-            WriteLog("EDC刷卡: Out檔資料讀取錯誤:[" & inData & "]")
+            WriteLog("EDC刷卡: Out檔資料讀取錯誤")
             Exit Function
         End If
 
         pvCardNo = Trim(pvCardNo)
         If pvCardNo = "" Then
-            WriteLog("EDC刷卡: Out檔資料讀取錯誤:[" & inData & "]")
+            WriteLog("EDC刷卡: Out檔資料讀取錯誤")
             Exit Function
         End If
 
-        WriteLog("EDC刷卡: Out檔資料讀取OK:" & inData)
+        WriteLog("EDC刷卡: Out檔資料讀取OK")
         isOK = True
 
 ErrExit:
