@@ -360,9 +360,9 @@ Partial Public Class fmEDC
                 lsStr = lsStr & StrDup(10, " ")
                 lsStr = lsStr & StrDup(18, " ")
                 lsStr = lsStr & StrDup(2, " ")
-                ' In .NET format strings, "hh" is the 12-hour hour (01-12), and "mm" here follows
-                ' "hh", so it is minutes.
-                lsStr = lsStr & FixLenLeft(Format(Now, "MMddhhmmss"), 12)
+                ' In .NET format strings, "HH" is the 24-hour hour (00-23), and "mm" here follows
+                ' "HH", so it is minutes.
+                lsStr = lsStr & FixLenLeft(Format(Now, "MMddHHmmss"), 12)
 
 
             Case "聯信400"              ' new EDC
@@ -401,9 +401,9 @@ Partial Public Class fmEDC
                 lsStr = lsStr & "04"    ' TimeOut-Len(2)
                 lsStr = lsStr & "0001"  ' TimeOut(4)
                 lsStr = lsStr & "20"       ' TimeStamp-Len(2)
-                ' "hh" again gives a 12-hour hour. The 12-character timestamp is widened to 20 by
+                ' "HH" again gives a 24-hour hour. The 12-character timestamp is widened to 20 by
                 ' FixLenRightWith0.
-                lsStr = lsStr & FixLenRightWith0(Format(Now(), "yyMMddhhmmss"), 20)   ' Timestamp的資料格式為yyMMddhhmmss,如TimeStamp為070104101530代表時間為2007年 01月 04日 10時15分30秒
+                lsStr = lsStr & FixLenRightWith0(Format(Now(), "yyMMddHHmmss"), 20)   ' Timestamp的資料格式為yyMMddhhmmss,如TimeStamp為070104101530代表時間為2007年 01月 04日 10時15分30秒
 
             Case Else
                 ' An unlisted type returns False without writing anything. The exchange files have
