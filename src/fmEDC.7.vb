@@ -235,8 +235,8 @@ ErrorHandler:
 
     ''' <summary>
     ''' Collects one STX...ETX frame over at most three reads and returns the text between the
-    ''' markers in psReadData. Returns False if a read fails, if the first chunk has no STX, or if
-    ''' no ETX arrives by the third read. In those cases psReadData is left unchanged.
+    ''' markers in psReadData. Returns False if a read fails, if the first chunk has no STX, if no
+    ''' ETX arrives by the third read, or if an error is raised; psReadData is then left unchanged.
     ''' </summary>
     Private Function EDC_Read(ByVal piPtr As IntPtr, ByRef psReadData As String) As Boolean
 
@@ -321,7 +321,7 @@ ErrorHandler:
 
                 Else
 
-                    If iPosETX > 0 Then
+                    If iPosETX >= 0 Then
                         ' In a follow-up chunk, everything before ETX is part of the frame. For
                         ' example, ETX at 5 adds bytes 0..4.
                         XStr = XStr & System.Text.Encoding.Default.GetString(lbData, 0, iPosETX)
@@ -345,7 +345,7 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         ErrorSave("EDC_Read", "")
-        Resume Next
+        Exit Function
     End Function
     ''' <summary>
     ''' Waits for one reply frame, acknowledges it, then saves the text to msOutFile and logs it.
