@@ -66,7 +66,7 @@ Partial Public Class fmEDC
             If FileExists(msINFile) Then Kill(msINFile)
             If FileExists(msOutFile) Then Kill(msOutFile)
             'write file "IN.DAT" 
-            WriteIN_Dat(psEDCType, pdAmt)
+            If Not WriteIN_Dat(psEDCType, pdAmt) Then GoTo ExitProc
             '=================================
             'send to port
             '=================================
@@ -156,7 +156,7 @@ Partial Public Class fmEDC
             mbOK = False
 
             ' Blocks until Timer1_Tick, cmdExit or cmdReadPort hides the form. Only Timer1_Tick
-            ' sets mbOK, and only for response code "0000".
+            ' and cmdReadPort set mbOK, and only for response code "0000".
             ShowDialog()
             If Not mbOK Then
                 ' On failure only the response code is passed back; the caller's card number and
@@ -212,7 +212,7 @@ ErrorHandler:
                 pvCardNo = Trim(Mid(lsData, 11, 19))
         End Select
 
-        WriteLog("EDC刷卡: Out檔資料讀取OK:" & lsData)
+        WriteLog("EDC刷卡: Out檔資料讀取OK")
         llOK = True
 ExitProc:
         On Error Resume Next
@@ -462,6 +462,7 @@ ErrorHandler:
             lsMsg += vbCrLf & _T("回應碼", "") & ":" & msRespCode
             lsMsg += vbCrLf & _T("授權碼", "") & ":" & msApprCode
             frmMsg.ShowMsg(lsMsg, "", False)
+            mbOK = True
             Me.Hide()
         End If
 
