@@ -97,6 +97,7 @@ Public Class fmPayType
       If SetCheckPayAmt(loRec) = False Then
         lsErrMsg = _T("輸入付款金額錯誤", "")
         frmMsg.ShowMsg(lsErrMsg, "", False)
+        mbOK = False
         GoTo NormalExit
       End If
 
@@ -126,6 +127,8 @@ Public Class fmPayType
           If Len(lvServId) > 19 Then
             lsErrMsg = _T("最多輸入19碼", "")
             frmMsg.ShowMsg(lsErrMsg, "", False)
+            mbOK = False
+            GoTo NormalExit
           End If
         End If
       End If
@@ -199,6 +202,7 @@ NormalExit:
     Exit Function
 Err_Renamed:
     Call ErrorProc("ShowForm")
+    mbOK = False
     Resume NormalExit
   End Function
   ''' <summary>
