@@ -1060,7 +1060,7 @@ ErrorPart:
             KPMark = fgOrder(C1, fgOrder_Remark)
             ' Only open rows (OPDate NULL) get the "*>" prefix in the table, but the grid row is
             ' prefixed regardless. Each fire prepends again, so a row fired twice reads "*>*>...".
-            vSQL = "Update OrderI set Remark = '*>' + Remark"
+            vSQL = "Update OrderI set Remark = '*>' + COALESCE(Remark, '')"
             vSQL = vSQL & " Where OPDate is NULL "
             vSQL = vSQL & "   And RNo = " & vKeyV
             goFC.Execute(vSQL)
@@ -1167,6 +1167,10 @@ ErrorPart:
         vsp = Nothing
 ProcExit:
         On Error Resume Next
+        If vbPrintFire IsNot Nothing Then
+            vbPrintFire.Dispose()
+            vbPrintFire = Nothing
+        End If
         Exit Sub
 ErrorPart:
         ErrorProc("fmQryOrder_PrintFire")
