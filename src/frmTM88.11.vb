@@ -309,7 +309,7 @@ MAIN:
             lvCancelTime = Mid(lvRs("Remark") & "", 1, 2)
 
             ' Names ending in ")" drop the size caps 例 and 小 so that no size suffix is printed.
-            If Mid(lvItemName, Len(lvItemName), 1) = ")" Then
+            If lvItemName.EndsWith(")") Then
                 Select Case lvPriceCap
                     Case _T("例"), _T("小")
                         lvPriceCap = ""
@@ -487,7 +487,7 @@ MAIN:
 
         '決定kp印表時間的顯示與否
         If mvChkLPTRemarkDW = "Y" Then
-            lvPrtLine = Chr(27) & "!" & Chr(12)
+            lvPrtLine = Chr(27) & "!" & Chr(32)
             EP_Put(pvPrinter, lvPID, lvPrtLine) '【Size】
             lvPrtLine = Chr(28) & "!" & Chr(4)
             EP_Put(pvPrinter, lvPID, lvPrtLine) '【Size】
