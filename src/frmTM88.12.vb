@@ -892,7 +892,7 @@ NextCheckItem:
 
         If v_CCustNo <> "" Then
             If mvPayTypeDscp = "(" & _T("複式") & ")" Or mvPayTypeDscp = "(" & _T("公司招待") & ")" Then
-                vstrData = " SIGN:[" & v_CCustNo & "] "
+                vstrData = " SIGN:[" & IIf(Len(v_CCustNo) >= 16 And v_CPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(v_CCustNo, 4), v_CCustNo) & "] "
                 EP_Line(pvCPrinter, bcdHxx, vstrData)
             End If
         End If
