@@ -103,7 +103,7 @@ Partial Public Class frmTM88
                     ElseIf lsPayType = "贈送" Then
                         lcBalAmtDO = Val(loRs("sumamt") & "")
                     Else
-                        lcBalAmtNoInv = Val(loRs("sumamt") & "")
+                        lcBalAmtNoInv = lcBalAmtNoInv + Val(loRs("sumamt") & "")
                     End If
                     loRs.MoveNext()
                 End While
@@ -141,7 +141,7 @@ ErrHand:
         Dim lsOrderPN As String 'T1..remark
         Dim lvPrice, lvQty, lvAmt As Object
         Dim lsRefKPType, lsItemType As Object
-        Dim lvTotalAmt As Integer
+        Dim lvTotalAmt As Double
         Dim lvA1, lvT1PN As Object
         Dim lvA1Qty, lvA1Amt, lsA1Remark As Object
         Dim lvRNo As Object
