@@ -116,8 +116,8 @@ Partial Public Class frmTM88
         End If
 
         pvService = vTmp
-        pvOrderAmt = vOrderAmt
-        pvDeductAmt = vTakeAway
+        pvOrderAmt = vOrderAmt - vDeductAmt
+        pvDeductAmt = vDeductAmt
         CalcOrderService = True
 
 ExitPrc:

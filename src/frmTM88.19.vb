@@ -798,8 +798,8 @@ L80:
                                 vsp.AddTable(vDetailFormat, "", vTmpLine)
                             End If
 
-                            ' The discount is added, not subtracted, so a deduction must come back
-                            ' from CalcOrderService as a negative amount.
+                            ' vOrderSumTotal leaves out the NI and NM lines that vDiscAmtTotal
+                            ' carries, so the total is the whole order plus service.
                             vTotalAmtTotal = vOrderSumTotal + vServAmtTotal + vDiscAmtTotal
                             vTmpLine = _T("總金額") & ":#" & FormatFS(vTotalAmtTotal, gAmtFmt) & _T("元") & ";"
                             vsp.AddTable(vDetailFormat, "", vTmpLine)

@@ -647,8 +647,8 @@ ContinueNextCRec:
                         vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
                     End If
 
-                    ' Sums all three as they stand, so a nonzero lvBQAmt changes the total by its
-                    ' own sign.
+                    ' lvDscAmt leaves out the NI and NM lines that lvBQAmt carries, so the total is
+                    ' the whole order plus service.
                     lvTotalOrderAmt = lvDscAmt + lvSUMSVC + lvBQAmt
                     lvFormatStr = _T("總金額", "") & ":#" & FormatFS(lvTotalOrderAmt, gAmtFmt) & _T("元", "") & ";"
                     vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
