@@ -126,6 +126,7 @@ Partial Public Class frmTM88
                 .ServID = lvOrderRS!ServID & ""
                 vFileDate = lvOrderRS!FileDate
                 vRemark = lvOrderRS!Remark & ""
+                .Remark = vRemark
 
                 Dim lvOrderIRS As FitsRS
 
@@ -560,7 +561,7 @@ L40:
                     vServType = lvOrderIRS!ServType & ""
                     ' Names ending in ")" drop the 例 and 小 specs. Other names drop only the 時價
                     ' spec.
-                    If Mid(vItemName, Len(vItemName), 1) = ")" Then
+                    If vItemName.EndsWith(")") Then
                         Select Case vItemSpec
                             Case _T("例"), _T("小")
                                 vItemSpec = ""
