@@ -128,6 +128,7 @@ m_Open:
 ErrProc:
         On Error Resume Next
         EP_Close(psPrinter, mnPort)
+        lRs.Close()
         Exit Sub
 ErrHandle:
         ErrorSave("frmTM88II_EscMPO_QRCode_MQR")
@@ -449,6 +450,7 @@ op:
 ErrProc:
         On Error Resume Next
         EP_Close(psPrinter, mnPort)
+        lRs.Close()
         Exit Sub
 ErrHandle:
         ErrorSave("frmTM88II_PrintMPO_QRCode")
@@ -524,9 +526,9 @@ ErrHandle:
         msString = _T("桌號: ") & pvTblName & vbLf & vbLf
         EP_Put(psPrinter, mnPort, msString)
         ' A MPOUrl starting with "GID=" becomes the query string of the Tagfans ordering page, so
-        ' the table name is joined with "&" rather than "?". GID=7 and table A 1 give
-        ' "...?GID=7&tableName=A%201".
-        lsQRCode = lsUrl & "&tableName=" & Uri.EscapeDataString(pvTblName)
+        ' the table name is joined with "&"; a link with no query yet starts one with "?". GID=7
+        ' and table A 1 give "...?GID=7&tableName=A%201".
+        lsQRCode = lsUrl & If(InStr(lsUrl, "?") > 0, "&", "?") & "tableName=" & Uri.EscapeDataString(pvTblName)
         If pvBNServPassCode <> "" Then
             lsQRCode = lsQRCode & "&PassCode=" & pvBNServPassCode
         End If

@@ -536,7 +536,7 @@ Public Class OrderSlipTests
         Try
             Assert.Matches("桌:Q104[\s\S]*\[QR http[^\]]*\?tblid=Q104&PassCode=P104\][\s\S]*\[CUT\]", Slips(Sub() TM().EscMPO_QRCode_MQR("ORDER1", "Q104", "P104", "", lsPID)))
             Assert.Matches("桌號: Q104[\s\S]*\[QR http[^\]]*\?tblid=Q104&PassCode=P104\]", Slips(Sub() TM().PrintMPO_QRCode("ORDER1", "Q104", "P104", "")))
-            Assert.Matches("\[QR http[^\]]*&tableName=Q104&PassCode=P104\]", Slips(Sub() TM().PrintMPO_QRCode_Tagfans("ORDER1", "Q104", "P104", "")))
+            Assert.Matches("\[QR http[^\]]*index\.html\?tableName=Q104&PassCode=P104\]", Slips(Sub() TM().PrintMPO_QRCode_Tagfans("ORDER1", "Q104", "P104", "")))
             Assert.Matches("\[GS \( L[\s\S]*\[CUT\]", Slips(Sub() TM().Print_Promo("ORDER1", "UCC")))
             WithParam("SCLinkQRCode", "http://127.0.0.1/q?d=日期&t=桌號",
                       Sub() Assert.Matches("\[QR http://127.0.0.1/q\?d=[^&]*&t=" & lsPID & "\][\s\S]*\[CUT\]",
