@@ -460,14 +460,15 @@ Partial Public Class frmTM88
                 ' If no CUST row is found, the plain member-number line built above is kept.
                 ' TBonusAmt is kept in iBackSpace and shown later as the balance on the deduction
                 ' and top-up lines.
-                If msPrintCheckVipName = "Y" Then
+                If msPrintCheckVipName = "Y" Or mvInvPrintPoint = "Y" Then
                     vSQL = "select CustNo, CustName, TBonusAmt, TPoint "
                     vSQL &= " From CUST "
                     vSQL &= " Where CustNo = " & QuotStr(vCardInfo)
 
                     rs1 = goFC.Execute(vSQL)
                     If Not rs1.EOF Then
-                        If Val(gdVIPPointRate) > 0 Then
+                        If msPrintCheckVipName <> "Y" Then
+                        ElseIf Val(gdVIPPointRate) > 0 Then
                             lcKeyVal = _T("會員") & ": " & rs1("CustName") & "(" & vCardInfo & ")" & " " & _T("點數") & ":" & rs1("TPoint")
 
                         Else
@@ -475,12 +476,13 @@ Partial Public Class frmTM88
 
                         End If
                         iBackSpace = Val(rs1("TBonusAmt") & "")
+                        lcInvPrintVipPoint = rs1("TPoint") & ""
                     End If
                 End If
                 EP_Line(pvCPrinter, loFCB, lcKeyVal)
 
-                If mvInvPrintPoint = "Y" Then
-                    lcKeyVal = _T("累積點數") & ": " & rs1("TPoint") & ""
+                If mvInvPrintPoint = "Y" And lcInvPrintVipPoint IsNot Nothing Then
+                    lcKeyVal = _T("累積點數") & ": " & lcInvPrintVipPoint
                     EP_Line(pvCPrinter, loFCB, lcKeyVal)
                 End If
             End If
@@ -1050,7 +1052,7 @@ ChkRs1:
             If vCustNo <> "" Then
                 If mvPayTypeDscp = "(" & _T("複式") & ")" _
                         Or mvPayTypeDscp = "(" & _T("公司招待") & ")" Then
-                    lcKeyVal = " SIGN:[" & vCustNo & "] "
+                    lcKeyVal = " SIGN:[" & IIf(Len(vCustNo) >= 16 And vPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(vCustNo, 4), vCustNo) & "] "
                     EP_Line(pvCPrinter, loFCB, lcKeyVal)
                 End If
             End If
