@@ -272,7 +272,9 @@ Partial Public Class frmTM88
                 vSQL += " From ORDERI"
                 vSQL += " Where OrderPID = " & QuotStr(psOrderPID)
                 vSQL += "   AND OPDate Is Null"
-                vSQL += "   AND OrderTime = " & QuotStr(psOrderTime)
+                If psOrderTime <> "" Then
+                    vSQL += "   AND OrderTime = " & QuotStr(psOrderTime)
+                End If
                 vSQL += "   AND ItemType <> 'A1' "
                 vSQL += "   AND ItemType <> 'AN' "
                 vSQL += "   AND ItemType <> 'T1' "
