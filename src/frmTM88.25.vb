@@ -14,8 +14,9 @@ Partial Public Class frmTM88
 
         Dim vsTmp As String
         Dim vsTmpF As String
+        Dim vbPrintErr As Boolean = False
 
-        ' Stays False unless the document reaches EndDoc.
+        ' Stays False unless the document reaches EndDoc with no error raised on the way.
         PrintKPortItem = False
 
         Dim rsRNo
@@ -204,17 +205,18 @@ Partial Public Class frmTM88
 
             If mvLogMode = "Y" Then
                 vsTmp = vsp.DocName
-                Call bmBase.WriteLog(vMsg, vsp.Device & ".log")
+                Call bmBase.WriteLog(vsTmp, vsp.Device & ".log")
             End If
 
             vsp.DocName = App.EXEName
 
-            PrintKPortItem = True
+            PrintKPortItem = Not vbPrintErr
         End With
         On Error Resume Next
         Exit Function
 Err_Handler:
         Call bmBase.ErrorSave("PrintKPortItem", "")
+        vbPrintErr = True
         Resume Next
     End Function
 End Class
