@@ -19,6 +19,7 @@ Partial Public Class frmTM88
         Dim lvRNo, lvListNo, lvPrintSNo, lvTblName, lvOrderTime, lvRemark As Object
         Dim lvPrice, lvQty, lvItemname, lvPriceCap, lvDelMK As Object
         Dim lvNowTypeNo, lvItemType, lvItemCode, lvQty1 As Object
+        Dim lbPrintErr As Boolean = False
         PrintKPortRed = False
 
         lvRNo = pRST("RNo") : lvPrintSNo = pRST("OrderPID") : lvOrderTime = pRST("OrderTime")
@@ -214,18 +215,19 @@ Partial Public Class frmTM88
             .EndDoc()
             If mvLogMode = "Y" Then
                 lsDocName = .DocName
-                Call WriteLog(vMsg, vsp.Device & ".log")
+                Call WriteLog(lsDocName, vsp.Device & ".log")
             End If
             ' The job name is reset so the next document does not inherit this ticket's name.
             .DocName = App.EXEName
         End With
 
-        PrintKPortRed = True
+        PrintKPortRed = Not lbPrintErr
         On Error Resume Next
         Exit Function
-' The error is logged, and Resume Next carries on after the statement that failed.
+' The error is logged, Resume Next carries on with the ticket, and the function returns False.
 ErrHandler:
         ErrorSave("PrintKPortRed")
+        lbPrintErr = True
         Resume Next
     End Function
 
