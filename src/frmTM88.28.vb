@@ -82,6 +82,7 @@ Partial Public Class frmTM88
                     vItemName = vItemCode
                 End If
             End If
+            vRST.Close()
         End If
 
         ' Preview is off, so the document goes straight to the device.
@@ -335,7 +336,7 @@ L1:
         vsp.EndDoc()
         If mvLogMode = "Y" Then
             vLOGFILE = vsp.DocName
-            WriteLog(vMsg, vsp.Device & ".log")
+            WriteLog(vLOGFILE, vsp.Device & ".log")
         End If
         ' DocName is reset after EndDoc, so logging has to come before this line while DocName
         ' still names the slip.
