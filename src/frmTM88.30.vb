@@ -164,7 +164,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & " Where OPDate Is Null "
             Else
                 vSQL = vSQL & " Where OrderDate = " _
-                    & QuotStr(psOrderDate, False)
+                    & goFC.QuotDate(psOrderDate) & ""
             End If
             vSQL = vSQL & "   AND OrderPID = " & QuotStr(pvOrderPID, False)
             ' Kitchen slips take RefKPType starting with K or equal to AK. Drink slips take types
