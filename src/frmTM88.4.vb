@@ -102,6 +102,7 @@ Partial Public Class frmTM88
         lvOrderH.ServID = rs("ServID") & ""
         lvFileDate = rs("FileDate")
         lvOrderRemark = rs("Remark") & ""
+        lvOrderH.Remark = lvOrderRemark
 
         ' Only remarks whose first three characters equal the label plus ":" get the other tables
         ' whose Remark is "主:" plus this table name appended, ordered by area and table. The rs
@@ -417,9 +418,10 @@ SkipGetNextNo:
         End If
 
         If msPrintOrderNoAmt = "Y" Then
-            ' Rows use only two layouts; add-box mode prints its "[ ]" in the centred middle
-            ' column of the default layout.
+            ' Rows use the same column widths as the header of their mode.
             lvPrintOrderLine = "1990#>675"
+        ElseIf mvPrintOrderAddBox = "Y" Then
+            lvPrintOrderLine = "<1760#^525#^450"
         Else
             lvPrintOrderLine = "<1580#^490#>690"
             If gvCustApp = "DORRALIO" Then lvPrintOrderLine = "<1520#^490#>750"
@@ -465,7 +467,7 @@ SkipGetNextNo:
 
             ' The PriceCap suffix is dropped for names ending in ")" when it equals either label,
             ' or elsewhere when it equals the 時價 label.
-            If Mid(lvItemName, Len(lvItemName), 1) = ")" Then
+            If lvItemName.EndsWith(")") Then
                 Select Case lvItemBarCode
                     Case _T("例", ""), _T("小", "")
                         '例:XXXX 小:XXXX 時間點的
