@@ -46,7 +46,6 @@ Partial Public Class frmTM88
         vsp.Preview = False
         vsp.PhysicalPage = False    '不以A4連續紙印
         vsp.TableSep = "|;"
-        vsp.StartDoc()
         vsp.DocName = bmBase._T(".測試單號: ", "") & bmBase.FormatFS(lvQty, "0000")
         vsp.StartDoc()
 
