@@ -14,6 +14,7 @@ Partial Public Class frmTM88
         Dim lsTime, lsPriceCap, lsTitle As String
         Dim lsPrinter As String = vbNullString, lvUser As Object, ldPrice, ldAmtI, ldAmtS1 As Decimal
         Dim lsBarcode, lsCode, lsCmd As String, lhPrinter As IntPtr
+        Dim lbDocStarted As Boolean = False
 
         '---------------------------
         On Error GoTo EH
@@ -167,6 +168,7 @@ Partial Public Class frmTM88
         lsX = "11."
 
         vsp.StartDoc()
+        lbDocStarted = True
         With vsp
             .MarginLeft = 350
             .MarginRight = 350
@@ -339,7 +341,7 @@ Partial Public Class frmTM88
                 lsBType = ""
                 ' Names ending in ")" drop these two captions; all other names drop only the
                 ' market-price caption.
-                If Mid(lsName, Len(lsName), 1) = ")" Then
+                If lsName.EndsWith(")") Then
                     Select Case lsPriceCap
                         Case _T("例", ""), _T("小", "")
                             lsPriceCap = ""
@@ -532,16 +534,17 @@ NextLrs2:
             End If
 
             .EndDoc()
+            lbDocStarted = False
 
             PrintOrderMPO = True
         End With
 
 EH2:
         On Error Resume Next
+        If lbDocStarted Then vsp.KillDoc()
         Exit Function
 EH:
-        ' The error is logged and the function returns False, whatever part of the ticket has
-        ' already printed.
+        ' The error is logged, the started document is cancelled, and the function returns False.
         ErrorSave("PrintOrderMPO", "")
         GoTo EH2
 

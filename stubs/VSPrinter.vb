@@ -246,6 +246,14 @@ Namespace AxVSPrinter8Lib
             Invalidate()
         End Sub
 
+        ''' <summary>Drops the document being built; nothing is printed.</summary>
+        Public Sub KillDoc()
+            mvPages.Clear()
+            mbInTable = False
+            mbMidLine = False
+            Invalidate()
+        End Sub
+
         ''' <summary>Prints the kept document (with Preview False it went out at EndDoc).</summary>
         Public Sub PrintDoc(Optional ByVal Choose As Object = Nothing, Optional ByVal FromPage As Object = Nothing, Optional ByVal ToPage As Object = Nothing)
             If Preview Then WriteDoc()
