@@ -58,6 +58,7 @@ Partial Public Class frmTM88
         Dim lc As Decimal
 
         Dim hPrinter As IntPtr
+        Dim lbDocStarted As Boolean = False
 
         lsItemName = ""
         liAmt = 0
@@ -179,6 +180,7 @@ Partial Public Class frmTM88
                 lsLine = "11."
 
                 vsp.StartDoc()
+                lbDocStarted = True
                 With vsp
                     .MarginLeft = 0
                     .MarginRight = 300
@@ -334,7 +336,7 @@ Partial Public Class frmTM88
                     lsRemark1 = "" & rsD("Remark")
                     lsOrderType = ""
                     ' Names ending in ")" drop the 例 and 小 captions. Other names drop only 時價.
-                    If Mid(lsItemName, Len(lsItemName), 1) = ")" Then
+                    If lsItemName.EndsWith(")") Then
                         Select Case lsPriceCap
                             Case _T("例", ""), _T("小", "")
                                 lsPriceCap = ""
@@ -503,6 +505,7 @@ ContinueDo:
                 End If
 
                 vsp.EndDoc()
+                lbDocStarted = False
 
                 ' True is set only after EndDoc, so every early exit and every error returns
                 ' False.
@@ -511,6 +514,7 @@ ContinueDo:
         End If
 EExit:
         On Error Resume Next
+        If lbDocStarted Then vsp.KillDoc()
         Exit Function
 ' Errors are logged and then leave through EExit with the result still False.
 EExit0:
