@@ -130,6 +130,7 @@ Partial Public Class frmTM88
                 loRS = goFC.Execute(vSQL, 0)
                 ' With no item rows, nothing further is printed and the function returns False.
                 If loRS.EOF Then
+                    .KillDoc()
 
                 Else
                     Do Until loRS.EOF
