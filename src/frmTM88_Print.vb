@@ -39,6 +39,7 @@ Partial Public Class frmTM88
         Dim lsTelNo, lsAddr1, lsAddr2
         Dim lsCustName As String
         Dim lsPackRemark As String
+        Dim lbDocOpen As Boolean = False
 
         ' Stays False on every early exit and on error; set True only after EndDoc.
         PrintPack = False
@@ -136,6 +137,7 @@ Partial Public Class frmTM88
             ' The area name is the text before the first "-", e.g. "A12-003" gives "A12".
             lsAreaName = LeftFS(psOrderPID, InStr(psOrderPID, "-") - 1)
             vsp.StartDoc()
+            lbDocOpen = True
             With vsp
                 .TableSep = "#;"
                 .SpaceBefore = 50
@@ -414,6 +416,7 @@ LoopEnd:
                 End If
                 lsPrintBell = True
                 .EndDoc()
+                lbDocOpen = False
             End With
             PrintPack = True
         End If
@@ -421,6 +424,7 @@ LoopEnd:
 ' already set.
 PrintPack_End:
         On Error Resume Next
+        If lbDocOpen Then vsp.KillDoc()
         Exit Function
 PrintPack_Err:
         Call ErrorProc("PrintPack")
