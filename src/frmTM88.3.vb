@@ -348,12 +348,12 @@ Partial Public Class frmTM88
                     Iq3 = Mid(pvCheckNo, 1, 8) & "-" & "C" & Mid(pvCheckNo, Len(pvCheckNo) - 1, 2)
                 End If
             End If
-            ' This overrides any form built above. The number becomes the hhmm format of BillTime,
-            ' or of the current time for an unsettled check, followed by the last character of the
-            ' check number.
+            ' This overrides any form built above. The number becomes BillTime as hhmm, or the
+            ' current time as 24-hour HHmm for an unsettled check, followed by the last character
+            ' of the check number.
             If mvPrintCheckNoCheckNo = "Y" Then
                 If vTime = "" Then
-                    Iq3 = Format(Now, "hhmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
+                    Iq3 = Format(Now, "HHmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
                 Else
                     Iq3 = Format(vTime, "hhmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
                 End If
@@ -507,7 +507,7 @@ Partial Public Class frmTM88
 
             ' For names ending in ")", the regular and small size captions are dropped, leaving
             ' only the name.
-            If Mid(J3, Len(J3), 1) = ")" Then
+            If J3.EndsWith(")") Then
                 Select Case B3
                     Case _T("例", ""), _T("小", "")
                         B3 = ""
@@ -1118,6 +1118,7 @@ NextFreeRec:
 
 ExitHere:
         On Error Resume Next
+        EscP_Close(mhTemp)
         Exit Function
 ErrHand:
         ErrorProc("frmTM88_PrintCheck58S1")
