@@ -701,6 +701,7 @@ Partial Public Class fmAP301
 ' On Error Resume Next here keeps the cleanup from raising again while the form is restored.
 Err_Exit:
         On Error Resume Next
+        obj.Dispose()
         Me.Enabled = True
         Me.Cursor = Cursors.Default
 
