@@ -36,6 +36,7 @@ Partial Public Class fmAP301
         Dim sReResend As String
         Dim S9Amt, InvCashNot, iSPos As Object
         Dim DrPPrinter, cmp As String
+        Dim bTotalOnly As Boolean = chkTotalOnly.Checked
 
         DrPPrinter = GetSetting("AP7", "KP", "CPrinter", "")
         moPrintForm = New frmVSPBlank
@@ -140,7 +141,7 @@ Partial Public Class fmAP301
             WriteLog("DailySummary..")
             DailySummary(oDate, gStoreID)
             WriteLog("DailySummary OK")
-            ' Silent mode forces totals only, so no per-bill rows are added. The box stays checked
+            ' Silent mode forces totals only, so no per-bill rows are added. The box is put back
             ' afterwards.
             If pbSilent Then chkTotalOnly.Checked = True
 
@@ -466,6 +467,7 @@ LExit:
         '~~<<ErrorTrap
         On Error Resume Next
         Me.Cursor = Cursors.Default
+        If pbSilent Then chkTotalOnly.Checked = bTotalOnly
         WriteLog("PrintDailyRpt Done.")
         Exit Sub
 L2:
