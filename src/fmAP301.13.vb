@@ -478,6 +478,7 @@ NextBatch:
             bmADODB.vSQL = bmADODB.vSQL & "  FROM ORDERI i LEFT JOIN OCHECK c ON i.Refcheckno = c.checkno "
             bmADODB.vSQL = bmADODB.vSQL & "  Where i.OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
             bmADODB.vSQL = bmADODB.vSQL & "  AND c.BillTime <> '' "
+            bmADODB.vSQL = bmADODB.vSQL & "  AND c.delmark <> 'X' "
             bmADODB.vSQL = bmADODB.vSQL & "  AND Left(i.ItemName, 3) = '振興券' "
             bmADODB.vSQL = bmADODB.vSQL & "  AND i.price < 0 "
             rsTmp = FitsDB.goFC.Execute(bmADODB.vSQL)
