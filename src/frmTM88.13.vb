@@ -468,7 +468,7 @@ Partial Public Class frmTM88
             End If
             If mvPrintCheckNoCheckNo = "Y" Then
                 If vBillTime = "" Then
-                    vChkNoPrintCheck = Format(Now(), "hhmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
+                    vChkNoPrintCheck = Format(Now(), "HHmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
                 Else
                     vChkNoPrintCheck = Format(vBillTime, "hhmm") & Mid(pvCheckNo, Len(pvCheckNo), 1)
                 End If
@@ -652,7 +652,7 @@ Partial Public Class frmTM88
                 End If
             End If
 
-            If Mid(xItemName, Len(xItemName), 1) = ")" Then
+            If xItemName.EndsWith(")") Then
                 Select Case xPriceCap
                     Case _T("例"), _T("小")
                         xPriceCap = ""
