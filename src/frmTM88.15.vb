@@ -298,7 +298,7 @@ L:
             mvServType = rs("ServType") & ""
             mvItemName = Mid(rs("Remark") & "", 1, 2)
 
-            If Mid(mvOrderItemName, Len(mvOrderItemName), 1) = ")" Then
+            If mvOrderItemName.EndsWith(")") Then
                 Select Case mvPriceCap
                     Case bmBase._T("例", ""), bmBase._T("小", "")
                         mvPriceCap = ""
@@ -320,7 +320,7 @@ L:
                     End If
                 End If
             End If
-            If Mid(mvOrderItemName, Len(mvOrderItemName) - 1, 2) = "-." Then
+            If mvOrderItemName.EndsWith("-.") Then
             ElseIf mvOrderItemName = "------" Then
                 mvSPC = " ------------------------------"
                 Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
@@ -503,7 +503,7 @@ L:
             Loop
         End If
         If mvChkLPTRemarkDW = "Y" Then
-            mvSPC = Chr(&H1B) & "!" & Chr(&HC)
+            mvSPC = Chr(&H1B) & "!" & Chr(&H20)
             Call bmBase.PortPut(mvPortHandle, mvSPC)
             mvSPC = Chr(&H1C) & "!" & Chr(&H4)
             Call bmBase.PortPut(mvPortHandle, mvSPC)
