@@ -494,7 +494,7 @@ PrintNo:
         End If
 
         If mvChkLPTRemarkDW = "Y" Then
-            vCmd = Chr(27) & "!" & Chr(12)  '字型
+            vCmd = Chr(27) & "!" & Chr(32)  '字型
             bmBase.EP_Put(pvPrinter, vPHdl, vCmd)
             vCmd = Chr(28) & "!" & Chr(4)  '字型
             bmBase.EP_Put(pvPrinter, vPHdl, vCmd)
