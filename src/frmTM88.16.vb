@@ -420,7 +420,7 @@ Partial Public Class frmTM88
                     vKPType = oRsO.Item("RefKPType") & ""
                     vServType = oRsO.Item("ServType") & ""
 
-                    If Mid(vItemName, Len(vItemName), 1) = ")" Then
+                    If vItemName.EndsWith(")") Then
                         Select Case vPriceCap
                             Case bmBase._T("例"), bmBase._T("小")
                                 vPriceCap = ""
@@ -890,7 +890,7 @@ NextDt:
 
                 If vCustNoN <> "" Then
                     If (mvPayTypeDscp = "(" & bmBase._T("複式") & ")" Or mvPayTypeDscp = "(" & bmBase._T("公司招待") & ")") Then
-                        vStr0 = " SIGN:[" & vCustNoN & "] "
+                        vStr0 = " SIGN:[" & IIf(Len(vCustNoN) >= 16 And vPayType <> "", "XXXX-XXXX-XXXX-" & bmBase.RightFS(vCustNoN, 4), vCustNoN) & "] "
                         bmBase.PortPut(vPort, vStr0 & vbCrLf)
                     End If
                 End If
