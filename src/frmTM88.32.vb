@@ -893,7 +893,7 @@ Next_Record1:
             ' The signature line relies on mvPayTypeDscp matching one of these two bracketed
             ' strings exactly.
             If mvPayTypeDscp = "(" & _T("複式", "") & ")" Or mvPayTypeDscp = "(" & _T("公司招待", "") & ")" Then
-                iBufferStr = " SIGN:[" & iCustNo & "] "
+                iBufferStr = " SIGN:[" & IIf(Len(iCustNo) >= 16 And iPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(iCustNo, 4), iCustNo) & "] "
                 EP_Line(pvCPrinter, fp, iBufferStr)
             End If
         End If
