@@ -91,7 +91,7 @@ Partial Public Class frmTM88
                     ' and user rows merge into one line with summed Qty and Amt.
                     If mvSortByType = "Y" Then
                         vSQL = "Select i.StoreID, i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType "
-                        vSQL = vSQL & " , i.OrderUserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
+                        vSQL = vSQL & " , i.OrderUserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt , Min(i.ListNo) as ListNo "
                         vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
                         vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
                         vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(psOrderPID, False)
@@ -270,15 +270,15 @@ Partial Public Class frmTM88
                     vSendStr = Chr(28) & "!" & Chr(4)
                     EP_Put(psPackPrinter, mvEPSock, vSendStr)
                     ' The per-department totals use their own query. It excludes A1/AN/T1/TN and
-                    ' applies the same ServType rule, so its sums match the loop's count. Unlike
-                    ' the item query, it always filters on OrderTime, even when psOrderTime is
-                    ' empty.
+                    ' applies the same ServType rule, so its sums match the loop's count.
                     If mvPackSumKPTYPE = "Y" Then
                         vSQL = " SELECT RefKPTYPE, sum(Qty) as SumQty "
                         vSQL = vSQL & " From ORDERI"
                         vSQL = vSQL & " Where OrderPID = " & QuotStr(vOrderPID, False)
                         vSQL = vSQL & "   AND OPDate Is Null"
-                        vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime, False)
+                        If psOrderTime <> "" Then
+                            vSQL = vSQL & "   AND OrderTime = " & QuotStr(psOrderTime, False)
+                        End If
                         vSQL = vSQL & "   AND ItemType <> 'A1' "
                         vSQL = vSQL & "   AND ItemType <> 'AN' "
                         vSQL = vSQL & "   AND ItemType <> 'T1' "
