@@ -90,7 +90,7 @@ Partial Public Class frmTM88
                 ' in store, type and menu item order. The left join keeps items that have no
                 ' MenuItem row.
                 vSQL = "Select i.StoreID, i.TypeNo, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType "
-                vSQL = vSQL & " , i.OrderUserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt "
+                vSQL = vSQL & " , i.OrderUserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt , Min(i.ListNo) as ListNo "
                 vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
                 vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
                 vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(psOrderPID, False)
