@@ -330,6 +330,8 @@ Public Class BillTests
     Public Sub J6_RestoreVoidedBill()
         AddBill("J6A", Day(6, 6), 300)
         AddBill("J6B", Day(6, 6), 200)
+        ' a line with no remark keeps its quantity and amount for the restore
+        Sql("UPDATE ORDERI SET Remark = NULL WHERE RefCheckNo = 'J6A'")
         Using loFm = OpenTab(Day(6, 6), 1)
             PickRow(loFm.fg1, "J6A", 3)
             Answers("frmSure.cmdYes")
@@ -388,11 +390,25 @@ Public Class BillTests
         Assert.False(lsTrial <> "" AndAlso CDate(lsTrial) <= Today, "trial over: fmAP209's licence check would End the run")
         AddBill("J9A", lsFrom, 300)
         AddBill("J9B", lsFrom, 200)
+        AddBill("J9F", lsFrom, 100)
         Sql("DELETE FROM M_CHECK WHERE OPDate IN (@p0, @p1)", lsFrom, lsTo)
         Try
             Using loFm = OpenTab(lsFrom, 1)
                 loFm.cmdUpdateOPDate.PerformClick()
                 Assert.Equal("沒有選擇帳單", loFm.lblMsg.Text)
+                ' a bill whose move fails stays on its day, and the next move still works
+                Sql("CREATE FUNCTION j9_refuse() RETURNS trigger LANGUAGE plpgsql AS 'BEGIN RAISE EXCEPTION ''refused''; END'; " &
+                    "CREATE TRIGGER j9_refuse BEFORE UPDATE ON ORDERI FOR EACH ROW WHEN (OLD.RefCheckNo = 'J9F') EXECUTE FUNCTION j9_refuse()")
+                Try
+                    PickRow(loFm.fg1, "J9F", 3)
+                    Answers("frmSure.cmdYes", "frmDate.cmdOK=" & lsTo, "frmMsg.cmdOK")
+                    loFm.cmdUpdateOPDate.PerformClick()
+                Finally
+                    Sql("DROP TRIGGER j9_refuse ON ORDERI; DROP FUNCTION j9_refuse()")
+                End Try
+                Assert.Contains("refused", Shown("frmMsg"))
+                Assert.Equal(CDate(lsFrom), CDate(Value("SELECT OPDate FROM OCHECK WHERE CheckNo = 'J9F'")))
+                DropBills("J9F")
                 PickRow(loFm.fg1, "J9A", 3)
                 Answers("frmSure.cmdYes", "frmDate.cmdOK=" & lsTo, "frmMsg.cmdOK", "frmMsg.cmdOK")
                 loFm.cmdUpdateOPDate.PerformClick()
@@ -574,6 +590,11 @@ Public Class BillTests
                 Answers("frmSure.cmdYes", "frmMsg.cmdOK")
                 loFm.cmdDelORDERH.PerformClick()
                 Assert.Contains("桌次點單作廢OK", Shown("frmMsg"))
+                ' a voided order is not voided again: its lines and the table's count stay as below
+                PickRow(loFm.fg2, "J17-1", 4)
+                Answers("frmMsg.cmdOK")
+                loFm.cmdDelORDERH.PerformClick()
+                Assert.Contains("點單已作廢", Shown("frmMsg"))
             End Using
             Assert.Equal("0|點單作廢", Value("SELECT OrderAmt::int || '|' || Remark FROM ORDERH WHERE OrderPID = 'J17-1'"))
             Assert.Equal("0|VOID:2.0000", Value("SELECT Qty::int || '|' || Remark FROM ORDERI WHERE OrderPID = 'J17-1'"))

@@ -284,6 +284,10 @@ Public Class DayEndTests
         AddBill("DE1", 300, 0)
         AddBill("DE2", 0, 500, "DEV1")
         Sql("INSERT INTO Cust (CustNo, CustName) VALUES ('DEV1', '王小明')")
+        ' customers changed since the last export go out; the invoice backup of 120 days before goes
+        SaveSetting("AP7", "AP209", "DDCustLastDate", "2003/05/01")
+        Sql("INSERT INTO Cust (CustNo, CustName, FileDate, UpdDate) VALUES ('DEV2', '李小華', '2003-05-05', '2003-05-05')")
+        File.WriteAllText(lsRun & "/C:/BK35_SD/InvD20030109_S001.txt", "")
         Sql("INSERT INTO xxCODE (CodeType, Code, Dscp) VALUES ('DWCode', '1', '晴'), ('DWCode', '2', '雨') ON CONFLICT DO NOTHING")
         Sql("INSERT INTO TBLAREA (AreaNo, AreaName) VALUES (9, '露台')")
         Sql("INSERT INTO SHIFT (ShiftID, ShiftName, TimeB, TimeE) VALUES ('7', '早班', '06:00', '14:59'), ('8', '晚班', '15:00', '05:59')")
@@ -320,6 +324,8 @@ Public Class DayEndTests
             Assert.Equal(lsDD, File.ReadAllText(lsRun & "/ftp/upload/DD20030509_S001.TXT"))
             Assert.Equal(lsDD, File.ReadAllText(lsRun & "/ftp/download/DD20030509_S001.TXT"))
             Assert.Contains("DEV1", File.ReadAllText(lsRun & "/ftp/upload/DDCD030509_S001.TXT"))
+            Assert.Contains("DEV2", File.ReadAllText(lsRun & "/ftp/upload/DDCD030509_S001.TXT"))
+            Assert.False(File.Exists(lsRun & "/C:/BK35_SD/InvD20030109_S001.txt"))
             Assert.Contains("露台", File.ReadAllText(lsRun & "/ftp/download/DDMenu_S001.TXT"))
             Assert.False(File.Exists(lsDat & "DD20030509_S001.TXT"))
             Assert.True(File.Exists(lsRun & "/C:/BK35_SD/DD20030509_S001.TXT"))
@@ -408,7 +414,9 @@ Public Class DayEndTests
         AddBill("DR1", 100, 0)
         Sql("INSERT INTO INVOICE (CheckNo, InvDate, InvNo, DelMark, POSID) VALUES ('DR1', '2003-07-01', 'DR00000001', 'X', 'WS01')")
         Directory.CreateDirectory(lsRun & "/C:/InvE/Void")
-        File.WriteAllText(lsRun & "/ftp/download/SS20030702_S001.TXT", "TABLECSV_MENUTYPE" & vbCrLf & "TypeNo,TypeName" & vbCrLf & "92,'麵類'" & vbCrLf)
+        ' a table the head office sends with no rows, before the menu types
+        File.WriteAllText(lsRun & "/ftp/download/SS20030702_S001.TXT", "TABLECSV_MENUNOTE" & vbCrLf & "ItemNote,TypeNo" & vbCrLf &
+                          "TABLECSV_MENUTYPE" & vbCrLf & "TypeNo,TypeName" & vbCrLf & "92,'麵類'" & vbCrLf)
         SetParams("OPDate=2003/07/01", "CustApp=DORRALIO")
         SaveSetting("BK3", "SYS", "InvE", "Y")
         SaveSetting("BK3", "IP", "InvE_Dir", "C:\InvE")

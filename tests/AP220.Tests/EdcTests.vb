@@ -21,6 +21,14 @@ Public Class EdcTests
         ' each sale starts with a fresh request file
         Assert.Equal(1, Split(GetFileText("C:\ECR\in.dat").TrimEnd(), vbCrLf).Length)
         Assert.Contains("000000125100", GetFileText("C:\ECR\in.dat"))
+        ' without the amount's place in the request nothing is sent, and no sale is approved
+        Dim lsPos As String = GetSetting("AP7", "EDC", "EDCAmountPos", "")
+        SaveSetting("AP7", "EDC", "EDCAmountPos", "")
+        Try
+            Assert.False(New fmEDC().ProcCardPay("DIRECT", 1234, lsCard, lsAppr, lsResp))
+        Finally
+            SaveSetting("AP7", "EDC", "EDCAmountPos", lsPos)
+        End Try
     End Sub
 
     <Fact>

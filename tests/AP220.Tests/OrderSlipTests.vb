@@ -412,6 +412,11 @@ Public Class OrderSlipTests
                 Assert.Contains(If(lvRoute(0) = "Y", "[CUT]", "Device: KITCHEN1"), lsSlip)
                 AssertOrder(lsSlip, "Q99", False)
             Next
+            ' sorted by type, the merged lines still print whole
+            Dim lsSorted As String = ""
+            WithParam("KPSortByType", "Y", Sub() WithKP("PrintOBESC=Y", Sub() lsSorted = Slips(Sub() Assert.True(TM().Print_KList(lsPID, "12:00:00", "KITCHEN1", True)))))
+            Assert.Contains("[CUT]", lsSorted)
+            AssertOrder(lsSorted, "Q99", False)
         Finally
             DropOrder(lsPID)
         End Try
@@ -432,6 +437,13 @@ Public Class OrderSlipTests
                 ' the ESC/POS pack slips print the customer's phone, the mobile when Tel1 is empty
                 If lvRoute(1) = "Y" Then Assert.Contains("電話：0912000100", lsSlip)
             Next
+            ' the ESC/POS pack slips sorted by type
+            For Each ls58mm In {"", "Y"}
+                Dim lsSorted As String = ""
+                WithParam("KPSortByType", "Y", Sub() WithKP("PrintPack58mm=" & ls58mm & ";PrintPackESC=Y", Sub() lsSorted = Slips(Sub() Assert.True(TM().PrintPack(lsPID, "12:00:00", "ORDER1")))))
+                Assert.Contains("[CUT]", lsSorted)
+                AssertOrder(lsSorted, "Q100", False)
+            Next
         Finally
             Sql("DELETE FROM Cust WHERE CustName = 'Q100'")
             DropOrder(lsPID)
@@ -446,6 +458,8 @@ Public Class OrderSlipTests
         Dim lsCom2 As String = Environ("AP7_COM2")
         Sql("DELETE FROM OCHECK WHERE CheckNo = 'Q101001'")
         Sql("INSERT INTO OCHECK (OPDate, CheckDate, CheckNo, BillTime, OrderAmt, Service, CheckAmt, CashAmt, CustTotal, UserID) VALUES (@p0::date, @p0::date, 'Q101001', '12:30:00', 420, 42, 462, 462, 2, 'admin')", gOPDate)
+        Sql("DELETE FROM Cust WHERE CustNo = 'Q101V'")
+        Sql("INSERT INTO Cust (CustNo, CustName, TPoint) VALUES ('Q101V', 'Q101V', 88)")
         ' the cash machine's printer on COM2 is the receipt printer stand-in
         Environment.SetEnvironmentVariable("AP7_COM2", If(Environ("AP7_PRINTER") <> "", Environ("AP7_PRINTER"), "127.0.0.1:9100"))
         Try
@@ -467,10 +481,16 @@ Public Class OrderSlipTests
                 Assert.Contains("總計:462元", lsSlip)
             Next
             Assert.Matches("退款憑單[\s\S]*退款金額: 50", Slips(Sub() TM().AVM_RefundNote(50, "")))
+            ' a member's points on the ESC/POS receipt, without the member-name line
+            Sql("UPDATE OCHECK SET VIPNo = 'Q101V' WHERE CheckNo = 'Q101001'")
+            Dim lsVip As String = ""
+            WithParam("InvPrintPoint", "Y", Sub() WithKP("PrintCheck58mm=;PrintCheckESC=Y", Sub() lsVip = Slips(Sub() Assert.True(TM().PrintCheckS1("ORDER1", "Q101001", False)))))
+            Assert.Contains("累積點數: 88", lsVip)
+            Assert.Contains("[CUT]", lsVip)
         Finally
             gvCustApp = lsApp
             Environment.SetEnvironmentVariable("AP7_COM2", lsCom2)
-            Sql("DELETE FROM OCHECK WHERE CheckNo = 'Q101001'")
+            Sql("DELETE FROM OCHECK WHERE CheckNo = 'Q101001'; DELETE FROM Cust WHERE CustNo = 'Q101V'")
             DropOrder(lsPID)
         End Try
     End Sub
