@@ -126,6 +126,7 @@ Partial Public Class frmTM88
                 .ServID = lvOrderRS!ServID & ""
                 vFileDate = lvOrderRS!FileDate
                 vRemark = lvOrderRS!Remark & ""
+                .Remark = vRemark
 
                 Dim lvOrderIRS As FitsRS
 
@@ -560,7 +561,7 @@ L40:
                     vServType = lvOrderIRS!ServType & ""
                     ' Names ending in ")" drop the 例 and 小 specs. Other names drop only the 時價
                     ' spec.
-                    If Mid(vItemName, Len(vItemName), 1) = ")" Then
+                    If vItemName.EndsWith(")") Then
                         Select Case vItemSpec
                             Case _T("例"), _T("小")
                                 vItemSpec = ""
@@ -798,8 +799,8 @@ L80:
                                 vsp.AddTable(vDetailFormat, "", vTmpLine)
                             End If
 
-                            ' The discount is added, not subtracted, so a deduction must come back
-                            ' from CalcOrderService as a negative amount.
+                            ' vOrderSumTotal leaves out the NI and NM lines that vDiscAmtTotal
+                            ' carries, so the total is the whole order plus service.
                             vTotalAmtTotal = vOrderSumTotal + vServAmtTotal + vDiscAmtTotal
                             vTmpLine = _T("總金額") & ":#" & FormatFS(vTotalAmtTotal, gAmtFmt) & _T("元") & ";"
                             vsp.AddTable(vDetailFormat, "", vTmpLine)
