@@ -2,7 +2,7 @@ Imports AP220
 Imports System.IO
 
 ''' <summary>
-''' fmAP220's jobs on bills, table orders, day totals, order lines and rights (issue 11), run
+''' fmAP220's jobs on bills, table orders, day totals, order lines and rights, run
 ''' through the form's own buttons and grids. Each test works on business dates of its own.
 ''' </summary>
 Public Class BillTests
@@ -176,7 +176,7 @@ Public Class BillTests
 #End Region
 
     <Fact>
-    Public Sub J1_CalendarPicksTheDateAndALockedPeriodKeepsTheDayTab()
+    Public Sub CalendarPicksTheDateAndALockedPeriodKeepsTheDayTab()
         Dim ldPrev As Date
         Using loFm = OpenTab(gOPDate, 0)
             loFm.cmdPrev.PerformClick()
@@ -200,7 +200,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J2_BillsOfTheDayAreListed()
+    Public Sub BillsOfTheDayAreListed()
         AddBill("J2A", Day(2, 2), 300)
         AddBill("J2B", Day(2, 2), 500)
         AddBill("J2C", Nothing, 100)
@@ -217,7 +217,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J3_DoubleClickOnABillOpensItsItems()
+    Public Sub DoubleClickOnABillOpensItsItems()
         AddBill("J3A", Day(3, 3), 300)
         AddBill("J3B", Day(3, 3), 200)
         Using loFm = OpenTab(Day(3, 3), 1)
@@ -233,7 +233,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J4_J20_J38_GridsExportToExcelFiles()
+    Public Sub GridsExportToExcelFiles()
         AddBill("J4A", Day(4, 4), 300)
         AddBill("J4B", Day(4, 4), 200)
         Sql("DELETE FROM M_CHECK WHERE OPDate = @p0; INSERT INTO M_CHECK (OPDate, CheckAmt) VALUES (@p0, 500)", Day(4, 4))
@@ -251,7 +251,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J5_VoidBillAndItsInvoice()
+    Public Sub VoidBillAndItsInvoice()
         AddBill("J5A", Day(5, 5), 300)
         AddBill("J5B", Day(5, 5), 500)
         Sql("INSERT INTO INVOICE (OPDate, CheckNo, InvNo, InvAmt, InvType) VALUES (@p0, 'J5B', 'JB00000005', 500, '2')", Day(5, 5))
@@ -269,7 +269,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J5_VoidRefusesNoRowAVoidedBillAndAnUnpaidBill()
+    Public Sub VoidRefusesNoRowAVoidedBillAndAnUnpaidBill()
         AddBill("J5C", Day(5, 6), 100)
         AddBill("J5X", Day(5, 6), 100)
         Sql("UPDATE OCHECK SET DelMark = 'X', Remark = '作廢100' WHERE CheckNo = 'J5X'")
@@ -297,7 +297,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J5_VoidOfAPastBillBooksReversalBillsAndRewritesTheDDFile()
+    Public Sub VoidOfAPastBillBooksReversalBillsAndRewritesTheDDFile()
         Dim lsDate As String = Day(1, 7, True)
         Dim lsDD As String = Dat("DD" & Format(CDate(lsDate), "yyyyMMdd") & "_S001.TXT")
         AddBill("J5E", lsDate, 300)
@@ -327,7 +327,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J6_RestoreVoidedBill()
+    Public Sub RestoreVoidedBill()
         AddBill("J6A", Day(6, 6), 300)
         AddBill("J6B", Day(6, 6), 200)
         ' a line with no remark keeps its quantity and amount for the restore
@@ -351,7 +351,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J7_AddMissingInvoiceRecord()
+    Public Sub AddMissingInvoiceRecord()
         AddBill("J7A", Day(7, 7), 300)
         AddBill("J7B", Day(7, 7), 200)
         Sql("DELETE FROM INVOICE WHERE InvNo = 'CD12345678'")
@@ -368,7 +368,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J8_SetMemberNumber()
+    Public Sub SetMemberNumber()
         AddBill("J8A", Day(8, 8), 300)
         AddBill("J8B", Day(8, 8), 200)
         Using loFm = OpenTab(Day(8, 8), 1)
@@ -384,7 +384,7 @@ Public Class BillTests
     ' no key the code's own trial mode lets it through (10 days from the first run of this
     ' working folder, with a message); once the trial is over the code Ends the whole process.
     <Fact>
-    Public Sub J9_MoveBillToAnotherBusinessDate()
+    Public Sub MoveBillToAnotherBusinessDate()
         Dim lsFrom As String = Day(9, 9), lsTo As String = Day(9, 10)
         Dim lsTrial As String = GetSetting("AP7", "AP7CID", "NONO", "")
         Assert.False(lsTrial <> "" AndAlso CDate(lsTrial) <= Today, "trial over: fmAP209's licence check would End the run")
@@ -444,7 +444,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J10_RegenerateDDFileOfAPastDay()
+    Public Sub RegenerateDDFileOfAPastDay()
         Dim lsDD As String = Dat("DD20100310_S001.TXT")
         AddBill("J10A", Day(10, 10), 300)
         AddBill("J10B", Day(10, 10), 200)
@@ -470,7 +470,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J11_ReprintBillOnTheBillPrinter()
+    Public Sub ReprintBillOnTheBillPrinter()
         Dim lsDir As String = Environ("AP7_PRINT_DIR")
         Dim lsPrinter As String = GetSetting("AP7", "KP", "BillPrinter", "")
         AddBill("J11A", Day(11, 11), 300)
@@ -498,7 +498,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J12_ChangeGuestCount()
+    Public Sub ChangeGuestCount()
         AddBill("J12A", Day(12, 12), 300)
         AddBill("J12B", Day(12, 12), 200)
         Using loFm = OpenTab(Day(12, 12), 1)
@@ -511,7 +511,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J13_ChangePaymentMethod()
+    Public Sub ChangePaymentMethod()
         AddBill("J13A", Day(13, 13), 300)
         AddBill("J13B", Day(13, 13), 200)
         Using loFm = OpenTab(Day(13, 13), 1)
@@ -524,7 +524,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J14_ChangeShift()
+    Public Sub ChangeShift()
         AddBill("J14A", Day(14, 14), 300)
         AddBill("J14B", Day(14, 14), 200)
         Sql("INSERT INTO SHIFT (ShiftID, ShiftName) VALUES ('7', 'J14班')")
@@ -542,7 +542,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J11_J14_BillTabButtonsAskForABillFirst()
+    Public Sub BillTabButtonsAskForABillFirst()
         AddBill("J14C", Day(14, 15), 300)
         Using loFm = OpenTab(Day(14, 15), 1)
             For Each loButton In {loFm.cmdPrintCheck, loFm.cmdUpdCustTotal, loFm.cmdUpdPayType, loFm.cmdUpdateShift}
@@ -554,7 +554,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J15_J16_TableOrdersListedAndOpened()
+    Public Sub TableOrdersListedAndOpened()
         AddBill("J15A", Day(15, 15), 300)
         AddBill("J15B", Day(15, 15), 200)
         Using loFm = OpenTab(Day(15, 15), 2)
@@ -568,7 +568,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J17_VoidOpenTableOrder()
+    Public Sub VoidOpenTableOrder()
         TestEnv.Start()
         Sql("DELETE FROM ORDERH WHERE OrderPID IN ('J17-1', 'J17-2'); DELETE FROM ORDERI WHERE OrderPID = 'J17-1'; DELETE FROM TBLINFO WHERE AreaNo = 17")
         Sql("INSERT INTO ORDERH (OrderPID, OrderDate, AreaNo, TblNo, TblName, OrderAmt, CustTotal) VALUES ('J17-1', @p0, 17, 1, 'J17', 120, 2)", gOPDate)
@@ -607,7 +607,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J18_OrderAndBillDiscrepanciesArePrinted()
+    Public Sub OrderAndBillDiscrepanciesArePrinted()
         Dim lsDir As String = Environ("AP7_PRINT_DIR")
         AddBill("J18A", Day(18, 18), 300)
         AddBill("J18B", Day(18, 18), 200)
@@ -625,7 +625,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J19_DayTotalsOfTheMonthAreListed()
+    Public Sub DayTotalsOfTheMonthAreListed()
         TestEnv.Start()
         Sql("DELETE FROM M_CHECK WHERE OPDate IN (@p0, @p1, @p2); INSERT INTO M_CHECK (OPDate, CheckAmt) VALUES (@p0, 800), (@p1, 900), (@p2, 700)", Day(19, 1), Day(19, 19), Format(DateSerial(2019, 4, 1), "yyyy/MM/dd"))
         Using loFm = OpenTab(Day(19, 19), 3)
@@ -635,7 +635,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J37_OrderLinesOfTheDayAreListed()
+    Public Sub OrderLinesOfTheDayAreListed()
         AddBill("J37A", Day(37, 7), 300)
         AddBill("J37B", Day(37, 7), 200)
         Using loFm = OpenTab(Day(37, 7), 6)
@@ -645,7 +645,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J39_J40_ItemSummaryAndItsLines()
+    Public Sub ItemSummaryAndItsLines()
         AddBill("J39A", Day(39, 9), 300)
         AddBill("J39B", Day(39, 9), 200)
         Using loFm = OpenTab(Day(39, 9), 7)
@@ -661,7 +661,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J49_MissingErrorFileIsReported()
+    Public Sub MissingErrorFileIsReported()
         Using loFm = OpenTab(gOPDate, 0)
             Dim lsErr As String = gERRFile
             gERRFile = Path.Combine(Path.GetTempPath(), "J49_none.ERR")
@@ -675,7 +675,7 @@ Public Class BillTests
     End Sub
 
     <Fact>
-    Public Sub J51_RightsHideAndDisableBillActions()
+    Public Sub RightsHideAndDisableBillActions()
         Dim lsErr As String = ""
         TestEnv.Start()
         Sql("UPDATE ID_RIGHT SET DFlag = 'N', UFlag = 'N' WHERE ProgID = 'AP220'")

@@ -140,7 +140,7 @@ Public Class CardLogTests
         Try
             loForm = OpenTab(gOPDate)
             Using loDlg As New Dialogs
-                ' J41: the day's rows are listed
+                ' the day's rows are listed
                 Assert.True(loForm.fgVCardLog.FindRow(lsC, 1, 1) > 0)
                 Assert.True(loForm.cmdVoidLinePay.Visible)
                 For Each lsNo As String In {lsA, lsB}

@@ -2,8 +2,8 @@ Imports AP220
 Imports System.IO
 
 ''' <summary>
-''' AP209's day-end close (fmAP209, issue 15) through the form's own buttons, and the day totals
-''' WriteM_Check (issue 9). A close that runs to its end ends the program (End), so that test runs
+''' AP209's day-end close (fmAP209) through the form's own buttons, and the day totals
+''' WriteM_Check. A close that runs to its end ends the program (End), so that test runs
 ''' the close in a second run of this test program (AP7_DAYEND_CLOSE=1) and checks what it left.
 ''' </summary>
 Public Class DayEndTests
@@ -107,7 +107,7 @@ Public Class DayEndTests
     End Function
 
     <Fact>
-    Public Sub J60_NoLicenceRunsInTrialModeAndTheCloudRefuses()
+    Public Sub NoLicenceRunsInTrialModeAndTheCloudRefuses()
         TestEnv.Start()
         Dim lsTrial As String = GetSetting("AP7", "AP7CID", "NONO", "")
         Dim lsMsg As String = ""
@@ -146,7 +146,7 @@ Public Class DayEndTests
     End Sub
 
     <Fact>
-    Public Sub J61_J67_CloseStopsOnOpenOrdersOnAMissingCashCountAndOnADayWithNothingToClose()
+    Public Sub CloseStopsOnOpenOrdersOnAMissingCashCountAndOnADayWithNothingToClose()
         TestEnv.Start()
         Dim lsDay As String = Value("SELECT ParamValue FROM xxPARAM WHERE ParamID = 'OPDate'")
         For Each lsTable As String In {"OCHECK", "ORDERH", "ORDERI", "INVOICE"}
@@ -180,7 +180,7 @@ Public Class DayEndTests
     End Sub
 
     <Fact>
-    Public Sub J80_ErrorFileViewerTellsWhenThereIsNone()
+    Public Sub ErrorFileViewerTellsWhenThereIsNone()
         TestEnv.Start()
         Dim lsErr As String = gERRFile
         Using loFm = OpenAP209()
@@ -192,7 +192,7 @@ Public Class DayEndTests
     End Sub
 
     <Fact>
-    Public Sub J62_J63_CashCountIsAddedUpAndItsSheetPrinted()
+    Public Sub CashCountIsAddedUpAndItsSheetPrinted()
         TestEnv.Start()
         Dim ldStart As Date = Now
         Using loFm = OpenAP209()
@@ -262,7 +262,7 @@ Public Class DayEndTests
     ''' next day, the upload to the FTP server and to the second host (its download folder).
     ''' </summary>
     <Fact>
-    Public Sub J64_J78_CloseStampsTheDayWritesTotalsExportsPrintsUploadsAndMovesTheDate()
+    Public Sub CloseStampsTheDayWritesTotalsExportsPrintsUploadsAndMovesTheDate()
         If CloseHere() Then Return
         TestEnv.Start()
         Dim lsRun As String = Directory.GetCurrentDirectory()
@@ -306,18 +306,18 @@ Public Class DayEndTests
         Next
         SaveSetting("BKSENDBHQ", "FTP2", "SendDir", "download")
         Try
-            Assert.True(RunClose("J64_J78_CloseStampsTheDayWritesTotalsExportsPrintsUploadsAndMovesTheDate", lsShown), lsShown)
+            Assert.True(RunClose("CloseStampsTheDayWritesTotalsExportsPrintsUploadsAndMovesTheDate", lsShown), lsShown)
             Assert.Contains("日結作業完成" & vbLf & "設定新營業日期:2003/05/10", lsShown)
             Assert.DoesNotContain("結帳清機失敗", lsShown)
 
-            ' J69 the day stamped and the date moved on, J65 Saturday is a holiday, J66 the 8 cm choice kept
+            ' the day stamped and the date moved on, Saturday is a holiday, the 8 cm choice kept
             Assert.Equal("2|2|2", Value("SELECT (SELECT count(*) FROM OCHECK WHERE OPDate = '2003-05-09') || '|' || (SELECT count(*) FROM ORDERH WHERE OPDate = '2003-05-09') || '|' || (SELECT count(*) FROM ORDERI WHERE OPDate = '2003-05-09')"))
             Assert.Equal("2003/05/10|Y", Value("SELECT ParamValue FROM xxPARAM WHERE ParamID = 'OPDate'") & "|" & Value("SELECT ParamValue FROM xxPARAM WHERE ParamID = 'HolidayN'"))
             Assert.Equal("N", GetSetting("AP7", "AP209", "TM88form", ""))
-            ' J64, J70 day totals with the weather code, the bills' shift
+            ' day totals with the weather code, the bills' shift
             Assert.Equal("4|800.0000|300.0000|500.0000|2", Value("SELECT CustTotal || '|' || OrderAmt || '|' || CashAmt || '|' || CardAmt || '|' || Remark FROM M_CHECK WHERE OPDate = '2003-05-09'"))
             Assert.Equal("7", Value("SELECT ShiftID FROM OCHECK WHERE CheckNo = 'DE1'"))
-            ' J71, J78 the day file uploaded and moved to LOG, the customer file uploaded, both hosts; backups
+            ' the day file uploaded and moved to LOG, the customer file uploaded, both hosts; backups
             Dim lsDD As String = File.ReadAllText(App.Path & "/../LOG/DD20030509_S001.TXT")
             Assert.Contains("TABLECSV_M_CHECK", lsDD)
             Assert.Contains("'DE2'", lsDD)
@@ -333,11 +333,11 @@ Public Class DayEndTests
             Assert.True(File.Exists(lsRun & "/C:/BK35_SD/PO/PODEPO1_S001.txt"))
             Assert.True(File.Exists(lsRun & "/C:/BK35_SD/IDMENU/ID_APSYS.TXT"))
             Assert.DoesNotContain(Directory.GetDirectories(lsRun), Function(d) d.Contains("\"))
-            ' J72 the price-change file: one item re-priced in place, one added after the last number
+            ' the price-change file: one item re-priced in place, one added after the last number
             Assert.Equal(lsRNo & "|60.0000", Value("SELECT RNo || '|' || Price1 FROM MENUITEM WHERE ItemName = '滷肉飯'"))
             Assert.Equal("2", Value("SELECT ItemNo FROM MENUITEM WHERE ItemName = '雞肉飯'"))
             Assert.True(File.Exists(lsDat & "PC20030510_OK.TXT"))
-            ' J73 member points, J74 the day's report printed, J68/J76/J78 InvPost, card terminal, ddpost
+            ' member points, the day's report printed, InvPost, card terminal, ddpost
             Assert.Equal("5", Value("SELECT TPoint FROM Cust WHERE CustNo = 'DEV1'"))
             Assert.Contains(Directory.GetFiles(Environment.GetEnvironmentVariable("AP7_PRINT_DIR")) _
                 .Where(Function(f) File.GetLastWriteTime(f) >= ldStart.AddSeconds(-1)).Select(Function(f) File.ReadAllText(f)),
@@ -365,7 +365,7 @@ Public Class DayEndTests
     ''' and is renumbered under the next day; without silent FTP the upload goes to APSendHQ.exe.
     ''' </summary>
     <Fact>
-    Public Sub J69_J78_CarryModeKeepsOpenOrdersForTheNextDayAndAPSendHQUploads()
+    Public Sub CarryModeKeepsOpenOrdersForTheNextDayAndAPSendHQUploads()
         If CloseHere() Then Return
         TestEnv.Start()
         Dim lsDay As String = Value("SELECT ParamValue FROM xxPARAM WHERE ParamID = 'OPDate'")
@@ -380,7 +380,7 @@ Public Class DayEndTests
         SetParams("OPDate=2003/06/02", "DailyNoClear=Y")
         SaveSetting("BK3", "BKSendBHQ", "chkAutoSilentSend", "")
         Try
-            Assert.True(RunClose("J69_J78_CarryModeKeepsOpenOrdersForTheNextDayAndAPSendHQUploads", lsShown), lsShown)
+            Assert.True(RunClose("CarryModeKeepsOpenOrdersForTheNextDayAndAPSendHQUploads", lsShown), lsShown)
             Assert.DoesNotContain("點單未結帳", lsShown)
             Assert.Equal("1|1|1", Value("SELECT (SELECT count(*) FROM OCHECK WHERE OPDate = '2003-06-02') || '|' || (SELECT count(*) FROM ORDERH WHERE OPDate = '2003-06-02') || '|' || (SELECT count(*) FROM ORDERI WHERE OPDate = '2003-06-02')"))
             Assert.Equal("C4-1|2003-06-03|C4-1|2003-06-03", Value("SELECT h.OrderPID || '|' || h.OrderDate || '|' || i.OrderPID || '|' || i.OrderDate FROM ORDERH h, ORDERI i WHERE h.TblName = 'C4' AND i.TblName = 'C4' AND h.OPDate IS NULL AND i.OPDate IS NULL"))
@@ -400,7 +400,7 @@ Public Class DayEndTests
     ''' (SS file in the FTP download folder) is loaded.
     ''' </summary>
     <Fact>
-    Public Sub J68_J78_DorralioSendsVoidedInvoicesAndLoadsTheHeadOfficeMenu()
+    Public Sub DorralioSendsVoidedInvoicesAndLoadsTheHeadOfficeMenu()
         If CloseHere() Then Return
         TestEnv.Start()
         Dim lsRun As String = Directory.GetCurrentDirectory()
@@ -421,7 +421,7 @@ Public Class DayEndTests
         SaveSetting("BK3", "SYS", "InvE", "Y")
         SaveSetting("BK3", "IP", "InvE_Dir", "C:\InvE")
         Try
-            Assert.True(RunClose("J68_J78_DorralioSendsVoidedInvoicesAndLoadsTheHeadOfficeMenu", lsShown), lsShown)
+            Assert.True(RunClose("DorralioSendsVoidedInvoicesAndLoadsTheHeadOfficeMenu", lsShown), lsShown)
             Assert.Contains(LoggedSince("InvPost", ldStart), Function(l) l.Contains("sent Void/DR00000001.TXT 2003/07/01,"))
             Assert.Equal("麵類", Value("SELECT TypeName FROM MENUTYPE WHERE TypeNo = 92"))
             Assert.True(File.Exists(App.Path & "/../DAT/SS20030702_S001_OK.TXT"))

@@ -1,6 +1,6 @@
 Imports AP220
 
-''' <summary>The framework rules the jobs rest on (issues 5 and 6): data layer and text helpers.</summary>
+''' <summary>The framework rules the jobs rest on: data layer and text helpers.</summary>
 Public Class FrameworkTests
 
     <Fact>

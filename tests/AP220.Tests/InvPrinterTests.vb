@@ -3,7 +3,7 @@ Imports System.Text
 Imports AP220
 
 ''' <summary>
-''' J106-J108: an e-invoice printed by InvPrinter on the T70E2 and on the WP-T810 (the printer
+''' An e-invoice printed by InvPrinter on the T70E2 and on the WP-T810 (the printer
 ''' stand-in on 127.0.0.1:9100 keeps each job in run/printer), and handed to BKInvoice.exe.
 ''' </summary>
 Public Class InvPrinterTests

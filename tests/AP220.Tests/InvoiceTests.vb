@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports AP220
 
 ''' <summary>
-''' The invoice tab of fmAP220 (jobs J22-J36). Each test adds its own invoices of the business day
+''' The invoice tab of fmAP220. Each test adds its own invoices of the business day
 ''' on the track "ZZ" and a random block, with their bills and order lines, and removes them after.
 ''' </summary>
 Public Class InvoiceTests
@@ -174,7 +174,7 @@ Public Class InvoiceTests
     End Function
 
     <Fact>
-    Public Sub J22_BrowseListsTheDaysInvoicesAndAClickShowsBillAndCarrier()
+    Public Sub BrowseListsTheDaysInvoicesAndAClickShowsBillAndCarrier()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         Sql("INSERT INTO InvE (OPDate, InvNo, ListNo, LineType, LineText) VALUES (@p0, @p1, 0, 'CarrierCode', '/ABC+123')", gOPDate, lsInv2)
         OpenTab(False)
@@ -192,7 +192,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J23_DoubleClickListsTheEInvoiceLinesAndNothingWithoutLines()
+    Public Sub DoubleClickListsTheEInvoiceLinesAndNothingWithoutLines()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         Sql("INSERT INTO InvE (OPDate, InvNo, ListNo, LineType, LineText) VALUES (@p0, @p1, 0, 'Random', '4711'), (@p0, @p1, 1, '', '牛肉麵:1:80: :80')", gOPDate, lsInv1)
         OpenTab(False)
@@ -206,7 +206,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J24_VoidMarksTheInvoiceAndItsBillAndWritesTheVoidFile()
+    Public Sub VoidMarksTheInvoiceAndItsBillAndWritesTheVoidFile()
         Dim lsInvs As String() = {NewInv(1), NewInv(2)}
         OpenTab(True)
         For liNo = 1 To 2
@@ -221,7 +221,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J24_VoidRefusesAVoidedInvoiceAnotherPOSAndAMovedBusinessDate()
+    Public Sub VoidRefusesAVoidedInvoiceAnotherPOSAndAMovedBusinessDate()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2, "ZZ9")
         Dim lsInv3 As String = NewInv(3, "", CDate(gOPDate).AddDays(-1).ToString("yyyy/MM/dd"))
         Sql("UPDATE INVOICE SET DelMark = 'X' WHERE InvNo = @p0", lsInv1)
@@ -239,7 +239,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J25_VoidAndReissueSavesTheBillLinesAndVoidsOnlyTheInvoice()
+    Public Sub VoidAndReissueSavesTheBillLinesAndVoidsOnlyTheInvoice()
         Dim lsFile As String = App.Path & "/TxnTmp_" & gPOSID & ".txt"
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         Sql("DELETE FROM ORDERI WHERE RefCheckNo = @p0", CheckNo(2))
@@ -261,7 +261,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J26_VoidMarkTogglesAndWithdrawsOrCancelsTheVoidFile()
+    Public Sub VoidMarkTogglesAndWithdrawsOrCancelsTheVoidFile()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         OpenTab(True)
         For Each lsInv In {lsInv1, lsInv2}
@@ -289,7 +289,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J27_ReprintPrintsTheInvoiceOrOnlyTheDetailOfACarrierInvoice()
+    Public Sub ReprintPrintsTheInvoiceOrOnlyTheDetailOfACarrierInvoice()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         Sql("INSERT INTO InvE (OPDate, InvNo, ListNo, LineType, LineText) VALUES (@p0, @p1, 0, 'CheckNo', @p2), (@p0, @p1, 0, 'CarrierType', '3J0002'), (@p0, @p1, 0, 'CarrierCode', '/ABC+123'), (@p0, @p1, 1, '', '牛肉麵:1:80: :80')", gOPDate, lsInv2, CheckNo(2))
         OpenTab(True)
@@ -313,7 +313,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J28_ExportWritesTheInvoiceGridAsCSV()
+    Public Sub ExportWritesTheInvoiceGridAsCSV()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         Dim lsFile As String = App.Path & "/../DAT/發票檔_" & Format(CDate(gOPDate), "yyyyMMdd") & ".CSV"
         File.Delete(lsFile)
@@ -329,7 +329,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J29_DeleteRecordClearsTheInvoiceAndKeepsItsNumberInRemark()
+    Public Sub DeleteRecordClearsTheInvoiceAndKeepsItsNumberInRemark()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         OpenTab(False)
         Pick(lsInv1)
@@ -345,7 +345,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J30_ChangeNumberTakesTenCharactersOrStepsByOne()
+    Public Sub ChangeNumberTakesTenCharactersOrStepsByOne()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2), lsInv3 As String = NewInv(3)
         OpenTab(False)
         Pick(lsInv1)
@@ -369,7 +369,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J31_RenumberFollowingInvoicesStopsAtAnotherPOS()
+    Public Sub RenumberFollowingInvoicesStopsAtAnotherPOS()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(5), lsInv3 As String = NewInv(9), lsInv4 As String = NewInv(20, "ZZ9")
         OpenTab(False)
         Pick(lsInv1)
@@ -387,7 +387,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J32_CardNumberGoesToRemarkWithItsCardType()
+    Public Sub CardNumberGoesToRemarkWithItsCardType()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         OpenTab(False)
         Pick(lsInv1)
@@ -403,7 +403,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J33_CardTypeIsPickedFromTheCodesAndNeedsThem()
+    Public Sub CardTypeIsPickedFromTheCodesAndNeedsThem()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         OpenTab(False)
         Pick(lsInv1)
@@ -426,7 +426,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J34_BuyerTaxIDIsSetOrLeftOnCancel()
+    Public Sub BuyerTaxIDIsSetOrLeftOnCancel()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         OpenTab(False)
         Pick(lsInv1)
@@ -441,7 +441,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J35_RegenerateWritesTheUploadFileOfEachSelectedInvoice()
+    Public Sub RegenerateWritesTheUploadFileOfEachSelectedInvoice()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         For Each liNo In {1, 2}
             Sql("INSERT INTO InvE (OPDate, InvNo, ListNo, LineType, LineText, FileDate) VALUES (@p0, @p1, 0, 'CheckNo', @p2, @p3), (@p0, @p1, 0, 'Random', '471' || @p4, @p3), (@p0, @p1, 0, 'InvPayType', '1', @p3), (@p0, @p1, 0, 'InvAmt', '100', @p3), (@p0, @p1, 0, 'InvPreTaxAmt', '95', @p3), (@p0, @p1, 0, 'NTAmt', '0', @p3)",
@@ -463,7 +463,7 @@ Public Class InvoiceTests
     End Sub
 
     <Fact>
-    Public Sub J36_ReprintDetailListPrintsOnTheT70E2Only()
+    Public Sub ReprintDetailListPrintsOnTheT70E2Only()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         For Each liNo In {1, 2}
             Sql("INSERT INTO InvE (OPDate, InvNo, ListNo, LineType, LineText) VALUES (@p0, @p1, 0, 'CheckNo', @p2), (@p0, @p1, 1, '', '牛肉麵:1:80: :80'), (@p0, @p1, 2, '', '紅茶:1:20: :20')", gOPDate, InvNo(liNo), CheckNo(liNo))

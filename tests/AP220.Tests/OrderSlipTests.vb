@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' The order items window fmQryOrder (J52-J59) and the slip print engine frmTM88 (J98-J105). Each
+''' The order items window fmQryOrder and the slip print engine frmTM88. Each
 ''' test prints for an order of its own with two items (牛肉麵 2 x 150 = 300, 紅茶 3 x 40 = 120)
 ''' and reads the slips back: VSPrinter documents from AP7_PRINT_DIR (run/print), ESC/POS jobs
 ''' from the receipt printer stand-in (run/printer). ORDER1 and KITCHEN1 are installed printers

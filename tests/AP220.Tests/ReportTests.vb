@@ -4,8 +4,8 @@ Imports System.Text.RegularExpressions
 Imports AP220
 
 ''' <summary>
-''' AP301's daily revenue reports (fmAP301, issue 16) through the form's own buttons. What a report
-''' prints is read back from the print folder of the VSPrinter stand-in (issue 4), its runs of
+''' AP301's daily revenue reports (fmAP301) through the form's own buttons. What a report
+''' prints is read back from the print folder of the VSPrinter stand-in, its runs of
 ''' spaces made one.
 ''' </summary>
 Public Class ReportTests
