@@ -456,8 +456,8 @@ Partial Public Class frmTM88
             End If
 
             vChkNoPrintCheck = pvCheckNo
-            ' When the seventh character is "-", it becomes "C", so "ABCDEF-12" becomes
-            ' "ABCDEFC12". Otherwise the first eight characters, "-C" and the last two are used,
+            ' When the seventh character is "-", the eighth becomes "C", so "ABCDEF-123" becomes
+            ' "ABCDEF-C23". Otherwise the first eight characters, "-C" and the last two are used,
             ' so "ABCDEFGH0305" becomes "ABCDEFGH-C05".
             If mvPrintCheckNoTime = "Y" Or (mvHideTimeMark = "P") Then '讓OL顯示單內銷售小時
                 If Mid(pvCheckNo, 7, 1) = "-" Then
