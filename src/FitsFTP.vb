@@ -43,7 +43,7 @@ Public Class FitsFTP
         End Get
     End Property
 
-    ''' <summary>Text of the last failure (spelled as its caller, fmAP209.3.vb, spells it).</summary>
+    ''' <summary>Text of the last failure (spelled as its caller, fmAP209.DayEndRun.vb, spells it).</summary>
     Public ReadOnly Property ErrorMesssage() As String
         Get
             Return mvErrMsg

@@ -5,8 +5,8 @@ Partial Module bmBase
 
     ''' <summary>
     ''' Card brand from the leading digits of a card number (masked digits may follow): the
-    ''' INVOICE.CardType of an invoice paid by card (fmAP220.12.vb) and the brand on an NCCC slip
-    ''' (fmEDC.2.vb). "" when the number is empty or of no known brand.
+    ''' INVOICE.CardType of an invoice paid by card (fmAP220.InvoiceEdit.vb) and the brand on an NCCC slip
+    ''' (fmEDC.ETicket.vb). "" when the number is empty or of no known brand.
     ''' </summary>
     Public Function GetCreditCardType(ByVal psCardNo As String) As String
         Dim lsNo As String

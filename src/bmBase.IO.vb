@@ -37,7 +37,7 @@ Partial Public Module bmBase
     Public Const vbFS As String = Chr(28)
     Public Const vbGS As String = Chr(29)
 
-    ' VSPrinter settings that frmTM88.13.vb names without their enum
+    ' VSPrinter settings that frmTM88.Bill.vb names without their enum
     Public Const tbNone As VSPrinter8Lib.TableBorderSettings = VSPrinter8Lib.TableBorderSettings.tbNone
     Public Const tbBoxOut As VSPrinter8Lib.TableBorderSettings = VSPrinter8Lib.TableBorderSettings.tbBox
     Public Const tbAllBorders As VSPrinter8Lib.TableBorderSettings = VSPrinter8Lib.TableBorderSettings.tbAll

@@ -40,7 +40,7 @@ Public Module bmBase
     Public gUFlag As String = ""
     ''' <summary>Shared message buffer.</summary>
     Public vMsg As String = ""
-    ''' <summary>Only cleared by frmTM88 (frmTM88.13.vb); never read.</summary>
+    ''' <summary>Only cleared by frmTM88 (frmTM88.Bill.vb); never read.</summary>
     Public vRemark2 As String = ""
 
     ' Translation table of _T, loaded by InitMsgDB when LLID names a language.

@@ -7,7 +7,7 @@ Partial Public Class fmAP209
     ''' <summary>
     ''' Rebuilds the day's row of M_CHECK (日結檔) from the bills of psOPDate that are not voided
     ''' (DelMark 'X'). PayAmt1 to PayAmt4 go to CardAmt, SignAmt, PPayAmt and OtherAmt, the columns
-    ''' AP220 titles with the same pay names (fmAP220.4.vb fg3). psNo, the weather code, goes to
+    ''' AP220 titles with the same pay names (fmAP220.Calendar.vb fg3). psNo, the weather code, goes to
     ''' Remark; an empty psNo keeps the Remark the day had. Called by the day close and by AP220
     ''' after bills moved to another business date.
     ''' </summary>

@@ -57,7 +57,7 @@ Namespace VSPrinter8Lib
 
 End Namespace
 
-''' <summary>Unqualified names used by frmTM88.13.vb.</summary>
+''' <summary>Unqualified names used by frmTM88.Bill.vb.</summary>
 Public Module VSPrintConstants
     Public Const tbNone As VSPrinter8Lib.TableBorderSettings = VSPrinter8Lib.TableBorderSettings.tbNone
     Public Const tbBoxOut As VSPrinter8Lib.TableBorderSettings = VSPrinter8Lib.TableBorderSettings.tbBox
