@@ -19,7 +19,8 @@ Public Class frmSure
     ''' <summary>
     ''' True = yes. pvFlag True/"Y" (or left out) puts the focus on yes, False/"N" on no.
     ''' A text other than "Y"/"N"/"" in pvFlag is the (msg, title, yes caption, no caption) form
-    ''' of the bank choice in fmEDC.ECR2Sale.vb/fmEDC.CardSale.vb: then the 3rd and 4th arguments are the captions.
+    ''' of the bank choice in fmEDC.ECR2Sale.vb/fmEDC.CardSale.vb: then the 3rd and 4th arguments
+    ''' are the captions.
     ''' </summary>
     Public Shadows Function ShowMsg(ByVal psMsg As String, Optional ByVal psTitle As Object = "", Optional ByVal pvFlag As Object = True, Optional ByVal psYesText As String = "", Optional ByVal psNoText As String = "") As Boolean
         Dim lsFlag As String
