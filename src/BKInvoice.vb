@@ -195,7 +195,7 @@ Err_Proc:
         Dim li As Integer
         Dim lsSecNo As String
         Dim lsFullDate As String = bmBase.FormatFS(IIf(msFileDate = "", Now, msFileDate), "yyyy-MM-dd HH:mm:ss")
-        Dim lsDTuple As String = ""
+        Dim lsTermText As String = ""
         Dim lsInvDate2 As String
         Dim lvInvTotal As Object
         Dim liYear As Integer
@@ -206,18 +206,18 @@ Err_Proc:
         Dim ldNTTotal As Decimal
         Dim lsBottomLine As String = ""
         Dim lsPayTypeDscp As String
-        Dim lsTaxType As String
+        Dim lsQtyPriceText As String
         Dim lsMonth As String
-        Dim lsChkNo2 As String = ""
-        Dim lvBuyer As Object
+        Dim lsTermEndMonth As String = ""
+        Dim lvItemLine As Object
         Dim li1stQRItemCount As Integer
         Dim li1stItem As Integer
         Dim li2ndItem As Integer
         Dim lsPayment As String = ""
         Dim liPageLen As Integer
         Dim liPrnPort As IntPtr
-        Dim lcFileps As String
-        Dim ldQRItem2 As Decimal
+        Dim lcPrnPort As String
+        Dim ldNTItemPrice As Decimal
         Dim lsTAmt As String
 
         mvInvEPrintLogo = UCase(GetSetting("BK3", "IP", "chkInvEPrintLogo", ""))
@@ -227,9 +227,9 @@ Err_Proc:
         '取後八碼統編
         Head1 = Microsoft.VisualBasic.Right(Head1, 8)
 
-        lcFileps = ""
-        lcFileps = InvPrintPort
-        EP_Open(lcFileps, liPrnPort, 9600, 0)
+        lcPrnPort = ""
+        lcPrnPort = InvPrintPort
+        EP_Open(lcPrnPort, liPrnPort, 9600, 0)
 
         If GetSetting("BK3", "IP", "chkPrintTblName", "") = "Y" Then
             mvPrintTblName = "Y"
@@ -252,12 +252,12 @@ Err_Proc:
 
         liLen = plsItems.Count
         ReDim larData(liLen - 1)
-        ldQRItem2 = 0
+        ldNTItemPrice = 0
         ldNTTotal = 0
         'L.1 檢查商品陣列資料格式
         For li = 0 To plsItems.Count - 1
-            lvBuyer = plsItems.Item(li)
-            larItem = Split(lvBuyer, ":")
+            lvItemLine = plsItems.Item(li)
+            larItem = Split(lvItemLine, ":")
             lvItemPrice = 0
             lsTAmt = ""
             If UBound(larItem) < 2 Then
@@ -273,11 +273,11 @@ Err_Proc:
                 End If
             End If
             If lsTAmt = "NT" Then
-                ldQRItem2 = lvItemPrice
+                ldNTItemPrice = lvItemPrice
             Else
-                ldQRItem2 = 0
+                ldNTItemPrice = 0
             End If
-            ldNTTotal = ldNTTotal + ldQRItem2
+            ldNTTotal = ldNTTotal + ldNTItemPrice
         Next
         liYear = Year(Me.InvDate) - 1911
 
@@ -285,23 +285,23 @@ Err_Proc:
         lsInvDate2 = Microsoft.VisualBasic.Mid(Me.InvDate, 9, 2)
         Select Case ValFS(lsMonth)
             Case 1, 2
-                lsDTuple = liYear & "年01-02月"
-                lsChkNo2 = "02"
+                lsTermText = liYear & "年01-02月"
+                lsTermEndMonth = "02"
             Case 3, 4
-                lsDTuple = liYear & "年03-04月"
-                lsChkNo2 = "04"
+                lsTermText = liYear & "年03-04月"
+                lsTermEndMonth = "04"
             Case 5, 6
-                lsDTuple = liYear & "年05-06月"
-                lsChkNo2 = "06"
+                lsTermText = liYear & "年05-06月"
+                lsTermEndMonth = "06"
             Case 7, 8
-                lsDTuple = liYear & "年07-08月"
-                lsChkNo2 = "08"
+                lsTermText = liYear & "年07-08月"
+                lsTermEndMonth = "08"
             Case 9, 10
-                lsDTuple = liYear & "年09-10月"
-                lsChkNo2 = "10"
+                lsTermText = liYear & "年09-10月"
+                lsTermEndMonth = "10"
             Case 11, 12
-                lsDTuple = liYear & "年11-12月"
-                lsChkNo2 = "12"
+                lsTermText = liYear & "年11-12月"
+                lsTermEndMonth = "12"
         End Select
 
         Dim ldPageLen As Decimal
@@ -313,55 +313,55 @@ Err_Proc:
         If lsWPT810 = "Y" Then
             ldPageLen = ldPageLen + 3
 
-            EP_Put(lcFileps, liPrnPort, ESC_PageSet_CMD(52, ldPageLen, 0))
+            EP_Put(lcPrnPort, liPrnPort, ESC_PageSet_CMD(52, ldPageLen, 0))
 
             If mvInvEPrintLogo = "Y" Then
-                EP_Put(lcFileps, liPrnPort, ESC_Locate_QR_CMD(3, 1))
+                EP_Put(lcPrnPort, liPrnPort, ESC_Locate_QR_CMD(3, 1))
                 lsData = Chr(28) & "p" & Chr(1) & Chr(0)
-                EP_Put(lcFileps, liPrnPort, lsData)
+                EP_Put(lcPrnPort, liPrnPort, lsData)
             Else
                 lsData = Space((34 - Encoding.Default.GetBytes(Head0).Length) \ 2) & Head0
-                EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(1.8, 1, 0, 1, 1, 0, 0, lsData))
+                EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(1.8, 1, 0, 1, 1, 0, 0, lsData))
             End If
         Else
-            EP_Put(lcFileps, liPrnPort, ESC_PageSet_CMD(52, ldPageLen, 0))
+            EP_Put(lcPrnPort, liPrnPort, ESC_PageSet_CMD(52, ldPageLen, 0))
             If mvInvEPrintLogo = "Y" Then
-                EP_Put(lcFileps, liPrnPort, EPSON_TM.Print_NV_Data(1.45, 0, 32, 32, 1, 1, 0, 0, 8))
+                EP_Put(lcPrnPort, liPrnPort, EPSON_TM.Print_NV_Data(1.45, 0, 32, 32, 1, 1, 0, 0, 8))
             Else
                 lsData = Space((34 - Encoding.Default.GetBytes(Head0).Length) \ 2) & Head0
-                EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(1.8, 1, 0, 1, 1, 0, 0, lsData))
+                EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(1.8, 1, 0, 1, 1, 0, 0, lsData))
             End If
         End If
 
         If pvReprint Then
             lsData = "電子發票證明聯"
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(3.5, 1, 0, 1, 1, 1, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(3.5, 1, 0, 1, 1, 1, 0, lsData))
             lsData = "補印"
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(3.5, 30, 0, 1, 1, 0, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(3.5, 30, 0, 1, 1, 0, 0, lsData))
         Else
             lsData = " 電子發票證明聯"
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(3.5, 1, 0, 1, 1, 1, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(3.5, 1, 0, 1, 1, 1, 0, lsData))
         End If
 
-        lsData = "  " & lsDTuple
-        EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(5.3, 1, 0, 1, 1, 1, 0, lsData))
+        lsData = "  " & lsTermText
+        EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(5.3, 1, 0, 1, 1, 1, 0, lsData))
         lsData = Microsoft.VisualBasic.Left(Me.InvNO, 2) & "-" & Microsoft.VisualBasic.Right(Me.InvNO, 8)
-        EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(7, 1, 0, 1, 1, 2, 0, lsData))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(7, 1, 0, 1, 1, 2, 0, lsData))
         lsData = bmBase.FormatFS(lsFullDate, "yyyy-MM-dd HH:mm:ss")
         If Me.BNo <> "" Then lsData = lsData & "  格式:25"
         If pvReprint Then lsData &= " 補印"
-        EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(8, 1, 0, 1, 0, 0, 0, lsData))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(8, 1, 0, 1, 0, 0, 0, lsData))
 
         lsData = "隨機碼:" & Me.RandomCode & FixLenRight("總計:" & InvAmt, 22)
-        EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(9, 1, 0, 1, 0, 0, 0, lsData))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(9, 1, 0, 1, 0, 0, 0, lsData))
         lsData = "賣方:" & RightFS(Head1, 8)
         If Me.BNo <> "" Then lsData = lsData & FixLenRight("買方:" & Me.BNo, 20)
-        EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(10, 1, 0, 1, 0, 0, 0, lsData))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(10, 1, 0, 1, 0, 0, 0, lsData))
 
-        Dim lsQRInvData As String = liYear & lsChkNo2 & Me.InvNO & Me.RandomCode
-        EP_Put(lcFileps, liPrnPort, ESC_Locate_Bar_CMD(11, 4))
+        Dim lsQRInvData As String = liYear & lsTermEndMonth & Me.InvNO & Me.RandomCode
+        EP_Put(lcPrnPort, liPrnPort, ESC_Locate_Bar_CMD(11, 4))
 
-        EP_Put(lcFileps, liPrnPort, ESC_Barcode_CMD(0, 0, 50, 1, 69, lsQRInvData))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Barcode_CMD(0, 0, 50, 1, 69, lsQRInvData))
 
         lsHead(0) = Me.InvNO
         lsHead(0) = lsHead(0) & liYear & lsMonth & lsInvDate2
@@ -412,15 +412,15 @@ Err_Proc:
             lsData2 = lsData2 & Space(170 - liPageLen)
         End If
 
-        EP_Put(lcFileps, liPrnPort, ESC_Locate_QR_CMD(13, 4))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Locate_QR_CMD(13, 4))
         'Version6, Ecc=L, ModelDef=2, Cell=2.13mm
-        EP_Put(lcFileps, liPrnPort, ESC_QRCode_CMD(50, 3, 49, lsData1))
-        EP_Put(lcFileps, liPrnPort, ESC_Locate_QR_CMD(13, 20))
-        EP_Put(lcFileps, liPrnPort, ESC_QRCode_CMD(50, 3, 49, lsData2))
+        EP_Put(lcPrnPort, liPrnPort, ESC_QRCode_CMD(50, 3, 49, lsData1))
+        EP_Put(lcPrnPort, liPrnPort, ESC_Locate_QR_CMD(13, 20))
+        EP_Put(lcPrnPort, liPrnPort, ESC_QRCode_CMD(50, 3, 49, lsData2))
 
         If Me.BNo <> "" Then
             lsData = "** 退貨請憑紙本電子發票正本辦理 **"
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(18.7, 1, 0, 1, 0, 0, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(18.7, 1, 0, 1, 0, 0, 0, lsData))
             li = li + 1
             If mvPrintTblName = "Y" Then
                 lsData = Me.StoreID & "(" & Me.POSID & ")"
@@ -429,86 +429,86 @@ Err_Proc:
                 lsSecNo = Replace(lsSecNo, "-", "0")
                 lsData = "櫃:" & FixLenLeft(Me.StoreID, 12) & " 機:" & Me.POSID & " 序:" & lsSecNo
             End If
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(19.6, 1, 0, 1, 0, 0, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(19.6, 1, 0, 1, 0, 0, 0, lsData))
             li = li + 1
             lsData = Chr(12)
-            EP_Put(lcFileps, liPrnPort, lsData)
+            EP_Put(lcPrnPort, liPrnPort, lsData)
             lsData = "--------------------------------"
-            EP_Put(lcFileps, liPrnPort, lsData)
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsData)
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
 
             lsData = "          銷 貨 明 細 表"
-            EP_Put(lcFileps, liPrnPort, lsData & vbLf)
+            EP_Put(lcPrnPort, liPrnPort, lsData & vbLf)
             lsData = "營業人統編:" & Microsoft.VisualBasic.Right(Head1, 8)
-            EP_Put(lcFileps, liPrnPort, lsData & vbLf)
+            EP_Put(lcPrnPort, liPrnPort, lsData & vbLf)
             lsData = "櫃號:" & Me.StoreID & "  機號:" & Me.POSID
-            EP_Put(lcFileps, liPrnPort, lsData & vbLf)
+            EP_Put(lcPrnPort, liPrnPort, lsData & vbLf)
             lvInvTotal = Microsoft.VisualBasic.Mid(Head3, InStr(1, Head3, "TEL:") + 4)
             lsData = "電話:" & lvInvTotal
-            EP_Put(lcFileps, liPrnPort, lsData & vbLf)
+            EP_Put(lcPrnPort, liPrnPort, lsData & vbLf)
             lsData = "備註:"
-            EP_Put(lcFileps, liPrnPort, lsData & vbLf)
+            EP_Put(lcPrnPort, liPrnPort, lsData & vbLf)
             lsData = "--------------------------------"
-            EP_Put(lcFileps, liPrnPort, lsData)
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsData)
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
             '待下傳商品項次
             li = 26
             For li = 0 To plsItems.Count - 1
-                lvBuyer = plsItems.Item(li)
-                larItem = Split(lvBuyer, ":")
+                lvItemLine = plsItems.Item(li)
+                larItem = Split(lvItemLine, ":")
                 lsItemID = larItem(0)
                 lvItemQty = Val(larItem(1) & "")
                 lsTAmt = larItem(3) & ""
                 lvItemPrice = Val(larItem(4) & "")
                 lsData = lsItemID
                 If lsTAmt = "NT" Then
-                    lsTaxType = "X" & lvItemQty & "  $" & lvItemPrice & "TN"
+                    lsQtyPriceText = "X" & lvItemQty & "  $" & lvItemPrice & "TN"
                 Else
-                    lsTaxType = "X" & lvItemQty & "  $" & lvItemPrice & "TX"
+                    lsQtyPriceText = "X" & lvItemQty & "  $" & lvItemPrice & "TX"
                 End If
 
-                If Encoding.Default.GetByteCount(lsItemID) + Len(lsTaxType) <= 32 Then
-                    lsData = lsItemID & FixLenRight(lsTaxType, 32 - (Encoding.Default.GetByteCount(lsItemID)))
-                    EP_Put(lcFileps, liPrnPort, lsData)
-                    EP_Put(lcFileps, liPrnPort, vbNewLine)
+                If Encoding.Default.GetByteCount(lsItemID) + Len(lsQtyPriceText) <= 32 Then
+                    lsData = lsItemID & FixLenRight(lsQtyPriceText, 32 - (Encoding.Default.GetByteCount(lsItemID)))
+                    EP_Put(lcPrnPort, liPrnPort, lsData)
+                    EP_Put(lcPrnPort, liPrnPort, vbNewLine)
                 Else
                     lsData = lsItemID
-                    EP_Put(lcFileps, liPrnPort, lsData)
-                    EP_Put(lcFileps, liPrnPort, vbNewLine)
+                    EP_Put(lcPrnPort, liPrnPort, lsData)
+                    EP_Put(lcPrnPort, liPrnPort, vbNewLine)
 
-                    lsData = FixLenRight(lsTaxType, 32)
-                    EP_Put(lcFileps, liPrnPort, lsData)
-                    EP_Put(lcFileps, liPrnPort, vbNewLine)
+                    lsData = FixLenRight(lsQtyPriceText, 32)
+                    EP_Put(lcPrnPort, liPrnPort, lsData)
+                    EP_Put(lcPrnPort, liPrnPort, vbNewLine)
                 End If
             Next
 
             lsData = "銷售額"
-            EP_Put(lcFileps, liPrnPort, lsData & FixLenRight("$" & (Int((Me.InvAmt - ldNTTotal) / 1.05 + 0.5) + ldNTTotal), 32 - Encoding.Default.GetByteCount(lsData)))
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsData & FixLenRight("$" & (Int((Me.InvAmt - ldNTTotal) / 1.05 + 0.5) + ldNTTotal), 32 - Encoding.Default.GetByteCount(lsData)))
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
             li = li + 1
             lsData = "稅額"
-            EP_Put(lcFileps, liPrnPort, lsData & FixLenRight("$" & ((Me.InvAmt - ldNTTotal) - Int((Me.InvAmt - ldNTTotal) / 1.05 + 0.5)), 32 - Encoding.Default.GetByteCount(lsData)))
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsData & FixLenRight("$" & ((Me.InvAmt - ldNTTotal) - Int((Me.InvAmt - ldNTTotal) / 1.05 + 0.5)), 32 - Encoding.Default.GetByteCount(lsData)))
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
             li = li + 1
             lsData = "總計"
-            EP_Put(lcFileps, liPrnPort, lsData & FixLenRight("$" & Me.InvAmt, 32 - Encoding.Default.GetByteCount(lsData)))
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsData & FixLenRight("$" & Me.InvAmt, 32 - Encoding.Default.GetByteCount(lsData)))
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
             li = li + 1
             lsPayTypeDscp = "付款方式"
-            EP_Put(lcFileps, liPrnPort, lsPayTypeDscp & FixLenRight(lsPayment, 32 - Encoding.Default.GetByteCount(lsPayTypeDscp)))
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsPayTypeDscp & FixLenRight(lsPayment, 32 - Encoding.Default.GetByteCount(lsPayTypeDscp)))
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
             li = li + 1
             lsData = "" & lsBottomLine
             If Microsoft.VisualBasic.Left(Remark, 3) = "C/N" Then
                 lsData = lsData & "[C/N:XXXX-" & Microsoft.VisualBasic.Right(Remark, 4) & "]"
             End If
-            EP_Put(lcFileps, liPrnPort, lsData)
-            EP_Put(lcFileps, liPrnPort, vbNewLine)
+            EP_Put(lcPrnPort, liPrnPort, lsData)
+            EP_Put(lcPrnPort, liPrnPort, vbNewLine)
             li = li + 1
         Else
             lsData = "  "
             lsData = "** 退貨請憑紙本電子發票正本辦理 **"
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(18.7, 1, 0, 1, 0, 0, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(18.7, 1, 0, 1, 0, 0, 0, lsData))
             li = li + 1
             If mvPrintTblName = "Y" Then
                 lsData = Me.StoreID & "(" & Me.POSID & ")"
@@ -517,18 +517,18 @@ Err_Proc:
                 lsSecNo = Replace(lsSecNo, "-", "0")
                 lsData = "櫃:" & FixLenLeft(Me.StoreID, 12) & " 機:" & Me.POSID & " 序:" & lsSecNo
             End If
-            EP_Put(lcFileps, liPrnPort, ESC_Prn_CMD(19.6, 1, 0, 1, 0, 0, 0, lsData))
+            EP_Put(lcPrnPort, liPrnPort, ESC_Prn_CMD(19.6, 1, 0, 1, 0, 0, 0, lsData))
             li = li + 1
             lsData = Chr(12)
-            EP_Put(lcFileps, liPrnPort, lsData)
+            EP_Put(lcPrnPort, liPrnPort, lsData)
         End If
-        EP_Put(lcFileps, liPrnPort, ESC_CutPaper_CMD(66, 0))
+        EP_Put(lcPrnPort, liPrnPort, ESC_CutPaper_CMD(66, 0))
 
         llOK = True
 
 Exit_Proc:
         On Error Resume Next
-        EP_Close(lcFileps, liPrnPort)
+        EP_Close(lcPrnPort, liPrnPort)
         PrintInvE = llOK
         Exit Function
 Err_Proc:
@@ -683,7 +683,7 @@ Err_Proc:
                         Optional pbReprint As Boolean = False) As Boolean
         On Error GoTo Err_Proc
         Dim aryByte As Byte()
-        Dim ldNTAmt As Decimal
+        Dim ldTotalAmt As Decimal
         Dim ldItemQty As Decimal
         Dim ldSalesAmt As Decimal
         Dim ldTax As Decimal
@@ -735,8 +735,8 @@ Err_Proc:
         lsRandomNo = ""
         Dim lsArray As String
         Dim lsItem2 As String
-        Dim lsSec2 As String = ""
-        ldNTAmt = 0
+        Dim lsRandomCode As String = ""
+        ldTotalAmt = 0
         ldSalesAmt = 0
         ldItemQty = 0
         ldTax = 0
@@ -756,7 +756,7 @@ Err_Proc:
             lsFInvTotal = "100"
 
             lsRandomNo = "170909-001"
-            lsSec2 = "9876"
+            lsRandomCode = "9876"
             Head1 = "12345678"
             lsDate = "2017/09/09"
             lsPosNo = "001"
@@ -771,9 +771,9 @@ Err_Proc:
         End If
 
         GetInvDate(lsDate, lsYear, lsInvDate)
-        ldNTAmt = ValFS(lsFInvAmt)
+        ldTotalAmt = ValFS(lsFInvAmt)
         ldSalesAmt = ValFS(lsFInvTotal)
-        ldTax = ldNTAmt - ldSalesAmt
+        ldTax = ldTotalAmt - ldSalesAmt
 
         lsSMonth = GetInvTerm(lsDate)
         lsInvTime = RightFS(lsTime, 8)
@@ -781,7 +781,7 @@ Err_Proc:
         lsFCust = "00000000"
 
         lo2 = New com.tradevan.qrutil.QREncrypter()
-        lsArray = lo2.QRCodeINV(lsInvNo, lsInvDate, lsInvTime.Replace(":", ""), lsSec2, ldSalesAmt, ldTax, ldNTAmt, lsBuyerNo, lsFCust, Head1, Head1, lsAESKey)
+        lsArray = lo2.QRCodeINV(lsInvNo, lsInvDate, lsInvTime.Replace(":", ""), lsRandomCode, ldSalesAmt, ldTax, ldTotalAmt, lsBuyerNo, lsFCust, Head1, Head1, lsAESKey)
 
         lsArray = lsArray & ":" & "**********" & ":icount:" & lsQRData2.Count & ":" & "1" & ":"
 
@@ -842,14 +842,14 @@ Err_Proc:
         Else
             lsPrintData = lsPrintData & Replace(lsDate, "/", "-") & " " & lsInvTime & vbNewLine
         End If
-        lsPrintData = lsPrintData & "隨機碼 " & lsSec2 & FixLenRight("總計:" & lsFInvAmt, 18) & vbNewLine
+        lsPrintData = lsPrintData & "隨機碼 " & lsRandomCode & FixLenRight("總計:" & lsFInvAmt, 18) & vbNewLine
         If lsBuyerNo <> "" Then
             lsPrintData = lsPrintData & "賣方" & Head1 & "       買方:" & lsBuyerNo & vbNewLine
         Else
             lsPrintData = lsPrintData & "賣方" & Head1 & vbNewLine
         End If
 
-        lsBarCode = lsYear & RightFS(lsSMonth, 2) & lsInvNo & lsSec2
+        lsBarCode = lsYear & RightFS(lsSMonth, 2) & lsInvNo & lsRandomCode
         lsPrintData = lsPrintData & PEC_SelectAlignCenter
         lsPrintData = lsPrintData & PEC_SelectBarCodeWidthDot1
         lsPrintData = lsPrintData & PEC_SelectBarCodeHighDot48

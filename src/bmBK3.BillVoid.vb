@@ -6,7 +6,7 @@ Partial Module bmBK3
         Dim rsChk As FitsRS
         Dim vOldCheckNo, vStr As String
         Dim vChkRemark As String = ""
-        Dim vAmt, vAPNo As Object
+        Dim vAmt, vOrderPID As Object
         Dim vRNo As Object
         Dim vRecords As Integer
         vOldCheckNo = psCheckNo
@@ -122,7 +122,7 @@ Partial Module bmBK3
         rsChk = goFC.Execute(vSQL, 0)
         Do While Not rsChk.EOF
             vRNo = Val(rsChk.Fields("RNo") & "")
-            vAPNo = rsChk.Fields("OrderPID") & ""
+            vOrderPID = rsChk.Fields("OrderPID") & ""
             vAmt = rsChk.Fields("OrderAmt") & ""
             ' Order header backup layout: marker:OrderAmt|CustTotal|old Remark.
             vStr = _T("作廢") & ":" & rsChk.Fields("OrderAmt") & "|" & rsChk.Fields("CustTotal") & "|" & rsChk.Fields("Remark")
@@ -139,7 +139,7 @@ Partial Module bmBK3
             vSQL = vSQL & " , UpdDate = " & gGetDate
             vSQL = vSQL & " WHERE RNo = " & vRNo
             goFC.Execute(vSQL, 0)
-            WriteAPLog(App.EXEName, _T("點單作廢"), _T("點單桌次") & ":" & vAPNo)
+            WriteAPLog(App.EXEName, _T("點單作廢"), _T("點單桌次") & ":" & vOrderPID)
             rsChk.MoveNext()
         Loop
         ' From here on, errors are skipped. A failed ORDERI or VCARDLOG remark backup leaves

@@ -41,14 +41,14 @@ Err_Renamed:
     Public Function LoadPOFile(pvDir As String, pvFileName As String, ByRef pvStoreID As String, ByRef pvOrderNo As String, Optional pbOverWrite As Boolean = False) As Boolean
 
         Dim pvFile As String = ""
-        Dim lvNext As FitsRS
+        Dim lvRS As FitsRS
 
         On Error GoTo Err_Renamed
 
         LoadPOFile = False
         Dim lvTBExists As Boolean
 
-        Dim lvOneLine As String = ""
+        Dim lvBaseName As String = ""
         Dim lvMsg As String = ""
 
         If pvDir = "" Then Exit Function
@@ -57,16 +57,16 @@ Err_Renamed:
         pvFile = AddBackslash(pvDir) & pvFileName
         If Not FileExists(pvFile) Then Exit Function
 
-        lvOneLine = GetFileNameNoExt(pvFileName)
-        Dim lvPSName = Mid(lvOneLine, 1, 2)
-        lvOneLine = Mid(lvOneLine, 3)
-        Dim lvPosi = InStr(1, lvOneLine, "_", vbTextCompare)
+        lvBaseName = GetFileNameNoExt(pvFileName)
+        Dim lvPSName = Mid(lvBaseName, 1, 2)
+        lvBaseName = Mid(lvBaseName, 3)
+        Dim lvPosi = InStr(1, lvBaseName, "_", vbTextCompare)
         Dim lvOrderNO, lvStoreID
         If lvPosi > 1 Then
-            lvStoreID = Mid(lvOneLine, lvPosi + 1)
-            lvOrderNO = Mid(lvOneLine, 1, lvPosi - 1)
+            lvStoreID = Mid(lvBaseName, lvPosi + 1)
+            lvOrderNO = Mid(lvBaseName, 1, lvPosi - 1)
         Else
-            lvOrderNO = lvOneLine
+            lvOrderNO = lvBaseName
             lvStoreID = ""
         End If
         pvOrderNo = lvOrderNO
@@ -77,8 +77,8 @@ Err_Renamed:
         '先把現有的資料刪除
         vSQL = "Select * from PO_H "
         vSQL = vSQL & " Where OrderNO = " & QuotStr(lvOrderNO)
-        lvNext = goFC.Execute(vSQL)
-        If Not lvNext.EOF Then
+        lvRS = goFC.Execute(vSQL)
+        If Not lvRS.EOF Then
             If pbOverWrite Then
                 vSQL = "Delete from PO_I "
                 vSQL = vSQL & " Where OrderNO = " & QuotStr(lvOrderNO)
@@ -192,7 +192,7 @@ Err_Renamed:
 Err_Resume:
         On Error Resume Next
         objReader.Close()
-        lvNext.Close()
+        lvRS.Close()
         Exit Function
 
 Err_Renamed:
@@ -332,16 +332,16 @@ Err_Renamed:
         vSQL = "Select * "
         vSQL = vSQL + " from SHIFT "
         vSQL = vSQL + " WHERE ShiftID = " & QuotStr(pvShiftID)
-        Dim lvNext As FitsRS = goFC.Execute(vSQL)
-        If lvNext.EOF Then
+        Dim lvRS As FitsRS = goFC.Execute(vSQL)
+        If lvRS.EOF Then
             GoTo exit_he
         End If
-        pvShiftName = lvNext("ShiftName") & ""
+        pvShiftName = lvRS("ShiftName") & ""
         getShiftName = True
 
 exit_he:
         On Error Resume Next
-        lvNext.Close()
+        lvRS.Close()
         Exit Function
 
 err_he:

@@ -279,17 +279,17 @@ ErrorProc:
         Dim lsINVNo As String
         Dim liLastNo As Integer
         '下一個號取末三碼
-        Dim liFace As Integer
+        Dim liRollPos As Integer
 
         ResultOK = False
         lsINVNo = GetSetting("BK3", "IP", "NextInvNo", "")
         liLastNo = ValFS(RightFS(lsINVNo, 3))
-        liFace = liLastNo Mod 250
-        If liFace = 0 Then
+        liRollPos = liLastNo Mod 250
+        If liRollPos = 0 Then
             piCountLeft = 0
             ResultOK = True
         Else
-            piCountLeft = 250 - liFace
+            piCountLeft = 250 - liRollPos
             ResultOK = False
         End If
 ExitProc:
@@ -311,7 +311,7 @@ ErrorProc:
         On Error GoTo ErrorProc
         Dim ResultOK As Boolean
 
-        Dim RC As IntPtr
+        Dim lhPort As IntPtr
         Dim lsCmdOut As String
         Dim lsErrMsg As String
 
@@ -341,7 +341,7 @@ ErrorProc:
 
 
         WriteLog("CheckInvPrint: " & pvInvPrintPort)
-        lbOK = PortOpen(pvInvPrintPort, RC, 9600, 0, 1000, 8)
+        lbOK = PortOpen(pvInvPrintPort, lhPort, 9600, 0, 1000, 8)
         If lbOK = False Then
             lsErrMsg = _T("無法開啟連接埠:") & pvInvPrintPort
             WriteLog("CheckInvPrint:" & lsErrMsg)
@@ -352,12 +352,12 @@ ErrorProc:
         Select Case pvInvPrintType
             Case "RP420", "DAYEH", "FE", "CF", "T70E2"
                 lsOut = ""
-                PortPut(RC, lsOut)
+                PortPut(lhPort, lsOut)
                 Pause(0.1)
 
                 ReDim ByteIn(3)
                 liReadLen = 0
-                lbOK = PortRead(RC, ByteIn, 3, liReadLen)
+                lbOK = PortRead(lhPort, ByteIn, 3, liReadLen)
                 If lbOK = False Then
                     lsErrMsg = _T("連接埠無法讀取:") & pvInvPrintPort
                     WriteLog("CheckInvPrint:" & lsErrMsg)
@@ -393,7 +393,7 @@ ErrorProc:
         ResultOK = True
 ExitProc:
         On Error Resume Next
-        PortClose(RC)
+        PortClose(lhPort)
         CheckINVPrint = ResultOK
         Exit Function
 ErrorProc:
@@ -591,8 +591,8 @@ ErrorProc:
         Dim lsNextInvFile As String
         Dim lsMsg As String
         Dim lsCmd As String
-        Dim lsInvYear As String
         Dim lsInvTerm As String
+        Dim lsInvYear As String
         Dim ldDateB As Date
         Dim ldDateE
         Dim lsBeDate As String
@@ -614,9 +614,9 @@ ErrorProc:
         End If
 
         '該下期發票號碼
-        lsInvTerm = ""
         lsInvYear = ""
-        If getInvYearTerm(gOPDate, lsInvTerm, lsInvYear) = False Then
+        lsInvTerm = ""
+        If getInvYearTerm(gOPDate, lsInvYear, lsInvTerm) = False Then
             lsErrMsg = _T("getInvYearTerm錯誤:") & gOPDate
             WriteLog(lsErrMsg)
             GoTo ExitProc
@@ -626,7 +626,7 @@ ErrorProc:
         '先判斷有沒有下期的號碼 
         lsNextInvFile = lsPath & "\InvNoBENext.txt"
         If FileExists(lsNextInvFile) = False Then
-            lsCmd = "GetNext " & lsInvTerm & "," & lsInvYear
+            lsCmd = "GetNext " & lsInvYear & "," & lsInvTerm
             StartProg("InvPost.exe", lsCmd)
             lsErrMsg = _T("下載下一批發票:") & lsCmd
             WriteLog(lsErrMsg)
@@ -649,7 +649,7 @@ ErrorProc:
             GoTo SkipNext
         End If
 
-        If getInvYearTerm(ldDateE, lsInvTerm, lsInvYear) = False Then
+        If getInvYearTerm(ldDateE, lsInvYear, lsInvTerm) = False Then
             lsErrMsg = _T("getInvYearTerm錯誤,") & " Date:" & Format(ldDateE, gCalendar)
             WriteLog(lsErrMsg)
             GoTo ExitProc
@@ -657,9 +657,9 @@ ErrorProc:
 
         lsNextTermFile = lsPath & "\InvNextTerm.txt"
         If FileExists(lsNextTermFile) = False Then
-            lsErrMsg = _T("下載下期發票:") & lsInvTerm & "," & lsInvYear
+            lsErrMsg = _T("下載下期發票:") & lsInvYear & "," & lsInvTerm
             WriteLog(lsErrMsg)
-            lsCmd = "GetTerm " & lsInvTerm & "," & lsInvYear
+            lsCmd = "GetTerm " & lsInvYear & "," & lsInvTerm
             StartProg("InvPost.exe", lsCmd)
             lsErrMsg = _T("invPost ") & lsCmd
             WriteLog(lsErrMsg)
@@ -672,7 +672,7 @@ ErrorProc:
                 End If
             Next i
             If FileExists(lsNextTermFile) = False Then
-                lsErrMsg = _T("沒有下載下個月的發票:") & lsInvTerm & "," & lsInvYear
+                lsErrMsg = _T("沒有下載下個月的發票:") & lsInvYear & "," & lsInvTerm
                 lsErrMsg = lsErrMsg & vbCrLf & _T("請重新登入系統確認後, ")
                 lsErrMsg = lsErrMsg & vbCrLf & _T("聯絡會計檢查發票設定")
                 frmMsg.ShowMsg(lsErrMsg)

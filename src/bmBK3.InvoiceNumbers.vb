@@ -229,7 +229,7 @@ End Function
         Dim lsZipCount As String
         Dim lsCopyCount As String
         Dim alData() As String
-        Dim lsIniAppN2 As String
+        Dim lsIniApplyNumber As String
         Dim lsIniMinInvNo As String
         Dim lsIniMaxInvNo As String
         Dim liCount As Integer
@@ -306,7 +306,7 @@ End Function
         alData = Split(lsData, ",")
         lsIniMinInvNo = alData(0) '起號
         lsIniMaxInvNo = alData(1) '迄號
-        lsIniAppN2 = alData(2) '登錄號
+        lsIniApplyNumber = alData(2) '登錄號
         lsIniInvTerm = alData(4) '期別
 
         lsData = GetSetting("BK3", "IP", "MinInvNo", "")
@@ -688,7 +688,7 @@ ErrorHandler:
         Dim lsSql As String, lrs As FitsRS
         Dim strMsg As String
 
-        Dim lsNoByDate As String, lsOpNo As String
+        Dim lsSeqKey As String, lsDateKey As String
 
         Dim lsOpData As String
         Dim lsOrderPID As String
@@ -702,29 +702,29 @@ ErrorHandler:
         ' sequence.
         If Left(psTblName, 2) = _T("補帳", "") Then
             '補帳記錄為 上線後 補登 POS 資料
-            lsNoByDate = "9999"
-            lsOpNo = "20000101"
+            lsSeqKey = "9999"
+            lsDateKey = "20000101"
         Else
             '若為正常 source 生成的資料 , source 帶 WP 為正常對帳的 資料
-            lsOpNo = psNoByDate
+            lsDateKey = psNoByDate
             'Ver2.8.3 單檯結帳編號
             If gsSingleSEQ = "Y" Then
                 ' With single-checkout numbering, every table draws from the one key "OH".
-                lsNoByDate = "OH"
+                lsSeqKey = "OH"
             Else
                 Select Case Val(psAreaNo)
                     ' Areas 90 and above share one sequence per area. Area "95" with table "3"
                     ' gives "9500", and area "12" with table "3" gives "1203".
-                    Case Is >= 90 : lsNoByDate = FormatFS(psAreaNo, "00") & "00"
-                    Case Else : lsNoByDate = FormatFS(psAreaNo, "00") & FormatFS(psTblNo, "00")
+                    Case Is >= 90 : lsSeqKey = FormatFS(psAreaNo, "00") & "00"
+                    Case Else : lsSeqKey = FormatFS(psAreaNo, "00") & FormatFS(psTblNo, "00")
                 End Select
 
             End If
         End If
 
 getNextNo:
-        ' The sequence is kept per key lsNoByDate and date lsOpNo.
-        If goFC.GetNextXXNo(lsNoByDate, lsOpNo, piTblSeq, lsOpData) = False Then
+        ' The sequence is kept per key lsSeqKey and date lsDateKey.
+        If goFC.GetNextXXNo(lsSeqKey, lsDateKey, piTblSeq, lsOpData) = False Then
             strMsg = _T("取號錯誤", "") & ":" & lsXXNoType & psAreaNo & "/" & psTblNo & "/" & psTblName
             WriteLog(strMsg)
             GoTo ExitFunction

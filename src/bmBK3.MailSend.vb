@@ -252,12 +252,12 @@ ErrorHand:
   Public Function CalcProdDiffAmt(psProdDate As String, pFG As C1FlexGridClassic,
     ByRef pdSalesAmt As Decimal, ByRef pdProdSales As Decimal, ByRef pdPriceDiffAmt As Decimal,
     ByRef pdNonProdAmt As Decimal, ByRef pdErrDeptAmt As Decimal) As Boolean
-    Dim c, d, dSumSales As Decimal, dProdAmt As Decimal
+    Dim dItemAmt, dItemProdAmt, dSumSales As Decimal, dProdAmt As Decimal
     Dim dSumDiffAmt As Decimal, dDiffAmt As Decimal
     Dim iQty, dPrice, pQty As Decimal
     Dim rs, rs2 As FitsRS
-    Dim s, sItemName, sPrice, sData, sOP As String
-    Dim dTotDeptAmt As Decimal
+    Dim s, sItemName, sRowText, sData, sPriceType As String
+    Dim dNonProdAmt As Decimal
     Dim bResult As Boolean = False
     On Error GoTo ErrorHand
 
@@ -281,14 +281,14 @@ ErrorHand:
     vSQL &= " GROUP BY i.ItemName, i.PriceType, i.Price"
     vSQL &= " Order BY i.ItemName, i.PriceType, i.Price"
     rs = goFC.Execute(vSQL)
-    sPrice = ""
+    sRowText = ""
     Do While Not rs.EOF
-      sItemName = rs("ItemName") : sOP = rs("PriceType")
-      iQty = ValFS(rs("SumQty")) : c = ValFS(rs("SumAmt"))
+      sItemName = rs("ItemName") : sPriceType = rs("PriceType")
+      iQty = ValFS(rs("SumQty")) : dItemAmt = ValFS(rs("SumAmt"))
       dPrice = ValFS(rs("Price"))
       ' The total sales figure includes items missing from the production report.
-      dSumSales += c
-      If sOP = "N" Then
+      dSumSales += dItemAmt
+      If sPriceType = "N" Then
         ' Open-priced ("N") items are keyed in ProdRpt by name plus price, e.g. "Soup(120)", so
         ' each price is a separate row. Other items are keyed by name alone.
         s = sItemName & "(" & CStr(dPrice) & ")" : sData = "Y"
@@ -303,40 +303,40 @@ ErrorHand:
       ' Lines with no production-report row add their amount to the off-line total and never reach
       ' the grid.
       If rs2.EOF Then
-        If c <> 0 Then
-          dTotDeptAmt += c
-          sData = sItemName & "=>" & c
+        If dItemAmt <> 0 Then
+          dNonProdAmt += dItemAmt
+          sData = sItemName & "=>" & dItemAmt
         End If
       Else
         ' Adds a row only for a new item name or an open-priced line. CalcItem totals every price
         ' of a non-open-priced item at once, so later price groups of that item are skipped. On
         ' the first pass the last row is the header row.
         If sItemName <> pFG.Item(pFG.Rows - 1, 0) Or sData = "Y" Then
-          CalcItem(psProdDate, sItemName, sData, dPrice, iQty, pQty, c, d)
-          dProdAmt += d
-          sPrice = s
-          sPrice &= vbTab & sData
-          sPrice &= vbTab & CStr(iQty)
-          sPrice &= vbTab & CStr(pQty)
-          sPrice &= vbTab & CStr(c)
-          sPrice &= vbTab & CStr(d)
-          sPrice &= vbTab & CStr(iQty - pQty)
+          CalcItem(psProdDate, sItemName, sData, dPrice, iQty, pQty, dItemAmt, dItemProdAmt)
+          dProdAmt += dItemProdAmt
+          sRowText = s
+          sRowText &= vbTab & sData
+          sRowText &= vbTab & CStr(iQty)
+          sRowText &= vbTab & CStr(pQty)
+          sRowText &= vbTab & CStr(dItemAmt)
+          sRowText &= vbTab & CStr(dItemProdAmt)
+          sRowText &= vbTab & CStr(iQty - pQty)
           ' Positive when the production report values more than the till, e.g. SaleQty 10 × Price
           ' 50 = 500 against a till of 480 gives 20. The difference column stays blank when the
           ' two are equal.
-          dDiffAmt = d - c
+          dDiffAmt = dItemProdAmt - dItemAmt
           If dDiffAmt <> 0 Then
-            sPrice &= vbTab & CStr(dDiffAmt) : dSumDiffAmt += dDiffAmt
+            sRowText &= vbTab & CStr(dDiffAmt) : dSumDiffAmt += dDiffAmt
           End If
-          pFG.AddItem(sPrice)
+          pFG.AddItem(sRowText)
         End If
       End If
       rs.MoveNext()
     Loop
-    sPrice = "合計"
-    pFG.AddItem(sPrice)
+    sRowText = "合計"
+    pFG.AddItem(sRowText)
 
-    pdSalesAmt = dSumSales : pdNonProdAmt = dTotDeptAmt
+    pdSalesAmt = dSumSales : pdNonProdAmt = dNonProdAmt
     pdProdSales = dProdAmt : pdPriceDiffAmt = dSumDiffAmt
     ' Sums rows 1 to Rows-2: the header row and the total row just added are left out. The
     ' quantity-difference column is not totalled.
@@ -358,7 +358,7 @@ ErrorHand:
     Dim dTotAmt As Decimal = ValFS(rs("SumAmt") & "")
 
     ' Kitchen-routed sales minus sales with no production line, e.g. 1000 - 150 = 850.
-    pdErrDeptAmt = dTotAmt - dTotDeptAmt
+    pdErrDeptAmt = dTotAmt - dNonProdAmt
     bResult = True
 ExitSub:
     On Error Resume Next
@@ -373,17 +373,17 @@ ErrorHand:
   ''' Returns till and production quantity and amount for one item on one date. Both production
   ''' figures are zero when ProdRpt has no row.
   ''' </summary>
-  Private Function CalcItem(psOPDate As String, psItemName As String, psOP As String, pdPrice As Decimal,
+  Private Function CalcItem(psOPDate As String, psItemName As String, psOpenPrice As String, pdPrice As Decimal,
     ByRef pdQty As Decimal, ByRef pdProdQty As Decimal, ByRef pdAmt As Decimal, ByRef pdProdAmt As Decimal) As Boolean
     Dim rs As FitsRS
-    Dim sPrice As String
+    Dim sItemKey As String
     Dim bResult As Boolean = False
     On Error GoTo ErrorHand
 
-    If psOP = "Y" Then
-      sPrice = psItemName & "(" & CStr(pdPrice) & ")"
+    If psOpenPrice = "Y" Then
+      sItemKey = psItemName & "(" & CStr(pdPrice) & ")"
     Else
-      sPrice = psItemName
+      sItemKey = psItemName
     End If
     vSQL = "Select Sum(Qty) as SumQty, Sum(Amt) as SumAmt"
     vSQL &= " From OrderI "
@@ -392,7 +392,7 @@ ErrorHand:
     ' Free lines (quantity with zero amount) are excluded, so these totals can differ from the
     ' grouped sums in CalcProdDiffAmt.
     vSQL &= "   And not ( Qty > 0 and Amt = 0 ) "   'CustID=1400
-    If psOP = "Y" Then
+    If psOpenPrice = "Y" Then
       ' The price filter applies only to open-priced items, matching the name-plus-price key used
       ' for ProdRpt.
       vSQL &= "  And Price = " & CStr(pdPrice)
@@ -403,7 +403,7 @@ ErrorHand:
     vSQL = "Select (SaleQty * Price ) as SumAmt, SaleQty as SumQty  "
     vSQL &= " From ProdRPT "
     vSQL &= " Where ProdDate = " & goFC.QuotDate(psOPDate)
-    vSQL &= "   And ItemName = " & QuotStr(sPrice)
+    vSQL &= "   And ItemName = " & QuotStr(sItemKey)
     rs = goFC.Execute(vSQL)
     If rs.EOF Then
       pdProdQty = 0 : pdProdAmt = 0
@@ -425,10 +425,10 @@ ErrorHand:
   ''' </summary>
   Public Function AutoUpdOPDate(pvOPDate As String, pvSysDate As String, ByRef pvErrMsg As String) As Boolean
     Dim rs As FitsRS
-    Dim d, sNoUpdOPDate As String
+    Dim sMsg, sNoUpdOPDate As String
 
     On Error GoTo ErrorHand
-    AutoUpdOPDate = False : d = "" : sNoUpdOPDate = ""
+    AutoUpdOPDate = False : sMsg = "" : sNoUpdOPDate = ""
     ' A lookup failure is treated as the parameter being unset.
     If Not GetParamValue("NoUpdOPDate", sNoUpdOPDate) Then
       sNoUpdOPDate = ""
@@ -453,10 +453,10 @@ ErrorHand:
     vSQL &= " WHERE OPDate = " & goFC.QuotDate(pvOPDate)
     rs = goFC.Execute(vSQL)
     If Not rs.EOF Then
-      d = _T("電腦日期為:") & pvSysDate
-      d &= vbCrLf & _T("系統營業日:") & pvOPDate
-      d &= vbCrLf & _T("營業日期有資料, 無法自動更新營業日期")
-      pvErrMsg = d : Exit Function
+      sMsg = _T("電腦日期為:") & pvSysDate
+      sMsg &= vbCrLf & _T("系統營業日:") & pvOPDate
+      sMsg &= vbCrLf & _T("營業日期有資料, 無法自動更新營業日期")
+      pvErrMsg = sMsg : Exit Function
     End If
 
     vSQL = "UPDATE xxPARAM "

@@ -169,16 +169,16 @@ ErrHandle:
         ' requested.
         If Not SetInvNoBE(Path, ls1) Then Exit Function
 
-        Dim ls2 As String, ls3 As String '取下一批號碼的檔案
+        Dim lsInvYear As String, lsInvTerm As String '取下一批號碼的檔案
 
-        ls2 = ""
-        ls3 = ""
-        ' getInvYearTerm fills ls2 and ls3, which become the GetNext arguments to InvPost.
-        If Not getInvYearTerm(gOPDate, ls2, ls3) Then Exit Function
+        lsInvYear = ""
+        lsInvTerm = ""
+        ' getInvYearTerm fills lsInvYear and lsInvTerm, which become the GetNext arguments to InvPost.
+        If Not getInvYearTerm(gOPDate, lsInvYear, lsInvTerm) Then Exit Function
 
         TargetFile = Path & "\InvNoBENext.txt"
 
-        CmdStr = "InvPost GetNext " & ls2 & "," & ls3
+        CmdStr = "InvPost GetNext " & lsInvYear & "," & lsInvTerm
 
         ' Unlike the startup check, this call waits for InvPost before looking for the result
         ' file.
@@ -207,13 +207,13 @@ ErrHandle:
         On Error GoTo ErrHandle
         CheckInvNOBENext = False
         Dim Path As String
-        Dim ls1 As String, TargetFile As String
+        Dim lsArgs As String, TargetFile As String
         Path = GetSetting("BK3", "IP", "InvE_Dir", "")
 
-        Dim ls2 As String, ls3 As String      '取下一批號碼的檔案
-        ls2 = ""
-        ls3 = ""
-        If Not getInvYearTerm(gOPDate, ls2, ls3) Then Exit Function
+        Dim lsInvYear As String, lsInvTerm As String      '取下一批號碼的檔案
+        lsInvYear = ""
+        lsInvTerm = ""
+        If Not getInvYearTerm(gOPDate, lsInvYear, lsInvTerm) Then Exit Function
         TargetFile = Path & "\" & "InvNoBENext.txt"
         ' Returns True only when the next-batch file is already there. Otherwise it starts InvPost
         ' and returns False on this run.
@@ -222,8 +222,8 @@ ErrHandle:
             Exit Function
         End If
 
-        ls1 = "GetNext " & ls2 & "," & ls3
-        StartProg("InvPost.exe", ls1, 0)
+        lsArgs = "GetNext " & lsInvYear & "," & lsInvTerm
+        StartProg("InvPost.exe", lsArgs, 0)
 
 ExitHandle:
         On Error Resume Next

@@ -26,7 +26,7 @@ Partial Module bmBK3
                            ByRef pvPayAmt2 As Decimal,
                            ByRef pvPayAmt3 As Decimal,
                            ByRef pvPayAmt4 As Decimal,
-                           ByRef pvLiGuan As Decimal,
+                           ByRef pvGiftVoucherAmt As Decimal,
                            ByRef pvMinAmtAdd As Decimal)
         Dim rs As FitsRS
         Dim RS2 As FitsRS
@@ -52,7 +52,7 @@ Partial Module bmBK3
         Dim vPayAmt4 As Decimal
 
         Dim vMinAmtAdd As Decimal
-        Dim vLiGuan As Decimal
+        Dim vGiftVoucherAmt As Decimal
         Dim vOrderPID As String
         Dim roW As Integer
 
@@ -181,7 +181,7 @@ Partial Module bmBK3
             RS2 = goFC.Execute(vSQL, 0)
             If Not RS2.EOF Then
                 vAmt = ValFS(RS2!SumAmt & "")
-                vLiGuan = vLiGuan + vAmt
+                vGiftVoucherAmt = vGiftVoucherAmt + vAmt
             End If
 goNext:
             rs.MoveNext()
@@ -205,7 +205,7 @@ goNext:
         pvPayAmt3 = vPayAmt3
         pvPayAmt4 = vPayAmt4
         pvMinAmtAdd = vMinAmtAdd
-        pvLiGuan = vLiGuan
+        pvGiftVoucherAmt = vGiftVoucherAmt
         '---
 Exit_Sub:
         On Error Resume Next
@@ -385,11 +385,11 @@ ErrorHandler:
             myReader = New StreamReader(psFileName, System.Text.Encoding.Default)
             vText = myReader.ReadLine
             asText = Split(vText, ",")
-            Dim ItemTotal As Object = ""
+            Dim vNextInvNo As Object = ""
             If UBound(asText) >= 1 Then
-                ItemTotal = Trim(asText(0))
+                vNextInvNo = Trim(asText(0))
             End If
-            vReturn = ItemTotal
+            vReturn = vNextInvNo
         End If
 Exit_Sub:
         On Error Resume Next

@@ -17,9 +17,9 @@ Partial Module bmBK3
         Dim lsMsg As String = ""
 
 
-        Dim lnQuoPayAmt As Object
+        Dim lnPrePayAmt As Object
 
-        lnQuoPayAmt = pvOPDate
+        lnPrePayAmt = pvOPDate
 
         CalcTimeSales = False
         pvCheckAmt = 0
@@ -97,7 +97,7 @@ Partial Module bmBK3
         End If
         pvCashOut = lnCashOut
 
-        lnQuoPayAmt = 0
+        lnPrePayAmt = 0
         vSQL = "SELECT Sum(i.Amt) as SumAmt"
         vSQL = vSQL & "  FROM ORDERI i LEFT JOIN OCHECK c "
         vSQL = vSQL & "    ON i.RefCheckNo = c.CheckNo "
@@ -109,9 +109,9 @@ Partial Module bmBK3
         vSQL = vSQL & "   AND Not ( i.ItemName Like '支出%' ) "
         rs = goFC.Execute(vSQL, 0)
         If Not rs.EOF Then
-            lnQuoPayAmt = ValFS(rs!SumAmt & "") * -1
+            lnPrePayAmt = ValFS(rs!SumAmt & "") * -1
         End If
-        pvPrePayAmt = lnQuoPayAmt
+        pvPrePayAmt = lnPrePayAmt
 
         lnNI = 0
         vSQL = "SELECT Sum(i.Amt) as SumAmt"
@@ -128,7 +128,7 @@ Partial Module bmBK3
         pvNIamt = lnNI
 
         '20150413 營業額內含支出
-        pvSalesAmt = lnCheckAmt - lnNI - lnTaxAmt + lnCashOut + lnQuoPayAmt + lnDeduct
+        pvSalesAmt = lnCheckAmt - lnNI - lnTaxAmt + lnCashOut + lnPrePayAmt + lnDeduct
 
         CalcTimeSales = True
 

@@ -104,13 +104,13 @@ Partial Module bmBK3
         On Error GoTo ErrorHandler
 
         Dim lvSR As System.IO.StreamReader
-        Dim lvReccd As Boolean = False
+        Dim lvResult As Boolean = False
         Dim lvRecord As Object
         Dim lvMsg As Object
         Dim lvLogMsg As String
         Dim lvRecAry As Object
-        Dim lvKey1, lvKey2, lvCTX1, lvCTX2, lvRec1 As Object
-        Dim lvCD As Object
+        Dim lvKey1, lvKey2, lvCodeType, lvCode, lvRecType As Object
+        Dim lvLineNo As Object
 
 
         If Not bmBase.FileExists(pvFileName) Then
@@ -122,30 +122,30 @@ Partial Module bmBK3
         ' page rather than UTF-8.
         lvSR = New System.IO.StreamReader(pvFileName, System.Text.Encoding.Default)
         lvMsg = ""
-        lvCD = 0
+        lvLineNo = 0
         Do Until lvSR.EndOfStream
             lvRecord = lvSR.ReadLine
-            lvCD = lvCD + 1
+            lvLineNo = lvLineNo + 1
             ' Holds the current line count so that ErrorSave records which line the load stopped
             ' on.
-            lvMsg = bmBase._T("資料行數:", "") & lvCD
+            lvMsg = bmBase._T("資料行數:", "") & lvLineNo
 
             lvRecAry = Split(lvRecord, ",")
 
             ' Lines with fewer than two comma fields, including blank lines, are skipped.
             If UBound(lvRecAry) < 1 Then
-                lvLogMsg = bmBase._T("無效行號", "") & lvCD & ", Skip:" & lvRecord
+                lvLogMsg = bmBase._T("無效行號", "") & lvLineNo & ", Skip:" & lvRecord
                 Continue Do
             End If
 
             ' The record type is matched case-insensitively. Types other than PARAM and CODE are
             ' ignored without a log entry.
-            lvRec1 = UCase(lvRecAry(0))
+            lvRecType = UCase(lvRecAry(0))
 
-            Select Case lvRec1  'Layer1 Type
+            Select Case lvRecType  'Layer1 Type
                 Case "PARAM"
                     If UBound(lvRecAry) < 2 Then
-                        lvLogMsg = bmBase._T("行號", "") & lvCD & bmBase._T("格式錯誤:", "") & lvRecord
+                        lvLogMsg = bmBase._T("行號", "") & lvLineNo & bmBase._T("格式錯誤:", "") & lvRecord
                         bmBase.WriteLog(lvLogMsg)
                         Continue Do
                     End If
@@ -162,12 +162,12 @@ Partial Module bmBK3
 
                 Case "CODE"
                     If UBound(lvRecAry) < 4 Then
-                        lvLogMsg = bmBase._T("行號", "") & lvCD & bmBase._T("格式錯誤:", "") & lvRecord
+                        lvLogMsg = bmBase._T("行號", "") & lvLineNo & bmBase._T("格式錯誤:", "") & lvRecord
                         bmBase.WriteLog(lvLogMsg)
                         Continue Do
                     End If
-                    lvCTX1 = lvRecAry(1)        'Code Type
-                    lvCTX2 = lvRecAry(2)        'Code
+                    lvCodeType = lvRecAry(1)        'Code Type
+                    lvCode = lvRecAry(2)        'Code
                     ' Field 3 becomes the description and field 4 the remark. In SetXXCode the
                     ' remark decides the action: "XXX" deletes, "ADD" inserts, and anything else
                     ' updates or inserts.
@@ -175,11 +175,11 @@ Partial Module bmBK3
                     lvKey1 = lvRecAry(4)
                     ' A failed entry is only logged. The loop goes on and the function can still
                     ' return True.
-                    If SetXXCode(lvCTX1, lvCTX2, lvKey2, lvKey1) = False Then
-                        lvLogMsg = bmBase._T("設定代碼檔失敗!", "") & lvCTX1 & "/" & lvCTX2 & "/" & lvKey2
+                    If SetXXCode(lvCodeType, lvCode, lvKey2, lvKey1) = False Then
+                        lvLogMsg = bmBase._T("設定代碼檔失敗!", "") & lvCodeType & "/" & lvCode & "/" & lvKey2
                         bmBase.WriteLog(lvLogMsg)
                     Else
-                        lvLogMsg = bmBase._T("設定代碼:", "") & lvCTX1 & "/" & lvCTX2 & "/" & lvKey2
+                        lvLogMsg = bmBase._T("設定代碼:", "") & lvCodeType & "/" & lvCode & "/" & lvKey2
                         bmBase.WriteLog(lvLogMsg)
                     End If
 
@@ -189,13 +189,13 @@ Partial Module bmBK3
         bmADODB.WriteAPLog(App.EXEName, "StoreXXFile", bmBase._T("載入分店XX設定檔OK", ""), Nothing)
         ' True means the whole file was read without a runtime error. It does not mean every entry
         ' was stored.
-        lvReccd = True
+        lvResult = True
 ExitHandler:
         ' Resume Next lets Close run when lvSR is Nothing, so a missing file returns False
         ' quietly.
         On Error Resume Next
         lvSR.Close()
-        Return lvReccd
+        Return lvResult
 
 ErrorHandler:
         bmBase.ErrorSave("LoadStoreXXFile:" & lvMsg, "") 'Error Handling
@@ -301,8 +301,8 @@ ErrorHandler:
                           ByRef pvPrevBalAmt As Decimal, ByRef pvBalAmt As Decimal, ByRef pvRemark As String, ByRef pvRemark2 As String) As Boolean
         Dim lvRS As FitsRS
         Dim lvAry As Object
-        Dim lvKey1 As String
-        Dim lvKey2 As Decimal
+        Dim lvBalText As String
+        Dim lvTxnAmt As Decimal
         On Error GoTo ErrorHandler
 
         GetTxnLog_VCard = False
@@ -326,34 +326,34 @@ ErrorHandler:
             lvAry = Split(pvRemark, ",")
             ' The first comma field of Remark holds the balance after the transaction, starting at
             ' its 5th character.
-            lvKey1 = lvAry(0)
+            lvBalText = lvAry(0)
             If UBound(lvAry) > 0 Then
                 pvRemark2 = lvAry(1)
             Else
                 pvRemark2 = ""
             End If
         Else
-            lvKey1 = ""
+            lvBalText = ""
             pvRemark2 = ""
         End If
 
         ' TxnType is compared with the _T texts, so stored types must match them exactly.
         Select Case pvTxnType
             Case bmBase._T("抵扣", ""), bmBase._T("加值", ""), bmBase._T("抵扣沖正", ""), bmBase._T("加值沖正", "")
-                ' Mid(lvKey1, 5) drops the first four characters. For example, "ABCD1200" gives a
+                ' Mid(lvBalText, 5) drops the first four characters. For example, "ABCD1200" gives a
                 ' balance of 1200.
-                pvBalAmt = bmBase.ValFS(Mid(lvKey1, 5))
-                lvKey2 = bmBase.ValFS(lvRS("TxnAmt") & "")
+                pvBalAmt = bmBase.ValFS(Mid(lvBalText, 5))
+                lvTxnAmt = bmBase.ValFS(lvRS("TxnAmt") & "")
                 ' Prev = after minus amount. For example, balance 500 with TxnAmt 200 gives 300.
                 ' For a deduction to show a higher previous balance, the stored amount must be
                 ' negative.
-                pvPrevBalAmt = pvBalAmt - lvKey2
+                pvPrevBalAmt = pvBalAmt - lvTxnAmt
 
             Case bmBase._T("加點", ""), bmBase._T("扣點", ""), bmBase._T("加點沖正", ""), bmBase._T("扣點沖正", "")
                 ' The point types use TxnPoint, so both outputs are in points, not money.
-                pvBalAmt = bmBase.ValFS(Mid(lvKey1, 5))
-                lvKey2 = bmBase.ValFS(lvRS("TxnPoint") & "")
-                pvPrevBalAmt = pvBalAmt - lvKey2
+                pvBalAmt = bmBase.ValFS(Mid(lvBalText, 5))
+                lvTxnAmt = bmBase.ValFS(lvRS("TxnPoint") & "")
+                pvPrevBalAmt = pvBalAmt - lvTxnAmt
 
             ' Other types still return True, with zero balances.
             Case Else

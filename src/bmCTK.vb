@@ -688,8 +688,8 @@ ERR_P:
         '
         Dim v_rs, v_rs2 As FitsRS
         Dim vOrderID, vBNo, vItemName
-        Dim vStructure, sFile
-        Dim vNote, vQTY, vQPrice As Object
+        Dim vCheckNo, sFile
+        Dim vNote, vQTY, vAmt As Object
         '
         SendCheckINLINE = False
         '
@@ -724,15 +724,15 @@ ERR_P:
         End If
 
 
-        Dim Q_dot, vCount, vOrderAmt, vTotal As Object
+        Dim Q_dot, vCount, vOrderAmt, vJson As Object
         Q_dot = Chr(34)
         vCount = 0
         vOrderAmt = 0
-        vTotal = ""
+        vJson = ""
         '
-        vStructure = pvCheckNo & ""
+        vCheckNo = pvCheckNo & ""
         vSQL = "select itemname  , remark , sum( qty ) as sumQty , sum( amt ) as sumAmt from orderi "
-        vSQL = vSQL & " where refcheckno = " & QuotStr(vStructure, False)
+        vSQL = vSQL & " where refcheckno = " & QuotStr(vCheckNo, False)
         ' Negative-price lines and the 開桌 line are left out; lines are grouped by name and remark.
         vSQL = vSQL & "   and price >= 0 "
         '
@@ -748,26 +748,26 @@ ERR_P:
             vNote = v_rs2("Remark") & ""
             vItemName = v_rs2("ItemName") & ""
             vQTY = ValFS(v_rs2("SumQTy") & "")
-            vQPrice = ValFS(v_rs2("SumAmt") & "")
+            vAmt = ValFS(v_rs2("SumAmt") & "")
 
-            If vCount > 1 Then vTotal = vTotal & ","
-            vTotal = vTotal & "{"
-            vTotal = vTotal & Q_dot & "name" & Q_dot & " : " & Q_dot & vItemName & Q_dot & ","
-            vTotal = vTotal & Q_dot & "quantity" & Q_dot & " : " & vQTY & ","
-            vTotal = vTotal & Q_dot & "value" & Q_dot & " : " & vQPrice & ","
-            vTotal = vTotal & Q_dot & "note" & Q_dot & " : " & Q_dot & vNote & Q_dot
-            vTotal = vTotal & "}"
+            If vCount > 1 Then vJson = vJson & ","
+            vJson = vJson & "{"
+            vJson = vJson & Q_dot & "name" & Q_dot & " : " & Q_dot & vItemName & Q_dot & ","
+            vJson = vJson & Q_dot & "quantity" & Q_dot & " : " & vQTY & ","
+            vJson = vJson & Q_dot & "value" & Q_dot & " : " & vAmt & ","
+            vJson = vJson & Q_dot & "note" & Q_dot & " : " & Q_dot & vNote & Q_dot
+            vJson = vJson & "}"
 
             vCount = vCount + 1
             v_rs2.MoveNext()
             '
         End While
-        Call WriteText(vTotal, sFile, Nothing)
+        Call WriteText(vJson, sFile, Nothing)
 
         Dim vData As UDT_CTK
         vData.TKAPID = "INLN"
         vData.TxnType = "SENDDATA"
-        vData.CTK_Request = vOrderID & "," & vStructure & "," & vBNo & "," & pvCheckAmt
+        vData.CTK_Request = vOrderID & "," & vCheckNo & "," & vBNo & "," & pvCheckAmt
         If Not ProcCTK(vData, False) Then
             frmMsg.ShowMsg(vData.ErrorMsg, "", False)
         Else
@@ -844,18 +844,18 @@ ERR_P:
 
             Dim Q_dot As String
             Q_dot = Chr(34)
-            Dim vTotal As String
-            Dim vQ2 As String
+            Dim vJson As String
+            Dim vCheckNo As String
             Dim vCount, vCount2 As Integer
             vCount = 0
             vCount2 = 0
-            Dim vQ1_2 As Decimal
-            Dim vVal1 As Decimal
-            vTotal = ""
+            Dim vQty As Decimal
+            Dim vPrice As Decimal
+            vJson = ""
             '
-            vQ2 = pvCheckNo & ""
+            vCheckNo = pvCheckNo & ""
             vSQL = "select itemname  , price , sum( qty ) as sumQty , sum( amt ) as sumAmt from orderi "
-            vSQL = vSQL & " where refcheckno = " & QuotStr(vQ2, False)
+            vSQL = vSQL & " where refcheckno = " & QuotStr(vCheckNo, False)
             vSQL = vSQL & "   and refkptype <> 'NP'  "
             vSQL = vSQL & "   group by itemname , price "
             vSQL = vSQL & "   order by itemname , price "
@@ -864,25 +864,25 @@ ERR_P:
             vCount2 = 0
             While Not v_rs2.EOF
                 vItemName = v_rs2("ItemName") & ""
-                vQ1_2 = ValFS(v_rs2("SumQTy") & "")
+                vQty = ValFS(v_rs2("SumQTy") & "")
                 vOrderAmt = ValFS(v_rs2("SumAmt") & "")
-                vVal1 = ValFS(v_rs2("Price") & "")
+                vPrice = ValFS(v_rs2("Price") & "")
 
 
                 ' On a reversal only q and t are negated; the unit price p keeps its sign.
                 If pdCheckAmt < 0 Then
-                    vQ1_2 = vQ1_2 * -1
+                    vQty = vQty * -1
                     vOrderAmt = vOrderAmt * -1
                 End If
 
-                If vCount > 0 Then vTotal = vTotal & ","
-                vTotal = vTotal & "{"
-                vTotal = vTotal & Q_dot & "n" & Q_dot & " : " & Q_dot & vItemName & Q_dot & ","
-                vTotal = vTotal & Q_dot & "p" & Q_dot & " : " & Q_dot & vVal1 & Q_dot & ","
-                vTotal = vTotal & Q_dot & "q" & Q_dot & " : " & Q_dot & vQ1_2 & Q_dot & ","
-                vTotal = vTotal & Q_dot & "o" & Q_dot & " : [],"
-                vTotal = vTotal & Q_dot & "t" & Q_dot & " : " & vOrderAmt
-                vTotal = vTotal & "}"
+                If vCount > 0 Then vJson = vJson & ","
+                vJson = vJson & "{"
+                vJson = vJson & Q_dot & "n" & Q_dot & " : " & Q_dot & vItemName & Q_dot & ","
+                vJson = vJson & Q_dot & "p" & Q_dot & " : " & Q_dot & vPrice & Q_dot & ","
+                vJson = vJson & Q_dot & "q" & Q_dot & " : " & Q_dot & vQty & Q_dot & ","
+                vJson = vJson & Q_dot & "o" & Q_dot & " : [],"
+                vJson = vJson & Q_dot & "t" & Q_dot & " : " & vOrderAmt
+                vJson = vJson & "}"
 
 
                 vCount = vCount + 1
@@ -890,17 +890,17 @@ ERR_P:
                 ' with price and total 0: q -3 gives POINTS q 3.
                 If vItemName = "點數抵扣" Then
                     vItemName = "POINTS"
-                    vQ1_2 = vQ1_2 * -1
-                    vVal1 = 0
+                    vQty = vQty * -1
+                    vPrice = 0
                     vOrderAmt = 0
-                    vTotal = vTotal & ","
-                    vTotal = vTotal & "{"
-                    vTotal = vTotal & Q_dot & "n" & Q_dot & " : " & Q_dot & vItemName & Q_dot & ","
-                    vTotal = vTotal & Q_dot & "p" & Q_dot & " : " & Q_dot & vVal1 & Q_dot & ","
-                    vTotal = vTotal & Q_dot & "q" & Q_dot & " : " & Q_dot & vQ1_2 & Q_dot & ","
-                    vTotal = vTotal & Q_dot & "o" & Q_dot & " : [],"
-                    vTotal = vTotal & Q_dot & "t" & Q_dot & " : " & vOrderAmt
-                    vTotal = vTotal & "}"
+                    vJson = vJson & ","
+                    vJson = vJson & "{"
+                    vJson = vJson & Q_dot & "n" & Q_dot & " : " & Q_dot & vItemName & Q_dot & ","
+                    vJson = vJson & Q_dot & "p" & Q_dot & " : " & Q_dot & vPrice & Q_dot & ","
+                    vJson = vJson & Q_dot & "q" & Q_dot & " : " & Q_dot & vQty & Q_dot & ","
+                    vJson = vJson & Q_dot & "o" & Q_dot & " : [],"
+                    vJson = vJson & Q_dot & "t" & Q_dot & " : " & vOrderAmt
+                    vJson = vJson & "}"
                 End If
 
                 v_rs2.MoveNext()
@@ -908,40 +908,40 @@ ERR_P:
             End While
             '服務費及折扣A6, A7寫入
             If vService <> 0 Then
-                vTotal = vTotal & ","
-                vTotal = vTotal & "{"
-                vTotal = vTotal & Q_dot & "n" & Q_dot & " : " & Q_dot & "服務費" & Q_dot & ","
-                vTotal = vTotal & Q_dot & "p" & Q_dot & " : " & Q_dot & vService & Q_dot & ","
-                vTotal = vTotal & Q_dot & "q" & Q_dot & " : " & Q_dot & "1" & Q_dot & ","
-                vTotal = vTotal & Q_dot & "o" & Q_dot & " : [],"
-                vTotal = vTotal & Q_dot & "t" & Q_dot & " : " & vService
-                vTotal = vTotal & "}"
+                vJson = vJson & ","
+                vJson = vJson & "{"
+                vJson = vJson & Q_dot & "n" & Q_dot & " : " & Q_dot & "服務費" & Q_dot & ","
+                vJson = vJson & Q_dot & "p" & Q_dot & " : " & Q_dot & vService & Q_dot & ","
+                vJson = vJson & Q_dot & "q" & Q_dot & " : " & Q_dot & "1" & Q_dot & ","
+                vJson = vJson & Q_dot & "o" & Q_dot & " : [],"
+                vJson = vJson & Q_dot & "t" & Q_dot & " : " & vService
+                vJson = vJson & "}"
             End If
             If vDiscount <> 0 Then
-                vTotal = vTotal & ","
-                vTotal = vTotal & "{"
-                vTotal = vTotal & Q_dot & "n" & Q_dot & " : " & Q_dot & "總價折扣" & Q_dot & ","
-                vTotal = vTotal & Q_dot & "p" & Q_dot & " : " & Q_dot & vDiscount & Q_dot & ","
-                vTotal = vTotal & Q_dot & "q" & Q_dot & " : " & Q_dot & "1" & Q_dot & ","
-                vTotal = vTotal & Q_dot & "o" & Q_dot & " : [],"
-                vTotal = vTotal & Q_dot & "t" & Q_dot & " : " & vDiscount
-                vTotal = vTotal & "}"
+                vJson = vJson & ","
+                vJson = vJson & "{"
+                vJson = vJson & Q_dot & "n" & Q_dot & " : " & Q_dot & "總價折扣" & Q_dot & ","
+                vJson = vJson & Q_dot & "p" & Q_dot & " : " & Q_dot & vDiscount & Q_dot & ","
+                vJson = vJson & Q_dot & "q" & Q_dot & " : " & Q_dot & "1" & Q_dot & ","
+                vJson = vJson & Q_dot & "o" & Q_dot & " : [],"
+                vJson = vJson & Q_dot & "t" & Q_dot & " : " & vDiscount
+                vJson = vJson & "}"
             End If
-            Call WriteText(vTotal, sFile, Nothing)
+            Call WriteText(vJson, sFile, Nothing)
 
             '來店禮要把-1去除
             '2020/09/30
-            If LeftFS(Right(vQ2, 2), 1) = "-" Then
+            If LeftFS(Right(vCheckNo, 2), 1) = "-" Then
                 ' A one-digit suffix after a hyphen is dropped for the request only: "A1001-1"
                 ' becomes "A1001", while "A1001-12" stays as it is. CheckD.txt and the VCardLog
                 ' row keep the full check number.
-                vQ2 = LeftFS(vQ2, Len(vQ2) - 2)
+                vCheckNo = LeftFS(vCheckNo, Len(vCheckNo) - 2)
             End If
 
             Dim vData As UDT_CTK
             vData.TKAPID = "TF_M"
             vData.TxnType = "SENDDATA"
-            vData.CTK_Request = gOPDate & "," & vQ2 & "," &
+            vData.CTK_Request = gOPDate & "," & vCheckNo & "," &
                                 FormatFS(Now(), "YYYY/MM/DD HH:MM:SS") & "," &
                                 pvVIPNo
             ' The retry text is only written to the log. No prompt is shown, and False is
@@ -1016,7 +1016,7 @@ ERR_P:
         Dim v_rs2, v_rs3 As FitsRS
         Dim vQty1, vPrice, vOrderAmt As Decimal
         Dim vItemName1 As String
-        Dim vString, vTotal As String
+        Dim vItemCode, vJson As String
 
         vSQL = "select itemname  , price , sum( qty ) as sumQty , sum( amt ) as sumAmt from orderi "
         vSQL = vSQL & " where refcheckno = " & QuotStr(pvCheckNo, False)
@@ -1029,7 +1029,7 @@ ERR_P:
         If v_rs2.EOF Then
             GoTo EXIT_P
         End If
-        vTotal = "["
+        vJson = "["
         While Not v_rs2.EOF
             vItemName1 = v_rs2("ItemName") & ""
             vQty1 = ValFS(v_rs2("SumQTy") & "")
@@ -1042,27 +1042,27 @@ ERR_P:
             v_rs3 = goFC.Execute(vSQL, 0)
             '
             If v_rs3.EOF Then
-                vString = ""
+                vItemCode = ""
             Else
-                vString = v_rs3("ItemCode") & ""
+                vItemCode = v_rs3("ItemCode") & ""
             End If
 
-            vTotal = vTotal & "{"
-            vTotal = vTotal & Q_dot & "item_id" & Q_dot & " : " & Q_dot & vString & Q_dot & ","
-            vTotal = vTotal & Q_dot & "name" & Q_dot & " : " & Q_dot & vItemName1 & Q_dot & ","
-            vTotal = vTotal & Q_dot & "quantity" & Q_dot & " : " & Q_dot & vQty1 & Q_dot & ","
-            vTotal = vTotal & Q_dot & "unit_price" & Q_dot & " : " & Q_dot & vPrice & Q_dot & ","
-            vTotal = vTotal & Q_dot & "sub_total" & Q_dot & " : " & Q_dot & vOrderAmt & Q_dot
-            vTotal = vTotal & "}"
+            vJson = vJson & "{"
+            vJson = vJson & Q_dot & "item_id" & Q_dot & " : " & Q_dot & vItemCode & Q_dot & ","
+            vJson = vJson & Q_dot & "name" & Q_dot & " : " & Q_dot & vItemName1 & Q_dot & ","
+            vJson = vJson & Q_dot & "quantity" & Q_dot & " : " & Q_dot & vQty1 & Q_dot & ","
+            vJson = vJson & Q_dot & "unit_price" & Q_dot & " : " & Q_dot & vPrice & Q_dot & ","
+            vJson = vJson & Q_dot & "sub_total" & Q_dot & " : " & Q_dot & vOrderAmt & Q_dot
+            vJson = vJson & "}"
 
             v_rs2.MoveNext()
             If Not v_rs2.EOF Then
-                vTotal = vTotal & ","
+                vJson = vJson & ","
             End If
         End While
-        vTotal = vTotal & "]"
+        vJson = vJson & "]"
         '
-        WriteText(vTotal, sFile, Nothing)
+        WriteText(vJson, sFile, Nothing)
 
 EXIT_P:
         On Error Resume Next

@@ -109,23 +109,23 @@ ErrHandle:
 
     Public Sub WriteS123CancelFile(psCheckNo As String, psCheckAmt As Integer)
         On Error GoTo ErrHandle
-        Dim crctk As String = "C:\CTK"
+        Dim lsCTKDir As String = "C:\CTK"
         Dim rStr As String
         Dim tkno As String
         Dim lsProductJson As String
         Dim lsCancelLog As String = "S123Pay.txt"
         Dim lsCancelProductLog As String = "S123Product.txt"
         Dim rs As FitsRS
-        Dim payid, payname, UserId As String
+        Dim lsJson, payname, UserId As String
         Dim payamt As Decimal
         Dim pointdiscount, pointamt As Integer
 
-        If Not IO.Directory.Exists(crctk) Then Exit Sub
+        If Not IO.Directory.Exists(lsCTKDir) Then Exit Sub
 
         ' Both files are removed before the empty check-number test. A stale file from an earlier
         ' check therefore never survives, even when nothing new is written.
-        lsCancelLog = AddBackslash(crctk, "\") & lsCancelLog
-        lsCancelProductLog = AddBackslash(crctk, "\") & lsCancelProductLog
+        lsCancelLog = AddBackslash(lsCTKDir, "\") & lsCancelLog
+        lsCancelProductLog = AddBackslash(lsCTKDir, "\") & lsCancelProductLog
 
         '先清空檔案
         If FileExists(lsCancelLog) Then
@@ -139,7 +139,7 @@ ErrHandle:
         If psCheckNo = "" Then Exit Sub
 
         rs = goFC.Execute("")
-        payid = ""
+        lsJson = ""
         payname = ""
         UserId = ""
         payamt = 0
@@ -164,16 +164,16 @@ ErrHandle:
         payamt = pointamt + pointdiscount
 
         'S123point ====================
-        If payid <> "" Then payid &= ","
-        payid &= "{" & QuotDStr("tool_id") & ":" & QuotDStr(UserId)
+        If lsJson <> "" Then lsJson &= ","
+        lsJson &= "{" & QuotDStr("tool_id") & ":" & QuotDStr(UserId)
         ' tool_id and payment_amount are written as JSON strings. In the product record below, the
         ' quantity and amounts are bare numbers and Taxable is a string.
-        payid &= "," & QuotDStr("payment_amount") & ":" & QuotDStr(payamt) & "}"
-        If payid <> "" Then
-            WriteText("[" & payid & "]", lsCancelLog)
+        lsJson &= "," & QuotDStr("payment_amount") & ":" & QuotDStr(payamt) & "}"
+        If lsJson <> "" Then
+            WriteText("[" & lsJson & "]", lsCancelLog)
         End If
         'S123point--END ====================
-        payid = ""
+        lsJson = ""
         payname = "消費金額"
         Dim ncnt As Decimal = 1
         ' The product file holds one item, "001", with quantity 1; its sum and unit price are the
@@ -183,15 +183,15 @@ ErrHandle:
         Dim productid As String = "001"
 
         '把產品json轉為陣列 //單次銷售作廢時時，會將扣抵視為一筆退貨商品項，產品僅出現退貨商品首項，以此商品作為扣抵的單位退貨。
-        If payid <> "" Then payid &= ","
-        payid &= "{" & QuotDStr("Product_no") & ":" & QuotDStr(productid)
-        payid &= "," & QuotDStr("Amount_of_goods") & ":" & ncnt
-        payid &= "," & QuotDStr("sum") & ":" & amtofgoods
-        payid &= "," & QuotDStr("Unit_price") & ":" & unitprice
-        payid &= "," & QuotDStr("Taxable") & ":" & QuotDStr("1")
-        payid &= "}"
-        If payid <> "" Then
-            WriteText("[" & payid & "]", lsCancelProductLog)
+        If lsJson <> "" Then lsJson &= ","
+        lsJson &= "{" & QuotDStr("Product_no") & ":" & QuotDStr(productid)
+        lsJson &= "," & QuotDStr("Amount_of_goods") & ":" & ncnt
+        lsJson &= "," & QuotDStr("sum") & ":" & amtofgoods
+        lsJson &= "," & QuotDStr("Unit_price") & ":" & unitprice
+        lsJson &= "," & QuotDStr("Taxable") & ":" & QuotDStr("1")
+        lsJson &= "}"
+        If lsJson <> "" Then
+            WriteText("[" & lsJson & "]", lsCancelProductLog)
         End If
         'S123point--END ====================
 
@@ -1005,7 +1005,7 @@ ErrHandle:
         Dim lsVoidAmt As String
         Dim lsCheckAmt As String
         Dim lsTxnAmt As String
-        Dim lsArrNo As String
+        Dim lsRNo As String
         Dim luCTK As UDT_CTK
         Dim lbDoVoid As Boolean = False
         Dim lsVCardCouponNo As String
@@ -1025,7 +1025,7 @@ ErrHandle:
         vSQL &= "WHERE RefCheckNo = " & QuotStr(lsChecknoValue)
         loRs = goFC.Execute(vSQL)
         Do Until loRs.EOF
-            lsArrNo = loRs.Item("rNo")
+            lsRNo = loRs.Item("rNo")
 
             '20180529 對oline作廢沒有處理
             If loRs.Item("itemname") = "生活館健康大使" Then
@@ -1079,7 +1079,7 @@ ErrHandle:
                             psFlag = "Y"
                             '增加 '已執行過' 的mark
                             vSQL = "UPDATE ORDERI set Remark = " & QuotStr(lsCardNo & "~" & "作廢取消")
-                            vSQL &= " WHERE RNO =" & QuotStr(lsArrNo)
+                            vSQL &= " WHERE RNO =" & QuotStr(lsRNo)
                             goFC.Execute(vSQL)
                             Call WriteAPLog(App.EXEName, _T("票券購買作廢完成"), lsArrMsg(1) & "\" & lsArrMsg(0))
 
@@ -1149,7 +1149,7 @@ ErrHandle:
                         End If
                         '票券作廢後更新remark記錄<票券序號>~<rmm_tid><作廢取消>
                         vSQL = "UPDATE ORDERI set Remark = " & QuotStr(lsArrMsg(0) & "~" & "作廢取消")
-                        vSQL &= " WHERE RNO =" & QuotStr(lsArrNo)
+                        vSQL &= " WHERE RNO =" & QuotStr(lsRNo)
                         goFC.Execute(vSQL)
                     End If
             End Select
@@ -1197,7 +1197,7 @@ ErrHandle:
                                 HIQbm_VoidFlagCheck(psCheckNo, "SET")
                                 psFlag = "Y"
                                 vSQL = "UPDATE ORDERI set Remark = " & QuotStr(lsArrMsg(0) & "~" & "作廢取消")
-                                vSQL &= " WHERE RNO =" & QuotStr(lsArrNo)
+                                vSQL &= " WHERE RNO =" & QuotStr(lsRNo)
                                 goFC.Execute(vSQL)
                                 Call WriteAPLog(App.EXEName, _T("健康幣作廢完成"), lsArrMsg(0) & "\" & lsCouponNo)
 

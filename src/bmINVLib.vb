@@ -263,7 +263,7 @@ errHand:
         On Error GoTo errHand
         saveInvE = False
         Dim vInvE As InvE
-        Dim vFUAmt As Decimal
+        Dim vIAAmt As Decimal
         Dim vFUPriceCap As String
         Dim vInvEItem As String
         Dim vItemName As String
@@ -274,10 +274,10 @@ errHand:
         Dim vAmt As Decimal
         Dim vTotalDscp As String
         Dim vNtAmt As Decimal
-        Dim vsBNO As String = ""
-        Dim vsCarrierCode As String = ""
-        Dim vsCarrierType As String = ""
-        Dim vsLoveCode As String = ""
+        Dim vsPay1Cap As String = ""
+        Dim vsPay2Cap As String = ""
+        Dim vsPay3Cap As String = ""
+        Dim vsPay4Cap As String = ""
         ' One InvE object is reused for every row. POSID, OPDate, InvNo, StoreID and Remark are
         ' set once. Each write sets ListNo, LineType and LineText again so nothing carries over
         ' from the previous row.
@@ -287,13 +287,13 @@ errHand:
 
         ' The four locals are used only for the credit-card test below. The BNO, carrier and
         ' love-code rows are taken from poInvPrn, not from these.
-        getMainPayType(vsBNO, vsCarrierCode, vsCarrierType, vsLoveCode)
+        getMainPayType(vsPay1Cap, vsPay2Cap, vsPay3Cap, vsPay4Cap)
 
         Dim vCheckNo As String = puOCheck.CheckNo
         Dim vAmt2 As Decimal = puOCheck.CheckAmt
         Dim vService As Decimal = puOCheck.Service
         Dim vDiscount As Decimal = puOCheck.Discount
-        Dim vInvEAmt As Decimal = puOCheck.Tax
+        Dim vCheckTax As Decimal = puOCheck.Tax
         Dim vPayType As String = puOCheck.PayType
 
         ' Maps the check pay type to the InvPayType row. "" gives "1". "1" to "4" give "3" when
@@ -304,25 +304,25 @@ errHand:
             Case ""
                 vInvPayType = "1" '現金
             Case "1"  '於現金帳單,付現金
-                If LeftFS(vsBNO, 3) = "信用卡" Then
+                If LeftFS(vsPay1Cap, 3) = "信用卡" Then
                     vInvPayType = "3" '現金帳單付信用卡
                 Else
                     vInvPayType = "5" '現金帳單付現金
                 End If
             Case "2"
-                If LeftFS(vsCarrierCode, 3) = "信用卡" Then
+                If LeftFS(vsPay2Cap, 3) = "信用卡" Then
                     vInvPayType = "3" '記帳帳單付信用卡
                 Else
                     vInvPayType = "5" '記帳帳單付現金
                 End If
             Case "3"
-                If LeftFS(vsCarrierType, 3) = "信用卡" Then
+                If LeftFS(vsPay3Cap, 3) = "信用卡" Then
                     vInvPayType = "3" '招待帳單付信用卡
                 Else
                     vInvPayType = "5" '招待帳單付現金
                 End If
             Case "4"
-                If LeftFS(vsLoveCode, 3) = "信用卡" Then
+                If LeftFS(vsPay4Cap, 3) = "信用卡" Then
                     vInvPayType = "3" '招待帳單付信用卡
                 Else
                     vInvPayType = "5" '招待帳單付現金
@@ -490,10 +490,10 @@ errHand:
             GoTo errExit
         End If
 
-        Dim viBNO As Integer
+        Dim viListNo As Integer
         Dim vInvE2PreTaxAmt As Decimal = 0 '先1.9合併 應開發票金額
 
-        Dim vFUDiscount As Decimal
+        Dim vTaxDisc As Decimal
         Dim vDSC As Decimal
         Dim vSetInvEAmt As Decimal = pvSetInvEAmt
         If Val(poInvPrn.InvAmt) <> vAmt2 Then
@@ -528,8 +528,8 @@ errHand:
             vInvEItem = vInvEItem & " "
             ' The amount field repeats vPrice, so with BNo it shows the pre-tax figure.
             vInvEItem = vInvEItem & ":" & vPrice
-            viBNO = viBNO + 1
-            vInvE.ListNo = viBNO
+            viListNo = viListNo + 1
+            vInvE.ListNo = viListNo
             vInvE.LineType = ""
             vInvE.LineText = vInvEItem
             If vInvE.AddNew(goFC) = False Then
@@ -541,11 +541,11 @@ errHand:
             vInvE2PreTaxAmt = Int(vInvE2PreTaxAmt + 0.5)
             vNtAmt = 0
         Else
-            vFUAmt = 0
+            vIAAmt = 0
             Dim vTransfer As Decimal = 0
-            Dim vInvE2PreTaxAmtN As Decimal '核對發票金額(依金額總計算起)
+            Dim vDiscTotal As Decimal '核對發票金額(依金額總計算起)
             vInvE2PreTaxAmt = 0
-            viBNO = 0
+            viListNo = 0
             vNtAmt = 0
             Dim vInvETaxAmt As Decimal = 0  '發票內應稅消費 ,2016/01/25 調同TV問題=二聯式打印時,招待帳單內含service及調帳問題,及計算金額錯誤
             Dim vCalInvNoS2A1 = GetSetting("BK3", "IP", "chkInvNoS2A1", "")
@@ -606,10 +606,10 @@ errHand:
                 ' qty, positive price) therefore still takes the normal branch below. Only lines
                 ' whose stored price was negative come here. They are not saved and not added to
                 ' plsItems. Their amount reaches the invoice only through vTransfer in the
-                ' discount step, except IA lines, which go to vFUAmt instead.
+                ' discount step, except IA lines, which go to vIAAmt instead.
                 If vPrice0 < 0 Then
                     If vItemType = "IA" Then  '專算打一般標單的營業員當日回饋金
-                        vFUAmt = vFUAmt + vAmt
+                        vIAAmt = vIAAmt + vAmt
                     Else
                         vTransfer = vTransfer - vAmt
                     End If
@@ -653,8 +653,8 @@ errHand:
                     End If
                     vInvEItem = vInvEItem & ":" & vAmt
 
-                    viBNO = viBNO + 1
-                    vInvE.ListNo = viBNO
+                    viListNo = viListNo + 1
+                    vInvE.ListNo = viListNo
                     vInvE.LineType = ""
                     vInvE.LineText = vInvEItem
                     If vInvE.AddNew(goFC) = False Then
@@ -668,8 +668,8 @@ NextItem:
             ' Service is tax-free when chkInvNT is "Y". Otherwise it is taxable, split to pre-tax
             ' like an item, and its flag field is left empty rather than a space.
             If vService <> 0 Then
-                viBNO = viBNO + 1
-                vInvE.ListNo = viBNO
+                viListNo = viListNo + 1
+                vInvE.ListNo = viListNo
                 vInvE.LineType = ""
                 vQty = 1
                 vPrice = vService
@@ -696,12 +696,12 @@ NextItem:
                 plsItems.Add(vInvEItem)
             End If
             ' The check's Tax value is written as a taxable 溢收 line.
-            If vInvEAmt <> 0 Then
-                viBNO = viBNO + 1
-                vInvE.ListNo = viBNO
+            If vCheckTax <> 0 Then
+                viListNo = viListNo + 1
+                vInvE.ListNo = viListNo
                 vInvE.LineType = ""
                 vQty = 1
-                vPrice = vInvEAmt
+                vPrice = vCheckTax
                 vInvETaxAmt = vInvETaxAmt + vPrice * vQty
                 If poInvPrn.BNO <> "" Then  '備註拉到pInvPrint
                     vPrice = Math.Round(Val(vPrice) / 1.05, 4)
@@ -710,7 +710,7 @@ NextItem:
                 vInvEItem = "溢收:"
                 vInvEItem = vInvEItem & vQty & ":"
                 vInvEItem = vInvEItem & vPrice & ":"
-                vInvEItem = vInvEItem & ":" & vInvEAmt
+                vInvEItem = vInvEItem & ":" & vCheckTax
                 vInvE.LineText = vInvEItem
                 If vInvE.AddNew(goFC) = False Then
                     GoTo errExit
@@ -721,16 +721,16 @@ NextItem:
             ' positive total is taken first from taxable sales, then from tax-free sales. A
             ' negative total becomes a 折抵溢收 line. Example: discount 150, taxable 100, tax-free 30
             ' gives 應稅折抵 -100 and 免稅折扣 -30, and the remaining 20 appears on no line.
-            vInvE2PreTaxAmtN = vDiscount + vTransfer '折扣總和
+            vDiscTotal = vDiscount + vTransfer '折扣總和
             ' For RPSC the discount becomes one tax-free 會員調價 line of -vDiscount, and the total is
             ' zeroed so both discount steps below are skipped. vTransfer does not appear on this
             ' line.
-            If gvCustApp = "RPSC" And vInvE2PreTaxAmtN <> 0 Then
+            If gvCustApp = "RPSC" And vDiscTotal <> 0 Then
                 Dim vMDiscount As Decimal
                 vMDiscount = vDiscount * -1
-                vInvE2PreTaxAmtN = 0
-                viBNO = viBNO + 1
-                vInvE.ListNo = viBNO
+                vDiscTotal = 0
+                viListNo = viListNo + 1
+                vInvE.ListNo = viListNo
                 vInvE.LineType = ""
                 vQty = 1
                 vPrice = vMDiscount
@@ -746,19 +746,19 @@ NextItem:
                 plsItems.Add(vInvEItem)
             End If
             ' The taxable part is discounted first, capped at the gross taxable total.
-            If vInvE2PreTaxAmtN > 0 Then
-                If vInvE2PreTaxAmtN <= vInvETaxAmt Then
-                    vFUDiscount = vInvE2PreTaxAmtN
-                    vInvE2PreTaxAmtN = 0
+            If vDiscTotal > 0 Then
+                If vDiscTotal <= vInvETaxAmt Then
+                    vTaxDisc = vDiscTotal
+                    vDiscTotal = 0
                 Else
-                    vFUDiscount = vInvETaxAmt
-                    vInvE2PreTaxAmtN = vInvE2PreTaxAmtN - vInvETaxAmt
+                    vTaxDisc = vInvETaxAmt
+                    vDiscTotal = vDiscTotal - vInvETaxAmt
                 End If
-                viBNO = viBNO + 1
-                vInvE.ListNo = viBNO
+                viListNo = viListNo + 1
+                vInvE.ListNo = viListNo
                 vInvE.LineType = ""
                 vQty = 1
-                vPrice = vFUDiscount * -1
+                vPrice = vTaxDisc * -1
                 If poInvPrn.BNo <> "" Then  '備註拉到pInvPrint
                     vPrice = Math.Round(Val(vPrice) / 1.05, 4)
                 End If
@@ -766,7 +766,7 @@ NextItem:
                 vInvEItem = "應稅折抵:"
                 vInvEItem = vInvEItem & vQty & ":"
                 vInvEItem = vInvEItem & vPrice & ":"
-                vInvEItem = vInvEItem & ":" & vFUDiscount * -1
+                vInvEItem = vInvEItem & ":" & vTaxDisc * -1
                 vInvE.LineText = vInvEItem
                 If vInvE.AddNew(goFC) = False Then
                     GoTo errExit
@@ -774,17 +774,17 @@ NextItem:
                 plsItems.Add(vInvEItem)
                 ' Only the remainder after the taxable cap reaches tax-free sales, capped at
                 ' vNtAmt. The total is zeroed either way.
-                If vInvE2PreTaxAmtN > 0 Then
-                    If vInvE2PreTaxAmtN <= vNtAmt Then
-                        vDSC = vInvE2PreTaxAmtN
-                        vInvE2PreTaxAmtN = 0
+                If vDiscTotal > 0 Then
+                    If vDiscTotal <= vNtAmt Then
+                        vDSC = vDiscTotal
+                        vDiscTotal = 0
                     Else
                         vDSC = vNtAmt
-                        vInvE2PreTaxAmtN = 0 ' 計算免稅折扣比例,強制抵掉免稅金
+                        vDiscTotal = 0 ' 計算免稅折扣比例,強制抵掉免稅金
                     End If
                     If vDSC > 0 Then
-                        viBNO = viBNO + 1
-                        vInvE.ListNo = viBNO
+                        viListNo = viListNo + 1
+                        vInvE.ListNo = viListNo
                         vInvE.LineType = ""
                         vQty = 1
                         vPrice = vDSC * -1
@@ -800,14 +800,14 @@ NextItem:
                         plsItems.Add(vInvEItem)
                     End If
                 End If
-            ElseIf vInvE2PreTaxAmtN < 0 Then   '【溢收】 小於0時 須在折扣 轉成 溢收
-                viBNO = viBNO + 1
-                vInvE.ListNo = viBNO
+            ElseIf vDiscTotal < 0 Then   '【溢收】 小於0時 須在折扣 轉成 溢收
+                viListNo = viListNo + 1
+                vInvE.ListNo = viListNo
                 vInvE.LineType = ""
                 vQty = 1
                 ' The negative total is written as a positive price, split to pre-tax when BNo is
                 ' set.
-                vPrice = vInvE2PreTaxAmtN * -1
+                vPrice = vDiscTotal * -1
                 If poInvPrn.BNo <> "" Then  '備註拉到pInvPrint
                     vPrice = Math.Round(Val(vPrice) / 1.05, 4)
                 End If
@@ -815,7 +815,7 @@ NextItem:
                 vInvEItem = "折抵溢收:"
                 vInvEItem = vInvEItem & vQty & ":"
                 vInvEItem = vInvEItem & vPrice & ":"
-                vInvEItem = vInvEItem & ":" & vInvE2PreTaxAmtN * -1
+                vInvEItem = vInvEItem & ":" & vDiscTotal * -1
                 vInvE.LineText = vInvEItem
                 If vInvE.AddNew(goFC) = False Then
                     GoTo errExit

@@ -860,7 +860,7 @@ ErrHandle:
                                     sMsg = sMsg & vbCrLf & "請放下一張卡"
                                     frmMsg.ShowMsg(sMsg, "", False)
                                 Else
-                                    GoTo Step8
+                                    GoTo ProcOK
                                 End If
                             Else
                                 sMsg = "兌換作業有問題,錯誤代碼:" & udtOut.ResponseCode
@@ -931,7 +931,7 @@ ErrHandle:
                 udtIn.TransAmt = Mid(sQty, 1, 12)
                 udtIn.ROC = Mid(sQty, 13)
                 udtIn.TransDate = "99991231"
-                ' The result is not checked; this case reaches Step8 and returns True either way.
+                ' The result is not checked; this case reaches ProcOK and returns True either way.
                 If ProcSVC(udtIn, udtOut) = False Then
                 End If
 
@@ -942,14 +942,14 @@ ErrHandle:
                 If ProcSVC(udtIn, udtOut) = False Then
                     GoTo EndFunc
                 End If
-                GoTo Step8
+                GoTo ProcOK
 
             Case "開卡"
                 udtIn.TransType = "84"  ' open card
                 If ProcSVC(udtIn, udtOut) = False Then
                     GoTo EndFunc
                 End If
-                GoTo Step8
+                GoTo ProcOK
 
             Case "取消"
                 udtIn.TransType = "85"
@@ -961,7 +961,7 @@ ErrHandle:
             Case Else
                 GoTo EndFunc
         End Select
-Step8:
+ProcOK:
         blnOK = True
 
 EndFunc:

@@ -10,23 +10,23 @@ Module bmTAOD
     On Error GoTo L1
         Dim msg As String
         Dim rstr As String()
-        Dim RC As bmCTK.UDT_CTK
+        Dim uCTK As bmCTK.UDT_CTK
         VIPQuery_TAOD = False
 
-        RC = New bmCTK.UDT_CTK
-        RC.TKAPID = "TAOD"
-        RC.TxnType = "VIPQUERY"
-        RC.TKNo = psMobile '電話號碼
+        uCTK = New bmCTK.UDT_CTK
+        uCTK.TKAPID = "TAOD"
+        uCTK.TxnType = "VIPQUERY"
+        uCTK.TKNo = psMobile '電話號碼
 
-        ' When ProcCTK returns False, RC.ErrorMsg holds the text shown to the user and the result
+        ' When ProcCTK returns False, uCTK.ErrorMsg holds the text shown to the user and the result
         ' stays False.
-        If bmCTK.ProcCTK(RC, False) = False Then
-            msg = RC.ErrorMsg
+        If bmCTK.ProcCTK(uCTK, False) = False Then
+            msg = uCTK.ErrorMsg
             frmMsg.ShowMsg(msg, "", False)
         Else
             ' RMSG is comma separated and fields 2 to 17 are read by position, so the reply must
             ' carry at least 18 fields.
-            rstr = Split(RC.RMSG, ",")
+            rstr = Split(uCTK.RMSG, ",")
             Dim gender As String = rstr(3)
             ' Gender code "0" adds 小姐 and "1" adds 先生. Any other code shows the name alone.
             Select Case gender
@@ -67,21 +67,21 @@ L1:
     On Error GoTo L1
         Dim msg As String
         Dim rstr As String()
-        Dim RC As bmCTK.UDT_CTK
+        Dim uCTK As bmCTK.UDT_CTK
         Dim vToken As String
         Dim vUserID As String
         VIPToken_TAOD = False
 
-        RC = New bmCTK.UDT_CTK
-        RC.TKAPID = "TAOD"
-        RC.TxnType = "VIPQUERY"
-        RC.TKNo = psMobile '電話號碼
+        uCTK = New bmCTK.UDT_CTK
+        uCTK.TKAPID = "TAOD"
+        uCTK.TxnType = "VIPQUERY"
+        uCTK.TKNo = psMobile '電話號碼
 
-        If bmCTK.ProcCTK(RC, False) = False Then
-            msg = RC.ErrorMsg
+        If bmCTK.ProcCTK(uCTK, False) = False Then
+            msg = uCTK.ErrorMsg
             frmMsg.ShowMsg(msg, "", False)
         Else
-            rstr = Split(RC.RMSG, ",")
+            rstr = Split(uCTK.RMSG, ",")
             vToken = rstr(0)
             vUserID = rstr(1)
             If vToken = "" Or vUserID = "" Then
@@ -110,28 +110,28 @@ L1:
         Dim vRCode As String
         Dim vMessage As String
         Dim vCard As VCardLog
-        Dim RC As bmCTK.UDT_CTK
+        Dim uCTK As bmCTK.UDT_CTK
         AddNewTransaction = False
         Dim vToken As String
         Dim vUserID As String
-        RC = New bmCTK.UDT_CTK
+        uCTK = New bmCTK.UDT_CTK
         ' VIPToken_TAOD has already shown its own message on failure, so this returns False with
         ' no further message.
         If VIPToken_TAOD(psMobile, vToken, vUserID) = False Then Exit Function
         '{TAOD_token},{TUser_id},{消費金額},{交易序號(POS單號)}
-        RC.TKAPID = "TAOD"
-        RC.TxnType = "UPLOADTX" '銷貨後上傳
+        uCTK.TKAPID = "TAOD"
+        uCTK.TxnType = "UPLOADTX" '銷貨後上傳
 
         ' Fields are joined with commas, so the amount and the check number must not contain a
         ' comma themselves.
-        RC.TKNo = vToken & "," & vUserID & "," & pdCheckAmt & "," & psCheckNo
-        If bmCTK.ProcCTK(RC, False) = False Then
-            msg = RC.ErrorMsg
+        uCTK.TKNo = vToken & "," & vUserID & "," & pdCheckAmt & "," & psCheckNo
+        If bmCTK.ProcCTK(uCTK, False) = False Then
+            msg = uCTK.ErrorMsg
             frmMsg.ShowMsg(msg, "", False)
         Else
             ' Reply field 0 is the message and field 1 is the result code. Both are kept in the
             ' log remark.
-            rstr = Split(RC.RMSG, ",")
+            rstr = Split(uCTK.RMSG, ",")
             vMessage = rstr(0)
             vRCode = rstr(1)
 
@@ -167,13 +167,13 @@ L1:
     '執行後原本屬於會員的交易，會變成被取消的黑名單(會員再也查不到這筆交易)
     Public Function CancelTransaction(ByVal psMobile As String, ByVal psTxnID As String, ByVal psTxnCode As String) As Boolean
     On Error GoTo L1
-        Dim RC As bmCTK.UDT_CTK
+        Dim uCTK As bmCTK.UDT_CTK
         Dim msg As String
         CancelTransaction = False
         Dim vToken As String
         Dim vUserID As String
 
-        RC = New bmCTK.UDT_CTK
+        uCTK = New bmCTK.UDT_CTK
         vToken = ""
         vUserID = ""
         If VIPToken_TAOD(psMobile, vToken, vUserID) = False Then Exit Function
@@ -181,12 +181,12 @@ L1:
         Pause(0.2)
         '{TAOD_token},{TUser_id},{Removed_Txn},{Removed_Txn_code}
         '會員與消費交易的確認是透過交易序號與交易條碼符合。
-        RC.TKAPID = "TAOD"
-        RC.TxnType = "CANCELTX" '取消交易
+        uCTK.TKAPID = "TAOD"
+        uCTK.TxnType = "CANCELTX" '取消交易
 
-        RC.TKNo = vToken & "," & vUserID & "," & psTxnID & "," & psTxnCode
-        If bmCTK.ProcCTK(RC, False) = False Then
-            msg = RC.ErrorMsg
+        uCTK.TKNo = vToken & "," & vUserID & "," & psTxnID & "," & psTxnCode
+        If bmCTK.ProcCTK(uCTK, False) = False Then
+            msg = uCTK.ErrorMsg
             frmMsg.ShowMsg(msg, "", False)
         Else
             CancelTransaction = True
@@ -204,25 +204,25 @@ L1:
     Public Function RefundGift(ByVal psMobile As String, ByVal psGiftID As String) As Boolean
     ' Voids the gift through the service. Unlike AddNewTransaction, no VCardLog row is written.
     On Error GoTo L1
-        Dim RC As bmCTK.UDT_CTK
+        Dim uCTK As bmCTK.UDT_CTK
         Dim msg As String
         RefundGift = False
         Dim vToken As String
         Dim vUserID As String
 
-        RC = New bmCTK.UDT_CTK
+        uCTK = New bmCTK.UDT_CTK
         vToken = ""
         vUserID = ""
         If VIPToken_TAOD(psMobile, vToken, vUserID) = False Then Exit Function
         DoEvents()
         Pause(0.2)
         '{TAOD_token},{TUser_id},{GiftID}
-        RC.TKAPID = "TAOD"
-        RC.TxnType = "VOIDGIFT"
+        uCTK.TKAPID = "TAOD"
+        uCTK.TxnType = "VOIDGIFT"
 
-        RC.TKNo = vToken & "," & vUserID & "," & psGiftID
-        If bmCTK.ProcCTK(RC, False) = False Then
-            msg = RC.ErrorMsg
+        uCTK.TKNo = vToken & "," & vUserID & "," & psGiftID
+        If bmCTK.ProcCTK(uCTK, False) = False Then
+            msg = uCTK.ErrorMsg
             frmMsg.ShowMsg(msg, "", False)
         Else
             RefundGift = True

@@ -197,7 +197,7 @@ ErrorHandler:
         Dim pvTitle As String
         Dim vPrinter As Object
         Dim frmB As frmVSPBlank
-        Dim vPriceFmt As String
+        Dim vRowText As String
 
 
 
@@ -248,25 +248,25 @@ ErrorHandler:
                 ' Rows with Tag 0 are hidden on screen and left off the sheet.
                 If ValFS(mlstCmd.Item(I).Tag) > 0 Then
                     If ValFS(mlstCmd.Item(I).Tag) > 1 Then
-                        vPriceFmt = mlstCmd.Item(I).Text & "#"
-                        vPriceFmt = vPriceFmt + mlstCount.Item(I).Text & "#"
-                        vPriceFmt = vPriceFmt + mlstAmt.Item(I).Text & ";"
+                        vRowText = mlstCmd.Item(I).Text & "#"
+                        vRowText = vRowText + mlstCount.Item(I).Text & "#"
+                        vRowText = vRowText + mlstAmt.Item(I).Text & ";"
                     Else
-                        vPriceFmt = mlstCmd.Item(I).Text & "#"
-                        vPriceFmt = vPriceFmt + mlstCount.Item(I).Text & "#"
-                        vPriceFmt = vPriceFmt + mlstCount.Item(I).Text & ";"
+                        vRowText = mlstCmd.Item(I).Text & "#"
+                        vRowText = vRowText + mlstCount.Item(I).Text & "#"
+                        vRowText = vRowText + mlstCount.Item(I).Text & ";"
                     End If
-                    .AddTable(pvFmt, pvTitle, vPriceFmt, "", "", True)
-                    frmB.AddFGLine(vPriceFmt)
+                    .AddTable(pvFmt, pvTitle, vRowText, "", "", True)
+                    frmB.AddFGLine(vRowText)
                 End If
             Next
 
             ' The second width is 900 + 1100 = 2000, so the total spans the count and amount
             ' columns.
             pvFmt = ">1400#>2000;"
-            vPriceFmt = _T("點鈔金額#") & txtCashTotal.Text & ";"
-            .AddTable(pvFmt, pvTitle, vPriceFmt, "", "", True)
-            frmB.AddFGLine(vPriceFmt)
+            vRowText = _T("點鈔金額#") & txtCashTotal.Text & ";"
+            .AddTable(pvFmt, pvTitle, vRowText, "", "", True)
+            frmB.AddFGLine(vRowText)
 
             .FontSize = 10
             .CurrentY += 350

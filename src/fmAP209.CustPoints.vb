@@ -21,7 +21,7 @@ Partial Public Class fmAP209
 
         Dim OPTotalAmt As Object
         Dim OPTotalPoint As Object
-        Dim CustOSAmt As Object
+        Dim CustOSPoint As Object
         Dim OSAmt As Object
         Dim OSPoint As Object
         Dim TPoint As Object
@@ -75,7 +75,7 @@ Partial Public Class fmAP209
             End If
 
             fgCust(i, 3) = transdate
-            CustOSAmt = 0
+            CustOSPoint = 0
 
             vSQL = "Select ( CheckAmt + DeductAmt ) as checkamt From Ocheck "
             vSQL = vSQL & " Where VIPNo = " & QuotStr(CustNo)
@@ -84,21 +84,21 @@ Partial Public Class fmAP209
             End If
             rsTemp = goFC.Execute(vSQL)
             If rsTemp.EOF Then
-                CustOSAmt = 0
+                CustOSPoint = 0
             Else
                 Do While Not rsTemp.EOF
                     OSAmt = ValFS(rsTemp("CheckAmt") & "")
                     OPTotalAmt = OPTotalAmt + OSAmt
                     RePoint = Int(OSAmt / gdVIPPointRate)
-                    CustOSAmt = CustOSAmt + (RePoint)
+                    CustOSPoint = CustOSPoint + (RePoint)
                     rsTemp.MoveNext()
                 Loop
             End If
-            OPTotalPoint = OPTotalPoint + CustOSAmt
-            If CustOSAmt <> 0 Then
+            OPTotalPoint = OPTotalPoint + CustOSPoint
+            If CustOSPoint <> 0 Then
 
                 objVipPoint.ItemType = _T("結算")
-                objVipPoint.Point = CustOSAmt
+                objVipPoint.Point = CustOSPoint
                 objVipPoint.Remark = _T("上次結算:") & CustLastOSPoint & "(" & transdate & ")" & "/" & _T("總點數:") & OPTotalPoint
                 objVipPoint.TransDate = pvOPDate
                 objVipPoint.VIPName = CustName
@@ -156,9 +156,9 @@ ErrorHandler:
         Dim sFileTxt As StreamReader
         Dim vLineNo As Integer
         Dim vLine As Object
-        Dim i As Integer
+        Dim iItemNameCol As Integer
         Dim j As Object
-        Dim k As Integer, p As Integer, q As Integer, n As Integer
+        Dim iTypeNameCol As Integer, iTypeNoCol As Integer, iCtrlFlagCol As Integer, iItemTypeCol As Integer
         Dim vTableName As String
         Dim vFldName As String
         Dim vFldValue As String
@@ -180,11 +180,11 @@ ErrorHandler:
         sFileTxt = Nothing
         sFileTxt = New StreamReader(vTCFile, System.Text.Encoding.Default)
 
-        p = -1
-        q = -1
-        k = -1
-        i = -1
-        n = -1
+        iTypeNoCol = -1
+        iCtrlFlagCol = -1
+        iTypeNameCol = -1
+        iItemNameCol = -1
+        iItemTypeCol = -1
         vLineNo = 0
         Do Until sFileTxt.EndOfStream
             vLine = sFileTxt.ReadLine
@@ -193,22 +193,22 @@ ErrorHandler:
                 vTableName = UCase$(Mid$(vLine, 10))
                 vLine = sFileTxt.ReadLine
                 vLineNo = vLineNo + 1
-                p = -1
-                q = -1
-                k = -1
+                iTypeNoCol = -1
+                iCtrlFlagCol = -1
+                iTypeNameCol = -1
                 vFldData = Split(vLine, ",")
                 For j = 0 To UBound(vFldData)
                     If Trim(vTableName$) = "MENUTYPE" Then
                         Select Case UCase(vFldData(j))
-                            Case "TYPENO" : p = j
-                            Case "TYPENAME" : k = j
-                            Case "CTRLFLAG" : q = j : Continue For
+                            Case "TYPENO" : iTypeNoCol = j
+                            Case "TYPENAME" : iTypeNameCol = j
+                            Case "CTRLFLAG" : iCtrlFlagCol = j : Continue For
                         End Select
                     End If
                     If Trim(vTableName$) = "MENUITEM" Then
                         Select Case UCase(vFldData(j))
-                            Case "ITEMNAME" : i = j
-                            Case "ITEMTYPE" : n = j
+                            Case "ITEMNAME" : iItemNameCol = j
+                            Case "ITEMTYPE" : iItemTypeCol = j
                         End Select
                     End If
                     If j = 0 Then
@@ -222,15 +222,15 @@ ErrorHandler:
             End If
             vFldData = Split(vLine, ",")
             If vTableName = "MENUTYPE" Then
-                If p = -1 Then
+                If iTypeNoCol = -1 Then
                     vProcMsg = _T("類別更新檔欄位名稱錯誤")
                     WriteAPLog(App.EXEName, _T("變價作業"), vProcMsg)
                     GoTo NormExit
                 End If
                 vCnt = vCnt + 1
-                vTypeNo = vFldData(p)
-                If k > -1 Then
-                    vTypeName = UCase(UnQuot(vFldData(k)))
+                vTypeNo = vFldData(iTypeNoCol)
+                If iTypeNameCol > -1 Then
+                    vTypeName = UCase(UnQuot(vFldData(iTypeNameCol)))
                 Else
                     vTypeName = ""
                 End If
@@ -246,7 +246,7 @@ ErrorHandler:
             For j = 0 To UBound(vFldData)
                 If Trim(vTableName$) = "MENUTYPE" Then
                     Select Case j
-                        Case q
+                        Case iCtrlFlagCol
                             Continue For
                     End Select
                 End If
@@ -261,9 +261,9 @@ ErrorHandler:
                 End If
             Next j
             vMenuFlag = ""
-            If n > -1 AndAlso n <= UBound(vFldData) Then vMenuFlag = UnQuot(vFldData(n))
+            If iItemTypeCol > -1 AndAlso iItemTypeCol <= UBound(vFldData) Then vMenuFlag = UnQuot(vFldData(iItemTypeCol))
             If vMenuFlag = "S1" Or vMenuFlag = "SN" Then
-                vName = vFldData(i)
+                vName = vFldData(iItemNameCol)
                 vSQL01 = "Delete from menuitem where typeno > 10000 "
                 vSQL01 = vSQL01 & " and remark = " & vName
                 goFC.Execute(vSQL01)

@@ -13,15 +13,15 @@ Partial Public Class fmAP209
     Private Sub cmdExec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExec.Click
         On Error GoTo ErrProc
         Dim rs As FitsRS
-        Dim cSQL As String, vBK3Sett As String, vBakPath As String
+        Dim cSQL As String, vSendLL As String, vBakPath As String
         Dim bError As Boolean, bSave As Boolean
         Dim xParam As xxParam
         Dim NewOPDate As Object
         Dim vCashCount As Object
-        Dim iTotalR As Object
-        Dim vControlKey As Object
+        Dim iRow As Object
+        Dim vTblSeq As Object
         Dim sTmp As String, nTC As Integer
-        Dim vWaiMsg As String = ""
+        Dim vMsg As String = ""
         Dim vOver As String = ""
         Dim sDailyNoClear As String, sDeptStore As String, sDailyCheckShift As String
         Dim sDailyAutoShift As String, sDailyResetKPType As String, sDoNotGenDDFile As String
@@ -31,26 +31,26 @@ Partial Public Class fmAP209
         Dim vOPDate As Object
         Dim bChangeOPDate As Object
         Dim vFileDate As Object
-        Dim vSaveDate As Object
-        Dim iSend As Object
+        Dim vDDFile As Object
+        Dim vSendName As Object
         Dim vLastDate As Object
         Dim vTotalR As Integer
-        Dim vFH As String, vFH1 As String
+        Dim vBakFile As String, vDelDateStr As String
         Dim vDelDate As Date
-        Dim vPLFleName As String
+        Dim vSendPL As String
         Dim vOPDate2 As Date
         Dim vQryDate As Object
         Dim vID As Object
-        Dim sREG As String
-        Dim vFTList As Object, vFTLog As Object
-        Dim vWaiFile As Object, vNewData As Object
+        Dim sSendFile As String
+        Dim vTCFile As Object, vFTLog As Object
+        Dim vImportFile As Object, vNewData As Object
         Dim In_Count As Integer, In_Err As Integer
         Dim vv As Integer
         Dim vAreaNo As Object, vTblNo As Object, vTblName As Object, vOrderPID As Object
-        Dim OPDate As Object, cKey As Object, NewOPdate1 As Object
-        Dim us As FitsFTP
+        Dim OPDate As Object, cKey As Object, vNewOrderPID As Object
+        Dim vFTP As FitsFTP
         Dim vFTPRet As String
-        Dim oz As String, zz As String, ozFolder As String
+        Dim vDatFile As String, vLogFile As String, vLogDir As String
 
         Enabled = False
         sDailyNoClear = ""
@@ -73,14 +73,14 @@ Partial Public Class fmAP209
         ' An empty business date stops the close before anything is written.
         Select Case vOPDate
             Case ""
-                vWaiMsg = _T("營業日期未設定", "")
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("營業日期未設定", "")
+                frmMsg.ShowMsg(vMsg, "", False)
                 GoTo EndProc
         End Select
         If gvCustApp = "STL" Then
             If gPOSID <> "001" Then
-                vWaiMsg = "必需在主機(001)進行日結!"
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = "必需在主機(001)進行日結!"
+                frmMsg.ShowMsg(vMsg, "", False)
                 GoTo EndProc
             End If
         End If
@@ -92,20 +92,20 @@ Partial Public Class fmAP209
         ' can still be closed.
         If txtOCheckCount.Text = "0" And txtOrderHCount.Text = "0" Then
             If UCase(sDeptStore) <> "Y" Then
-                vWaiMsg = _T("沒有交易資料, 無法進行日結!", "") & vbCrLf & _T("要補印日報表, 請用主選單中的[補印日報表]作業.", "")
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("沒有交易資料, 無法進行日結!", "") & vbCrLf & _T("要補印日報表, 請用主選單中的[補印日報表]作業.", "")
+                frmMsg.ShowMsg(vMsg, "", False)
                 GoTo EndProc
             End If
         End If
         ' In carry mode, open orders move to the next day, so there is no prompt. Otherwise the
         ' operator must confirm, and the number of open orders is logged.
         If sDailyNoClear <> "Y" And ValFS(txtOrderHCount.Text) > 0 Then
-            vWaiMsg = _T("還有", "") & txtOrderHCount.Text & _T("張點單未結帳!", "") & vbCrLf & _T("要繼續作業嗎?", "")
-            If Not (frmSure.ShowMsg(vWaiMsg, "", True)) Then
+            vMsg = _T("還有", "") & txtOrderHCount.Text & _T("張點單未結帳!", "") & vbCrLf & _T("要繼續作業嗎?", "")
+            If Not (frmSure.ShowMsg(vMsg, "", True)) Then
                 GoTo EndProc
             End If
-            vWaiMsg = _T("還有", "") & txtOrderHCount.Text & _T("張點單未結帳", "")
-            WriteAPLog(App.EXEName, _T("日結作業檢查", ""), vWaiMsg, Nothing)
+            vMsg = _T("還有", "") & txtOrderHCount.Text & _T("張點單未結帳", "")
+            WriteAPLog(App.EXEName, _T("日結作業檢查", ""), vMsg, Nothing)
         End If
 
         sDailyCheckShift = ""
@@ -127,17 +127,17 @@ Partial Public Class fmAP209
                 nTC = ValFS(rs("CountShift") & "")
             End If
             If (nTC > 0) Then
-                vWaiMsg = _T("還有", "") & nTC & _T("張帳單沒有作交班!", "")
-                vWaiMsg = vWaiMsg & vbCrLf & _T("請先完成交班作業", "")
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("還有", "") & nTC & _T("張帳單沒有作交班!", "")
+                vMsg = vMsg & vbCrLf & _T("請先完成交班作業", "")
+                frmMsg.ShowMsg(vMsg, "", False)
                 GoTo EndProc
             End If
         End If
         vCashCount = ""
         If msDRPrintCashCount = "Y" Then
             If Trim(txtCashTotal.Text) = "" Then
-                vWaiMsg = _T("必需先輸入點鈔金額", "")
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("必需先輸入點鈔金額", "")
+                frmMsg.ShowMsg(vMsg, "", False)
                 GoTo EndProc
             Else
 
@@ -168,9 +168,9 @@ Partial Public Class fmAP209
             End If
         End If
         ' This is the last confirmation; database changes start after it.
-        vWaiMsg = _T("日結後當日資料無法再修改", "") & vbCrLf
-        vWaiMsg = vWaiMsg & _T("確定執行嗎?", "")
-        If Not (frmSure.ShowMsg(vWaiMsg, "", True)) Then
+        vMsg = _T("日結後當日資料無法再修改", "") & vbCrLf
+        vMsg = vMsg & _T("確定執行嗎?", "")
+        If Not (frmSure.ShowMsg(vMsg, "", True)) Then
             GoTo EndProc
         End If
         ' The timer is stopped and the button hidden because DoEvents below lets window messages
@@ -191,10 +191,10 @@ Partial Public Class fmAP209
             vBakPath = "C:\BK35_SD"
         End If
 
-        vWaiMsg = vOPDate & _T("日結作業", "")
-        WriteAPLog(App.EXEName, _T("日結作業開始", ""), vWaiMsg, Nothing)
-        vWaiMsg = gPOSID & ":" & vOPDate & _T("日結作業", "")
-        WriteLog(vWaiMsg)
+        vMsg = vOPDate & _T("日結作業", "")
+        WriteAPLog(App.EXEName, _T("日結作業開始", ""), vMsg, Nothing)
+        vMsg = gPOSID & ":" & vOPDate & _T("日結作業", "")
+        WriteLog(vMsg)
         sMenuBackup = ""
 
         ' Errors are suppressed so a bad BakPath does not abort the close. When the configured
@@ -218,15 +218,15 @@ Partial Public Class fmAP209
                 On Error GoTo ErrProc
             End If
             If DailyMenuBackup(gStoreID, sMenuBackup) = False Then
-                vWaiMsg = "產生Menu回傳檔錯誤:" & sMenuBackup
-                WriteLog(vWaiMsg)
+                vMsg = "產生Menu回傳檔錯誤:" & sMenuBackup
+                WriteLog(vMsg)
             Else
-                vWaiMsg = "產生Menu回傳檔OK:" & sMenuBackup
-                WriteLog(vWaiMsg)
+                vMsg = "產生Menu回傳檔OK:" & sMenuBackup
+                WriteLog(vMsg)
             End If
-            vWaiMsg = "Menu回傳檔:" & sMenuBackup
-            WriteAPLog(App.EXEName, _T("日結作業", ""), vWaiMsg, Nothing)
-            DisplblMsg(lblMsg, vWaiMsg, 0)
+            vMsg = "Menu回傳檔:" & sMenuBackup
+            WriteAPLog(App.EXEName, _T("日結作業", ""), vMsg, Nothing)
+            DisplblMsg(lblMsg, vMsg, 0)
         ElseIf DirExists(vBakPath) Then
             sMenuBackup = vBakPath & "\DDMenu_" & gStoreID & ".TXT"
             If FileExists(sMenuBackup) Then
@@ -235,8 +235,8 @@ Partial Public Class fmAP209
                 On Error GoTo ErrProc
             End If
             DailyMenuBackup(gStoreID, sMenuBackup)
-            vWaiMsg = _T("Menu自動備份:", "") & sMenuBackup
-            WriteAPLog(App.EXEName, _T("日結作業", ""), vWaiMsg, Nothing)
+            vMsg = _T("Menu自動備份:", "") & sMenuBackup
+            WriteAPLog(App.EXEName, _T("日結作業", ""), vMsg, Nothing)
         End If
 
         DoEvents()
@@ -272,8 +272,8 @@ Partial Public Class fmAP209
                 xParam.Remark = gUserID
                 bError = xParam.AddNew(goFC)
                 If bError = False Then
-                    vWaiMsg = _T("寫入系統參數失敗:系統營業日期", "")
-                    DisplblMsg(lblMsg, vWaiMsg, 0)
+                    vMsg = _T("寫入系統參數失敗:系統營業日期", "")
+                    DisplblMsg(lblMsg, vMsg, 0)
                     GoTo EndProc
                 End If
             End If
@@ -291,10 +291,10 @@ Partial Public Class fmAP209
         vFileDate = CVDate(vOPDate)
         ' The day file name is "DD" + yyyyMMdd + "_" + store + ".TXT" in DAT. Any existing file
         ' for the same date is removed first.
-        vSaveDate = "DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
-        vSaveDate = App.Path & "\..\DAT\" & vSaveDate
-        If FileExists(vSaveDate) Then
-            Kill(vSaveDate)
+        vDDFile = "DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
+        vDDFile = App.Path & "\..\DAT\" & vDDFile
+        If FileExists(vDDFile) Then
+            Kill(vDDFile)
             DoEvents()
         End If
 
@@ -403,9 +403,9 @@ Partial Public Class fmAP209
             vNo = fgDWCode.Item(fgDWCode.Row, 0)
         End If
         If WriteM_Check(vOPDate, vNo) = False Then
-            vWaiMsg = _T("寫入日結檔失敗.", "")
-            frmMsg.ShowMsg(vWaiMsg, "", False)
-            WriteAPLog(App.EXEName, _T("日結作業", ""), vWaiMsg, Nothing)
+            vMsg = _T("寫入日結檔失敗.", "")
+            frmMsg.ShowMsg(vMsg, "", False)
+            WriteAPLog(App.EXEName, _T("日結作業", ""), vMsg, Nothing)
         End If
 
         sDailyAutoShift = ""
@@ -438,19 +438,19 @@ Partial Public Class fmAP209
             goFC.Execute(sTmp, 0)
 
         End If
-        Dim rs3 As FitsRS, sTHAPID As String
+        Dim rs3 As FitsRS, sTKAPID As String
         ' The ParamValue and Remark of the TKAPID row decide whether the card resend runs. vOver
         ' is reused as a file name further down.
         rs3 = goFC.Execute("select * from xxparam where paramid = 'TKAPID' ", 0)
         If rs3.EOF Then
-            sTHAPID = ""
+            sTKAPID = ""
             vOver = ""
         Else
-            sTHAPID = rs3("ParamValue") & ""
+            sTKAPID = rs3("ParamValue") & ""
             vOver = rs3("Remark") & ""
         End If
 
-        If UCase(sTHAPID) = "OCBS" And UCase(vOver) = "D" Then
+        If UCase(sTKAPID) = "OCBS" And UCase(vOver) = "D" Then
             ResendDaily_OCard(vOPDate)
         End If
         sDoNotGenDDFile = ""
@@ -460,19 +460,19 @@ Partial Public Class fmAP209
             sDoNotGenDDFile = UCase(sDoNotGenDDFile)
         End If
         ' Stopping here leaves everything already done in place: the advanced date, the stamped
-        ' records and the menu backup. Continuing jumps to S1, which skips copying the day file to
+        ' records and the menu backup. Continuing jumps to AfterDDBackup, which skips copying the day file to
         ' the backup folder.
-        If DailyTXNbackup(vOPDate, vSaveDate) = False Then
-            vWaiMsg = _T("產生日交易資料文字檔失敗, 是否繼續作業", "")
-            If (frmSure.ShowMsg(vWaiMsg, "", True) = False) Then
+        If DailyTXNbackup(vOPDate, vDDFile) = False Then
+            vMsg = _T("產生日交易資料文字檔失敗, 是否繼續作業", "")
+            If (frmSure.ShowMsg(vMsg, "", True) = False) Then
                 GoTo EndProc
             Else
-                GoTo S1
+                GoTo AfterDDBackup
             End If
         End If
         If sDoNotGenDDFile <> "Y" Then
             If DirExists(vBakPath) Then
-                FileCopy(vSaveDate, vBakPath & "\DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT")
+                FileCopy(vDDFile, vBakPath & "\DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT")
             Else
                 ' If the backup folder cannot be created, the default folder is tried. Errors are
                 ' suppressed until the copy.
@@ -483,10 +483,10 @@ Partial Public Class fmAP209
                     MkDir(vBakPath)
                 End If
                 On Error GoTo ErrProc
-                FileCopy(vSaveDate, vBakPath & "\DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT")
+                FileCopy(vDDFile, vBakPath & "\DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT")
             End If
         End If
-S1:
+AfterDDBackup:
         If goFC.TableExists("PO_H") Then
             If gvCustApp = "STL" Then
                 genProdOrder_STL(vOPDate, vBakPath)
@@ -502,9 +502,9 @@ S1:
             End If
         End If
         'Finish
-        vWaiMsg = _T("營業日:", "") & vOPDate
-        WriteAPLog(App.EXEName, _T("日結作業完成", ""), vWaiMsg, Nothing)
-        WriteLog(_T("日結作業完成", "") & ":" & vWaiMsg)
+        vMsg = _T("營業日:", "") & vOPDate
+        WriteAPLog(App.EXEName, _T("日結作業完成", ""), vMsg, Nothing)
+        WriteLog(_T("日結作業完成", "") & ":" & vMsg)
         ' This block runs only in carry mode. Orders that are still open get new IDs under the new
         ' date. Each ID is "TblName-n", where n comes from GetNextXXNo. The header and its items
         ' are matched on the old OrderPID, so both move together. If numbering fails for a row,
@@ -528,32 +528,32 @@ S1:
                 OPDate = FormatFS(NewOPDate, "yyyyMMdd")
 
                 '更新訂單編號
-                For iTotalR = 1 To fg2.Rows - 1
-                    vAreaNo = fg2.Item(iTotalR, 0)
-                    vTblNo = fg2.Item(iTotalR, 1)
-                    vTblName = fg2.Item(iTotalR, 2)
-                    vOrderPID = fg2.Item(iTotalR, 3)
-                    vControlKey = 1
+                For iRow = 1 To fg2.Rows - 1
+                    vAreaNo = fg2.Item(iRow, 0)
+                    vTblNo = fg2.Item(iRow, 1)
+                    vTblName = fg2.Item(iRow, 2)
+                    vOrderPID = fg2.Item(iRow, 3)
+                    vTblSeq = 1
                     ' The numbering key is area and table, two digits each. For example, area 1
                     ' with table 5 gives "0105".
                     cKey = FormatFS(vAreaNo, "00") & FormatFS(vTblNo, "00")
-                    If goFC.GetNextXXNo(cKey, OPDate, vControlKey, vOver) = False Then
-                        vWaiMsg = _T("自動編號程序錯誤", "")
-                        DisplblMsg(lblMsg, vWaiMsg, 0)
+                    If goFC.GetNextXXNo(cKey, OPDate, vTblSeq, vOver) = False Then
+                        vMsg = _T("自動編號程序錯誤", "")
+                        DisplblMsg(lblMsg, vMsg, 0)
                     Else
-                        NewOPdate1 = vTblName & "-" & vControlKey
+                        vNewOrderPID = vTblName & "-" & vTblSeq
                         cSQL = "UPDATE ORDERH "
-                        cSQL = cSQL & " SET OrderPID = " & QuotStr(NewOPdate1, False)
+                        cSQL = cSQL & " SET OrderPID = " & QuotStr(vNewOrderPID, False)
                         cSQL = cSQL & " , OrderDate = " & goFC.QuotDate(NewOPDate)
-                        cSQL = cSQL & " , TblSeq = " & vControlKey
+                        cSQL = cSQL & " , TblSeq = " & vTblSeq
                         cSQL = cSQL & " WHERE OPDate is NULL "
                         cSQL = cSQL & "   AND OrderPID = " & QuotStr(vOrderPID, False)
                         goFC.Execute(cSQL, vRecAffected)
 
                         cSQL = "UPDATE ORDERI "
-                        cSQL = cSQL & " SET OrderPID = " & QuotStr(NewOPdate1, False)
+                        cSQL = cSQL & " SET OrderPID = " & QuotStr(vNewOrderPID, False)
                         cSQL = cSQL & " , OrderDate = " & goFC.QuotDate(NewOPDate)
-                        cSQL = cSQL & " , TblSeq = " & vControlKey
+                        cSQL = cSQL & " , TblSeq = " & vTblSeq
                         cSQL = cSQL & " WHERE OPDate is NULL "
                         cSQL = cSQL & "   AND OrderPID = " & QuotStr(vOrderPID, False)
                         goFC.Execute(cSQL, vRecAffected)
@@ -562,91 +562,91 @@ S1:
             End If
 
 
-            vWaiMsg = _T("營業日從", "") & vOPDate & _T("改設為", "") & NewOPDate
-            WriteAPLog(App.EXEName, _T("設定營業日", ""), vWaiMsg, Nothing)
+            vMsg = _T("營業日從", "") & vOPDate & _T("改設為", "") & NewOPDate
+            WriteAPLog(App.EXEName, _T("設定營業日", ""), vMsg, Nothing)
         End If
 
         ' Update files are looked up by the new business date, not the closed one. A processed
         ' file is renamed to "_OK", replacing any earlier "_OK" file. The category file is renamed
         ' whether or not processing succeeded.
-        vFTList = App.Path & "\..\DAT\TC" & FormatFS(NewOPDate, "yyyyMMdd") & ".TXT"
+        vTCFile = App.Path & "\..\DAT\TC" & FormatFS(NewOPDate, "yyyyMMdd") & ".TXT"
         vFTLog = ""
-        If FileExists(vFTList) Then
-            If Not ProcTCfile(vFTList, vFTLog) Then
-                vWaiMsg = _T("類別更新檔處理錯誤", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("請與系統服務人員聯絡", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("類別更新檔名:", "") & " " & vFTList
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+        If FileExists(vTCFile) Then
+            If Not ProcTCfile(vTCFile, vFTLog) Then
+                vMsg = _T("類別更新檔處理錯誤", "") & vbCrLf
+                vMsg = vMsg & _T("請與系統服務人員聯絡", "") & vbCrLf
+                vMsg = vMsg & _T("類別更新檔名:", "") & " " & vTCFile
+                frmMsg.ShowMsg(vMsg, "", False)
             Else
-                vWaiMsg = _T("注意! 已載入類別更新檔:", "") & vFTList
-                vWaiMsg = vWaiMsg & vbCrLf & vFTLog
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("注意! 已載入類別更新檔:", "") & vTCFile
+                vMsg = vMsg & vbCrLf & vFTLog
+                frmMsg.ShowMsg(vMsg, "", False)
             End If
 
             vOver = App.Path & "\..\DAT\" & "TC" & FormatFS(NewOPDate, "yyyyMMdd") & "_OK.TXT"
             If FileExists(vOver) Then Kill(vOver)
-            Rename(vFTList, vOver)
+            Rename(vTCFile, vOver)
         End If
         In_Count = 0 : In_Err = 0
-        vWaiFile = App.Path & "\..\DAT\PP" & FormatFS(NewOPDate, "yyyyMMdd") & ".TXT"
-        If FileExists(vWaiFile) Then
+        vImportFile = App.Path & "\..\DAT\PP" & FormatFS(NewOPDate, "yyyyMMdd") & ".TXT"
+        If FileExists(vImportFile) Then
 
             ' PromoL2 is emptied before the load, so a failed load leaves it empty. The promotion
             ' file is renamed only on success, so a failed file stays under its original name.
             cSQL = "delete from promol2 "
             goFC.Execute(cSQL, 0)
-            If goFC.LoadText(vWaiFile, "PromoL2", In_Count, In_Err, Nothing) = False Then
-                vWaiMsg = _T("促銷檔處理錯誤:", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("檔名:", "") & " " & vWaiFile
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+            If goFC.LoadText(vImportFile, "PromoL2", In_Count, In_Err, Nothing) = False Then
+                vMsg = _T("促銷檔處理錯誤:", "") & vbCrLf
+                vMsg = vMsg & _T("檔名:", "") & " " & vImportFile
+                frmMsg.ShowMsg(vMsg, "", False)
             Else
-                vWaiMsg = _T("已載入促銷檔:", "")
-                vWaiMsg = vWaiMsg & _T("檔名:", "") & vWaiFile
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("已載入促銷檔:", "")
+                vMsg = vMsg & _T("檔名:", "") & vImportFile
+                frmMsg.ShowMsg(vMsg, "", False)
 
                 vOver = App.Path & "\..\DAT\" & "PP" & FormatFS(NewOPDate, "yyyyMMdd") & "_OK.TXT"
                 If FileExists(vOver) Then Kill(vOver)
-                Rename(vWaiFile, vOver)
+                Rename(vImportFile, vOver)
             End If
 
         End If
 
         ' The price change file is renamed even when processing fails. The store-specific file
         ' below is handled the same way, after the general one.
-        vWaiFile = App.Path & "\..\DAT\PC" & FormatFS(NewOPDate, "yyyyMMdd") & ".TXT"
+        vImportFile = App.Path & "\..\DAT\PC" & FormatFS(NewOPDate, "yyyyMMdd") & ".TXT"
         vNewData = ""
-        If FileExists(vWaiFile) Then
-            If ProcPCfile(vWaiFile, vNewData) = False Then
-                vWaiMsg = _T("變價檔處理錯誤", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("請與系統服務人員聯絡", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("變價檔名:", "") & " " & vWaiFile
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+        If FileExists(vImportFile) Then
+            If ProcPCfile(vImportFile, vNewData) = False Then
+                vMsg = _T("變價檔處理錯誤", "") & vbCrLf
+                vMsg = vMsg & _T("請與系統服務人員聯絡", "") & vbCrLf
+                vMsg = vMsg & _T("變價檔名:", "") & " " & vImportFile
+                frmMsg.ShowMsg(vMsg, "", False)
             Else
-                vWaiMsg = _T("注意! 已載入變價檔:", "") & vWaiFile
-                vWaiMsg = vWaiMsg & vbCrLf & vNewData
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("注意! 已載入變價檔:", "") & vImportFile
+                vMsg = vMsg & vbCrLf & vNewData
+                frmMsg.ShowMsg(vMsg, "", False)
             End If
             vOver = App.Path & "\..\DAT\" & "PC" & FormatFS(NewOPDate, "yyyyMMdd") & "_OK.TXT"
             If FileExists(vOver) Then Kill(vOver)
-            Rename(vWaiFile, vOver)
+            Rename(vImportFile, vOver)
         End If
 
-        vWaiFile = App.Path & "\..\DAT\PC" & FormatFS(NewOPDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
+        vImportFile = App.Path & "\..\DAT\PC" & FormatFS(NewOPDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
         vNewData = ""
-        If FileExists(vWaiFile) Then
-            If ProcPCfile(vWaiFile, vNewData) = False Then
-                vWaiMsg = _T("變價檔處理錯誤", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("請與系統服務人員聯絡", "") & vbCrLf
-                vWaiMsg = vWaiMsg & _T("變價檔名:", "") & " " & vWaiFile
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+        If FileExists(vImportFile) Then
+            If ProcPCfile(vImportFile, vNewData) = False Then
+                vMsg = _T("變價檔處理錯誤", "") & vbCrLf
+                vMsg = vMsg & _T("請與系統服務人員聯絡", "") & vbCrLf
+                vMsg = vMsg & _T("變價檔名:", "") & " " & vImportFile
+                frmMsg.ShowMsg(vMsg, "", False)
             Else
-                vWaiMsg = _T("注意! 已載入變價檔:", "") & vWaiFile
-                vWaiMsg = vWaiMsg & vbCrLf & vNewData
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("注意! 已載入變價檔:", "") & vImportFile
+                vMsg = vMsg & vbCrLf & vNewData
+                frmMsg.ShowMsg(vMsg, "", False)
             End If
             vOver = App.Path & "\..\DAT\" & "PC" & FormatFS(NewOPDate, "yyyyMMdd") & "_" & gStoreID & "_OK.TXT"
             If FileExists(vOver) Then Kill(vOver)
-            Rename(vWaiFile, vOver)
+            Rename(vImportFile, vOver)
         End If
 
         If gdVIPPointRate > 0 Then
@@ -655,7 +655,7 @@ S1:
             End If
         End If
         ' This file name uses a two-digit year (yyMMdd), unlike the yyyyMMdd day file.
-        iSend = App.Path & "\..\DAT\" & "DDCD" & FormatFS(vOPDate, "yyMMdd") & "_" & gStoreID & ".TXT"
+        vSendName = App.Path & "\..\DAT\" & "DDCD" & FormatFS(vOPDate, "yyMMdd") & "_" & gStoreID & ".TXT"
 
         ' The customer export window comes from the registry. It is saved back only when the CSV
         ' write succeeds.
@@ -687,16 +687,16 @@ S1:
             rs = goFC.Execute(cSQL, 0)
             If rs.EOF = False Then
 
-                If rs.WriteToCSV(iSend, "", False) = False Then
-                    vWaiMsg = _T("客戶資料轉出失敗", "")
-                    WriteAPLog(App.EXEName, "DDCust", vWaiMsg, Nothing)
-                    DisplblMsg(lblMsg, vWaiMsg, 0)
+                If rs.WriteToCSV(vSendName, "", False) = False Then
+                    vMsg = _T("客戶資料轉出失敗", "")
+                    WriteAPLog(App.EXEName, "DDCust", vMsg, Nothing)
+                    DisplblMsg(lblMsg, vMsg, 0)
                 Else
                     SaveSetting("AP7", "AP209", "DDCustLastDate", vOPDate)
                 End If
 
                 On Error Resume Next
-                FileCopy(iSend, vBakPath & "\" & "DDCD" & FormatFS(vOPDate, "yyMMDD") & "_" & gStoreID & ".TXT")
+                FileCopy(vSendName, vBakPath & "\" & "DDCD" & FormatFS(vOPDate, "yyMMDD") & "_" & gStoreID & ".TXT")
                 On Error GoTo ErrProc
 
             End If
@@ -704,7 +704,7 @@ S1:
 
         ' A full customer backup is made when points are in use or the batch key is "XX".
         If gdVIPPointRate <> 0 Or gsBatchKey = "XX" Then
-            vFH = vBakPath & "\CustBak.TXT"
+            vBakFile = vBakPath & "\CustBak.TXT"
             vSQL = "SELECT CustNO, CustName, CustSName, "
             vSQL = vSQL & " CustSex, IDNo, BirthDate, Tel1,"
             vSQL = vSQL & "   Tel2, Mobile, IsuDate, FirstDate, GoodThru, LastDate,"
@@ -718,13 +718,13 @@ S1:
             rs = goFC.Execute(vSQL, 0)
 
             If rs.EOF = False Then
-                If rs.WriteToCSV(vFH, "", False) = False Then
-                    vWaiMsg = _T("客戶資料轉出失敗", "")
-                    WriteAPLog(App.EXEName, "CustPoint", vWaiMsg, Nothing)
-                    frmMsg.ShowMsg(vWaiMsg, "", False)
+                If rs.WriteToCSV(vBakFile, "", False) = False Then
+                    vMsg = _T("客戶資料轉出失敗", "")
+                    WriteAPLog(App.EXEName, "CustPoint", vMsg, Nothing)
+                    frmMsg.ShowMsg(vMsg, "", False)
                 Else
-                    vWaiMsg = _T("客戶資料檔已備份到:", "") & vFH & ", " & _T("請務必備份到隨身碟!!", "")
-                    frmMsg.ShowMsg(vWaiMsg, "", False)
+                    vMsg = _T("客戶資料檔已備份到:", "") & vBakFile & ", " & _T("請務必備份到隨身碟!!", "")
+                    frmMsg.ShowMsg(vMsg, "", False)
                 End If
             End If
 
@@ -733,9 +733,9 @@ S1:
         ' The cloud upload runs only when C:\GoBK exists. The closed date is passed with dashes
         ' instead of slashes.
         If DirExists("C:\GoBK") Then
-            vWaiMsg = "上傳雲端平台,營業日:" & Replace(vOPDate, "/", "-")
+            vMsg = "上傳雲端平台,營業日:" & Replace(vOPDate, "/", "-")
             StartProg("C:\GoBK\ddpost.exe", Replace(vOPDate, "/", "-"), 0)
-            WriteLog(vWaiMsg)
+            WriteLog(vMsg)
         End If
 
         Me.Cursor = System.Windows.Forms.Cursors.Default
@@ -756,11 +756,11 @@ S1:
 
         ' The old registry snapshot for this computer name is removed before the new one is
         ' written.
-        vFH = vBakPath & "\Reg_" & My.Computer.Name & ".TXT"
-        If FileExists(vFH) Then Kill(vFH)
-        If GetCurrentKeyToFile(vFH) = False Then
-            vWaiMsg = _T("Reg存檔失敗:", "") & vFH
-            WriteAPLog(App.EXEName, _T("日結作業", ""), vWaiMsg, Nothing)
+        vBakFile = vBakPath & "\Reg_" & My.Computer.Name & ".TXT"
+        If FileExists(vBakFile) Then Kill(vBakFile)
+        If GetCurrentKeyToFile(vBakFile) = False Then
+            vMsg = _T("Reg存檔失敗:", "") & vBakFile
+            WriteAPLog(App.EXEName, _T("日結作業", ""), vMsg, Nothing)
         End If
 
         DailyIDMenuBackup(vBakPath & "\" & "IDMENU")
@@ -772,20 +772,20 @@ S1:
         On Error GoTo ErrProc
 
         If True Then
-            vPLFleName = ""
-            If (Not GetParamValue("BKSendPL", vPLFleName, Nothing)) Then
-                vPLFleName = "N"
+            vSendPL = ""
+            If (Not GetParamValue("BKSendPL", vSendPL, Nothing)) Then
+                vSendPL = "N"
             Else
-                vPLFleName = UCase(vPLFleName)
+                vSendPL = UCase(vSendPL)
             End If
-            If vPLFleName = "Y" Then
+            If vSendPL = "Y" Then
                 WriteLog("BKSendPL=Y")
                 ' The attendance export covers the day before the closed date. A QRYDATE header
                 ' line is written to the file before the rows.
                 vOPDate2 = DateAdd(DateInterval.Day, -1, CVDate(vOPDate))
                 vOPDate2 = FormatFS(vOPDate2, "yyyy-MM-dd")
 
-                sREG = App.Path & "\..\DAT\PL" & FormatFS(vOPDate, "yyyyMMdd") & "_" & gStoreID & ".txt"
+                sSendFile = App.Path & "\..\DAT\PL" & FormatFS(vOPDate, "yyyyMMdd") & "_" & gStoreID & ".txt"
                 vSQL = "SELECT " & QuotStr(gStoreID, False) & " as StoreID, "
                 vSQL = vSQL & " OPDate  , ListNo , GrpID , "
                 vSQL = vSQL & " UserID , UserName , "
@@ -798,27 +798,27 @@ S1:
                 rs = goFC.Execute(vSQL, 0)
                 If rs.EOF = False Then
                     vQryDate = "QRYDATE_" & vOPDate2 & "," & vOPDate2
-                    WriteText(vQryDate, sREG, Nothing)
-                    bSave = rs.WriteToCSV(sREG, "", True)
+                    WriteText(vQryDate, sSendFile, Nothing)
+                    bSave = rs.WriteToCSV(sSendFile, "", True)
                     If bSave = False Then
-                        vWaiMsg = _T("分店出勤資料檔產生失敗:", "") & sREG
-                        WriteAPLog(App.EXEName, _T("日結作業", ""), vWaiMsg, Nothing)
+                        vMsg = _T("分店出勤資料檔產生失敗:", "") & sSendFile
+                        WriteAPLog(App.EXEName, _T("日結作業", ""), vMsg, Nothing)
                     End If
                 End If
             End If
         End If
 
-        vBK3Sett = ""
-        If (Not GetParamValue("BKSendLL", vBK3Sett, Nothing)) Then
-            vBK3Sett = "N"
+        vSendLL = ""
+        If (Not GetParamValue("BKSendLL", vSendLL, Nothing)) Then
+            vSendLL = "N"
         Else
-            vBK3Sett = UCase(vBK3Sett)
+            vSendLL = UCase(vSendLL)
         End If
-        If vBK3Sett = "Y" Then
+        If vSendLL = "Y" Then
             WriteLog("BKSendLL=Y")
             ' Log rows are selected where ActionID equals the closed date in yyyy-MM-dd form.
             vID = FormatFS(vOPDate, "yyyy-MM-dd")
-            sREG = App.Path & "\..\DAT\LL" & FormatFS(vID, "yyyyMMdd") & "_" & gStoreID & ".txt"
+            sSendFile = App.Path & "\..\DAT\LL" & FormatFS(vID, "yyyyMMdd") & "_" & gStoreID & ".txt"
 
             vSQL = "SELECT UserID, LoginWS, ProgID, "
             vSQL = vSQL & " ActionID, LogMsg, Remark, FileDate "
@@ -827,10 +827,10 @@ S1:
             vSQL = vSQL & " ORDER BY RNo"
             rs = goFC.Execute(vSQL, 0)
             If rs.EOF = False Then
-                bSave = rs.WriteToCSV(sREG, True, False)
+                bSave = rs.WriteToCSV(sSendFile, True, False)
                 If bSave = False Then
-                    vWaiMsg = _T("分店作業記錄檔產生失敗:", "") & sREG
-                    WriteAPLog(App.EXEName, _T("日結作業", ""), vWaiMsg, Nothing)
+                    vMsg = _T("分店作業記錄檔產生失敗:", "") & sSendFile
+                    WriteAPLog(App.EXEName, _T("日結作業", ""), vMsg, Nothing)
                 End If
             End If
         End If
@@ -841,26 +841,26 @@ S1:
         If gvInvE = "Y" Then
             ' Electronic invoice rows dated more than 90 days before the closed date are deleted.
             vDelDate = DateAdd("d", -90, CVDate(vOPDate))
-            vFH1 = FormatFS(vDelDate, "YYYY/MM/DD")
+            vDelDateStr = FormatFS(vDelDate, "YYYY/MM/DD")
             vSQL = "Delete FROM InvE "
-            vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vFH1)
+            vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vDelDateStr)
             goFC.Execute(vSQL, vRecAffected)
         End If
-        vWaiMsg = _T("營業日從", "") & vOPDate & _T("改設為", "") & NewOPDate
-        WriteAPLog(App.EXEName, _T("設定營業日", ""), vWaiMsg, Nothing)
+        vMsg = _T("營業日從", "") & vOPDate & _T("改設為", "") & NewOPDate
+        WriteAPLog(App.EXEName, _T("設定營業日", ""), vMsg, Nothing)
 
 
-        vWaiMsg = _T("日結作業完成", "")
-        WriteLog(vWaiMsg)
-        vWaiMsg = _T("日結作業完成", "") & vbCrLf
+        vMsg = _T("日結作業完成", "")
+        WriteLog(vMsg)
+        vMsg = _T("日結作業完成", "") & vbCrLf
         If chkAutoNewOPdate.Checked Then
-            vWaiMsg = vWaiMsg & _T("設定新營業日期:", "") & NewOPDate
+            vMsg = vMsg & _T("設定新營業日期:", "") & NewOPDate
         End If
         ' A note asking the operator to wait for the upload is added only on the main POS (POSID
         ' equal to StoreID) when AutoSC is in POS mode.
         If gPOSID = gStoreID Then
             If UCase(getIni("C:\AutoSC\AutoSC.ini", "Param", "WorkMode")) = "POS" Then
-                vWaiMsg = vWaiMsg & vbCrLf & _T("請等待資料上傳作業完成再關機", "")
+                vMsg = vMsg & vbCrLf & _T("請等待資料上傳作業完成再關機", "")
             End If
         End If
 
@@ -881,7 +881,7 @@ S1:
                 End If
         End Select
         If NewOPDate <> "" Then
-            frmMsg.ShowMsg(vWaiMsg, "", False)
+            frmMsg.ShowMsg(vMsg, "", False)
         End If
 
         ' If APSendHQ.exe is missing, sBKsendBHQ is cleared so that no send is attempted below.
@@ -890,10 +890,10 @@ S1:
 
             If FileExists(sBK3sendHQ) = False Then
                 sBKsendBHQ = ""
-                vWaiMsg = _T("檔案找不到", "") & sBK3sendHQ
-                WriteLog(vWaiMsg)
-                WriteAPLog(App.EXEName, "SendHQ", vWaiMsg, Nothing)
-                frmMsg.ShowMsg(vWaiMsg, "", False)
+                vMsg = _T("檔案找不到", "") & sBK3sendHQ
+                WriteLog(vMsg)
+                WriteAPLog(App.EXEName, "SendHQ", vMsg, Nothing)
+                frmMsg.ShowMsg(vMsg, "", False)
             End If
         End If
 
@@ -904,87 +904,87 @@ S1:
         ' are deleted only after their upload succeeds.
         If sBKsendBHQ = "Y" Then
             If GetSetting("BK3", "BKSendBHQ", "chkAutoSilentSend", "") = "Y" Then
-                iSend = "DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
-                vWaiMsg = "日結時自動傳送.." & iSend
-                WriteLog(vWaiMsg)
-                us = New FitsFTP
+                vSendName = "DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
+                vMsg = "日結時自動傳送.." & vSendName
+                WriteLog(vMsg)
+                vFTP = New FitsFTP
                 vFTPRet = ""
 
-                If us.Open = False Then
-                    vWaiMsg = _T("無法開啟FTP 伺服器", "")
-                    WriteLog(vWaiMsg)
-                    WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
-                    frmMsg.ShowMsg(vWaiMsg, "", False)
+                If vFTP.Open = False Then
+                    vMsg = _T("無法開啟FTP 伺服器", "")
+                    WriteLog(vMsg)
+                    WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
+                    frmMsg.ShowMsg(vMsg, "", False)
                     GoTo EndProc
                 Else
-                    If us.ChDir(us.SendDir) = False Then
-                        vWaiMsg = "ftp Error:" & us.ErrorMesssage
-                        WriteLog(vWaiMsg)
-                        WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
-                        frmMsg.ShowMsg(vWaiMsg, "", False)
+                    If vFTP.ChDir(vFTP.SendDir) = False Then
+                        vMsg = "ftp Error:" & vFTP.ErrorMesssage
+                        WriteLog(vMsg)
+                        WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
+                        frmMsg.ShowMsg(vMsg, "", False)
                         GoTo EndProc
                     Else
-                        If us.PutFile(App.Path & "\..\DAT\" & iSend, CStr(iSend), vFTPRet) = False Then
-                            vWaiMsg = vFTPRet & "=>無法上傳"
-                            WriteLog(vWaiMsg)
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
+                        If vFTP.PutFile(App.Path & "\..\DAT\" & vSendName, CStr(vSendName), vFTPRet) = False Then
+                            vMsg = vFTPRet & "=>無法上傳"
+                            WriteLog(vMsg)
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
 
                         Else
-                            vWaiMsg = _T("FTP傳送完成:", "") & iSend
-                            WriteLog(vWaiMsg)
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
-                            ozFolder = App.Path & "\..\LOG"
-                            oz = App.Path & "\..\DAT\" & iSend
-                            zz = App.Path & "\..\LOG\" & iSend
+                            vMsg = _T("FTP傳送完成:", "") & vSendName
+                            WriteLog(vMsg)
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
+                            vLogDir = App.Path & "\..\LOG"
+                            vDatFile = App.Path & "\..\DAT\" & vSendName
+                            vLogFile = App.Path & "\..\LOG\" & vSendName
 
-                            If DirExists(ozFolder) Then
-                                If FileExists(zz) Then
-                                    Kill(zz) : DoEvents()
-                                    WriteLog("Move to " & ozFolder)
-                                    IO.File.Move(oz, zz)
+                            If DirExists(vLogDir) Then
+                                If FileExists(vLogFile) Then
+                                    Kill(vLogFile) : DoEvents()
+                                    WriteLog("Move to " & vLogDir)
+                                    IO.File.Move(vDatFile, vLogFile)
                                 Else
-                                    WriteLog("Move to " & ozFolder)
-                                    IO.File.Move(oz, zz)
+                                    WriteLog("Move to " & vLogDir)
+                                    IO.File.Move(vDatFile, vLogFile)
                                 End If
                             Else
-                                Kill(oz)
+                                Kill(vDatFile)
                             End If
                         End If
                     End If
-                    iSend = "DDCD" & FormatFS(vFileDate, "yyMMDD") & "_" & gStoreID & ".TXT"
-                    If FileExists(App.Path & "\..\DAT\" & iSend) Then
-                        If us.PutFile(App.Path & "\..\DAT\" & iSend, CStr(iSend), vFTPRet) = False Then
-                            vWaiMsg = vFTPRet
+                    vSendName = "DDCD" & FormatFS(vFileDate, "yyMMDD") & "_" & gStoreID & ".TXT"
+                    If FileExists(App.Path & "\..\DAT\" & vSendName) Then
+                        If vFTP.PutFile(App.Path & "\..\DAT\" & vSendName, CStr(vSendName), vFTPRet) = False Then
+                            vMsg = vFTPRet
 
-                            WriteLog(vWaiMsg)
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
+                            WriteLog(vMsg)
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
                         Else
-                            vWaiMsg = _T("FTP傳送完成:", "") & iSend
-                            WriteLog(vWaiMsg)
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
-                            Kill(App.Path & "\..\DAT\" & iSend)
+                            vMsg = _T("FTP傳送完成:", "") & vSendName
+                            WriteLog(vMsg)
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
+                            Kill(App.Path & "\..\DAT\" & vSendName)
                         End If
                     End If
-                    iSend = "PL" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
-                    If FileExists(App.Path & "\..\DAT\" & iSend) Then
-                        If us.PutFile(App.Path & "\..\DAT\" & iSend, CStr(iSend), vFTPRet) = False Then
-                            vWaiMsg = vFTPRet
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
+                    vSendName = "PL" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
+                    If FileExists(App.Path & "\..\DAT\" & vSendName) Then
+                        If vFTP.PutFile(App.Path & "\..\DAT\" & vSendName, CStr(vSendName), vFTPRet) = False Then
+                            vMsg = vFTPRet
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
                         Else
-                            vWaiMsg = _T("FTP傳送完成:", "") & iSend
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
-                            Kill(App.Path & "\..\DAT\" & iSend)
+                            vMsg = _T("FTP傳送完成:", "") & vSendName
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
+                            Kill(App.Path & "\..\DAT\" & vSendName)
                         End If
                     End If
-                    iSend = "LL" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
-                    If FileExists(App.Path & "\..\DAT\" & iSend) Then
-                        If us.PutFile(App.Path & "\..\DAT\" & iSend, CStr(iSend), vFTPRet) = False Then
-                            vWaiMsg = vFTPRet
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
+                    vSendName = "LL" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
+                    If FileExists(App.Path & "\..\DAT\" & vSendName) Then
+                        If vFTP.PutFile(App.Path & "\..\DAT\" & vSendName, CStr(vSendName), vFTPRet) = False Then
+                            vMsg = vFTPRet
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
                         Else
-                            vWaiMsg = _T("FTP傳送完成:", "") & iSend
-                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vWaiMsg, Nothing)
-                            Kill(App.Path & "\..\DAT\" & iSend)
+                            vMsg = _T("FTP傳送完成:", "") & vSendName
+                            WriteAPLog(App.EXEName, _T("FTP傳送", ""), vMsg, Nothing)
+                            Kill(App.Path & "\..\DAT\" & vSendName)
                         End If
                     End If
 
@@ -992,23 +992,23 @@ S1:
                     ' successful upload moved it there. Otherwise the DAT copy is used. If neither
                     ' exists, an empty name is passed.
                     If GetSetting("BK3", "BKSendBHQ", "chkSendHostIP2", "") = "Y" Then
-                        iSend = "DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
-                        ozFolder = App.Path & "\..\LOG"
-                        oz = App.Path & "\..\DAT\" & iSend
-                        zz = App.Path & "\..\LOG\" & iSend
+                        vSendName = "DD" & FormatFS(vFileDate, "yyyyMMdd") & "_" & gStoreID & ".TXT"
+                        vLogDir = App.Path & "\..\LOG"
+                        vDatFile = App.Path & "\..\DAT\" & vSendName
+                        vLogFile = App.Path & "\..\LOG\" & vSendName
                         Dim vSendFile As String = ""
-                        If FileExists(zz) Then
-                            vSendFile = zz
-                        ElseIf FileExists(oz) Then
-                            vSendFile = oz
+                        If FileExists(vLogFile) Then
+                            vSendFile = vLogFile
+                        ElseIf FileExists(vDatFile) Then
+                            vSendFile = vDatFile
                         End If
                         sMenuBackup = App.Path & "\..\DAT\DDMenu_" & gStoreID & ".TXT"
                         FTPSendHost2(sMenuBackup, vSendFile)
                     End If
 
 
-                    vWaiMsg = _T("FTP傳送完成", "")
-                    frmMsg.ShowMsg(vWaiMsg, "", False)
+                    vMsg = _T("FTP傳送完成", "")
+                    frmMsg.ShowMsg(vMsg, "", False)
                     If gvCustApp = "STL" Then ShellAndWait(sBK3sendHQ, 1, 0)
                     If gvCustApp = "DORRALIO" Then LoadMenuSS(NewOPDate)
                 End If

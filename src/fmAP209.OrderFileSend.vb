@@ -6,13 +6,13 @@ Partial Public Class fmAP209
     Inherits System.Windows.Forms.Form
 
     Function LoadStoreMenu(ByVal pvFileName As String) As Boolean
-        Dim mcur
+        Dim vLineCnt
         Dim rs As StreamReader
         Dim myrecord, a
-        Dim vDimDat
-        Dim f1
-        Dim vFld1, vFld2
-        Dim myProcess
+        Dim vCells
+        Dim vFileDate
+        Dim vTableName, vFieldList
+        Dim vValueList
         Dim LoadCNT
         Dim IsOK
         Dim IsHeadOK
@@ -24,49 +24,49 @@ Partial Public Class fmAP209
 
         IsOK = False
         rs = New StreamReader(pvFileName, System.Text.Encoding.Default)
-        mcur = 0
+        vLineCnt = 0
         While rs.EndOfStream = False
             myrecord = rs.ReadLine
-            mcur = mcur + 1
+            vLineCnt = vLineCnt + 1
             If bmBase.LeftFS(myrecord, 8) = "FILEDATE" Then
-                f1 = Mid(myrecord, 10)
+                vFileDate = Mid(myrecord, 10)
             Else
                 If bmBase.LeftFS(myrecord, 8) = "TABLECSV" Then
-                    vFld1 = Mid(myrecord, 10)
+                    vTableName = Mid(myrecord, 10)
                     LoadCNT = 0
                     IsHeadOK = False
-                    vSQL = "Delete from " & vFld1
+                    vSQL = "Delete from " & vTableName
                     goFC.Execute(vSQL)
                     '讀值
                     myrecord = rs.ReadLine
-                    mcur = mcur + 1
+                    vLineCnt = vLineCnt + 1
                     If Len(myrecord) < 1 Then Exit While
-                    vDimDat = Split(myrecord, ",")
-                    For a = 0 To UBound(vDimDat)
+                    vCells = Split(myrecord, ",")
+                    For a = 0 To UBound(vCells)
                         If a = 0 Then
-                            vFld2 = vDimDat(0)
+                            vFieldList = vCells(0)
                         Else
-                            vFld2 = vFld2 & "," & vDimDat(a)
+                            vFieldList = vFieldList & "," & vCells(a)
                         End If
                     Next
                     Continue While
                 End If
-                vDimDat = Split(myrecord, ",")
-                For a = 0 To UBound(vDimDat)
-                    If Len(vDimDat(a)) < 1 Then vDimDat(a) = "NULL"
-                    If bmBase.LeftFS(vDimDat(a), 1) = "#" Then
-                        vDimDat(a) = Replace(vDimDat(a), "#", "'")
+                vCells = Split(myrecord, ",")
+                For a = 0 To UBound(vCells)
+                    If Len(vCells(a)) < 1 Then vCells(a) = "NULL"
+                    If bmBase.LeftFS(vCells(a), 1) = "#" Then
+                        vCells(a) = Replace(vCells(a), "#", "'")
                     End If
                     If a = 0 Then
-                        myProcess = vDimDat(a)
+                        vValueList = vCells(a)
                     Else
-                        myProcess = myProcess & "," & vDimDat(a)
+                        vValueList = vValueList & "," & vCells(a)
                     End If
                 Next
                 LoadCNT = LoadCNT + 1
-                vSQL = "INSERT INTO " & vFld1
-                vSQL = vSQL & " ( " & vFld2 & " ) "
-                vSQL = vSQL & " Values ( " & myProcess & " ) "
+                vSQL = "INSERT INTO " & vTableName
+                vSQL = vSQL & " ( " & vFieldList & " ) "
+                vSQL = vSQL & " Values ( " & vValueList & " ) "
                 goFC.Execute(vSQL)
             End If
         End While
@@ -187,7 +187,7 @@ ErrorHandler:
     Private Sub SendPOProc(ByVal pvFileName As String)
         Dim myFtp As FitsFTP
         Dim pvFullFileName, pvFullFileName_Back As String
-        Dim vPurcID As String
+        Dim vRegApp As String
         Dim FtpLocalDir As String
         Dim FtpLogDir
         Dim FtpRemoteDir As String
@@ -202,13 +202,13 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         '取出訂貨設定資料[帳號,設定檔,訂單檔]
-        vPurcID = "BKSENDBHQ"
+        vRegApp = "BKSENDBHQ"
 
         '取出FTP伺服器
-        FtpIP = GetSetting(vPurcID, "FTP", "FtpHostIP", "")
-        FtpUser = GetSetting(vPurcID, "FTP", "FtpUserName", "")
-        FtpPwd = GetSetting(vPurcID, "FTP", "FtpPassword", "")
-        FtpRemoteDir = GetSetting(vPurcID, "FTP", "SendDir", "")
+        FtpIP = GetSetting(vRegApp, "FTP", "FtpHostIP", "")
+        FtpUser = GetSetting(vRegApp, "FTP", "FtpUserName", "")
+        FtpPwd = GetSetting(vRegApp, "FTP", "FtpPassword", "")
+        FtpRemoteDir = GetSetting(vRegApp, "FTP", "SendDir", "")
         chkPassiveMode = GetSetting("BK3", "BKSendBHQ", "chkPassiveMode")
 
         If FtpIP = "" Then

@@ -14,10 +14,10 @@ Partial Public Class fmAP209
     Private Sub ClearOrderDOM(ByVal pvOPDate As Object)
         On Error GoTo Err_Renamed
         Dim vClearOrderDOM As String
-        Dim vInt As Integer
+        Dim vKeepDays As Integer
         Dim vSQL As String
         Dim vMsg As String
-        Dim v1, v2 As Object
+        Dim vClearDate, vClearDateStr As Object
 
         vClearOrderDOM = ""
         If goFC.GetParamValue("ClearOrderDOM", vClearOrderDOM) = False Then vClearOrderDOM = ""
@@ -36,44 +36,44 @@ Partial Public Class fmAP209
         ' A value of "0" is allowed and sets the cutoff to pvOPDate itself, so every record dated
         ' before the operation date is deleted. Any other value below 1 skips the purge.
         If vClearOrderDOM = "0" Then
-            vInt = 0
+            vKeepDays = 0
         Else
-            vInt = ValFS(vClearOrderDOM)
-            If vInt < 1 Then Exit Sub        ' 保留天數
+            vKeepDays = ValFS(vClearOrderDOM)
+            If vKeepDays < 1 Then Exit Sub        ' 保留天數
         End If
 
         ' With 185 days the cutoff is 185 days before pvOPDate. With 10 days and an operation date
         ' on the 15th, it is the 5th.
-        v1 = DateAdd("d", vInt * -1, CVDate(pvOPDate))      ' 點單資料保留天數 & 清檔日期
-        v2 = FormatFS(v1, gCalendar)
-        vMsg = _T("ClearOrderDOM:", "") & v2
+        vClearDate = DateAdd("d", vKeepDays * -1, CVDate(pvOPDate))      ' 點單資料保留天數 & 清檔日期
+        vClearDateStr = FormatFS(vClearDate, gCalendar)
+        vMsg = _T("ClearOrderDOM:", "") & vClearDateStr
         WriteLog(vMsg)
 
         vSQL = "Delete FROM ORDERH"
         ' The comparison is strict, so rows dated on the cutoff day are kept. Every table below
-        ' uses this same v2.
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        ' uses this same vClearDateStr.
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除點單記錄檔
         vMsg = _T("點單記錄檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM ORDERI"
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除點單明細檔
         vMsg = _T("點單明細檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM OCHECK"
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除帳單檔
         vMsg = _T("帳單檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM INVOICE  "
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         ' The INVOICE count is not shown on lblMsg.
         goFC.Execute(vSQL, vRecAffected)            ' 刪除營業記錄檔
         Pause(0.1)
@@ -82,13 +82,13 @@ Partial Public Class fmAP209
         ' would stop the later deletes.
         If goFC.TableExists("InvE") = True Then
             vSQL = "DELETE FROM INVE "
-            vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+            vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
             goFC.Execute(vSQL, vRecAffected)            ' 刪除發票記錄檔
             Pause(0.1)
         End If
 
         vSQL = "Delete FROM M_CHECK"
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除月結檔
         vMsg = _T("月結檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
@@ -97,76 +97,76 @@ Partial Public Class fmAP209
         vSQL = "Delete FROM M_SLIP"
         ' M_SLIP, MATRPT, MATORDER, PRODRPT, PO_H, PO_I and xxAPLog filter on their own date
         ' columns, not OPDate.
-        vSQL = vSQL & " WHERE SlipDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE SlipDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除收支檔
         vMsg = _T("收支檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM MATRPT "
-        vSQL = vSQL & " WHERE SCDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE SCDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 MATRPT 檔
         vMsg = _T("MATRPT檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM MATORDER "
-        vSQL = vSQL & " WHERE OrderDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OrderDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 MATORDER 檔
         vMsg = _T("MATIO檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM MATIO "
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 MATIO 檔
         vMsg = _T("MATIO檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM PRODRPT "
-        vSQL = vSQL & " WHERE ProdDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE ProdDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 PRODRPT 檔
         vMsg = _T("PRODRPT檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM PRODH "
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 PRODH 檔
         vMsg = _T("PRODH檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM PRODI "
-        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE OPDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 PRODI 檔
         vMsg = _T("PRODI檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM PO_H "
-        vSQL = vSQL & " WHERE ShipDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE ShipDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 PO_H 檔
         vMsg = _T("PO_H檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "Delete FROM PO_I "
-        vSQL = vSQL & " WHERE ShipDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE ShipDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除 PO_I 檔
         vMsg = _T("PO_I檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
         vSQL = "DELETE FROM xxAPLog"
-        vSQL = vSQL & " WHERE FileDate < " & goFC.QuotDate(v2)
+        vSQL = vSQL & " WHERE FileDate < " & goFC.QuotDate(vClearDateStr)
         goFC.Execute(vSQL, vRecAffected)            ' 刪除作業記錄檔
         vMsg = _T("作業記錄檔清除資料筆數:", "") & vRecAffected
         DisplblMsg(lblMsg, vMsg, 0)
         Pause(0.1)
 
-        vMsg = _T("作業完成, 清除資料日期:", "") & v2
+        vMsg = _T("作業完成, 清除資料日期:", "") & vClearDateStr
         ' This entry is written only after every delete has finished, so it records a purge that
         ' actually completed.
         WriteAPLog(App.EXEName, "清檔作業", vMsg, Nothing)

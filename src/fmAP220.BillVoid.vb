@@ -5,31 +5,31 @@ Partial Public Class fmAP220
     Inherits System.Windows.Forms.Form
 
     Private Sub cmdDelete_Click(sender As System.Object, e As System.EventArgs) Handles cmdDelete.Click
-        Dim vDDSrcProcDate As String
+        Dim vDiscCheckNo As String
         Dim vCancelR As String
         On Error GoTo cmdDelete_Click_Error
         Dim bVoid As Boolean
         Dim vSameMonth As Boolean
         Dim bDisc As Boolean
-        Dim mSpaceMan As List(Of String)
+        Dim vInvNoList As List(Of String)
         Dim nRS As FitsRS
         Dim vCheckNo As String
         Dim vUpFlag As String
         Dim vPayType As String
         Dim vInvoiceNo As String
         Dim vMsg As String = ""
-        Dim vSalePerson As String
+        Dim vPayTypeCode As String
         Dim vPrintPayType As String
         Dim vUseInvDisc As String
         Dim vUseInvDiscTest As String
-        Dim vCheckMY As String
-        Dim vCheckPayType As String
-        Dim vCretNo As Object
-        Dim gVoidMark As String
-        Dim vIMT As Integer
+        Dim vVIPNo As String
+        Dim vBillTime As String
+        Dim vBNo As Object
+        Dim vDeductAmt As String
+        Dim vInvCnt As Integer
         Dim vInvNO As String
-        Dim levelset As Object
-        Dim vVoidStatus As String
+        Dim vInvPrintType As Object
+        Dim vOPDate As String
         Dim vPosID As Object
         Dim vCheckRemark As Object
 
@@ -40,26 +40,26 @@ Partial Public Class fmAP220
             GoTo cmdDelete_Click_Exit
         End If
 
-        levelset = GetSetting("BK3", "IP", "InvPrintType", "")
+        vInvPrintType = GetSetting("BK3", "IP", "InvPrintType", "")
 
-        vVoidStatus = CType(fg1.Item(fg1.Row, 0), String)
+        vOPDate = CType(fg1.Item(fg1.Row, 0), String)
 
-        vCheckPayType = CType(fg1.Item(fg1.Row, 4), String)
+        vBillTime = CType(fg1.Item(fg1.Row, 4), String)
         vCheckNo = CType(fg1.Item(fg1.Row, 3), String)
 
         vCheckRemark = fg1.Item(fg1.Row, FG1_Remark)
 
-        gVoidMark = ValFS(CType(fg1.Item(fg1.Row, 10), String))
-        vCheckMY = CType(fg1.Item(fg1.Row, 14), String)
+        vDeductAmt = ValFS(CType(fg1.Item(fg1.Row, 10), String))
+        vVIPNo = CType(fg1.Item(fg1.Row, 14), String)
 
-        vSalePerson = CType(fg1.Item(fg1.Row, 13), String)
+        vPayTypeCode = CType(fg1.Item(fg1.Row, 13), String)
 
         ' A bill counts as voided if its remark starts with 作廢 or column 10 holds "X".
-        If LeftFS(vCheckRemark, 2) = _T("作廢") Or gVoidMark = "X" Then
+        If LeftFS(vCheckRemark, 2) = _T("作廢") Or vDeductAmt = "X" Then
             vMsg = _T("本帳單已經作廢了") & ":" & vCheckNo
             frmMsg.ShowMsg(vMsg)
 
-        ElseIf vCheckPayType = "" And vVoidStatus = "" Then
+        ElseIf vBillTime = "" And vOPDate = "" Then
             vMsg = _T("本帳單還沒有收款") & ":" & vCheckNo
             frmMsg.ShowMsg(vMsg)
 
@@ -140,11 +140,11 @@ Partial Public Class fmAP220
 
             vUseInvDiscTest = FitsDB.goFC.Param("UseInvDiscTest")
             ' The test switch forces the InvE_Disc path whatever the month. It is also the
-            ' only place in this method that assigns vDDSrcProcDate; while it is unset, the
+            ' only place in this method that assigns vDiscCheckNo; while it is unset, the
             ' ocheck remark updates below are skipped, because Nothing compares equal to "".
             If vUseInvDiscTest = "Y" Then
                 vSameMonth = True
-                vDDSrcProcDate = FormatFS(Now, "yyMMddHHmmss")
+                vDiscCheckNo = FormatFS(Now, "yyMMddHHmmss")
             End If
 
             vPrintPayType = ""
@@ -162,23 +162,23 @@ Partial Public Class fmAP220
 
                     ' A failed LinePay refund does not block the void if the user chooses to
                     ' continue; only a cancel is logged.
-                    If Not Void_LinePayment(vVoidStatus, vCheckNo) Then
+                    If Not Void_LinePayment(vOPDate, vCheckNo) Then
                         vMsg = "LinePay退款失敗,是否繼續作業?"
                         If Not frmSure.ShowMsg(vMsg) Then
                             WriteLog(gPOSID & "_LinePay退款失敗,選擇取消作業,帳單編號:" & vCheckNo)
                             GoTo cmdDelete_Click_Exit
                         End If
                     End If
-                    If Not genVoidTXN(vCheckNo, vDDSrcProcDate, vSameMonth) Then
+                    If Not genVoidTXN(vCheckNo, vDiscCheckNo, vSameMonth) Then
                         GoTo cmdDelete_Click_Exit
                     End If
 
                     ' vPrintPayType is set only on this past-day path; it is what goes into
                     ' the ocheck remark when the bill has no live invoices.
-                    If vSalePerson = "" Then
+                    If vPayTypeCode = "" Then
                         vPrintPayType = "現金"
                     Else
-                        If Not FitsDB.goFC.GetCodeDscp("PayType", vSalePerson, vPrintPayType) Then
+                        If Not FitsDB.goFC.GetCodeDscp("PayType", vPayTypeCode, vPrintPayType) Then
                             vPrintPayType = "複式"
                         End If
                     End If
@@ -194,29 +194,29 @@ Partial Public Class fmAP220
             End If
 
             ' Only invoices with an empty DelMark are collected. After the loop, vInvNO,
-            ' vCretNo and vPayType hold the values of the last row read.
+            ' vBNo and vPayType hold the values of the last row read.
             vSQL = "Select InvNo , BNo, Remark From INVOICE"
             vSQL = vSQL & " WHERE CheckNo = " & QuotStr(vCheckNo)
             vSQL = vSQL & "  AND DelMark = ''"
             nRS = FitsDB.goFC.Execute(vSQL)
 
-            vIMT = 0
-            mSpaceMan = New List(Of String)
+            vInvCnt = 0
+            vInvNoList = New List(Of String)
             vInvoiceNo = ""
             If Not nRS.EOF Then
                 vInvNO = ""
-                vCretNo = ""
+                vBNo = ""
                 vPayType = ""
                 Do While Not nRS.EOF
-                    vIMT = vIMT + 1
+                    vInvCnt = vInvCnt + 1
                     vInvNO = nRS("InvNo") & ""
-                    mSpaceMan.Add(vInvNO)
+                    vInvNoList.Add(vInvNO)
                     If vInvoiceNo = "" Then
                         vInvoiceNo = vInvNO
                     Else
                         vInvoiceNo = vInvoiceNo & vbCrLf & vInvNO
                     End If
-                    vCretNo = nRS("BNo")
+                    vBNo = nRS("BNo")
                     vPayType = nRS("Remark")
                     nRS.MoveNext()
                 Loop
@@ -234,13 +234,13 @@ Partial Public Class fmAP220
                 End If
 
                 If bDisc Then
-                    For i As Integer = 0 To mSpaceMan.Count - 1
-                        Dim item As String = mSpaceMan(i)
+                    For i As Integer = 0 To vInvNoList.Count - 1
+                        Dim item As String = vInvNoList(i)
                         WriteLog(_T("cmdDelete.發票作廢, 發票號碼:") & item)
                         ' A failure for one invoice is only logged, and the loop moves on to
                         ' the next invoice.
                         If vUseInvDisc = "Y" And vSameMonth Then
-                            If Not InvE_Disc(item, vDDSrcProcDate, vCheckNo) Then
+                            If Not InvE_Disc(item, vDiscCheckNo, vCheckNo) Then
                                 WriteAPLog(App.EXEName, _T("發票折讓失敗"), _T("發票號碼:") & item)
                             End If
                         Else
@@ -250,22 +250,22 @@ Partial Public Class fmAP220
                         End If
 
                         '作廢修改訂單備註
-                        If vDDSrcProcDate <> "" Then
+                        If vDiscCheckNo <> "" Then
                             ' The remark written is the invoice number followed by the pay
                             ' type text; a remark containing "C/N" is written as 信用卡.
                             If InStr(vPayType, "C/N") > 0 Then
                                 vPayType = "信用卡"
                             End If
                             vSQL = "update ocheck set remark = " & QuotStr(item & vPayType)
-                            vSQL = vSQL & " where checkno = " & QuotStr(vDDSrcProcDate)
+                            vSQL = vSQL & " where checkno = " & QuotStr(vDiscCheckNo)
                             FitsDB.goFC.Execute(vSQL)
                         End If
                     Next
                 End If
             Else
-                If vDDSrcProcDate <> "" Then
+                If vDiscCheckNo <> "" Then
                     vSQL = "update ocheck set remark = " & QuotStr(vCheckNo & vPrintPayType)
-                    vSQL = vSQL & " where checkno = " & QuotStr(vDDSrcProcDate)
+                    vSQL = vSQL & " where checkno = " & QuotStr(vDiscCheckNo)
                     FitsDB.goFC.Execute(vSQL)
                 End If
             End If
@@ -287,7 +287,7 @@ Partial Public Class fmAP220
 
             ' The notification is sent only if that executable is present on this machine.
             If FileExists("C:\GoBK\notify.exe") Then
-                vMsg = "營業日:" & vVoidStatus
+                vMsg = "營業日:" & vOPDate
                 vMsg = vMsg & vbCrLf & "帳單作廢:" & vCheckNo
                 StartProg("C:\GoBK\notify.exe", gStoreID & vbCrLf & vMsg, 0)
             End If
@@ -301,9 +301,9 @@ Partial Public Class fmAP220
 
                     ' The upload cancellation is retried once, and only if the user confirms.
                     ' A second failure is logged and shown, but the void stands.
-                    If gvCustApp = "DRADAVEX" And vCheckMY <> "" Then
+                    If gvCustApp = "DRADAVEX" And vVIPNo <> "" Then
 
-                        If HIQbm_VoidUploadDetail(vCheckNo, vCheckMY) Then
+                        If HIQbm_VoidUploadDetail(vCheckNo, vVIPNo) Then
                             HIQbm_VoidFlagCheck(vCheckNo, "UNSET")
                         Else
 
@@ -313,7 +313,7 @@ Partial Public Class fmAP220
                                 GoTo cmdDelete_Click_Exit
                             End If
 
-                            If HIQbm_VoidUploadDetail(vCheckNo, vCheckMY) Then
+                            If HIQbm_VoidUploadDetail(vCheckNo, vVIPNo) Then
                                 HIQbm_VoidFlagCheck(vCheckNo, "UNSET")
                             Else
                                 WriteAPLog(App.EXEName, _T("交易明細取消上傳失敗, 二次失敗"), vCheckNo)
@@ -363,11 +363,11 @@ cmdDelete_Click_Error:
         On Error GoTo cmdCheckUnVoid_Click_Error
         Dim nRS As FitsRS
         Dim vMsg As String = ""
-        Dim vCheckPayType As String
+        Dim vBillTime As String
         Dim vCheckNo As String
         Dim iCount As Integer
         Dim vInvoiceNo As Object
-        Dim vVoidStatus As String
+        Dim vOPDate As String
         Dim vPosID As String
         Dim vCheckRemark As String
 
@@ -382,11 +382,11 @@ cmdDelete_Click_Error:
         cmdCheckUnVoid.Visible = False
         DoEvents()
 
-        vVoidStatus = CType(fg1.Item(fg1.Row, 0), String)
+        vOPDate = CType(fg1.Item(fg1.Row, 0), String)
         ' An empty column 0 falls back to the date being viewed.
-        If vVoidStatus = "" Then vVoidStatus = txtProcDate.Text
+        If vOPDate = "" Then vOPDate = txtProcDate.Text
 
-        vCheckPayType = CType(fg1.Item(fg1.Row, 4), String)
+        vBillTime = CType(fg1.Item(fg1.Row, 4), String)
         vCheckNo = CType(fg1.Item(fg1.Row, 3), String)
 
         vCheckRemark = CType(fg1.Item(fg1.Row, FG1_Remark), String)

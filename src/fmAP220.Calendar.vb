@@ -227,11 +227,11 @@ SetCalendar_Error:
         mvSQLINVOICE = vSQL
 
         '主要付款方式一/主要付款方式二/主要付款方式三/招待類別
-        Dim s2 As String = ""
-        Dim s3 As String = ""
-        Dim s4 As String = ""
-        Dim s5 As String = ""
-        getMainPayType(s2, s3, s4, s5)
+        Dim sPay1Cap As String = ""
+        Dim sPay2Cap As String = ""
+        Dim sPay3Cap As String = ""
+        Dim sPay4Cap As String = ""
+        getMainPayType(sPay1Cap, sPay2Cap, sPay3Cap, sPay4Cap)
 
         ' The field order must match the fg1 captions below and the FG1_ constants. The blank
         ' caption at index 10 sits over DeductAmt.
@@ -247,7 +247,7 @@ SetCalendar_Error:
         sCaption &= _T(">客數|>小計|>服務費|>加項|>折扣額| |", "")
         sCaption &= _T(">結帳金額|>現 金|付款別|會員編號|", "")
         ' PayAmt1 to PayAmt4 take their captions from the names returned by getMainPayType.
-        sCaption &= ">" & s2 & "|>" & s3 & "|>" & s4 & "|>" & s5 & "|"
+        sCaption &= ">" & sPay1Cap & "|>" & sPay2Cap & "|>" & sPay3Cap & "|>" & sPay4Cap & "|"
         sCaption &= _T("作業人員|POSID|", "")
         sCaption &= _T("備註說明|特殊註記|建檔時間|更修時間|序號", "")
         sCaption = _T(sCaption, "")
@@ -287,10 +287,10 @@ SetCalendar_Error:
 
         ' The card, sign, PPay and other amount columns are retitled with the same names used for
         ' PayAmt1 to PayAmt4 in fg1.
-        fg3(0, 10) = s2
-        fg3(0, 11) = s3
-        fg3(0, 12) = s4
-        fg3(0, 13) = s5
+        fg3(0, 10) = sPay1Cap
+        fg3(0, 11) = sPay2Cap
+        fg3(0, 12) = sPay3Cap
+        fg3(0, 13) = sPay4Cap
 
         ' Hides RNo, Service, Tax and Discount.
         fg3.ColHidden(0) = True

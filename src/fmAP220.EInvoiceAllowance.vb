@@ -40,7 +40,7 @@ Partial Public Class fmAP220
         Dim vInvE As InvE_EXT = New InvE_EXT
         Dim vLineDscp As String
         Dim vTotTXAmt As Decimal
-        Dim vTotPreTaxAmt As Decimal
+        Dim vTotNTAmt As Decimal
         Dim voRS As FitsRS
         Dim voRS1 As FitsRS
         Dim voRS2 As FitsRS
@@ -54,18 +54,18 @@ Partial Public Class fmAP220
         Dim vPriceCap As String
         Dim vPrice As Decimal
         Dim vQty As Decimal
-        Dim vRemainAmt As Decimal
+        Dim vItemAmt As Decimal
         Dim vTXItemList As List(Of String) = New List(Of String)
         Dim vAmt As Decimal
         Dim vNTDisc As Decimal
         Dim vPayType As String
-        Dim vShareAmt As Decimal
+        Dim vServiceAmt As Decimal
         Dim vItemCnt As Integer
-        Dim vSharePrice As Decimal
+        Dim vTaxedTotal As Decimal
         Dim vPrePrice As Decimal
         Dim vIAAmt As Decimal
         Dim vIDAmt As Decimal
-        Dim vYN As String
+        Dim vDiscLine As String
         Dim vDscpCode As String
         Dim vPickCode As String
         Dim vDscpText As String
@@ -75,10 +75,10 @@ Partial Public Class fmAP220
         Dim vDiscAmt As Decimal
         Dim vDiscTX As Decimal
         Dim vDiscNT As Decimal  '免稅折扣
-        Dim vRTaxFree As Decimal
-        Dim vUnitPrice_NT As Decimal
-        Dim vTAmt_NT As Decimal
-        Dim vTRemainAmt As Decimal
+        Dim vCheckTax As Decimal
+        Dim vLineTax As Decimal
+        Dim vTotNetAmt As Decimal
+        Dim vTotTaxAmt As Decimal
         Dim vDisc_Tax As Decimal
 
         Dim vDiscDir As String
@@ -133,8 +133,8 @@ Partial Public Class fmAP220
         Else
             vPayType = voRS1.Item("PayType") & ""
             vDiscAmt = ValFS(voRS1.Item("Discount") & "")
-            vShareAmt = ValFS(voRS1.Item("Service") & "")
-            vRTaxFree = ValFS(voRS1.Item("Tax") & "")
+            vServiceAmt = ValFS(voRS1.Item("Service") & "")
+            vCheckTax = ValFS(voRS1.Item("Tax") & "")
         End If
 
         vSQL = "SELECT * "
@@ -146,10 +146,10 @@ Partial Public Class fmAP220
         vTotTXAmt = 0
         vIAAmt = 0
         vIDAmt = 0
-        vTAmt_NT = 0
+        vTotNetAmt = 0
         vItemCnt = 0
-        vTotPreTaxAmt = 0
-        vSharePrice = 0
+        vTotNTAmt = 0
+        vTaxedTotal = 0
 
         vChkInvNoS2A1 = GetSetting("BK3", "IP", "chkInvNoS2A1", "")
         Do While Not voRS2.EOF
@@ -158,21 +158,21 @@ Partial Public Class fmAP220
             vPriceCap = voRS2.Item("PriceCap") & ""
             vPrice = ValFS(voRS2.Item("Price") & "")
             vQty = ValFS(voRS2.Item("Qty") & "")
-            vRemainAmt = ValFS(voRS2.Item("Amt") & "")
+            vItemAmt = ValFS(voRS2.Item("Amt") & "")
             ' If the quantity or price is fractional, or price × qty does not match the stored
             ' amount, the line becomes qty 1 at the line amount. This keeps qty × price equal to
             ' Amt. For example, qty 0.5 with Amt 50 becomes 1 × 50.
             If vQty <> Int(vQty) Then
                 vQty = 1
-                vPrice = vRemainAmt
+                vPrice = vItemAmt
             End If
             If vPrice <> Int(vPrice) Then
                 vQty = 1
-                vPrice = vRemainAmt
+                vPrice = vItemAmt
             End If
-            If vPrice * vQty <> vRemainAmt Then
+            If vPrice * vQty <> vItemAmt Then
                 vQty = 1
-                vPrice = vRemainAmt
+                vPrice = vItemAmt
             End If
 
             ' Keeps the sign before the return flip below. Only a negative price sends a line to
@@ -192,7 +192,7 @@ Partial Public Class fmAP220
                 Case "S2", "A1", "T1", "SX", "AN", "TN"
                     ' Zero-amount lines of these types are skipped only when the chkInvNoS2A1
                     ' setting is "Y".
-                    If vRemainAmt = 0 And vChkInvNoS2A1 = "Y" Then
+                    If vItemAmt = 0 And vChkInvNoS2A1 = "Y" Then
                         vSkipItem = True
                     End If
             End Select
@@ -203,9 +203,9 @@ Partial Public Class fmAP220
                 ' bill discount.
                 If vPrePrice < 0 Then
                     If vItemType = "IA" Then
-                        vIAAmt = vIAAmt + vRemainAmt
+                        vIAAmt = vIAAmt + vItemAmt
                     Else
-                        vIDAmt = vIDAmt - vRemainAmt
+                        vIDAmt = vIDAmt - vItemAmt
                     End If
                 Else
 
@@ -214,40 +214,40 @@ Partial Public Class fmAP220
                     End If
                     ' NT items count toward the tax-free total whole, with no tax split.
                     If vItemType = "NT" Then
-                        vTotPreTaxAmt = vTotPreTaxAmt + vRemainAmt
+                        vTotNTAmt = vTotNTAmt + vItemAmt
                     Else
                         ' Tax-inclusive taxed total. It is the cap for the taxed discount at the
                         ' discount step.
-                        vSharePrice = vSharePrice + (vPrice * vQty)
+                        vTaxedTotal = vTaxedTotal + (vPrice * vQty)
                         ' Rounds half up to the pre-tax unit price at the 1.05 factor, and the tax
                         ' is what remains of the amount. For example, 100 gives 100/1.05 =
                         ' 95.2381, plus 0.5 = 95.7381, Int = 95, so the tax is 5. The same formula
                         ' is used for every taxed line below.
                         vPrice = Int(Math.Round(Val(vPrice) / 1.05, 4) + 0.5)
-                        vUnitPrice_NT = vRemainAmt - (vPrice * vQty)
+                        vLineTax = vItemAmt - (vPrice * vQty)
                         ' Running tax total. It is not reset with the others because it starts at
                         ' 0 as a local.
-                        vTRemainAmt = vTRemainAmt + vUnitPrice_NT
-                        If vRemainAmt <> 0 Then   '問題單570
-                            vTAmt_NT = vTAmt_NT + (vPrice * vQty)
+                        vTotTaxAmt = vTotTaxAmt + vLineTax
+                        If vItemAmt <> 0 Then   '問題單570
+                            vTotNetAmt = vTotNetAmt + (vPrice * vQty)
                         End If
                     End If
                     ' Each item line has the format Name:Qty:Price:Tax:Amount. Zero-amount lines
                     ' show 0 as the price, and NT lines show "NT" in place of tax.
                     vLineDscp = vItemName & ":"
                     vLineDscp = vLineDscp & vQty & ":"
-                    If vRemainAmt = 0 Then
-                        vLineDscp = vLineDscp & vRemainAmt & ":"
+                    If vItemAmt = 0 Then
+                        vLineDscp = vLineDscp & vItemAmt & ":"
                     Else
                         vLineDscp = vLineDscp & vPrice & ":"
                     End If
                     If vItemType = "NT" Then
                         vLineDscp = vLineDscp & "NT"
                     Else
-                        vLineDscp = vLineDscp & vUnitPrice_NT
+                        vLineDscp = vLineDscp & vLineTax
                     End If
-                    vLineDscp = vLineDscp & ":" & vRemainAmt
-                    vTotTXAmt = vTotTXAmt + vRemainAmt
+                    vLineDscp = vLineDscp & ":" & vItemAmt
+                    vTotTXAmt = vTotTXAmt + vItemAmt
                     vItemCnt = vItemCnt + 1
                     vTXItemList.Add(vLineDscp)
                 End If
@@ -256,38 +256,38 @@ Partial Public Class fmAP220
         Loop
 
         '服務費
-        If vShareAmt > 0 Then
+        If vServiceAmt > 0 Then
             vItemCnt = vItemCnt + 1
             vQty = 1
-            vPrice = vShareAmt
+            vPrice = vServiceAmt
             vPrice = Int(Math.Round(Val(vPrice) / 1.05, 4) + 0.5)
-            vUnitPrice_NT = vShareAmt - vPrice
-            vTRemainAmt = vTRemainAmt + vUnitPrice_NT
-            vTAmt_NT = vTAmt_NT + (vPrice * vQty)
-            vSharePrice = vSharePrice + vShareAmt
+            vLineTax = vServiceAmt - vPrice
+            vTotTaxAmt = vTotTaxAmt + vLineTax
+            vTotNetAmt = vTotNetAmt + (vPrice * vQty)
+            vTaxedTotal = vTaxedTotal + vServiceAmt
             vLineDscp = "服務費" & ":"
             vLineDscp = vLineDscp & vQty & ":"
             vLineDscp = vLineDscp & vPrice & ":"
-            vLineDscp = vLineDscp & vUnitPrice_NT
-            vLineDscp = vLineDscp & ":" & vShareAmt
+            vLineDscp = vLineDscp & vLineTax
+            vLineDscp = vLineDscp & ":" & vServiceAmt
             vTXItemList.Add(vLineDscp)
         End If
 
         ' The bill's Tax field is listed as an overpayment line and is taxed like an item.
-        If vRTaxFree > 0 Then
+        If vCheckTax > 0 Then
             vItemCnt = vItemCnt + 1
             vQty = 1
-            vPrice = vRTaxFree
+            vPrice = vCheckTax
             vPrice = Int(Math.Round(Val(vPrice) / 1.05, 4) + 0.5)
-            vUnitPrice_NT = vRTaxFree - vPrice
-            vTRemainAmt = vTRemainAmt + vUnitPrice_NT
-            vTAmt_NT = vTAmt_NT + (vPrice * vQty)
-            vSharePrice = vSharePrice + vRTaxFree
+            vLineTax = vCheckTax - vPrice
+            vTotTaxAmt = vTotTaxAmt + vLineTax
+            vTotNetAmt = vTotNetAmt + (vPrice * vQty)
+            vTaxedTotal = vTaxedTotal + vCheckTax
             vLineDscp = "溢收" & ":"
             vLineDscp = vLineDscp & vQty & ":"
             vLineDscp = vLineDscp & vPrice & ":"
-            vLineDscp = vLineDscp & vUnitPrice_NT
-            vLineDscp = vLineDscp & ":" & vRTaxFree
+            vLineDscp = vLineDscp & vLineTax
+            vLineDscp = vLineDscp & ":" & vCheckTax
             vTXItemList.Add(vLineDscp)
         End If
 
@@ -296,15 +296,15 @@ Partial Public Class fmAP220
 
         If vDiscTX > 0 Then   '應稅折扣
             ' The taxed discount is capped at the tax-inclusive taxed total. The remainder then
-            ' goes to the tax-free total, up to vTotPreTaxAmt. For example, a discount of 300 with
+            ' goes to the tax-free total, up to vTotNTAmt. For example, a discount of 300 with
             ' a taxed total of 200 and a tax-free total of 50 writes a taxed line of -200 and a
             ' tax-free line of -50. No line is written for any amount beyond both totals.
-            If vDiscTX <= vSharePrice Then
+            If vDiscTX <= vTaxedTotal Then
                 vAmt = vDiscTX
                 vDiscTX = 0
             Else
-                vAmt = vSharePrice
-                vDiscTX = vDiscTX - vSharePrice
+                vAmt = vTaxedTotal
+                vDiscTX = vDiscTX - vTaxedTotal
             End If
             vItemCnt = vItemCnt + 1
             vQty = 1
@@ -312,23 +312,23 @@ Partial Public Class fmAP220
             ' Int floors, so negative amounts still round to the nearest value. For example,
             ' -200/1.05 = -190.4762, plus 0.5 = -189.9762, Int = -190, so the tax is -10.
             vPrice = Int(Math.Round(Val(vPrice) / 1.05, 4) + 0.5)
-            vUnitPrice_NT = vAmt * -1 - vPrice
-            vTRemainAmt = vTRemainAmt + vUnitPrice_NT
-            vTAmt_NT = vTAmt_NT + (vPrice * vQty)
+            vLineTax = vAmt * -1 - vPrice
+            vTotTaxAmt = vTotTaxAmt + vLineTax
+            vTotNetAmt = vTotNetAmt + (vPrice * vQty)
             vLineDscp = "應稅折抵:"
             vLineDscp = vLineDscp & vQty & ":"
             vLineDscp = vLineDscp & vPrice & ":"
-            vLineDscp = vLineDscp & vUnitPrice_NT
+            vLineDscp = vLineDscp & vLineTax
             vLineDscp = vLineDscp & ":" & vAmt * -1
             vTXItemList.Add(vLineDscp)
 
             ' vDiscTX is zeroed on both paths, so the tax-free step runs at most once.
             If vDiscTX > 0 Then  '免稅折扣
-                If vDiscTX <= vTotPreTaxAmt Then
+                If vDiscTX <= vTotNTAmt Then
                     vDiscNT = vDiscTX
                     vDiscTX = 0
                 Else
-                    vDiscNT = vTotPreTaxAmt
+                    vDiscNT = vTotNTAmt
                     vDiscTX = 0
                 End If
                 If vDiscNT > 0 Then
@@ -336,7 +336,7 @@ Partial Public Class fmAP220
                     vQty = 1
                     vPrice = vDiscNT * -1
                     ' Lowers the tax-free total so the allowance totals include the discount.
-                    vTotPreTaxAmt = vTotPreTaxAmt + vPrice
+                    vTotNTAmt = vTotNTAmt + vPrice
                     vLineDscp = "免稅折扣:"
                     vLineDscp = vLineDscp & vQty & ":"
                     vLineDscp = vLineDscp & vPrice & ":0"
@@ -349,42 +349,42 @@ Partial Public Class fmAP220
             vQty = 1
             vPrice = vDiscTX * -1
             vPrice = Int(Math.Round(Val(vPrice) / 1.05, 4) + 0.5)
-            vUnitPrice_NT = vDiscTX * -1 - vPrice
-            vTRemainAmt = vTRemainAmt + vUnitPrice_NT
-            vTAmt_NT = vTAmt_NT + (vPrice * vQty)
+            vLineTax = vDiscTX * -1 - vPrice
+            vTotTaxAmt = vTotTaxAmt + vLineTax
+            vTotNetAmt = vTotNetAmt + (vPrice * vQty)
             vLineDscp = "折抵溢收:"
             vLineDscp = vLineDscp & vQty & ":"
             vLineDscp = vLineDscp & vPrice & ":"
 
-            vLineDscp = vLineDscp & vUnitPrice_NT
+            vLineDscp = vLineDscp & vLineTax
             vLineDscp = vLineDscp & ":" & vDiscTX * -1
             vTXItemList.Add(vLineDscp)
         End If
 
         '尾差-應稅金額
-        vTAmt_NT = Int(vTAmt_NT)
+        vTotNetAmt = Int(vTotNetAmt)
 
         '尾差-免稅金額(不含IA)
         If bmBK3.gvCalAmtMode = "2" Then
-            vTotPreTaxAmt = Int(vTotPreTaxAmt + 0.5)
+            vTotNTAmt = Int(vTotNTAmt + 0.5)
         Else
-            vTotPreTaxAmt = Int(vTotPreTaxAmt)
+            vTotNTAmt = Int(vTotNTAmt)
         End If
 
         '尾差
-        If (vTAmt_NT + vTRemainAmt + vTotPreTaxAmt) <> bmBase.ValFS(vInvE.InvAmt) Then
-            vDisc_Tax = bmBase.ValFS(vInvE.InvAmt) - (vTAmt_NT + vTRemainAmt + vTotPreTaxAmt)
+        If (vTotNetAmt + vTotTaxAmt + vTotNTAmt) <> bmBase.ValFS(vInvE.InvAmt) Then
+            vDisc_Tax = bmBase.ValFS(vInvE.InvAmt) - (vTotNetAmt + vTotTaxAmt + vTotNTAmt)
             vItemCnt = vItemCnt + 1
             vQty = 1
             vPrice = vDisc_Tax
             vPrice = Int(Math.Round(Val(vPrice) / 1.05, 4) + 0.5)
-            vUnitPrice_NT = vDisc_Tax - vPrice
-            vTRemainAmt = vTRemainAmt + vUnitPrice_NT
-            vTAmt_NT = vTAmt_NT + (vPrice * vQty)
+            vLineTax = vDisc_Tax - vPrice
+            vTotTaxAmt = vTotTaxAmt + vLineTax
+            vTotNetAmt = vTotNetAmt + (vPrice * vQty)
             vLineDscp = "稅額調整:"
             vLineDscp = vLineDscp & vQty & ":"
             vLineDscp = vLineDscp & vPrice & ":"
-            vLineDscp = vLineDscp & vUnitPrice_NT
+            vLineDscp = vLineDscp & vLineTax
             vLineDscp = vLineDscp & ":" & vDisc_Tax
             vTXItemList.Add(vLineDscp)
         End If
@@ -392,10 +392,10 @@ Partial Public Class fmAP220
         ' Code 3 when the whole invoice is tax-free, 9 when both taxed and tax-free amounts exist,
         ' otherwise 1. For code 3 the amount field reports the tax-free total.
         vDscpCode = "1"
-        If vTotPreTaxAmt = bmBase.ValFS(vInvE.InvAmt) Then
-            vTAmt_NT = vTotPreTaxAmt
+        If vTotNTAmt = bmBase.ValFS(vInvE.InvAmt) Then
+            vTotNetAmt = vTotNTAmt
             vDscpCode = "3"
-        ElseIf vTotPreTaxAmt > 0 And vTAmt_NT > 0 Then
+        ElseIf vTotNTAmt > 0 And vTotNetAmt > 0 Then
             vDscpCode = "9"
         End If
 
@@ -427,18 +427,18 @@ Partial Public Class fmAP220
             End If
             ' The header is comma-separated: allowance check number, today, invoice date, BNo,
             ' reason code, amount, tax, reason text.
-            vYN = psDiscCheckNo & ","
-            vYN = vYN & FormatFS(Now, "yyyy/MM/dd") & ","
-            vYN = vYN & FormatFS(vInvE.InvDate, "yyyy/MM/dd") & ","
-            vYN = vYN & vInvE.BNo & ","
-            vYN = vYN & vDscpCode & ","
-            vYN = vYN & vTAmt_NT & ","
-            vYN = vYN & vTRemainAmt & ","
-            vYN = vYN & vDscpText
-            WriteLog("InvoiceDisc:" & vYN)
+            vDiscLine = psDiscCheckNo & ","
+            vDiscLine = vDiscLine & FormatFS(Now, "yyyy/MM/dd") & ","
+            vDiscLine = vDiscLine & FormatFS(vInvE.InvDate, "yyyy/MM/dd") & ","
+            vDiscLine = vDiscLine & vInvE.BNo & ","
+            vDiscLine = vDiscLine & vDscpCode & ","
+            vDiscLine = vDiscLine & vTotNetAmt & ","
+            vDiscLine = vDiscLine & vTotTaxAmt & ","
+            vDiscLine = vDiscLine & vDscpText
+            WriteLog("InvoiceDisc:" & vDiscLine)
             On Error Resume Next
             Err.Number = 0
-            bmBK3.WriteInvE_Disc(vYN, vTXItemList, vFileNm)
+            bmBK3.WriteInvE_Disc(vDiscLine, vTXItemList, vFileNm)
             If Err.Number <> 0 Then
                 vMsg = "寫入電子發票上傳檔案有問題,發票號碼:" & psInvNo
                 bmADODB.WriteAPLog(App.EXEName, "發票折讓", vMsg)

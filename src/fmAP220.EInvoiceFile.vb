@@ -7,13 +7,13 @@ Partial Public Class fmAP220
         ':GenerateInvFile
         Dim dt As FitsRS
         Dim vbCheckNo, vbBNo, vbLoveCode, lsPayType As String
-        Dim vbChestNo1, vbChestNo2, vChestNo3 As String
+        Dim vbInvHead0, vbSellerID, vTitleAddr As String
         Dim vbTitle, vbAddr As String
         Dim vbData As String
         Dim vbAmt As String
         Dim vbLT As String
 
-        Dim vbFN1 As String
+        Dim vbInvEDir As String
         Dim vbFileName As String
         Dim vlADDFName As String
         Dim vbCarrierType As String
@@ -23,7 +23,7 @@ Partial Public Class fmAP220
         Dim vl_date2 As String
         Dim vlFileTime As String
         Dim vlRandom As String
-        Dim vlCarType As String
+        Dim vlTblName As String
         Dim vlCarNo As String
         Dim vlRet
         Dim vlRemark
@@ -37,7 +37,7 @@ Partial Public Class fmAP220
         ' The result stays False when the invoice is missing or an error occurs. It becomes True
         ' only after the file and log are written.
         GenInvFile = False
-        vbFN1 = GetSetting("BK3", "IP", "InvE_Dir", "")
+        vbInvEDir = GetSetting("BK3", "IP", "InvE_Dir", "")
 
         vSQL = "select * from invoice where invno = " & QuotStr(pvInvNo, False)
         dt = goFC.Execute(vSQL, 0)
@@ -116,18 +116,18 @@ Partial Public Class fmAP220
             dt = goFC.Execute(vSQL, 0)
             ' With no matching order the carrier-type field is blank.
             If dt.EOF Then
-                vlCarType = ""
+                vlTblName = ""
             Else
-                vlCarType = dt("TblName") & ""
+                vlTblName = dt("TblName") & ""
             End If
 
             ' The table name is kept only when its last character is 入, 費 or 收, otherwise the
             ' field is left blank.
-            Select Case RightFS(vlCarType, 1)
+            Select Case RightFS(vlTblName, 1)
                 Case "入", "費", "收"
-                    vlCarType = vlCarType
+                    vlTblName = vlTblName
                 Case Else
-                    vlCarType = ""
+                    vlTblName = ""
             End Select
 
             vlRet = ""
@@ -150,29 +150,29 @@ Partial Public Class fmAP220
             vlRet = vlRet & "," & vbAmt
             vlRet = vlRet & "," & lsPayType
             vlRet = vlRet & "," & vbCarrierType
-            vlRet = vlRet & "," & vlCarType
+            vlRet = vlRet & "," & vlTblName
 
             vlRet = vlRet & "," & vbAmtNTax
-            vbChestNo1 = ""
-            vbChestNo2 = ""
+            vbInvHead0 = ""
+            vbSellerID = ""
             vbTitle = ""
             vbAddr = ""
-            vChestNo3 = ""
+            vTitleAddr = ""
             vlADDFName = ""
             vbFileName = ""
             vbFileName = pvInvNo
-            vlADDFName = AddBackslash(vbFN1, "\") & "ADD\" & pvInvNo & ".txt"
+            vlADDFName = AddBackslash(vbInvEDir, "\") & "ADD\" & pvInvNo & ".txt"
             ' Only DRAVORIA with T70E2 adds seller ID, seller name/address and a card remark, and
             ' names the file <last 8 of InvHead1>_<invno>_<store>.txt instead of <invno>.txt.
             If (gvCustApp = "DRAVORIA") And vlInvPrintType = "T70E2" Then
-                If GetParamValue("InvHead0", vbChestNo1, Nothing) = False Then
-                    vbChestNo1 = ""
+                If GetParamValue("InvHead0", vbInvHead0, Nothing) = False Then
+                    vbInvHead0 = ""
                 End If
 
-                If GetParamValue("InvHead1", vbChestNo2, Nothing) = False Then
-                    vbChestNo2 = ""
+                If GetParamValue("InvHead1", vbSellerID, Nothing) = False Then
+                    vbSellerID = ""
                 Else
-                    vbChestNo2 = RightFS(vbChestNo2, 8)
+                    vbSellerID = RightFS(vbSellerID, 8)
                 End If
 
                 If GetParamValue("InvHead2", vbTitle, Nothing) = False Then
@@ -183,16 +183,16 @@ Partial Public Class fmAP220
                     vbAddr = ""
                 End If
 
-                vChestNo3 = UCase(vbTitle & vbAddr)
+                vTitleAddr = UCase(vbTitle & vbAddr)
 
                 ' The header text is cut at the first "TEL" so the phone number does not appear in
                 ' the field.
-                If InStr(1, vChestNo3, "TEL") <> 0 Then
-                    vChestNo3 = LeftFS(vChestNo3, InStr(1, vChestNo3, "TEL") - 1)
+                If InStr(1, vTitleAddr, "TEL") <> 0 Then
+                    vTitleAddr = LeftFS(vTitleAddr, InStr(1, vTitleAddr, "TEL") - 1)
                 End If
 
-                vlRet = vlRet & "," & vbChestNo1
-                vlRet = vlRet & "," & vChestNo3
+                vlRet = vlRet & "," & vbInvHead0
+                vlRet = vlRet & "," & vTitleAddr
 
                 vlRemark = ""
                 ' Only a remark starting with "C/N" adds a card note, holding its last four
@@ -202,8 +202,8 @@ Partial Public Class fmAP220
                 End If
 
                 vlRet = vlRet & "," & vlRemark
-                vbFileName = vbChestNo2 & "_" & pvInvNo & "_" & gStoreID
-                vlADDFName = AddBackslash(vbFN1, "\") & "ADD\" & vbFileName & ".txt"
+                vbFileName = vbSellerID & "_" & pvInvNo & "_" & gStoreID
+                vlADDFName = AddBackslash(vbInvEDir, "\") & "ADD\" & vbFileName & ".txt"
 
             End If
 
@@ -299,7 +299,7 @@ ErrHandler:
         Dim lsPrintDateTime As String = ""
         Dim lsFileDate As String
         Dim dr As FitsRS
-        Dim ipd As InvPrinter
+        Dim loInvPrn As InvPrinter
         Dim InvEL As List(Of String)
 
         vlRow = fgINV.Row
@@ -315,21 +315,21 @@ ErrHandler:
             End If
 
 
-            ipd = New InvPrinter
+            loInvPrn = New InvPrinter
             InvEL = New List(Of String)
-            getInvData(vlInvNo, ipd, InvEL)
-            Select Case ipd.InvPrintType
+            getInvData(vlInvNo, loInvPrn, InvEL)
+            Select Case loInvPrn.InvPrintType
                 Case "T70E2"
                     ' An invoice with a carrier or donation code prints in carrier layout. Others
                     ' print as the electronic list.
-                    If ipd.CarrierCode <> "" Or ipd.LoveCode <> "" Then
-                        ipd.PrintInvCarrier(InvEL, lsFileDate)
+                    If loInvPrn.CarrierCode <> "" Or loInvPrn.LoveCode <> "" Then
+                        loInvPrn.PrintInvCarrier(InvEL, lsFileDate)
                     Else
-                        ipd.PrintInvEList2(InvEL, "", lsFileDate)
+                        loInvPrn.PrintInvEList2(InvEL, "", lsFileDate)
                     End If
                 ' Every print type except T70E2 stops with a message and nothing is printed.
                 Case Else
-                    lsMsg = _T("AP7發票模組不支援:", "") & ipd.InvPrintType
+                    lsMsg = _T("AP7發票模組不支援:", "") & loInvPrn.InvPrintType
                     frmMsg.ShowMsg(lsMsg, "", False)
             End Select
         End If
@@ -424,8 +424,8 @@ ErrHandler:
     Private Sub cmdVoidLinePay_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVoidLinePay.Click
         On Error GoTo ErrHandler
         Dim vlRow As Integer
-        Dim vlRNo As String
-        Dim vlRefCheckNo As String
+        Dim vlRemark As String
+        Dim vlTxnType As String
         Dim vlTknNo As String
         Dim vlCheckNo As String
         Dim vlTxnAmt As Decimal
@@ -439,9 +439,9 @@ ErrHandler:
         If vlRow < 1 Or vlRow > fgVCardLog.Rows - 1 Then Exit Sub
         ' With the query's column order, 8 is Remark, 3 CardNo, 2 TxnType, 4 TxnAmt and 1
         ' RefCheckNo, so these variable names do not match the fields they read.
-        vlRNo = fgVCardLog.Item(vlRow, 8)
+        vlRemark = fgVCardLog.Item(vlRow, 8)
         vlTknNo = fgVCardLog.Item(vlRow, 3)
-        vlRefCheckNo = fgVCardLog.Item(vlRow, 2)
+        vlTxnType = fgVCardLog.Item(vlRow, 2)
         vlTxnAmt = Val(fgVCardLog.Item(vlRow, 4))
         vlCheckNo = fgVCardLog.Item(vlRow, 1)
 
@@ -460,7 +460,7 @@ ErrHandler:
         End If
 
         ' Only Remark values starting with LPAY or CKLP are refunded.
-        Select Case UCase(LeftFS(vlRNo, 4))
+        Select Case UCase(LeftFS(vlRemark, 4))
             Case "LPAY", "CKLP"
 
             Case Else
@@ -469,7 +469,7 @@ ErrHandler:
                 Exit Sub
         End Select
 
-        If UCase(vlRefCheckNo) <> "PAYMENT" Then
+        If UCase(vlTxnType) <> "PAYMENT" Then
             vlMsg = "並非付款交易"
             frmMsg.ShowMsg(vlMsg, "", False)
             Exit Sub
@@ -674,7 +674,7 @@ ErrHandler:
         On Error GoTo ErrHandler
         ':Void_LinePayment
         Dim dt As FitsRS
-        Dim vlTxnPoint As Integer
+        Dim vlRNo As Integer
         Dim vlAmt As Decimal
         Dim vlErrMessage, vlTknNo, lsSQL As String
         Dim vlCTK As UDT_CTK
@@ -691,7 +691,7 @@ ErrHandler:
         If dt.EOF Then Void_LinePayment = True : Exit Function
         vlTknNo = dt("CardNo") & ""
         vlAmt = ValFS(dt("TxnAmt") & "")
-        vlTxnPoint = ValFS(dt("Rno") & "")
+        vlRNo = ValFS(dt("Rno") & "")
 
         WriteLog("Void_LinePayment start.")
 

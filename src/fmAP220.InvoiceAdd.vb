@@ -4,44 +4,44 @@ Partial Public Class fmAP220
     Private Sub cmdGenInvoice_Click(sender As System.Object, e As System.EventArgs) Handles cmdGenInvoice.Click
         On Error GoTo ERR1
 
-        Dim vInvNo, vCardNo
+        Dim vInvAmt, vCardNo
 
-        Dim pvOPDate, pvCheckNo, pvCheckDate, pvInvAmt
+        Dim pvOPDate, pvCheckNo, pvCheckDate, pvBillTime
 
-        Dim vCN$
+        Dim vInvNo$
         Dim vMsg$ = ""
-        Dim vIN$ = ""
-        Dim vBNo, vInvAmt, vNGAmt, vSCharge, vPayType, vPOSID
+        Dim vEqPos$ = ""
+        Dim vOPDate, vCheckAmt, vSCharge, vPayType, vPOSID
         If fg1.Row < 1 Then
             vMsg = _T("請先點選單號")
             DisplblMsg(lblMsg, vMsg)
             Exit Sub
         End If
-        vBNo = fg1(fg1.Row, 0)
+        vOPDate = fg1(fg1.Row, 0)
         pvCheckDate = fg1(fg1.Row, 1)
-        pvInvAmt = fg1(fg1.Row, 4)
+        pvBillTime = fg1(fg1.Row, 4)
         pvCheckNo = fg1(fg1.Row, 3)
-        vNGAmt = fg1(fg1.Row, 11)
+        vCheckAmt = fg1(fg1.Row, 11)
         vPayType = fg1(fg1.Row, 13)
         vPOSID = fg1(fg1.Row, FG1_POSID)
         vSCharge = ValFS(fg1(fg1.Row, 7))
-        vMsg = vBNo & "/" & pvInvAmt
+        vMsg = vOPDate & "/" & pvBillTime
         lblMsg.Text = vMsg
-        If pvInvAmt = "" Then
+        If pvBillTime = "" Then
             vMsg = _T("本帳單未結帳, 無法補發票")
             DisplblMsg(lblMsg, vMsg)
             Exit Sub
         End If
 
-        ' From here vInvNo holds the invoice amount, not a number. It starts from column 11, and a
+        ' From here vInvAmt holds the invoice amount. It starts from column 11, and a
         ' negative value becomes 0 so the confirmation prompt never offers one.
-        vInvNo = ValFS(vNGAmt)
-        If vInvNo < 0 Then
-            vInvNo = 0
+        vInvAmt = ValFS(vCheckAmt)
+        If vInvAmt < 0 Then
+            vInvAmt = 0
         End If
-        vCN = ""
-        If frmANumKey.ShowInput2(vCN, "請輸入發票號碼(10碼)") = True Then
-            If Len(vCN) <> 10 And Len(vCN) > 0 Then
+        vInvNo = ""
+        If frmANumKey.ShowInput2(vInvNo, "請輸入發票號碼(10碼)") = True Then
+            If Len(vInvNo) <> 10 And Len(vInvNo) > 0 Then
                 vMsg = _T("發票號碼必須為10碼")
                 DisplblMsg(lblMsg, vMsg)
                 Exit Sub
@@ -51,7 +51,7 @@ Partial Public Class fmAP220
         End If
         ' An empty entry passes the length check above, so it is rejected here. Only exactly 10
         ' characters go on.
-        If Len(vCN) <= 0 Then
+        If Len(vInvNo) <= 0 Then
             vMsg = _T("發票號碼必須為10碼")
             DisplblMsg(lblMsg, vMsg)
             Exit Sub
@@ -69,7 +69,7 @@ Partial Public Class fmAP220
             vCustNo = ""
         End If
 
-        If frmNumKey.ShowInput(vInvNo, _T("請確認發票金額"), vInvNo) <> True Then
+        If frmNumKey.ShowInput(vInvAmt, _T("請確認發票金額"), vInvAmt) <> True Then
             Exit Sub
         End If
 
@@ -79,7 +79,7 @@ Partial Public Class fmAP220
         ' setting differ from the entered invoice number. The default drops the first POS ID
         ' character and prefixes "S" when that character was "0", e.g. "01" gives "S1" and "12"
         ' gives "2".
-        If LeftFS(vNextInvNo, 2) <> LeftFS(vCN, 2) Then
+        If LeftFS(vNextInvNo, 2) <> LeftFS(vInvNo, 2) Then
             If Mid(vPOSID, 1, 1) = "0" Then
                 vSerialNo = "S" & Mid(vPOSID, 2)
             Else
@@ -98,9 +98,9 @@ Partial Public Class fmAP220
                     ' Only the text before the first "=" is kept. A leading "=" is left as is. The
                     ' prompt repeats until at most 19 characters remain, and cancelling clears the
                     ' card number.
-                    vIN = InStr(1, vCardNo, "=")
-                    If vIN > 1 Then
-                        vCardNo = LeftFS(vCardNo, vIN - 1)
+                    vEqPos = InStr(1, vCardNo, "=")
+                    If vEqPos > 1 Then
+                        vCardNo = LeftFS(vCardNo, vEqPos - 1)
                     End If
                     If Len(vCardNo) > 19 Then
                         vMsg = _T("最多輸入19碼")
@@ -115,9 +115,9 @@ Partial Public Class fmAP220
             Loop
         End If
         vSCharge = Math.Round(vSCharge, 0)
-        ' Arguments bind by position: the bill number fills pvOPDate, the confirmed amount fills
-        ' pvInvAmt and the customer tax ID fills pvBNo.
-        GenINVOICE(vBNo, pvCheckDate, vCN, pvCheckNo, vInvNo, vCustNo, vSCharge, vCardNo, vPayType, vSerialNo)
+        ' Arguments bind by position: the bill's business date fills pvOPDate, the confirmed amount
+        ' fills pvInvAmt and the customer tax ID fills pvBNo.
+        GenINVOICE(vOPDate, pvCheckDate, vInvNo, pvCheckNo, vInvAmt, vCustNo, vSCharge, vCardNo, vPayType, vSerialNo)
 
         ' GenINVOICE reports its own failures, so this update still runs when the invoice was not
         ' saved.

@@ -6,18 +6,18 @@ Partial Public Class fmAP220
         On Error GoTo ErrorHandler
         Dim vMsg As String = ""
         Dim vMsgTitle As String = ""
-        Dim vOldI As Object
+        Dim vUserID As Object
         Dim vRow As Object
-        Dim vCardNo As Object
+        Dim vCheckNo As Object
         Dim vInvNo As Object
         Dim vRowInvNo As Object
         Dim vOldInvNo As Object
         Dim vCnt As Object = 0
-        Dim vRNo As Object
-        Dim vPOSID As Object
-        Dim vOInvNo As Object
-        Dim vRowINVOICE As Object
-        Dim vRemark As Object
+        Dim vRowPOSID As Object
+        Dim vInvSeq As Object
+        Dim vSelPOSID As Object
+        Dim vRowRNo As Object
+        Dim vUpdDate As Object
         vRow = fgINV.Row
         If vRow < 1 Then
             vMsg = _T("請先點選要修改的發票..", "")
@@ -30,27 +30,27 @@ Partial Public Class fmAP220
             DisplblMsg(lblMsg, vMsg, 0)
             Exit Sub
         End If
-        vRowINVOICE = fgINV(vRow, CLng(0))
+        vRowRNo = fgINV(vRow, CLng(0))
         vInvNo = fgINV(vRow, 2)
-        vCardNo = fgINV(vRow, 4)
-        vOInvNo = fgINV(vRow, CLng(14))
-        vPOSID = RightFS(vInvNo, 8)
-        vOldI = fgINV(vRow, 11)
-        vRemark = fgINV(vRow, CLng(16))
+        vCheckNo = fgINV(vRow, 4)
+        vSelPOSID = fgINV(vRow, CLng(14))
+        vInvSeq = RightFS(vInvNo, 8)
+        vUserID = fgINV(vRow, 11)
+        vUpdDate = fgINV(vRow, CLng(16))
         vMsg = _T("選取發票:", "") & vInvNo & vbCrLf
         vMsg = vMsg & _T("確定要將以下的發票資料全部依此號碼編流水號?", "")
         ' Cancelling here leaves the database unchanged and writes no log entry.
         If Not frmSure.ShowMsg(vMsg, "", True) Then Exit Sub
-        WriteAPLog(App.EXEName, _T("發票號碼調整", ""), vOInvNo & _T("發票號碼:", "") & vInvNo, Nothing)
+        WriteAPLog(App.EXEName, _T("發票號碼調整", ""), vSelPOSID & _T("發票號碼:", "") & vInvNo, Nothing)
         ' Rows are taken in grid order, which the reload sorts by InvNo, so the sequence follows
         ' what is shown on screen.
         For vRow = vRow + 1 To fgINV.Rows - 1
-            vRowINVOICE = fgINV(vRow, CLng(0))
-            vRNo = fgINV(vRow, CLng(14))
+            vRowRNo = fgINV(vRow, CLng(0))
+            vRowPOSID = fgINV(vRow, CLng(14))
             vRowInvNo = fgINV(vRow, CLng(2))
             ' Renumbering stops at the first row whose column 14 differs from the selected row's,
             ' and rows after it are left alone even if they match again.
-            If vRNo <> vOInvNo Then
+            If vRowPOSID <> vSelPOSID Then
                 vMsg = _T("已調整", "") & vCnt & _T("筆資料", "") & vbCrLf
                 vMsg = vMsg & _T("->發票:", "") & vRowInvNo & _T("的POSID不同, 停止往下調整", "")
                 frmSure.ShowMsg(vMsg, "", "N", "", "")
@@ -59,11 +59,11 @@ Partial Public Class fmAP220
             vOldInvNo = vRowInvNo
             ' The counter goes up before the first update, so the first following row gets the
             ' selected number plus one and the selected invoice itself is never changed.
-            vPOSID = ValFS(vPOSID) + 1
-            vRowInvNo = LeftFS(vInvNo, 2) & FormatFS(vPOSID, "00000000")
+            vInvSeq = ValFS(vInvSeq) + 1
+            vRowInvNo = LeftFS(vInvNo, 2) & FormatFS(vInvSeq, "00000000")
             vSQL = "UPDATE INVOICE SET InvNo = " & QuotStr(CStr(vRowInvNo), False)
             vSQL = vSQL & " , UpdDate = " & gGetDate
-            vSQL = vSQL & " WHERE RNo = " & vRowINVOICE
+            vSQL = vSQL & " WHERE RNo = " & vRowRNo
             FitsDB.goFC.Execute(vSQL, vRecAffected)
             ' Only rows the database reports as changed are counted, so a row whose RNo matches
             ' nothing adds zero.

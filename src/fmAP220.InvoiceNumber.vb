@@ -9,7 +9,7 @@ Partial Public Class fmAP220
         On Error GoTo ErrHand
         Dim vMsg As String = ""
         Dim vMsg2 As String = ""
-        Dim vInvNoDesc, vInvNo, vInvRNo As Object
+        Dim vCheckNo, vInvNo, vInvRNo As Object
         Dim vTmpRow As Object
         vTmpRow = fgINV.Row
         ' Row 0 is the header row, so a value below 1 means no invoice is selected.
@@ -18,7 +18,7 @@ Partial Public Class fmAP220
         ' and column 4 its description.
         vInvRNo = fgINV.Item(vTmpRow, 0)
         vInvNo = fgINV.Item(vTmpRow, 2)
-        vInvNoDesc = fgINV.Item(vTmpRow, 4)
+        vCheckNo = fgINV.Item(vTmpRow, 4)
         vMsg = _T("發票號碼:") & vInvNo & vbCrLf
         vMsg = vMsg & _T("確定要刪除這筆資料嗎?")
         If frmSure.ShowMsg(vMsg) = False Then GoTo ExitSub
@@ -27,7 +27,7 @@ Partial Public Class fmAP220
         ' number can still be traced.
         vSQL = vSQL & " SET OPDate = " & goFC.QuotDate("2000/01/01")
         vSQL = vSQL & " , InvDate = " & goFC.QuotDate("2000/01/01")
-        vSQL = vSQL & " , Remark = " & QuotStr(vInvNo & "/" & vInvNoDesc)
+        vSQL = vSQL & " , Remark = " & QuotStr(vInvNo & "/" & vCheckNo)
         vSQL = vSQL & " , CheckNo  = '' "
         vSQL = vSQL & " , InvNo = 'XX' "
         vSQL = vSQL & " , UpdDate = " & gGetDate
@@ -119,7 +119,7 @@ ErrHand:
         Dim vNewInvoiceNo, vOldInvoiceNo As Object
         Dim vTmpRow As Object
         Dim vOPDate, vCheckNo As Object
-        Dim vQty1 As Object
+        Dim vInvSeq As Object
         vTmpRow = fgINV.Row
         If vTmpRow < 1 Then
             vMsg = _T("請先點選要修改的發票..")
@@ -131,9 +131,9 @@ ErrHand:
         vOldInvoiceNo = fgINV.Item(vTmpRow, 2)
         vInvNoDesc = fgINV.Item(vTmpRow, 4)
         'qty1 0001-9999
-        vQty1 = RightFS(vOldInvoiceNo, 4)
-        vQty1 = ValFS(vQty1) - 1
-        vNewInvoiceNo = LeftFS(vOldInvoiceNo, 6) & FormatFS(vQty1, "0000")
+        vInvSeq = RightFS(vOldInvoiceNo, 4)
+        vInvSeq = ValFS(vInvSeq) - 1
+        vNewInvoiceNo = LeftFS(vOldInvoiceNo, 6) & FormatFS(vInvSeq, "0000")
         vOPDate = fgINV.Item(vTmpRow, 11)
         vCheckNo = fgINV.Item(vTmpRow, 16)
         'INVOICE
@@ -175,7 +175,7 @@ ErrHand:
         Dim vNewInvoiceNo, vOldInvoiceNo As Object
         Dim vTmpRow As Object
         Dim vOPDate, vCheckNo As Object
-        Dim vQty1 As Object
+        Dim vInvSeq As Object
         vTmpRow = fgINV.Row
         If vTmpRow < 1 Then
             vMsg = _T("請先點選要修改的發票..")
@@ -187,9 +187,9 @@ ErrHand:
         vOldInvoiceNo = fgINV.Item(vTmpRow, 2)
         vInvNoDesc = fgINV.Item(vTmpRow, 4)
         'qty1 0001-9999
-        vQty1 = RightFS(vOldInvoiceNo, 4)
-        vQty1 = ValFS(vQty1) + 1
-        vNewInvoiceNo = LeftFS(vOldInvoiceNo, 6) & FormatFS(vQty1, "0000")
+        vInvSeq = RightFS(vOldInvoiceNo, 4)
+        vInvSeq = ValFS(vInvSeq) + 1
+        vNewInvoiceNo = LeftFS(vOldInvoiceNo, 6) & FormatFS(vInvSeq, "0000")
         vOPDate = fgINV.Item(vTmpRow, 11)
         vCheckNo = fgINV.Item(vTmpRow, 16)
         'INVOICE

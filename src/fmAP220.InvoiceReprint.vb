@@ -232,12 +232,12 @@ ErrHand:
 
         Dim vCheckNo As String
 
-        Dim vMark As String
-        Dim vInvDate As String
+        Dim vBNo As String
+        Dim vOPDate As String
         Dim vInvType As String
-        Dim vInv As String
-        Dim vInvAmt1 As Object
-        Dim vProcTime As String
+        Dim vDelMark As String
+        Dim vPOSID As Object
+        Dim vUserID As String
         Dim vCol16 As String
         vInvType = GetSetting("BK3", "IP", "InvPrintType", "")
         With fgINV
@@ -245,17 +245,17 @@ ErrHand:
             If rr < 1 Then Exit Sub
             ' A non-numeric column 0 makes CInt raise, which ends in ErrHand.
             Dim vrR As Integer = CInt(.Item(.Row, 0))
-            vInv = .Item(.Row, 1)
+            vDelMark = .Item(.Row, 1)
             vInvNo = .Item(.Row, 2)
-            vInvDate = .Item(.Row, 8)
+            vOPDate = .Item(.Row, 8)
 
-            If vInvDate = "" Then vInvDate = txtProcDate.Text
+            If vOPDate = "" Then vOPDate = txtProcDate.Text
             vCheckNo = .Item(.Row, 4)
-            vProcTime = .Item(.Row, 11)
+            vUserID = .Item(.Row, 11)
             vCol16 = .Item(.Row, 16)
-            vMark = .Item(.Row, 3)
-            vInvAmt1 = .Item(.Row, 14)
-            If vInv = "" Then
+            vBNo = .Item(.Row, 3)
+            vPOSID = .Item(.Row, 14)
+            If vDelMark = "" Then
                 If InvoiceVoid(vInvNo, False) Then
                     ' mvSQLINVOICE must hold no WHERE clause, because one is appended here. Only
                     ' the changed row is reloaded, so the rest of the grid keeps its state.

@@ -6,13 +6,13 @@ Partial Public Class fmAP220
     Private Sub cmdUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdUpdate.Click
         On Error GoTo ERR_PROC
         Dim mvMSG, mvDiscCheckNo As String
-        Dim mvNewCheckNo As Boolean
+        Dim mvVoidCheck As Boolean
 
-        Dim mvBNO, mvINVNO, mvCheckNo, mvSBNO, mvTableNo, mvInvType As String
+        Dim mvBNO, mvINVNO, mvCheckNo, mvDelMark, mvUpdDate, mvInvType As String
         Dim mvInvoiceID As Object
         Dim mvInvFormat As String = GetSetting("BK3", "IP", "InvPrintType", "")
 
-        Dim mvSBNO1, mvSBNO2 As String
+        Dim mvUserID, mvInvAmt As String
         Dim mvPOSID As Object
         Dim mvBDate As String
         Dim mvRptFlag As Object
@@ -29,17 +29,17 @@ Partial Public Class fmAP220
             mvBDate = txtProcDate.Text
         End If
 
-        mvSBNO = fgINV.Item(fgINV.Row, 1)
+        mvDelMark = fgINV.Item(fgINV.Row, 1)
         mvINVNO = fgINV.Item(fgINV.Row, 2)
         mvBNO = fgINV.Item(fgINV.Row, 3)
         mvCheckNo = fgINV.Item(fgINV.Row, 4)
-        mvSBNO2 = fgINV.Item(fgINV.Row, 10)
-        mvSBNO1 = fgINV.Item(fgINV.Row, 11)
-        mvTableNo = fgINV.Item(fgINV.Row, 16)
+        mvInvAmt = fgINV.Item(fgINV.Row, 10)
+        mvUserID = fgINV.Item(fgINV.Row, 11)
+        mvUpdDate = fgINV.Item(fgINV.Row, 16)
         mvInvoiceID = fgINV.Item(fgINV.Row, 2)
 
         ' A non-empty value in column 1 marks the invoice as already voided.
-        If mvSBNO <> "" Then
+        If mvDelMark <> "" Then
             mvMSG = _T("本發票已作廢", "")
             frmMsg.ShowMsg(mvMSG)
 
@@ -120,14 +120,14 @@ Partial Public Class fmAP220
 
             ' Redo mode passes False for a new check number to InvoiceVoid, and True otherwise.
             If cmdUpdate.Tag = "REDOTXN" Then
-                mvNewCheckNo = False
+                mvVoidCheck = False
             Else
-                mvNewCheckNo = True
+                mvVoidCheck = True
             End If
 
             WriteLog(_T("cmdUpdate.發票作廢, 發票號碼:", "") & mvInvoiceID)
             ' On success only this row is reloaded, by its RNo.
-            If InvoiceVoid(mvInvoiceID, mvNewCheckNo) Then
+            If InvoiceVoid(mvInvoiceID, mvVoidCheck) Then
                 vSQL = mvSQLINVOICE
                 vSQL = vSQL & "  WHERE RNo = " & mvRNO
                 FGLoadRow(fgINV, vSQL)

@@ -68,9 +68,9 @@ EH:
         On Error GoTo EH
 
         genVoidTXN = False
-        Dim liPCLinkID As Integer = 0
+        Dim liTblSeq As Integer = 0
         Dim loRs As FitsRS
-        Dim lsTblName As String, lsMsg As String
+        Dim lsBillTime As String, lsMsg As String
         Dim lsNowTime As String = Format(Now(), "HH:mm:ss")
         ' Reversals are booked on area 99, table 98 "作廢"; with pbLastMonth they go on table 99
         ' "折讓" instead.
@@ -82,7 +82,7 @@ EH:
         Dim lbCheckAdded As Boolean = False
 
         '取號
-        If GetTblSeq(gvNoByDate, lsAreaNo, lsTblNo, lsName, liPCLinkID) = False Then
+        If GetTblSeq(gvNoByDate, lsAreaNo, lsTblNo, lsName, liTblSeq) = False Then
             lsMsg = _T("取號錯誤", "") & ":" & lsAreaNo & "/" & lsTblNo & "/" & lsName
             Call WriteAPLog(App.EXEName, "genVoidTXN", lsMsg, Nothing)
             frmMsg.ShowMsg(lsMsg, "", False)
@@ -90,7 +90,7 @@ EH:
         End If
 
         ' Example: name "作廢" and sequence 12 give the order ID "作廢-12".
-        Dim lsPCLinkID As String = lsName & "-" & liPCLinkID
+        Dim lsOrderPID As String = lsName & "-" & liTblSeq
 
         '抓取原單資料
         vSQL = "Select * From OCheck Where CheckNo = " & QuotStr(psCheckNo, False)
@@ -101,14 +101,14 @@ EH:
             Exit Function
         End If
         ' The bill and header get HH:mm while the lines use HH:mm:ss from lsNowTime.
-        lsTblName = Format(Now(), "HH:mm")
+        lsBillTime = Format(Now(), "HH:mm")
 
         loOrderH = New ORDERH
         loOrderI = New ORDERI
 
         loCheck = New OCHECK
         loCheck.CheckNo = "V" & psCheckNo
-        loCheck.BillTime = lsTblName
+        loCheck.BillTime = lsBillTime
         loCheck.UserID = gUserID
         loCheck.POSID = gPOSID
         loCheck.StoreID = gStoreID
@@ -146,8 +146,8 @@ EH:
         lbCheckAdded = True
 
         ' 點單主檔.
-        loOrderH.OrderPID = lsPCLinkID
-        loOrderH.TblSeq = liPCLinkID
+        loOrderH.OrderPID = lsOrderPID
+        loOrderH.TblSeq = liTblSeq
         loOrderH.OrderDate = loCheck.CheckDate
         loOrderH.AreaNo = CInt(lsAreaNo)
         loOrderH.TblNo = CInt(lsTblNo)
@@ -219,7 +219,7 @@ ExitProc:
         On Error Resume Next
         If genVoidTXN = False And lbCheckAdded Then
             vSQL = "Delete From OrderI Where RefCheckNo = " & QuotStr(loCheck.CheckNo, False)
-            vSQL = vSQL & " And OrderPID = " & QuotStr(lsPCLinkID, False)
+            vSQL = vSQL & " And OrderPID = " & QuotStr(lsOrderPID, False)
             goFC.Execute(vSQL, 0)
             vSQL = "Delete From OrderH Where RNo = " & loOrderH.RNo
             goFC.Execute(vSQL, 0)

@@ -9,13 +9,13 @@ Partial Public Class fmAP220
 
         Dim vNPOSID2 As String
         Dim vTemp As String
-        Dim vErrMsg As String
+        Dim vPairCell As String
         Dim vSingleSeq As String
 
-        Dim savPOSID As String
+        Dim vBNo As String
         Dim tblSeqNew As String
         Dim rChkRow As Integer
-        Dim vCheckNew As Object
+        Dim vInvNo As Object
         Dim vCheckNo As String
         Dim vCheckSeq As String
         Dim vNewCheckNo As Object
@@ -24,11 +24,11 @@ Partial Public Class fmAP220
         Dim ordInfo As ORDERI
         Dim ordHead As ORDERH
 
-        Dim vNoteNo As String
-        Dim vMyID As String
+        Dim vPointRef As String
+        Dim vCardRef As String
 
-        Dim vQRCode As String
-        Dim vSaleUnit As String
+        Dim vRowPOSID As String
+        Dim vTxnType As String
 
 
         ' The POS suffix is the last two characters of gPOSID. A leading "0" becomes "P", so "05"
@@ -57,16 +57,16 @@ Partial Public Class fmAP220
             GoTo ExitSub
         End If
 
-        vQRCode = fgVCardLog(rChkRow, 6)
+        vRowPOSID = fgVCardLog(rChkRow, 6)
 
         ' For BRIROVO, column 6 of the log row must match this POS.
-        If bmBK3.gvCustApp = "BRIROVO" And bmBK3.gPOSID <> vQRCode Then
+        If bmBK3.gvCustApp = "BRIROVO" And bmBK3.gPOSID <> vRowPOSID Then
             vMSG = "非本機交易請確認, 無法作業"
             frmMsg.ShowMsg(vMSG, "", False)
             GoTo ExitSub
         End If
 
-        vSaleUnit = fgVCardLog(rChkRow, 2)
+        vTxnType = fgVCardLog(rChkRow, 2)
         vCheckNo = fgVCardLog(rChkRow, 1)
 
         If bmBK3.gvCustApp = "BRIROVO" And CheckOrderIItemName(vCheckNo, "寄") Then
@@ -81,18 +81,18 @@ Partial Public Class fmAP220
         bmBase.DoEvents()
 
 
-        vMyID = ""
-        vNoteNo = ""
-        Select Case vSaleUnit
+        vCardRef = ""
+        vPointRef = ""
+        Select Case vTxnType
             Case "81"
                 vTemp = fgVCardLog(rChkRow, 8)
-                vMyID = vTemp
+                vCardRef = vTemp
                 If VoidVCardLog(rChkRow) = False Then GoTo ExitSub
                 ' An 81 row pairs with the row just above it when both rows share the check
                 ' number. That row may be a point (71) or deposit (93) deduction.
                 If rChkRow > 1 Then
-                    vErrMsg = fgVCardLog(rChkRow - 1, 1)
-                    If vErrMsg = vCheckNo Then
+                    vPairCell = fgVCardLog(rChkRow - 1, 1)
+                    If vPairCell = vCheckNo Then
                         ' Waits 30 seconds, one per step, so the card reader is back on standby
                         ' before a second void is sent.
                         For i = 1 To 30
@@ -101,10 +101,10 @@ Partial Public Class fmAP220
                             bmBase.DoEvents()
                             bmBase.Pause(1)
                         Next
-                        vErrMsg = fgVCardLog(rChkRow - 1, 2)
+                        vPairCell = fgVCardLog(rChkRow - 1, 2)
 
 
-                        Select Case vErrMsg
+                        Select Case vPairCell
                             Case "71"
                                 vMSG = "尚有點數抵扣,是否要一起沖正?"
                                 If frmSure.ShowMsg(vMSG, "", True) = True Then VoidVCardLog(rChkRow - 1)
@@ -114,21 +114,21 @@ Partial Public Class fmAP220
                         End Select
 
                         vTemp = vTemp & "/" & fgVCardLog(rChkRow - 1, 8)
-                        vNoteNo = fgVCardLog(rChkRow - 1, 8)
+                        vPointRef = fgVCardLog(rChkRow - 1, 8)
                     End If
                 End If
 
             Case "71"
                 vTemp = fgVCardLog(rChkRow, 8)
-                vNoteNo = vTemp
+                vPointRef = vTemp
                 If VoidVCardLog(rChkRow) = False Then GoTo ExitSub
                 ' A 71 row pairs with the row just below it when that row is an 81 deduction on
                 ' the same check.
                 If rChkRow < fgVCardLog.Rows - 1 Then
-                    vErrMsg = fgVCardLog(rChkRow + 1, 2)
-                    If vErrMsg = "81" Then
-                        vErrMsg = fgVCardLog(rChkRow + 1, 1)
-                        If vErrMsg = vCheckNo Then
+                    vPairCell = fgVCardLog(rChkRow + 1, 2)
+                    If vPairCell = "81" Then
+                        vPairCell = fgVCardLog(rChkRow + 1, 1)
+                        If vPairCell = vCheckNo Then
 
                             For i = 1 To 30
                                 vMSG = "等待卡機回復待機狀態:" & i
@@ -141,7 +141,7 @@ Partial Public Class fmAP220
                                 VoidVCardLog(rChkRow + 1)
 
                                 vTemp = vTemp & "/" & fgVCardLog(rChkRow + 1, 8)
-                                vMyID = fgVCardLog(rChkRow + 1, 8)
+                                vCardRef = fgVCardLog(rChkRow + 1, 8)
                             End If
 
                         End If
@@ -320,18 +320,18 @@ Next_CheckNo:
 
         ordInfo.Remark = "ROC:" & vTemp
 
-        ' One item row is written for each nonzero payment. The card item cites vMyID and the
-        ' point item cites vNoteNo.
+        ' One item row is written for each nonzero payment. The card item cites vCardRef and the
+        ' point item cites vPointRef.
         If chkInfo.PayAmt2 <> 0 Then
             ordInfo.ItemName = "隨享卡退貨"
-            ordInfo.Remark = "ROC:" & vMyID
+            ordInfo.Remark = "ROC:" & vCardRef
             ordInfo.Price = chkInfo.PayAmt2
             ordInfo.Amt = chkInfo.PayAmt2
             ordInfo.AddNew(FitsDB.goFC)
         End If
         If chkInfo.PayAmt3 <> 0 Then
             ordInfo.ItemName = "紅利點數退貨"
-            ordInfo.Remark = "ROC:" & vNoteNo
+            ordInfo.Remark = "ROC:" & vPointRef
             ordInfo.Price = chkInfo.PayAmt3
             ordInfo.Amt = chkInfo.PayAmt3
             ordInfo.AddNew(FitsDB.goFC)
@@ -349,9 +349,9 @@ Next_CheckNo:
         If rsT.EOF Then
             vMSG = "沒有找到對應發票!"
         Else
-            vCheckNew = rsT("InvNo") & ""
-            savPOSID = rsT("BNo") & ""
-            vMSG = "是否作廢對應發票:" & vCheckNew
+            vInvNo = rsT("InvNo") & ""
+            vBNo = rsT("BNo") & ""
+            vMSG = "是否作廢對應發票:" & vInvNo
             ' Declining here exits with the reversal bill already saved and the invoice left as
             ' is.
             If frmMsg.ShowMsg(vMSG, "", False) = False Then GoTo ExitSub
@@ -369,18 +369,18 @@ Next_CheckNo:
             On Error Resume Next
             Err.Clear()
 
-            vCheckNew = Replace(vCheckNew, vbCrLf, "")
+            vInvNo = Replace(vInvNo, vbCrLf, "")
             ' Each void record is one comma-separated line: processed date, current date, current
             ' time and BNo. It is stored in Void\ under the invoice number.
             vTemp = txtProcDate.Text & ","
             vTemp = vTemp & Format(Now, "yyyy/MM/dd") & ","
             vTemp = vTemp & Format(Now, "HH:mm:ss") & ","
-            vTemp = vTemp & savPOSID
+            vTemp = vTemp & vBNo
 
             If bmBK3.gvInvE = "Y" Then
-                bmBase.WriteText(vTemp, bmBase.AddBackslash(mvBackupDir, "\") & "Void\" & vCheckNew & ".txt", Nothing)
+                bmBase.WriteText(vTemp, bmBase.AddBackslash(mvBackupDir, "\") & "Void\" & vInvNo & ".txt", Nothing)
                 If Err.Number <> 0 Then
-                    vMSG = "寫入USB有問題,無法刪除發票" & vCheckNew
+                    vMSG = "寫入USB有問題,無法刪除發票" & vInvNo
                     bmADODB.WriteAPLog(App.EXEName, "發票作廢", vMSG, Nothing)
                     frmMsg.ShowMsg(vMSG, "", False)
                     GoTo ExitSub

@@ -101,8 +101,8 @@ Partial Public Class fmAP220
     Private Const FG1_Service = FG1_OrderAmt + 1
     Private Const FG1_Tax = FG1_Service + 1
     Private Const FG1_Discount = FG1_Tax + 1
-    Private Const fg1_DelMark = FG1_Discount + 1
-    Private Const fg1_CheckAmt = fg1_DelMark + 1
+    Private Const FG1_DeductAmt = FG1_Discount + 1
+    Private Const fg1_CheckAmt = FG1_DeductAmt + 1
     Private Const fg1_CashAmt = fg1_CheckAmt + 1
     Private Const fg1_PayType = fg1_CashAmt + 1
     Private Const FG1_VIPNo = fg1_PayType + 1

@@ -17,7 +17,7 @@ Partial Public Class fmAP301
         Dim rs As FitsRS
         Dim rs2 As FitsRS
         Dim iii
-        Dim TypeNo
+        Dim vTblType
         Dim ItemName
         Dim ItemQty
         Dim ItemAmt
@@ -78,7 +78,7 @@ Partial Public Class fmAP301
         Dim iInvAmt As Object
         Dim iCancelSum As Object
 
-        Dim iyy As Object
+        Dim iSaveY As Object
 
         Me.Cursor = Cursors.WaitCursor
         ' The form stays disabled while the report is built and previewed. It is re-enabled
@@ -168,13 +168,13 @@ Partial Public Class fmAP301
 
             ' - 區別
             Do While Not rs.EOF
-                TypeNo = rs("TblType") & ""
+                vTblType = rs("TblType") & ""
                 ' A blank type is skipped here because it is reported once, after the loop, as
                 ' the "其它" row. Handling it here as well would count those tables twice in the
                 ' totals.
-                If TypeNo = "" Then
+                If vTblType = "" Then
                 Else
-                    CalcTblType(OPDateFS, TypeNo, fgTmp, _
+                    CalcTblType(OPDateFS, vTblType, fgTmp, _
                                 iTblCnt, _
                                 iMealQty, _
                                 iSaleAmt, _
@@ -217,7 +217,7 @@ Partial Public Class fmAP301
                     TotOther = TotOther + iOther
                     TotFreeAmt = TotFreeAmt + iFreeAmt
 
-                    vStr = TypeNo & "|"
+                    vStr = vTblType & "|"
                     vStr = vStr & iTblCnt & "|"
                     vStr = vStr & iMealQty & "|"
                     vStr = vStr & FormatFS(iSaleAmt, gAmtFmt) & "|"
@@ -244,8 +244,8 @@ Partial Public Class fmAP301
 
             ' An empty type number asks CalcTblType for the tables that have no type. The same
             ' i* variables are reused, so they hold this row's figures only after the call.
-            TypeNo = ""
-            CalcTblType(OPDateFS, TypeNo, fgTmp, _
+            vTblType = ""
+            CalcTblType(OPDateFS, vTblType, fgTmp, _
                         iTblCnt, _
                         iMealQty, _
                         iSaleAmt, _
@@ -386,7 +386,7 @@ Partial Public Class fmAP301
 
             ' This position is saved so that later blocks can restart at the same height.
             ' Those blocks print beside the invoice block instead of below it.
-            iyy = .CurrentY
+            iSaveY = .CurrentY
 
             .TextAlign = TextAlignSettings.taLeftBaseline
 
@@ -487,7 +487,7 @@ Partial Public Class fmAP301
             .TextAlign = TextAlignSettings.taRightBaseline
             ' Right-aligned text from the saved height puts the extra-income lines and the
             ' prepaid table in a column beside the invoice block.
-            .CurrentY = iyy
+            .CurrentY = iSaveY
 
             iCashOut = 0
             '--- 現金支出 ---
@@ -601,7 +601,7 @@ Partial Public Class fmAP301
             ' This returns to the saved height again with centred text, so the discount and
             ' deduction tables form a middle column. The +200 matches the gap printed before
             ' each POS block.
-            .CurrentY = iyy
+            .CurrentY = iSaveY
             .CurrentY = .CurrentY + 200
 
             ' - 折價項目

@@ -11,11 +11,11 @@ Partial Public Class fmAP301
         Dim vShiftID As String = ""
         Dim vCheckNo, vCustTotal, vService, vItemName, vListNo, vOrderTime As String
         Dim vShiftName, vInvoice, vCustName As String
-        Dim vQty, vPrice, vRefPrice, vRefQty, vTreat, vDiscount As Decimal
+        Dim vQty, vPrice, vRefPrice, vNoKPDiscAmt, vTreat, vDiscount As Decimal
         Dim vPayAmt1, vPayAmt2, vPayAmt3, vPayAmt4 As Decimal
         Dim vTitle, vFormat, vField As String
         Dim dInvAmt, dCheckAmt, dCashAmt, dPayAmt1, dPayAmt2, dPayAmt3, dPayAmt4, dDiscount, dCorrect As Decimal
-        Dim vPayName1, vPayName2, vPayName3, vPayName4, vDelivery As String
+        Dim vPayName1, vPayName2, vPayName3, vPayName4, vVIPNo As String
         Dim vWork As String
         Dim vKey, vShiftStr, vBackStr As String
         ' "_X_" marks that no shift has been seen yet, so the first bill prints the page heading
@@ -26,10 +26,10 @@ Partial Public Class fmAP301
             s = _T("請指定帳務日期", "") : frmMsg.ShowMsg(s, "", False) : GoTo L0
         End If
 
-        Dim cDS, cCount As Decimal
-        Dim dTotal, dGift, dIncome As Decimal
-        cDS = 0 : cCount = 0
-        dTotal = 0 : dIncome = 0
+        Dim cServiceSum, cCount As Decimal
+        Dim dTotal, dGift, dTreatTotal As Decimal
+        cServiceSum = 0 : cCount = 0
+        dTotal = 0 : dTreatTotal = 0
         dCashAmt = 0 : dDiscount = 0 : dPayAmt1 = 0 : dPayAmt2 = 0 : dPayAmt3 = 0 : dPayAmt4 = 0
 
         ' The four names become the headings of the PayAmt1 to PayAmt4 columns, in that order.
@@ -90,7 +90,7 @@ Partial Public Class fmAP301
                         vWork &= vKey & "|"
                         vWork &= _T("小計|", "")
                         vWork &= dTotal & "|"
-                        vWork &= cDS & "|"
+                        vWork &= cServiceSum & "|"
                         vWork &= dDiscount & "|"
                         vWork &= dCorrect & "|"
                         vWork &= dGift & "|"
@@ -100,7 +100,7 @@ Partial Public Class fmAP301
                         vWork &= dPayAmt2 & "|"
                         vWork &= dPayAmt3 & "|"
                         vWork &= dPayAmt4 & "|"
-                        vWork &= dIncome & "|"
+                        vWork &= dTreatTotal & "|"
                         vWork &= "|"
                         vWork &= ";"
 
@@ -108,7 +108,7 @@ Partial Public Class fmAP301
                         .AddTable(vFormat, vShiftStr, vWork, "", "", True)
                         blk.AddFGLine(vWork)
                         dTotal = 0
-                        cDS = 0
+                        cServiceSum = 0
                         dDiscount = 0
                         dCorrect = 0
                         dGift = 0
@@ -118,7 +118,7 @@ Partial Public Class fmAP301
                         dPayAmt2 = 0
                         dPayAmt3 = 0
                         dPayAmt4 = 0
-                        dIncome = 0
+                        dTreatTotal = 0
                         .TableBorder = 2
                         .NewPage()
                     End If
@@ -161,7 +161,7 @@ Partial Public Class fmAP301
                 vPayAmt3 = ValFS(rsS.Item("PayAmt3") & "")
                 vPayAmt4 = ValFS(rsS.Item("PayAmt4") & "")
                 vDiscount = ValFS(rsS.Item("Discount") & "")
-                vDelivery = rsS.Item("VIPNo") & ""
+                vVIPNo = rsS.Item("VIPNo") & ""
 
                 vSQL = "select * from orderh "
                 vSQL &= " where checkno = " & QuotStr(vCheckNo, False)
@@ -174,7 +174,7 @@ Partial Public Class fmAP301
                 End If
 
                 cCount = cCount + vCustTotal
-                cDS = cDS + vService
+                cServiceSum = cServiceSum + vService
                 dCheckAmt = dCheckAmt + vCheckAmt
                 dCashAmt = dCashAmt + vCashAmt
                 dPayAmt1 = dPayAmt1 + vPayAmt1
@@ -199,7 +199,7 @@ Partial Public Class fmAP301
                 End While
 
                 vSQL = "select * from Cust "
-                vSQL &= " where CustNo = " & QuotStr(vDelivery, False)
+                vSQL &= " where CustNo = " & QuotStr(vVIPNo, False)
                 rsT = goFC.Execute(vSQL, 0)
                 If rsT.EOF Then
                     vCustName = ""
@@ -230,11 +230,11 @@ Partial Public Class fmAP301
                 vSQL &= " and RefKPType = '' "
                 rsT = goFC.Execute(vSQL, 0)
                 If rsS.EOF Then
-                    vRefQty = 0
+                    vNoKPDiscAmt = 0
                 Else
-                    vRefQty = ValFS(rsT.Item("SumAmt") & "") * -1
+                    vNoKPDiscAmt = ValFS(rsT.Item("SumAmt") & "") * -1
                 End If
-                dGift = dGift + vRefQty
+                dGift = dGift + vNoKPDiscAmt
                 dTotal = dTotal + vOPAmt
 
                 ' Lines with a price but zero amount were given away. Their value is price times
@@ -249,7 +249,7 @@ Partial Public Class fmAP301
                 Else
                     vTreat = ValFS(rsT.Item("SumAmt") & "")
                 End If
-                dIncome = dIncome + vTreat
+                dTreatTotal = dTreatTotal + vTreat
 
 
                 vWork = ""
@@ -260,7 +260,7 @@ Partial Public Class fmAP301
                 vWork &= vService & "|"
                 vWork &= vDiscount & "|"
                 vWork &= vRefPrice & "|"
-                vWork &= vRefQty & "|"
+                vWork &= vNoKPDiscAmt & "|"
                 vWork &= vCheckAmt & "|"
                 vWork &= vCashAmt & "|"
                 vWork &= vPayAmt1 & "|"
@@ -278,8 +278,8 @@ Partial Public Class fmAP301
                 .TextAlign = 6
                 .FontSize = 9
 
-                If vDelivery <> "" Then
-                    vWork = ",," & _T("會員編號:", "") & vDelivery & "/" & vCustName & ";"
+                If vVIPNo <> "" Then
+                    vWork = ",," & _T("會員編號:", "") & vVIPNo & "/" & vCustName & ";"
                     .AddTable("<10800;", "", vWork, "", "", True)
                     blk.AddFGLine(vWork)
                 End If
@@ -333,7 +333,7 @@ Partial Public Class fmAP301
             vWork = vWork & vShiftID & "|"
             vWork = vWork & _T("合計|", "")
             vWork = vWork & dTotal & "|"
-            vWork = vWork & cDS & "|"
+            vWork = vWork & cServiceSum & "|"
             vWork = vWork & dDiscount & "|"
             vWork = vWork & dCorrect & "|"
             vWork = vWork & dGift & "|"
@@ -343,7 +343,7 @@ Partial Public Class fmAP301
             vWork = vWork & dPayAmt2 & "|"
             vWork = vWork & dPayAmt3 & "|"
             vWork = vWork & dPayAmt4 & "|"
-            vWork = vWork & dIncome & "|"
+            vWork = vWork & dTreatTotal & "|"
             vWork = vWork & "" & "|"
             vWork = vWork & "" & ";"
             .TableBorder = 9

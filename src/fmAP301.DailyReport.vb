@@ -14,28 +14,28 @@ Partial Public Class fmAP301
         ' Next, so the report carries on past the failing statement.
         On Error GoTo L2
         Dim rs As FitsRS
-        Dim s, f, l As String
+        Dim sColFmt, sPara, sLine As String
         Dim msg As String = ""
         Dim sPayType, sStr As String
         Dim sPayType1 As String = "", sPayType2 As String = "", sPayType3 As String = "", sPayType4 As String = ""
         Dim oDate As Object
         Dim BillCnt, vCustNum As Integer
-        Dim vPriceTotal, vUprice, vDisTotal, vServTotal, vOPrice, vTaxTotal As Decimal
+        Dim vCheckTotal, vCashTotal, vDisTotal, vServTotal, vOrderTotal, vTaxTotal As Decimal
         Dim vPayTotal1, vPayTotal2, vPayTotal3, vPayTotal4 As Decimal
-        Dim SumPayAmt, SumPay3Amt, SumCashAmt, SumCheckAmt As Object
+        Dim OtherPayCnt, Pay3Cnt, Pay2Cnt, Pay1Cnt As Object
         Dim iDeductAmt, iCashBillCnt As Object
         Dim iBillTime, iCheckNo, iBillVoid, iBillCust As Object
         Dim iPayTotal As Object
-        Dim iRemark, iCheckDate, iOrderAmt, iShipAmt As Object
+        Dim iRemark, iCheckDate, iOrderAmt, iServiceAmt As Object
         Dim iPayAmt1, iPayAmt2, iPayAmt3, iPayAmt4 As Object
         Dim iPayType, iDelMark As Object
         Dim iDisAmt, iTaxAmt, iCheckAmt, iCashAmt As Object
-        Dim re18x As FitsRS, inv As FitsRS
+        Dim rsCashOut As FitsRS, inv As FitsRS
         Dim vCardType As String
         Dim InvQty As Object
-        Dim sReResend As String
-        Dim S9Amt, InvCashNot, iSPos As Object
-        Dim DrPPrinter, cmp As String
+        Dim sNoPreviewDR As String
+        Dim InvCashAmt, InvTotalAmt, iCashOutAmt As Object
+        Dim DrPPrinter, sPrintCheck58mm As String
         Dim bTotalOnly As Boolean = chkTotalOnly.Checked
 
         DrPPrinter = GetSetting("AP7", "KP", "CPrinter", "")
@@ -56,8 +56,8 @@ Partial Public Class fmAP301
                 moPrintForm.vsp.Device = DrPPrinter
             End If
 
-            cmp = GetSetting("AP7", "KP", "PrintCheck58mm", "")
-            If cmp = "Y" Then
+            sPrintCheck58mm = GetSetting("AP7", "KP", "PrintCheck58mm", "")
+            If sPrintCheck58mm = "Y" Then
                 msg = _T("[58mm列印程序]", "")
                 DisplblMsg(lblMsg, msg)
                 WriteLog(msg)
@@ -120,17 +120,17 @@ Partial Public Class fmAP301
             .FontSize = 12
             .TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
 
-            f = "     " & _T("營業日報表", "")
-            .Paragraph = f
-            moPrintForm.AddFGLine(f)
+            sPara = "     " & _T("營業日報表", "")
+            .Paragraph = sPara
+            moPrintForm.AddFGLine(sPara)
 
-            f = _T("店名", "") & ": " & gStoreID
-            .Paragraph = f
-            moPrintForm.AddFGLine(f)
+            sPara = _T("店名", "") & ": " & gStoreID
+            .Paragraph = sPara
+            moPrintForm.AddFGLine(sPara)
 
-            f = _T("營業日", "") & ": " & oDate & "(" & bmBase.CWeekDay(oDate) & ")"
-            .Paragraph = f
-            moPrintForm.AddFGLine(f)
+            sPara = _T("營業日", "") & ": " & oDate & "(" & bmBase.CWeekDay(oDate) & ")"
+            .Paragraph = sPara
+            moPrintForm.AddFGLine(sPara)
             moPrintForm.AddFGLine("")
 
             If gvProdAPP = "Y" Then
@@ -151,23 +151,23 @@ Partial Public Class fmAP301
             .FontSize = 9
             .MarginLeft = 200
 
-            s = "<1300#>850#>700#<800;" : l = _T("帳單號碼#結帳額#備 註#付款別;", "")
+            sColFmt = "<1300#>850#>700#<800;" : sLine = _T("帳單號碼#結帳額#備 註#付款別;", "")
             If gvCustApp = "8X21" Then
-                s = "<1300#>1100#>700#<800;" : l = _T("帳單號碼#結帳額#備 註#付款別;", "")
+                sColFmt = "<1300#>1100#>700#<800;" : sLine = _T("帳單號碼#結帳額#備 註#付款別;", "")
             End If
-            f = l
+            sPara = sLine
             If Not chkTotalOnly.Checked Then
-                .AddTable(s, "", f)
-                moPrintForm.AddFGLine(f)
+                .AddTable(sColFmt, "", sPara)
+                moPrintForm.AddFGLine(sPara)
             End If
 
             iCashBillCnt = 0
-            SumCheckAmt = 0
-            SumCashAmt = 0
-            SumPay3Amt = 0
-            SumPayAmt = 0
+            Pay1Cnt = 0
+            Pay2Cnt = 0
+            Pay3Cnt = 0
+            OtherPayCnt = 0
             iBillVoid = 0
-            S9Amt = 0
+            InvCashAmt = 0
 
             Do While Not rs.EOF
                 iBillTime = rs("BillTime") & ""
@@ -177,7 +177,7 @@ Partial Public Class fmAP301
                 iCheckDate = rs("CheckDate") & ""
 
                 iOrderAmt = bmBase.ValFS(rs("OrderAmt") & "")
-                iShipAmt = bmBase.ValFS(rs("Service") & "")
+                iServiceAmt = bmBase.ValFS(rs("Service") & "")
                 iDeductAmt = bmBase.ValFS(rs("DeductAmt") & "")
                 iDisAmt = bmBase.ValFS(rs("Discount") & "")
                 iTaxAmt = bmBase.ValFS(rs("Tax") & "")
@@ -197,11 +197,11 @@ Partial Public Class fmAP301
                 'DailySummary
                 If iDelMark = "X" Then iBillVoid = iBillVoid + 1
                 BillCnt = BillCnt + 1
-                vOPrice = vOPrice + iOrderAmt
+                vOrderTotal = vOrderTotal + iOrderAmt
                 vCustNum = vCustNum + iBillCust
-                vPriceTotal = vPriceTotal + iCheckAmt
-                vUprice = vUprice + iCashAmt
-                vServTotal = vServTotal + iShipAmt
+                vCheckTotal = vCheckTotal + iCheckAmt
+                vCashTotal = vCashTotal + iCashAmt
+                vServTotal = vServTotal + iServiceAmt
                 vDisTotal = vDisTotal + iDisAmt
                 vTaxTotal = vTaxTotal + iTaxAmt
 
@@ -224,19 +224,19 @@ Partial Public Class fmAP301
                     End If
                 End If
 
-                ' S9Amt is the cash of bills that have at least one invoice. Example: cash bills
+                ' InvCashAmt is the cash of bills that have at least one invoice. Example: cash bills
                 ' of 300 (invoiced) and 200 (not) give 300 invoiced and 200 uninvoiced cash.
                 ' InvQty stays 0 when the invoice lookup is off.
                 If iCashAmt > 0 Then
                     iCashBillCnt = iCashBillCnt + 1
                     If InvQty > 0 Then
-                        S9Amt = S9Amt + iCashAmt
+                        InvCashAmt = InvCashAmt + iCashAmt
                     End If
                 End If
 
                 ' A negative bill is labelled as an expense only when its negative-price items
                 ' named with the expense prefix sum below zero.
-                iSPos = 0
+                iCashOutAmt = 0
                 If iCheckAmt < 0 Then
                     vSQL = "Select Sum(Amt) as SumAmt"
                     vSQL &= "   From Orderi "
@@ -244,12 +244,12 @@ Partial Public Class fmAP301
                     vSQL &= "    And refCheckNo = " & QuotStr(iCheckNo)
                     vSQL &= "    And Price < 0 "
                     vSQL &= "    And ItemName Like '" & _T("支出", "") & "%' "
-                    re18x = goFC.Execute(vSQL)
+                    rsCashOut = goFC.Execute(vSQL)
 
-                    If Not re18x.EOF Then
-                        iSPos = bmBase.ValFS(re18x("SumAmt") & "")
+                    If Not rsCashOut.EOF Then
+                        iCashOutAmt = bmBase.ValFS(rsCashOut("SumAmt") & "")
                     End If
-                    If iSPos < 0 Then
+                    If iCashOutAmt < 0 Then
                         sPayType = _T("支出", "")
                     End If
                 End If
@@ -260,18 +260,18 @@ Partial Public Class fmAP301
                 ' count bills, not money.
                 Select Case iPayType
                     Case ""
-                    Case "1" : vPayTotal1 = vPayTotal1 + (iCheckAmt - iCashAmt) : SumCheckAmt = SumCheckAmt + 1
-                    Case "2" : vPayTotal2 = vPayTotal2 + (iCheckAmt - iCashAmt) : SumCashAmt = SumCashAmt + 1
-                    Case "3" : vPayTotal3 = vPayTotal3 + (iCheckAmt - iCashAmt) : SumPay3Amt = SumPay3Amt + 1
+                    Case "1" : vPayTotal1 = vPayTotal1 + (iCheckAmt - iCashAmt) : Pay1Cnt = Pay1Cnt + 1
+                    Case "2" : vPayTotal2 = vPayTotal2 + (iCheckAmt - iCashAmt) : Pay2Cnt = Pay2Cnt + 1
+                    Case "3" : vPayTotal3 = vPayTotal3 + (iCheckAmt - iCashAmt) : Pay3Cnt = Pay3Cnt + 1
                     Case "X"
                         vPayTotal1 += iPayAmt1
                         vPayTotal2 += iPayAmt2
                         vPayTotal3 += iPayAmt3
                         vPayTotal4 += iPayAmt4
-                        SumPayAmt = SumPayAmt + 1
+                        OtherPayCnt = OtherPayCnt + 1
                     Case Else
                         vPayTotal4 = vPayTotal4 + (iCheckAmt - iCashAmt)
-                        SumPayAmt = SumPayAmt + 1
+                        OtherPayCnt = OtherPayCnt + 1
                 End Select
 
                 ' The cash part is appended to the label only when a pay type is set.
@@ -310,15 +310,15 @@ Partial Public Class fmAP301
                     Loop
                 End If
                 ' Cells follow the column format in s: bill number, amount, remark, pay type.
-                l = "" : l &= iCheckNo & "#"
-                l &= FormatFS(iCheckAmt, gAmtFmt) & "#"
-                l &= iRemark & "#"
-                l &= sPayType & ";"
+                sLine = "" : sLine &= iCheckNo & "#"
+                sLine &= FormatFS(iCheckAmt, gAmtFmt) & "#"
+                sLine &= iRemark & "#"
+                sLine &= sPayType & ";"
 
                 If Not chkTotalOnly.Checked Then
-                    .AddTable(s, f, l, "", "", True)
+                    .AddTable(sColFmt, sPara, sLine, "", "", True)
 
-                    moPrintForm.AddFGLine(l)
+                    moPrintForm.AddFGLine(sLine)
 
                     ' A mixed payment gets one sub-row for each non-zero part, with the first cell
                     ' empty. Part 1 shows the entered card type when there is one.
@@ -326,27 +326,27 @@ Partial Public Class fmAP301
                         If iPayAmt1 <> 0 Then
                             If gvInputCardType = "Y" And vCardType <> "" Then
 
-                                l = "##" & FormatFS(iPayAmt1, "#,##0") & "#" & vCardType & ";"
+                                sLine = "##" & FormatFS(iPayAmt1, "#,##0") & "#" & vCardType & ";"
                             Else
-                                l = "##" & FormatFS(iPayAmt1, "#,##0") & "#" & sPayType1 & ";"
+                                sLine = "##" & FormatFS(iPayAmt1, "#,##0") & "#" & sPayType1 & ";"
                             End If
-                            .AddTable(s, f, l, "", "", True)
-                            moPrintForm.AddFGLine(l)
+                            .AddTable(sColFmt, sPara, sLine, "", "", True)
+                            moPrintForm.AddFGLine(sLine)
                         End If
                         If iPayAmt2 <> 0 Then
-                            l = "##" & FormatFS(iPayAmt2, "#,##0") & "#" & sPayType2 & ";"
-                            .AddTable(s, f, l, "", "", True)
-                            moPrintForm.AddFGLine(l)
+                            sLine = "##" & FormatFS(iPayAmt2, "#,##0") & "#" & sPayType2 & ";"
+                            .AddTable(sColFmt, sPara, sLine, "", "", True)
+                            moPrintForm.AddFGLine(sLine)
                         End If
                         If iPayAmt3 <> 0 Then
-                            l = "##" & FormatFS(iPayAmt3, "#,##0") & "#" & sPayType3 & ";"
-                            .AddTable(s, f, l, "", "", True)
-                            moPrintForm.AddFGLine(l)
+                            sLine = "##" & FormatFS(iPayAmt3, "#,##0") & "#" & sPayType3 & ";"
+                            .AddTable(sColFmt, sPara, sLine, "", "", True)
+                            moPrintForm.AddFGLine(sLine)
                         End If
                         If iPayAmt4 <> 0 Then
-                            l = "##" & FormatFS(iPayAmt4, "#,##0") & "#" & sPayType4 & ";"
-                            .AddTable(s, f, l, "", "", True)
-                            moPrintForm.AddFGLine(l)
+                            sLine = "##" & FormatFS(iPayAmt4, "#,##0") & "#" & sPayType4 & ";"
+                            .AddTable(sColFmt, sPara, sLine, "", "", True)
+                            moPrintForm.AddFGLine(sLine)
                         End If
                     End If
                 End If
@@ -362,12 +362,12 @@ Partial Public Class fmAP301
             Else
                 .MarginLeft = 350
             End If
-            l = "" : l &= _T("帳單共", "") & CStr(BillCnt) & _T("筆", "")
-            If iBillVoid > 0 Then l &= _T("(作廢", "") & CStr(iBillVoid) & _T("筆)", "")
-            l &= _T(", 客數:", "") & bmBase.FormatFS(vCustNum, "#,##0") & ";"
-            s = "^3200;"
-            .AddTable(s, "", l)
-            moPrintForm.AddFGLine(l)
+            sLine = "" : sLine &= _T("帳單共", "") & CStr(BillCnt) & _T("筆", "")
+            If iBillVoid > 0 Then sLine &= _T("(作廢", "") & CStr(iBillVoid) & _T("筆)", "")
+            sLine &= _T(", 客數:", "") & bmBase.FormatFS(vCustNum, "#,##0") & ";"
+            sColFmt = "^3200;"
+            .AddTable(sColFmt, "", sLine)
+            moPrintForm.AddFGLine(sLine)
             .FontSize = 11
             .CurrentY = .CurrentY + 200
             .LineSpacing = 120
@@ -375,34 +375,34 @@ Partial Public Class fmAP301
             .TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
 
 
-            s = "^1400#^600#>1400;"
-            InvCashNot = 0
-            ' InvCashNot holds the sum of all non-void invoice amounts for the day and prints as
-            ' the invoice total. "Cash not invoiced" is total cash minus S9Amt.
+            sColFmt = "^1400#^600#>1400;"
+            InvTotalAmt = 0
+            ' InvTotalAmt holds the sum of all non-void invoice amounts for the day and prints as
+            ' the invoice total. "Cash not invoiced" is total cash minus InvCashAmt.
             If chkInvCash.Checked Then
                 vSQL = "SELECT Sum(InvAmt) as SumAmt FROM INVOICE "
                 vSQL &= " Where OPDate = " & goFC.QuotDate(oDate)
                 vSQL &= "   AND DelMark <> 'X' "
                 inv = goFC.Execute(vSQL)
                 If Not inv.EOF Then
-                    InvCashNot = bmBase.ValFS(inv("SumAmt") & "")
+                    InvTotalAmt = bmBase.ValFS(inv("SumAmt") & "")
                 End If
                 .FontBold = False
                 sStr = "<1250#>1400;"
                 msg = _T("現金發票", "") & "#"
-                l = msg & FormatFS(S9Amt, gAmtFmt)
-                .AddTable(sStr, "", l & ";")
-                moPrintForm.AddFGLine(l)
+                sLine = msg & FormatFS(InvCashAmt, gAmtFmt)
+                .AddTable(sStr, "", sLine & ";")
+                moPrintForm.AddFGLine(sLine)
 
                 msg = _T("現金未開", "") & "#"
-                l = msg & FormatFS(vUprice - S9Amt, gAmtFmt)
-                .AddTable(sStr, "", l & ";")
-                moPrintForm.AddFGLine(l)
+                sLine = msg & FormatFS(vCashTotal - InvCashAmt, gAmtFmt)
+                .AddTable(sStr, "", sLine & ";")
+                moPrintForm.AddFGLine(sLine)
 
                 msg = _T("發票合計", "") & "#"
-                l = msg & FormatFS(InvCashNot, gAmtFmt)
-                .AddTable(sStr, "", l & ";")
-                moPrintForm.AddFGLine(l)
+                sLine = msg & FormatFS(InvTotalAmt, gAmtFmt)
+                .AddTable(sStr, "", sLine & ";")
+                moPrintForm.AddFGLine(sLine)
 
                 .CurrentY += 100
             End If
@@ -411,12 +411,12 @@ Partial Public Class fmAP301
             .FontSize = 10
             .FontBold = False
 
-            f = _T("列印時間", "") & ": " & bmBase.FormatFS(Now, "yyyy-MM-dd HH:mm")
-            .Paragraph = f
+            sPara = _T("列印時間", "") & ": " & bmBase.FormatFS(Now, "yyyy-MM-dd HH:mm")
+            .Paragraph = sPara
             .CurrentY += 300
-            f = _T("營業日", "") & ": " & oDate & "(" & bmBase.CWeekDay(oDate) & ")"
-            .Paragraph = f
-            moPrintForm.AddFGLine(f)
+            sPara = _T("營業日", "") & ": " & oDate & "(" & bmBase.CWeekDay(oDate) & ")"
+            .Paragraph = sPara
+            moPrintForm.AddFGLine(sPara)
         End With
 
         moPrintForm.vsp.EndDoc()
@@ -425,11 +425,11 @@ Partial Public Class fmAP301
 
         If pbSilent Then GoTo LExit
 
-        sReResend = goFC.Param("NoPreviewDR", "")
+        sNoPreviewDR = goFC.Param("NoPreviewDR", "")
 
         ' AP209 with NoPreviewDR "Y" skips the preview. It prints directly, except for "MILK",
         ' which prints nothing but still shows the completion message.
-        If UCase$(App.EXEName) = "AP209" And sReResend = "Y" Then
+        If UCase$(App.EXEName) = "AP209" And sNoPreviewDR = "Y" Then
             If gvCustApp = "MILK" Then
             Else
                 moPrintForm.vsp.PrintDoc()
@@ -441,8 +441,8 @@ Partial Public Class fmAP301
         End If
         ' The notification is sent only when this executable exists. AP209 always sends it; other
         ' programs send it only when resend is checked.
-        f = "C:\GoBK\notify.exe"
-        If bmBase.FileExists(f) Then
+        sPara = "C:\GoBK\notify.exe"
+        If bmBase.FileExists(sPara) Then
             If UCase$(App.EXEName) = "AP209" Then
                 SendAR01_Notify(oDate)
             Else

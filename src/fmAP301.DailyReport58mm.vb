@@ -22,22 +22,22 @@ Partial Public Class fmAP301
         Dim sPayType, nCashOutAmt As Object
         Dim vPayAmt1, vPayAmt2, vPayAmt3, vPayAmt4 As Decimal
         Dim nCheckSum, nTotalAmt, nCashSum As Decimal
-        Dim nDeductSum, nDiscountSum, nTaxSum As Decimal
+        Dim nServiceSum, nDiscountSum, nTaxSum As Decimal
         Dim nCustSum As Integer, nCount As Integer
 
-        Dim vBKMac, vBKDate, vBKTime As String
-        Dim sCardTypeList As String
+        Dim vPay1Cap, vPay2Cap, vPay3Cap As String
+        Dim vPay4Cap As String
         Dim vCardCount, sCardType As Object
 
-        Dim nCountX As Object
+        Dim nCashBillCnt As Object
         Dim bTotalOnly As Boolean = chkTotalOnly.Checked
 
         nTotalAmt = 0 : nCashSum = 0 : nCustSum = 0 : nCheckSum = 0
-        nDeductSum = 0 : nDiscountSum = 0 : nTaxSum = 0 : nCount = 0
+        nServiceSum = 0 : nDiscountSum = 0 : nTaxSum = 0 : nCount = 0
 
         sMsg = ""
 
-        vBKMac = "" : vBKDate = "" : vBKTime = "" : sCardTypeList = ""
+        vPay1Cap = "" : vPay2Cap = "" : vPay3Cap = "" : vPay4Cap = ""
 
         Cursor = Cursors.WaitCursor
         ' '#' separates cells and ';' ends a row. Every sMsg below is built in that format and
@@ -46,7 +46,7 @@ Partial Public Class fmAP301
         moPrintForm.vsp.StartDoc()
 
         vOPDate = pvOPDate
-        getMainPayType(vBKMac, vBKDate, vBKTime, sCardTypeList)
+        getMainPayType(vPay1Cap, vPay2Cap, vPay3Cap, vPay4Cap)
 
         vSQL = " SELECT  CheckNo, BillTime, CheckDate "
         vSQL &= ", OrderAmt, CustTotal, CheckAmt, CashAmt, DeductAmt "
@@ -124,14 +124,14 @@ Partial Public Class fmAP301
                 moPrintForm.AddFGLine(sMsg)
             End If
 
-            Dim nAmt21 As Decimal
-            Dim nAmt22 As Decimal
-            Dim nAmt23 As Decimal
-            Dim nAmtX As Decimal
+            Dim nPay1Amt As Decimal
+            Dim nPay2Amt As Decimal
+            Dim nPay3Amt As Decimal
+            Dim nPay4Amt As Decimal
 
-            Dim nCntX, nCnt1, nCnt2, nCnt3 As Object
+            Dim nPay4Cnt, nPay1Cnt, nPay2Cnt, nPay3Cnt As Object
             Dim nInvCash, nDeleted As Object
-            nCountX = 0 : nCnt1 = 0 : nCnt2 = 0 : nCnt3 = 0 : nCntX = 0 : nDeleted = 0 : nInvCash = 0
+            nCashBillCnt = 0 : nPay1Cnt = 0 : nPay2Cnt = 0 : nPay3Cnt = 0 : nPay4Cnt = 0 : nDeleted = 0 : nInvCash = 0
 
             Do While Not moRs.EOF
                 vBillTime = moRs("BillTime") & ""
@@ -173,7 +173,7 @@ Partial Public Class fmAP301
                 nCustSum = nCustSum + vCustTotal
                 nCheckSum = nCheckSum + vCheckAmt
                 nCashSum = nCashSum + vCashAmt
-                nDeductSum = nDeductSum + vService
+                nServiceSum = nServiceSum + vService
                 nDiscountSum = nDiscountSum + vDiscount
                 nTaxSum = nTaxSum + vTax
 
@@ -199,9 +199,9 @@ Partial Public Class fmAP301
                     End If
                 End If
 
-                ' nCountX counts every bill that has any cash part.
+                ' nCashBillCnt counts every bill that has any cash part.
                 If vCashAmt > 0 Then
-                    nCountX = nCountX + 1
+                    nCashBillCnt = nCashBillCnt + 1
                     If vCardCount > 0 Then
                         nInvCash = nInvCash + vCashAmt
                     End If
@@ -232,23 +232,23 @@ Partial Public Class fmAP301
                 Select Case vPayType
                     Case ""
                     Case "1" '現金
-                        nAmt21 = nAmt21 + (vCheckAmt - vCashAmt)
-                        nCnt1 = nCnt1 + 1
+                        nPay1Amt = nPay1Amt + (vCheckAmt - vCashAmt)
+                        nPay1Cnt = nPay1Cnt + 1
                     Case "2" '刷卡
-                        nAmt22 = nAmt22 + (vCheckAmt - vCashAmt)
-                        nCnt2 = nCnt2 + 1
+                        nPay2Amt = nPay2Amt + (vCheckAmt - vCashAmt)
+                        nPay2Cnt = nPay2Cnt + 1
                     Case "3" '轉帳
-                        nAmt23 = nAmt23 + (vCheckAmt - vCashAmt)
-                        nCnt3 = nCnt3 + 1
+                        nPay3Amt = nPay3Amt + (vCheckAmt - vCashAmt)
+                        nPay3Cnt = nPay3Cnt + 1
                     Case "X" '當有刷卡->不合併, 為PayAmt1 ,  PayAmt2 and PayAmt3
-                        nAmt21 = nAmt21 + vPayAmt1
-                        nAmt22 = nAmt22 + vPayAmt2
-                        nAmt23 = nAmt23 + vPayAmt3
-                        nAmtX = nAmtX + vPayAmt4
-                        nCntX = nCntX + 1
+                        nPay1Amt = nPay1Amt + vPayAmt1
+                        nPay2Amt = nPay2Amt + vPayAmt2
+                        nPay3Amt = nPay3Amt + vPayAmt3
+                        nPay4Amt = nPay4Amt + vPayAmt4
+                        nPay4Cnt = nPay4Cnt + 1
                     Case Else
-                        nAmtX = nAmtX + (vCheckAmt - vCashAmt)
-                        nCntX = nCntX + 1
+                        nPay4Amt = nPay4Amt + (vCheckAmt - vCashAmt)
+                        nPay4Cnt = nPay4Cnt + 1
                 End Select
 
                 ' The cash amount is appended after the label, for example label, then "+cash",
@@ -361,7 +361,7 @@ Partial Public Class fmAP301
             End If
         End If
 
-OSref:
+ExitProc:
         ' Cleanup ignores errors so that restoring the cursor cannot raise again.
         On Error Resume Next
         Cursor = Cursors.Default
@@ -371,10 +371,10 @@ ErrorHandler:
         ' Silent runs save the error instead of showing it. Both branches go to the cleanup.
         If pbSilent Then
             ErrorSave("fmAP301_PrintDailyRpt58mm", "")
-            GoTo OSref
+            GoTo ExitProc
         End If
         ErrorProc("fmAP301_PrintDailyRpt58mm")
-        GoTo OSref
+        GoTo ExitProc
         Resume Next
     End Sub
 

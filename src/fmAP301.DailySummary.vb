@@ -8,7 +8,7 @@ Partial Public Class fmAP301
     ''' </summary>
     Private Sub DailySummary(ByVal pvOPDate As String, ByVal pvStoreID As String)
         ' Any runtime error jumps to ErrHand, which reports DailySummary plus the current
-        ' lvCalc marker and resumes at the next statement.
+        ' lvStep marker and resumes at the next statement.
         On Error GoTo ErrHand
         Dim lrItem2 As FitsRS, lrItem As FitsRS
         Dim lvError As String = ""
@@ -17,30 +17,30 @@ Partial Public Class fmAP301
         Dim lvCheckNo As Object
         Dim lvCheckOrderAmt As Decimal, lvDeductAmt As Decimal, lvDiff_OrderAmt As Decimal, lvDiscount As Decimal
         Dim lvFormat As Object, lvFormat1 As Object, lvTempMsg As Object, lvOPDate As Object
-        Dim lvMainPayType As String, lvPayType2_1 As String, lvPayType3_1 As String, lvPayTitle3 As String
+        Dim lvPay1Cap As String, lvPay2Cap As String, lvPay3Cap As String, lvPay4Cap As String
         Dim lvOrgCheckAmt As Object
         Dim lvService As Decimal
         Dim lvShiftID As Object, lvShiftName As Object
-        Dim lvAmt As Decimal, lvCash As Decimal, lvPayAmt1 As Decimal, lvAmt3 As Decimal, lvAmt4 As Decimal, lvAmt5 As Decimal
-        Dim lvCalc As String = ""
+        Dim lvAmt As Decimal, lvCash As Decimal, lvPayAmt1 As Decimal, lvPayAmt2 As Decimal, lvPayAmt3 As Decimal, lvPayAmt4 As Decimal
+        Dim lvStep As String = ""
         Dim lvTax As Decimal
         Dim lvDOAmt As Object, lvTypeNo As Object
         Dim lvRate As Decimal, lvSumCountAmt As Decimal, lvCashValueAmt As Decimal, lvDepAmt As Decimal, lvAvgCheckCustTotal As Decimal
         Dim lvCardType As String
-        Dim lvDelCnt As Object
+        Dim lvDOAdjustAmt As Object
         Dim lvSumAmt As Decimal
         Dim lvCheckCnt As Integer
-        Dim lvPayAmt As Object
+        Dim lvCheckDiscPct As Object
         Dim lvDiscPercent As Decimal
         Dim lvCheckCnt2 As Integer
         Dim lvAmt6 As Object, lvCheckAmt6 As Object, lvBillDiscount As Object, lvHeadPrinted As Object
         Dim lvPrintTXNDetail As String
         Dim lvDelAmt2 As Decimal
-        Dim lvID As Object, lvItemFreeAmt As Object
+        Dim lvMenuTitle As Object, lvItemFreeAmt As Object
         Dim lvType As String
         Dim lvTxn_Amt2 As Decimal
         Dim lvName As String
-        Dim lvCntRunNo As String
+        Dim lvExclCheckSQL As String
         Dim lvSumCustTotal As Decimal
         Dim lvBillAmt As Object, lvOrderPIDCount As Object
         Dim lvPayType3NIAmt As Decimal, lvCheckAmt3 As Decimal, lvPayType3Amt As Decimal, lvCheckAmt4 As Decimal
@@ -48,7 +48,7 @@ Partial Public Class fmAP301
         Dim lvRemark2 As Object, lvRptTimeName As Object
         Dim lvSalesAmt As Decimal
         Dim lvTblCustTotal As Object, lvCnt As Object
-        Dim lvPromAmt As Decimal, lvTblCount As Decimal, lvLSCustTotal As Decimal
+        Dim lvTakeOutAmt As Decimal, lvTblCount As Decimal, lvLSCustTotal As Decimal
         Dim lvTblType As Object
         Dim lvPrice2AdjustAmt As Decimal, lvPrice2AdjustCnt As Decimal
         Dim lvTimeB As Object, lvTimeE As Object
@@ -57,7 +57,7 @@ Partial Public Class fmAP301
         Dim lvNIAmt As Decimal
         Dim lvSalesTotal As Object
         Dim lvNonItemNI As Decimal
-        Dim lvSlipCnt As Object, lvDeptFreeAmt As Object
+        Dim lvSlipAmt As Object, lvDeptFreeAmt As Object
         Dim lvExclAmt As Object
         Dim lvShiftCheckAmt As Object
         Dim lvTempCond As String
@@ -68,7 +68,7 @@ Partial Public Class fmAP301
         Dim lvPercent As String
 
         lvAmt = 0
-        lvCalc = ".00"
+        lvStep = ".00"
         lvOPDate = pvOPDate
         ' muDaySum gets the date and store first, so they are set even when the day has no
         ' checks.
@@ -80,11 +80,11 @@ Partial Public Class fmAP301
         lvTempMsg = _T("營業日期: ", "") & pvOPDate : mvAR01SendBuf = mvAR01SendBuf & lvTempMsg & vbCrLf
         lvTempMsg = _T("上傳時間: ", "") & FormatFS(Now, "YYYY-MM-DD HH:mm") : mvAR01SendBuf = mvAR01SendBuf & lvTempMsg & vbCrLf
 
-        lvCalc = ".01"
-        lvMainPayType = "" : lvPayType2_1 = "" : lvPayType3_1 = "" : lvPayTitle3 = ""
-        ' The pay-type labels are read later: lvPayType2_1 for the 簽帳 line and lvMainPayType
+        lvStep = ".01"
+        lvPay1Cap = "" : lvPay2Cap = "" : lvPay3Cap = "" : lvPay4Cap = ""
+        ' The pay-type labels are read later: lvPay2Cap for the 簽帳 line and lvPay1Cap
         ' for the per-POS credit card line.
-        getMainPayType(lvMainPayType, lvPayType2_1, lvPayType3_1, lvPayTitle3)
+        getMainPayType(lvPay1Cap, lvPay2Cap, lvPay3Cap, lvPay4Cap)
 
         vSQL = ""
         vSQL = vSQL & "SELECT "
@@ -113,7 +113,7 @@ Partial Public Class fmAP301
             ' and StoreID set on muDaySum.
             lvError = _T("沒有當日交易資料", "") : DisplblMsg(lblMsg, lvError, 0) : Exit Sub
         Else
-            lvCalc = ".02"
+            lvStep = ".02"
             lvCustTotal = ValFS(lrItem.Item("CheckCustTotal") & "")
             lvCheckOrderAmt = ValFS(lrItem.Item("CheckOrderAmt") & "")
             lvService = ValFS(lrItem.Item("ServiceAmt") & "")
@@ -123,23 +123,23 @@ Partial Public Class fmAP301
             lvDeductAmt = ValFS(lrItem.Item("DeductAmt") & "")
             lvCash = ValFS(lrItem.Item("sumCashAmt") & "")
             lvPayAmt1 = ValFS(lrItem.Item("sumPayAmt1") & "")
-            lvAmt3 = ValFS(lrItem.Item("SumPayAmt2") & "")
-            lvAmt4 = ValFS(lrItem.Item("SumPayAmt3") & "")
-            lvAmt5 = ValFS(lrItem.Item("SumPayAmt4") & "")
+            lvPayAmt2 = ValFS(lrItem.Item("SumPayAmt2") & "")
+            lvPayAmt3 = ValFS(lrItem.Item("SumPayAmt3") & "")
+            lvPayAmt4 = ValFS(lrItem.Item("SumPayAmt4") & "")
         End If
-        lvCalc = ".03"
+        lvStep = ".03"
         muDaySum.CustTotal = lvCustTotal
         ' The slip grid is cut back to its fixed rows before any C or D rows are added, so a
         ' rerun does not append to the previous run's rows.
         fgSlip.Rows = fgSlip.FixedRows
         muDaySum.CheckAmt = lvCheckAmt
         muDaySum.CashAmt = lvCash
-        muDaySum.PayAmt1 = lvPayAmt1 : muDaySum.PayAmt2 = lvAmt3 : muDaySum.PayAmt3 = lvAmt4 : muDaySum.PayAmt4 = lvAmt5
+        muDaySum.PayAmt1 = lvPayAmt1 : muDaySum.PayAmt2 = lvPayAmt2 : muDaySum.PayAmt3 = lvPayAmt3 : muDaySum.PayAmt4 = lvPayAmt4
         ' This is everything not paid in cash: a CheckAmt of 10000 with cash of 6500 gives
         ' 3500.
         muDaySum.PayAmtOther = lvCheckAmt - lvCash
 
-        lvCalc = ".04"
+        lvStep = ".04"
         ' A copy is kept because lvCheckAmt is reused later by the per-POS, per-shift and
         ' discount-list sections. The balance check and muDaySum.CheckAmt use this copy.
         lvOrgCheckAmt = lvCheckAmt
@@ -170,7 +170,7 @@ Partial Public Class fmAP301
             lrItem.MoveNext()
         End While
 
-        lvCalc = ".05"
+        lvStep = ".05"
         With moPrintForm.vsp
             .FontSize = 11 : .FontBold = False
 
@@ -195,7 +195,7 @@ Partial Public Class fmAP301
                 lvCheckAmt5 = lvAmt
             End If
 
-            lvCalc = ".06"
+            lvStep = ".06"
             vSQL = ""
             ' Free items are lines charged 0 with a positive list price, valued at Qty *
             ' Price; 2 × 120 given free counts 240. ItemType has no NULL guard here, so lines
@@ -224,7 +224,7 @@ Partial Public Class fmAP301
                 lvCheckAmt5 = lvCheckAmt5 + lvItemFreeAmt
             End If
 
-            lvCalc = ".07"
+            lvStep = ".07"
             ' The ItemCode grouping filters on the item's own OPDate and has no bill-time or
             ' NULL-RefKPType condition. Its lines therefore need not add up to lvCheckAmt5,
             ' and the 其它 remainder absorbs any gap.
@@ -262,21 +262,21 @@ Partial Public Class fmAP301
                 lvFormat = "<1550#>1050#>800;"
             End If
             lvFormat1 = _T("部門別#金額#比率;", "")
-            lvCalc = ".08"
+            lvStep = ".08"
             If chkNoDeptTotal.Checked = True Then
 
             Else
                 moPrintForm.vsp.AddTable(lvFormat, "", lvFormat1)
                 moPrintForm.AddFGLine(lvFormat1)
             End If
-            lvType = "" : lvName = "" : lvSlipCnt = 0
-            lvCalc = ".09"
+            lvType = "" : lvName = "" : lvSlipAmt = 0
+            lvStep = ".09"
             lvPrintTXNDetail = ""
             ' HS_TXNDetail is upper-cased, so y and Y both enable transaction detail; a
             ' missing parameter leaves it off.
             If goFC.GetParamValue("HS_TXNDetail", lvPrintTXNDetail) = False Then lvPrintTXNDetail = "" Else lvPrintTXNDetail = UCase(lvPrintTXNDetail)
             lvTxn_Amt2 = 0
-            lvCalc = ".10"
+            lvStep = ".10"
             While Not lrItem.EOF
                 lvType = lrItem.Item("KPtype") & ""
                 lvCnt = ValFS(lrItem.Item("SumQty") & "")
@@ -328,9 +328,9 @@ Partial Public Class fmAP301
                         End If
                     End If
                     ' A department whose total is zero is skipped entirely: it gets no print
-                    ' line, no slip row and nothing added to lvSlipCnt.
+                    ' line, no slip row and nothing added to lvSlipAmt.
                     If lvAmt = 0 Then GoTo L50
-                    lvCalc = ".20"
+                    lvStep = ".20"
                     If lvCheckAmt5 <= 0 Then
                         lvRate = 0
                     Else
@@ -341,9 +341,9 @@ Partial Public Class fmAP301
                         lvRate = (lvAmt * 100) / lvCheckAmt5
                         If lvRate <> Int(lvRate) Then lvRate = Math.Round(lvRate, 1)
                     End If
-                    ' lvSlipCnt sums the printed department amounts, and the 其它 line is the
+                    ' lvSlipAmt sums the printed department amounts, and the 其它 line is the
                     ' base minus this sum.
-                    lvSlipCnt = lvSlipCnt + lvAmt
+                    lvSlipAmt = lvSlipAmt + lvAmt
                     lvTempMsg = lvName & "#"
                     lvTempMsg = lvTempMsg & FormatFS(lvAmt, gAmtFmt) & "#"
                     lvTempMsg = lvTempMsg & FormatFS(lvRate, gAmtFmt) & "%#"
@@ -354,7 +354,7 @@ Partial Public Class fmAP301
                         moPrintForm.AddFGLine(lvTempMsg)
                     End If
                     ' With HS_TXNDetail = Y, the department's negative-price lines are netted
-                    ' into its slip row only. The printed line and lvSlipCnt were already
+                    ' into its slip row only. The printed line and lvSlipAmt were already
                     ' updated with the gross amount, so the rates and the 其它 remainder stay on
                     ' the gross base.
                     If lvPrintTXNDetail = "Y" Then  'printTxn  105.12.02
@@ -372,21 +372,21 @@ Partial Public Class fmAP301
                         End If
                     End If
                     fgSlip.AddItem("C" & vbTab & lvName & vbTab & lvAmt)
-                    lvCalc = ".21"
+                    lvStep = ".21"
                 End If
 L50:
                 lrItem.MoveNext()
 
             End While
-            lvCalc = ".22"
+            lvStep = ".22"
             ' Whatever the department lines do not account for is shown as 其它. The 0.0001
             ' margin keeps rounding residue from printing a line, and a negative remainder is
             ' never shown. A base of 12000 with departments of 11800 prints 200 at Int(1.67) =
             ' 1, formatted 01%.
-            If lvCheckAmt5 - lvSlipCnt > 0.0001 Then
+            If lvCheckAmt5 - lvSlipAmt > 0.0001 Then
                 lvTempMsg = _T("其它", "") & "#"
-                lvTempMsg = lvTempMsg & FormatFS(lvCheckAmt5 - lvSlipCnt, gAmtFmt) & "#"
-                lvRate = Int(((lvCheckAmt5 - lvSlipCnt) * 100) / lvCheckAmt5)
+                lvTempMsg = lvTempMsg & FormatFS(lvCheckAmt5 - lvSlipAmt, gAmtFmt) & "#"
+                lvRate = Int(((lvCheckAmt5 - lvSlipAmt) * 100) / lvCheckAmt5)
                 lvTempMsg = lvTempMsg & FormatFS(lvRate, "00") & "%#"
 
                 If chkNoDeptTotal.Checked = True Then
@@ -395,13 +395,13 @@ L50:
                     moPrintForm.vsp.AddTable(lvFormat, lvFormat1, lvTempMsg, "", "", True)
                     moPrintForm.AddFGLine(lvTempMsg)
                 End If
-                ' Arithmetic binds tighter than &, so lvCheckAmt5 - lvSlipCnt is computed
+                ' Arithmetic binds tighter than &, so lvCheckAmt5 - lvSlipAmt is computed
                 ' before it is joined into the tab-separated row.
-                fgSlip.AddItem("C" & vbTab & _T("其它收入", "") & vbTab & lvCheckAmt5 - lvSlipCnt)
+                fgSlip.AddItem("C" & vbTab & _T("其它收入", "") & vbTab & lvCheckAmt5 - lvSlipAmt)
 
             End If
 
-            lvCalc = ".23"
+            lvStep = ".23"
             If chkNoDeptTotal.Checked = True Then
 
             Else
@@ -422,7 +422,7 @@ L50:
                 fgSlip.AddItem("C" & vbTab & _T("服務費", "") & vbTab & lvService)
                 muDaySum.Service = lvService
             End If
-            lvCalc = ".24"
+            lvStep = ".24"
             If lvDiff_OrderAmt <> 0 Then
                 lvTempMsg = _T("      調整金額: ", "") & FixLenRight(Format(lvDiff_OrderAmt, gAmtFmt), 10)
                 WriteLog(lvTempMsg)
@@ -437,7 +437,7 @@ L50:
             ' Gross sales = department base + service + order adjustment, for example 12000 +
             ' 1200 + 50 = 13250.
             lvSalesTotal = lvCheckAmt5 + lvService + lvDiff_OrderAmt
-            lvCalc = ".25"
+            lvStep = ".25"
             .DrawLine(moPrintForm.vsp.CurrentX, moPrintForm.vsp.CurrentY, moPrintForm.vsp.CurrentX + 3200, moPrintForm.vsp.CurrentY)
             .FontBold = True : .CurrentY = .CurrentY + 100
             lvTempMsg = _T("   營收總額: ", "") & FixLenRight(Format(lvSalesTotal, gAmtFmt), 11)
@@ -463,7 +463,7 @@ L50:
 
             .FontSize = 10 : .FontBold = False
             lvFormat = "<1350#>550#>1000;" : lvFormat1 = _T(" 折價項目#數量#金 額 ;", "")
-            lvCalc = ".26"
+            lvStep = ".26"
             If Not lrItem.EOF Then
                 ' With msDRNoDoItemDetail = Y only the total is printed, but the items are
                 ' still summed.
@@ -490,7 +490,7 @@ L50:
                 lrItem.MoveNext()
             End While
 
-            lvCalc = ".27"
+            lvStep = ".27"
             .FontSize = 11 : .FontBold = True
             If lvDOAmt <> 0 Then
                 .CurrentY = .CurrentY + 100
@@ -512,7 +512,7 @@ L50:
             End If
             fgSlip.AddItem("D" & vbTab & _T("折價合計", "") & vbTab & (lvDOAmt * -1))
 
-            lvCalc = ".28"
+            lvStep = ".28"
             .FontSize = 10 : .FontBold = False
             vSQL = "SELECT Remark, Count(*) as CountRemark, Sum(Discount) as SumDiscount"
             vSQL = vSQL & " From OCHECK"
@@ -532,7 +532,7 @@ L50:
                 End If
             End If
 
-            lvCalc = ".29"
+            lvStep = ".29"
             lvFormat = "<1250#>650#>900;"
             While Not lrItem.EOF
                 lvRemark = lrItem.Item("Remark") & ""
@@ -546,12 +546,12 @@ L50:
                         .AddTable(lvFormat, lvFormat1, lvTempMsg, "", "", True)
                         moPrintForm.AddFGLine(lvTempMsg)
                     End If
-                    lvCalc = ".30"
+                    lvStep = ".30"
                 End If
                 lrItem.MoveNext()
             End While
 
-            lvCalc = ".31"
+            lvStep = ".31"
             ' Extra spacing is added only when there were discounts. The total line itself is
             ' always printed, negated.
             If lvDiscount > 0 Then .CurrentY = .CurrentY + 100
@@ -563,7 +563,7 @@ L50:
             muDaySum.Discount = lvDiscount
             fgSlip.AddItem("D" & vbTab & _T("折扣合計", "") & vbTab & lvDiscount)
 
-            lvCalc = ".32"
+            lvStep = ".32"
             If chkFreeAmt2.Checked Then
                 lvTempMsg = _T("   單品招待: ", "") & FormatFS(lvItemFreeAmt * -1, gAmtFmt)
                 .Paragraph = lvTempMsg
@@ -609,7 +609,7 @@ L50:
                     lrItem.MoveNext()
                 End While
             End If
-            lvCalc = ".33"
+            lvStep = ".33"
             ' Tax is printed and posted to the slip in exactly one of two places: here when
             ' msDRTaxIsSales is Y, or after the hospitality lines otherwise.
             If msDRTaxIsSales = "Y" Then
@@ -632,7 +632,7 @@ L50:
             ' HS_TXNDetail correction, so discount lines netted into departments still count
             ' here in full.
             lvCheckAmt6 = (lvSalesTotal + lvNonItemNI) - lvDiscount
-            lvCalc = ".34"
+            lvStep = ".34"
             If chkFreeAmt2.Checked Then
                 ' Free items were added into lvCheckAmt5 under the same option, so removing
                 ' them here leaves net sales unchanged by them: 12450 - 240 = 12210.
@@ -653,7 +653,7 @@ L50:
                 lvCheckAmt6 = lvCheckAmt6 + lvTax
             End If
 
-            lvCalc = ".36"
+            lvStep = ".36"
             lvTempMsg = _T("   營收淨額: ", "") & FixLenRight(Format(lvCheckAmt6, gAmtFmt), 11)
             .Paragraph = lvTempMsg
             moPrintForm.AddFGLine(lvTempMsg)
@@ -664,9 +664,9 @@ L50:
             ' The net excluding PayAmt2 is shown only when the second pay type is 簽帳 and
             ' either PayAmt2 amounts exist or the store ID starts with the prefix tested here.
             ' For example, 11910 - 800 = 11110.
-            If lvPayType2_1 = _T("簽帳", "") Then
-                If lvAmt3 > 0 Or LeftFS(gStoreID, 2) = _T("老虎", "") Then
-                    lvTempMsg = _T("(不含簽帳金額: ", "") & FormatFS(lvCheckAmt6 - lvAmt3, gAmtFmt) & ")"
+            If lvPay2Cap = _T("簽帳", "") Then
+                If lvPayAmt2 > 0 Or LeftFS(gStoreID, 2) = _T("老虎", "") Then
+                    lvTempMsg = _T("(不含簽帳金額: ", "") & FormatFS(lvCheckAmt6 - lvPayAmt2, gAmtFmt) & ")"
                     .FontSize = 10 : .FontBold = False
                     .Paragraph = lvTempMsg
                     moPrintForm.AddFGLine(lvTempMsg)
@@ -674,7 +674,7 @@ L50:
                 End If
             End If
 
-            lvCalc = ".37"
+            lvStep = ".37"
             ' Take-out orders are those with table number 0 or area number 90 and above. Their
             ' guests and check amounts serve only to adjust the average per guest.
             vSQL = "SELECT Count(h.OrderPID) as CountOrder"
@@ -689,12 +689,12 @@ L50:
             If Not lrItem.EOF Then
                 lvTblCount = ValFS(lrItem.Item("CountOrder") & "")
                 lvLSCustTotal = ValFS(lrItem.Item("SumOrderCust") & "")
-                lvPromAmt = ValFS(lrItem.Item("TakeOutAmt") & "")
+                lvTakeOutAmt = ValFS(lrItem.Item("TakeOutAmt") & "")
             Else
-                lvTblCount = 0 : lvPromAmt = 0 : lvLSCustTotal = 0
+                lvTblCount = 0 : lvTakeOutAmt = 0 : lvLSCustTotal = 0
             End If
 
-            lvCalc = ".38"
+            lvStep = ".38"
             lvAvgCheckCustTotal = 0
             lvCheckCnt = 0
 
@@ -712,7 +712,7 @@ L50:
                     If lvCustTotal - lvLSCustTotal = 0 Then
                         lvAvgCheckCustTotal = lvSalesTotal / lvCustTotal
                     Else
-                        lvAvgCheckCustTotal = (lvSalesTotal - lvPromAmt) / (lvCustTotal - lvLSCustTotal)
+                        lvAvgCheckCustTotal = (lvSalesTotal - lvTakeOutAmt) / (lvCustTotal - lvLSCustTotal)
                     End If
 
                     If lvAvgCheckCustTotal <> Int(lvAvgCheckCustTotal) Then lvAvgCheckCustTotal = Math.Round(lvAvgCheckCustTotal, 1)
@@ -769,7 +769,7 @@ L50:
                 End If
             End If
 
-            lvCalc = ".40"
+            lvStep = ".40"
             If chkPrintTORate.Checked Then
                 Call PrintTORate(lvOPDate)
             End If
@@ -792,7 +792,7 @@ L50:
             .Paragraph = ""
             moPrintForm.AddFGLine("")
 
-            lvCalc = ".41"
+            lvStep = ".41"
             ' This is the counterpart of the tax line printed earlier, used when tax is not
             ' treated as sales. muDaySum.Tax is set either way.
             If lvTax <> 0 And msDRTaxIsSales <> "Y" Then
@@ -811,7 +811,7 @@ L50:
             End If
             muDaySum.Tax = lvTax
 
-            lvCalc = ".42"
+            lvStep = ".42"
             ' Deductions are negative-price lines with no department. Merge-transfer lines and
             ' lines whose name starts with 支出 are left out; the latter are listed as expenses
             ' below.
@@ -836,7 +836,7 @@ L50:
                 moPrintForm.AddFGLine(lvFormat1)
             End If
 
-            lvCalc = ".43"   '105.09.08
+            lvStep = ".43"   '105.09.08
             lvDepAmt = 0 : lvCashValueAmt = 0
             lvDOAmt = 0
             While Not lrItem.EOF
@@ -873,7 +873,7 @@ L61:
 L60:
                 lrItem.MoveNext()
             End While
-            lvCalc = ".44"
+            lvStep = ".44"
             If lvCashValueAmt <> 0 Then
                 ' This runs only when the grouped query found 訂金沖抵 lines. Rows of item type IA
                 ' get *IA in the remark, and the slip row carries the remark as a fourth
@@ -911,7 +911,7 @@ L60:
 
                     lrItem.MoveNext()
                 End While
-                lvCalc = ".45"
+                lvStep = ".45"
             End If
 
             If lvDeductAmt <> 0 Then
@@ -947,7 +947,7 @@ L60:
                 fgSlip.AddItem("D" & vbTab & _T("儲值抵扣", "") & vbTab & lvDeductAmt)
             End If
 
-            lvCalc = ".46"
+            lvStep = ".46"
             .FontSize = 11 : .FontBold = True
             ' lvDOAmt holds the negative deduction lines plus the 訂金沖抵 entries at this point.
             ' Deductions of -800 with stored-value deductions of 300 give -1100.
@@ -966,7 +966,7 @@ L60:
             ' they stay 0, and no NI slip rows are added.
             muDaySum.NIAmt = 0 : muDaySum.NIAmt1 = 0 : muDaySum.NIAmt2 = 0 : muDaySum.NIAmt3 = 0
 
-            lvCalc = ".47"
+            lvStep = ".47"
             If chkNILists.Checked Then
                 vSQL = "SELECT c.ShiftID, c.ShiftName, c.CheckNo, i.ItemName, sum(i.Qty) as sumQty, sum(i.Amt) as sumAmt "
                 vSQL = vSQL & "  FROM ORDERI i LEFT JOIN OCHECK c "
@@ -988,7 +988,7 @@ L60:
                 lvDOAmt = 0
                 lvShiftCheckAmt = 0
                 While Not lrItem.EOF
-                    lvCalc = ".48"
+                    lvStep = ".48"
                     lvCheckNo = lrItem.Item("CheckNo") & ""
                     lvName = lrItem.Item("ItemName") & ""
                     lvCnt = ValFS(lrItem.Item("SumQty") & "")
@@ -1054,7 +1054,7 @@ L65:
                     moPrintForm.AddFGLine(lvFormat1)
                 End If
                 While Not lrItem.EOF
-                    lvCalc = ".49"
+                    lvStep = ".49"
                     lvName = lrItem.Item("ItemName") & ""
                     lvRemark = Trim(lrItem.Item("Remark") & "")
                     lvCnt = ValFS(lrItem.Item("SumQty") & "")
@@ -1084,7 +1084,7 @@ L90:
                     lrItem.MoveNext()
                 End While
             End If
-            lvCalc = ".50"
+            lvStep = ".50"
             ' Only a positive NI total is printed. The grid gets a blank line while the upload
             ' buffer gets the total, and the print position is moved back after the empty
             ' paragraph.
@@ -1114,7 +1114,7 @@ L90:
                 .AddTable(lvFormat, "", lvFormat1)
                 moPrintForm.AddFGLine(lvFormat1)
             End If
-            lvCalc = ".51"
+            lvStep = ".51"
             lvDOAmt = 0
             While Not lrItem.EOF
                 lvCheckNo = Mid(lrItem.Item("CheckNo") & "", 8)
@@ -1129,7 +1129,7 @@ L90:
                 lrItem.MoveNext()
             End While
 
-            lvCalc = ".52"
+            lvStep = ".52"
             lvDOAmt1 = lvDOAmt : .FontSize = 11 : .FontBold = True
             If lvDOAmt <> 0 Then
                 lvTempMsg = _T("   支出合計: ", "") & FormatFS(lvDOAmt, gAmtFmt)
@@ -1154,7 +1154,7 @@ L90:
                     moPrintForm.AddFGLine(lvTempMsg)
                 End If
             End If
-            lvCalc = ".55"
+            lvStep = ".55"
             ' For YAMA, tax is removed from lvCheckAmt6 only after muDaySum.SalesNet was
             ' stored. The saved net sales is unaffected; only the POS total reconstruction
             ' sees the reduction.
@@ -1185,7 +1185,7 @@ L90:
             .Paragraph = ""
             .DrawLine(moPrintForm.vsp.CurrentX, moPrintForm.vsp.CurrentY, moPrintForm.vsp.CurrentX + 3200, moPrintForm.vsp.CurrentY) : .FontSize = 7
             .Paragraph = ""
-            lvCalc = ".56"
+            lvStep = ".56"
             ' Both sides go through ValFS so the comparison is numeric, since lvAmt6 and
             ' lvOrgCheckAmt are declared Object. Any difference is logged, printed, followed
             ' by FindBalanceError's text when it returns any, and posted to the slip.
@@ -1208,7 +1208,7 @@ L90:
             .Paragraph = lvTempMsg
             moPrintForm.AddFGLine(lvTempMsg)
             moPrintForm.AddFGLine("")
-            lvCalc = ".57"
+            lvStep = ".57"
             If gvProdAPP = "Y" Then
                 Call PrintProdOrder(lvOPDate)
             End If
@@ -1235,7 +1235,7 @@ L90:
                 End If
             End If
 
-            lvCalc = ".58"
+            lvStep = ".58"
             ' Orders without a check number or bill time are listed as voided or unpaid,
             ' except table changes. Rows with an order amount of 0 are not printed.
             vSQL = "SELECT * FROM ORDERH"
@@ -1261,7 +1261,7 @@ L90:
             .FontSize = 7 : .Paragraph = ""
 
 
-            lvCalc = ".59"
+            lvStep = ".59"
             lvSumAmt = 0 : lvSumCountAmt = 0 : lvSumOrderAmt = 0 : lvSumCustTotal = 0 : lvSumCheckAmt4 = 0 : lvSalesAmt = 0 : lvCheckCnt2 = 0
             ' With mvShiftReportByPOSID = Y sales are grouped by POS. Otherwise they are
             ' grouped by shift, skipping checks without a shift.
@@ -1284,7 +1284,7 @@ L90:
                 lvDOAmt = 0
                 While Not lrItem.EOF
 
-                    lvCalc = ".60"
+                    lvStep = ".60"
                     lvName = lrItem.Item("POSID") & ""
                     If GetCodeDscp("POSID", lvName, lvPOS_Print, "", Nothing) = False Then
                         lvPOS_Print = lvName
@@ -1303,7 +1303,7 @@ L90:
 
                     ' When the main pay type is 信用卡, each POS gets a sub-line with its PayAmt1
                     ' total.
-                    If lvMainPayType = _T("信用卡", "") Then
+                    If lvPay1Cap = _T("信用卡", "") Then
                         vSQL = "SELECT Sum(PayAmt1) as SumAmt  "
                         vSQL = vSQL & " FROM OCHECK "
                         vSQL = vSQL & " Where OPDate = " & goFC.QuotDate(pvOPDate)
@@ -1334,7 +1334,7 @@ L90:
 
                 lrItem = goFC.Execute(vSQL, 0)
                 If Not lrItem.EOF Then
-                    lvCalc = ".61"
+                    lvStep = ".61"
                     lvFormat = "<1000#>1000#^600#>770;" : lvFormat1 = _T("班別#當班營收#客數#客單價;", "")
                     If gvCustApp = "8X21" Then
                         ' For 8X21 the average column gets a width of 1, which leaves it
@@ -1371,7 +1371,7 @@ L90:
                 End If
             End If
 
-            lvCalc = ".62"
+            lvStep = ".62"
             .FontSize = 10 : .FontBold = False
             If msDRPrintTblType <> "Y" Then
 
@@ -1393,7 +1393,7 @@ L90:
                     lvOrderPIDCount = lvOrderPIDCount + 1
                     lrItem.MoveNext()
                 End While
-                lvCalc = ".63"
+                lvStep = ".63"
                 .FontSize = 11
                 lvTempMsg = _T(" Order單數: ", "") & lvOrderPIDCount : .Paragraph = lvTempMsg : moPrintForm.AddFGLine(lvTempMsg)
                 .FontSize = 9 : .FontBold = False
@@ -1408,13 +1408,13 @@ L90:
                 vSQL = vSQL & " Group By ti.TblType  "
                 vSQL = vSQL & " Order By ti.TblType  "
                 lrItem = goFC.Execute(vSQL, 0)
-                lvCalc = ".64"
+                lvStep = ".64"
 
                 While Not lrItem.EOF
                     lvTblType = lrItem.Item("TblType") & ""
                     lvTblCustTotal = 0
                     CalcTblSales(lvOPDate, "", lvTblType, lvCheckAmt, lvTax, lvSumCustTotal, lvSumAmt, lvSumCheckAmt4, lvDeductAmt, lvSalesAmt, lvCheckCnt2, lvTblCustTotal, 0, "")
-                    lvCalc = ".65"
+                    lvStep = ".65"
                     If lvCheckCnt2 > 0 Then
                         lvAvgCheckCustTotal = lvSalesAmt / lvCheckCnt2
                         If lvAvgCheckCustTotal <> Int(lvAvgCheckCustTotal) Then lvAvgCheckCustTotal = Math.Round(lvAvgCheckCustTotal, 1)
@@ -1443,7 +1443,7 @@ L90:
             ' Time slots come from RPTTIMESET in ListNo order, and the section is skipped when
             ' none are defined.
             If msDRPrintTimeRpt = "Y" Then
-                lvCalc = ".66"
+                lvStep = ".66"
                 vSQL = "SELECT  RptTimeName, TimeB, TimeE, Remark"
                 vSQL = vSQL & " From RPTTIMESET"
                 vSQL = vSQL & "  ORDER BY ListNo"
@@ -1517,7 +1517,7 @@ L90:
                 .CurrentY = .CurrentY + 150
             End If
 L70:
-            lvCalc = ".70"
+            lvStep = ".70"
             .Paragraph = ""
             moPrintForm.AddFGLine("")
 
@@ -1540,7 +1540,7 @@ L70:
             If chkReturnList.Checked = True Then
                 .FontSize = 9 : .FontBold = False
 
-                lvCalc = ".71"
+                lvStep = ".71"
                 vSQL = "" : vSQL = vSQL & " SELECT i.* " : vSQL = vSQL & " FROM ORDERI i LEFT JOIN OCHECK c "
                 vSQL = vSQL & "      ON i.RefCheckno = c.Checkno "
                 vSQL = vSQL & " Where i.OPDate = " & goFC.QuotDate(pvOPDate)
@@ -1570,11 +1570,11 @@ L70:
                 lvTempMsg = _T("單品招待金額", "") & ": " & FormatFS(lvItemFreeAmt, gAmtFmt) : .Paragraph = lvTempMsg : moPrintForm.AddFGLine(lvTempMsg)
             End If
 
-            lvCalc = ".72" : .CurrentY = .CurrentY + 50
+            lvStep = ".72" : .CurrentY = .CurrentY + 50
             ' This lists free items per department at list price. The check join is an inner
             ' join here, and lines with no department are named 其他.
             If msDRPrintFreeAmtSum = "Y" Then
-                lvCalc = ".73"
+                lvStep = ".73"
                 vSQL = ""
                 vSQL = vSQL & "SELECT i.RefKPType as KPType, Sum(i.Qty) as SumQty, Sum(i.Price *     i.Qty) as SumAmt "
                 vSQL = vSQL & " From ( OrderI i inner Join Ocheck c on i.RefCheckNo = c.CheckNo )"
@@ -1592,7 +1592,7 @@ L70:
                     .AddTable(lvFormat, "", lvFormat1)
                     moPrintForm.AddFGLine(lvFormat1)
                 End If
-                lvSlipCnt = 0
+                lvSlipAmt = 0
                 While Not lrItem.EOF
                     lvType = lrItem.Item("KPtype") & ""
                     lvCnt = ValFS(lrItem.Item("SumQty") & "")
@@ -1614,7 +1614,7 @@ L70:
                             lvName = lvType & "-" & lvName
                         End If
                     End If
-                    lvSlipCnt = lvSlipCnt + lvAmt
+                    lvSlipAmt = lvSlipAmt + lvAmt
                     lvTempMsg = lvName & "#"
                     lvTempMsg = lvTempMsg & FormatFS(lvAmt, gAmtFmt) & "#"
                     moPrintForm.vsp.AddTable(lvFormat, lvFormat1, lvTempMsg, "", "", True)
@@ -1623,11 +1623,11 @@ L70:
                 End While
             End If
 
-            lvCalc = ".74"
+            lvStep = ".74"
             If chkFreeList.Checked = True Then
                 .FontSize = 9 : .FontBold = False
 
-                lvCalc = ".75"
+                lvStep = ".75"
                 vSQL = "" : vSQL = vSQL & " SELECT i.itemname, i.remark, sum(Qty) as Qty "
                 vSQL = vSQL & " FROM ORDERI i LEFT JOIN OCHECK c "
                 vSQL = vSQL & "      ON i.RefCheckno = c.Checkno "
@@ -1658,7 +1658,7 @@ L70:
 
 
             If chkPriceTypeD.Checked Then
-                lvCalc = ".76"
+                lvStep = ".76"
                 vSQL = "Select TypeNo, ItemName, PriceCap , sum(qty) as SumQty , sum(Amt) as SumAmt from OrderI "
                 vSQL = vSQL & " Where OPDate = " & goFC.QuotDate(pvOPDate)
                 vSQL = vSQL & "   and PriceType = 'D' "
@@ -1668,7 +1668,7 @@ L70:
                 lvPriceDiff = 0 : lvSumPriceDiff = 0
                 .FontSize = 9 : .FontBold = False
                 If Not lrItem.EOF Then
-                    lvCalc = ".77"
+                    lvStep = ".77"
                     .Paragraph = "" : moPrintForm.AddFGLine("")
                     lvFormat = "<1900#>450#>1020;" : lvFormat1 = _T(" 品 項#數#金額/差價;", "")
 
@@ -1679,7 +1679,7 @@ L70:
                 End If
                 lvItemTotal = 0 : lvCntTotal = 0
                 While Not lrItem.EOF
-                    lvCalc = ".78"
+                    lvStep = ".78"
                     lvName = lrItem.Item("ItemName") & ""
                     lvCnt = ValFS(lrItem.Item("SumQty") & "")
                     lvAmt = ValFS(lrItem.Item("SumAmt") & "")
@@ -1721,7 +1721,7 @@ L83:
                 lvTempMsg = lvTempMsg & lvItemTotal & ";"
                 .AddTable(lvFormat, lvFormat1, lvTempMsg, "", "", True)
                 moPrintForm.AddFGLine(lvTempMsg)
-                lvCalc = ".79"
+                lvStep = ".79"
 
 
                 If ValFS(lvSumPriceDiff) <> 0 Then
@@ -1734,7 +1734,7 @@ L83:
             ' This shows quantities per department and price label, leaving out item types A1
             ' and T1, NI lines and lines without a department.
             If chkDeptTotalQty.Checked Then
-                lvCalc = ".80"
+                lvStep = ".80"
                 .FontBold = False
                 .Paragraph = ""
                 .Paragraph = _T("統計部門數量", "")
@@ -1773,7 +1773,7 @@ L83:
 
             End If
 
-            lvCalc = ".81"
+            lvStep = ".81"
             ' The item summary takes precedence, and the S1 summary runs only when it is off.
             If mvDailyReportItemSum = "Y" Then
                 Call DailyReportItemSum(lvOPDate, "")
@@ -1784,7 +1784,7 @@ L83:
                 Call DailyInvoiceSum(lvOPDate)
             End If
 
-            lvCalc = ".82"
+            lvStep = ".82"
             vSQL = "Select CardType, Count(InvNo) as SumQty, sum(InvAmt) as SumAmt "
             vSQL = vSQL & " From INVOICE "
             ' For the current operating day, invoices without an OPDate are included as well.
@@ -1803,7 +1803,7 @@ L83:
             .FontSize = 10
             lvFormat = "^1200#>600#>1100;" : lvFormat1 = _T("卡別#筆數#金額;", "")
             If lrItem.EOF Then
-                lvCalc = ".83"
+                lvStep = ".83"
                 If gvInputCardType = "Y" Then
                     .Paragraph = "" : moPrintForm.AddFGLine("")
                 End If
@@ -1814,7 +1814,7 @@ L83:
                 moPrintForm.AddFGLine(lvFormat1)
                 While Not lrItem.EOF
                     lvDelAmt2 = 0
-                    lvCntRunNo = ""
+                    lvExclCheckSQL = ""
                     lvCardType = lrItem("CardType") & ""
                     lvCnt = ValFS(lrItem("SumQty") & "")
                     lvAmt = ValFS(lrItem("SumAmt") & "")
@@ -1834,14 +1834,14 @@ L83:
                     vSQL = vSQL & "   and i.invamt = o.checkamt "
                     vSQL = vSQL & "   and i.invamt > 0 "
                     lrItem2 = goFC.Execute(vSQL, 0)
-                    lvDelCnt = 0
+                    lvDOAdjustAmt = 0
                     While Not lrItem2.EOF
-                        lvDelCnt = lvDelCnt + ValFS(lrItem2("AdjustAmt") & "")
-                        lvCntRunNo = lvCntRunNo & " and orderi.Refcheckno <> " & QuotStr(lrItem2("CheckNo") & "", False)
+                        lvDOAdjustAmt = lvDOAdjustAmt + ValFS(lrItem2("AdjustAmt") & "")
+                        lvExclCheckSQL = lvExclCheckSQL & " and orderi.Refcheckno <> " & QuotStr(lrItem2("CheckNo") & "", False)
                         lrItem2.MoveNext()
                     End While
                     ' Checks with more than one invoice are excluded from the IA adjustment
-                    ' too. lvCntRunNo is reset for each card type, and every piece starts with
+                    ' too. lvExclCheckSQL is reset for each card type, and every piece starts with
                     ' " and " because it is appended to the subquery's WHERE.
                     vSQL = "select checkno"
                     vSQL = vSQL & " From invoice"
@@ -1851,10 +1851,10 @@ L83:
                     vSQL = vSQL & " Having Count(CheckNo) > 1"
                     lrItem2 = goFC.Execute(vSQL, 0)
                     While Not lrItem2.EOF
-                        lvCntRunNo = lvCntRunNo & " and orderi.Refcheckno <> " & QuotStr(lrItem2("CheckNo") & "", False)
+                        lvExclCheckSQL = lvExclCheckSQL & " and orderi.Refcheckno <> " & QuotStr(lrItem2("CheckNo") & "", False)
                         lrItem2.MoveNext()
                     End While
-                    lvCalc = ".85"
+                    lvStep = ".85"
                     ' The IA adjustment is the InvAmt - PayAmt1 of invoices on checks that
                     ' have IA lines ordered that day. This query filters on INVDate, not
                     ' OPDate.
@@ -1876,8 +1876,8 @@ L83:
                     vSQL = vSQL & " where orderi.orderdate = " & QuotDate(lvOPDate)
                     vSQL = vSQL & " and orderi.itemtype = 'IA'"
 
-                    If lvCntRunNo <> "" Then
-                        vSQL = vSQL & lvCntRunNo
+                    If lvExclCheckSQL <> "" Then
+                        vSQL = vSQL & lvExclCheckSQL
                     End If
                     vSQL = vSQL & ")"
 
@@ -1889,12 +1889,12 @@ L83:
                     lvTempMsg = lvTempMsg & lvCnt & "#"
                     ' The printed amount is the card total less both adjustments, for example
                     ' 20000 - 1200 - 300 = 18500.
-                    lvTempMsg = lvTempMsg & FormatFS(lvAmt - lvDelCnt - lvDelAmt2, "#,##0") & ";"
+                    lvTempMsg = lvTempMsg & FormatFS(lvAmt - lvDOAdjustAmt - lvDelAmt2, "#,##0") & ";"
                     moPrintForm.vsp.AddTable(lvFormat, lvFormat1, lvTempMsg, "", "", True)
                     moPrintForm.AddFGLine(lvTempMsg)
                     lrItem.MoveNext()
                 End While
-                lvCalc = ".86"
+                lvStep = ".86"
                 ' Invoices without a card type but with a 信用卡 or "C/N:" remark are shown as
                 ' N/A. This runs only when at least one card-type row was found.
                 vSQL = "Select Count(InvNo) as SumQty, sum(InvAmt) as SumAmt "
@@ -1926,17 +1926,17 @@ L83:
                 End If
 
             End If
-            lvCalc = ".87"
+            lvStep = ".87"
             lvBillAmt = 0 : lvBillDiscount = 0
             lvPercent = 0 : lvCheckAmt = 0
-            lvCheckNo = "" : lvRemark2 = "" : lvPayAmt = ""
+            lvCheckNo = "" : lvRemark2 = "" : lvCheckDiscPct = ""
 
-            If goFC.GetParamValue("RPT_CheckDiscount", lvPayAmt) = False Then lvPayAmt = ""
+            If goFC.GetParamValue("RPT_CheckDiscount", lvCheckDiscPct) = False Then lvCheckDiscPct = ""
 
             ' RPT_CheckDiscount enables the discount check listing only for values from 1 to
             ' 99. Any other value, or a missing parameter, skips it.
-            If ValFS(lvPayAmt) > 0 And ValFS(lvPayAmt) <= 99 Then    '105.06.01
-                lvDiscPercent = 1 - (ValFS(lvPayAmt) / 100)    '105.06.01
+            If ValFS(lvCheckDiscPct) > 0 And ValFS(lvCheckDiscPct) <= 99 Then    '105.06.01
+                lvDiscPercent = 1 - (ValFS(lvCheckDiscPct) / 100)    '105.06.01
                 .CurrentY = .CurrentY + 100
 
                 vSQL = ""
@@ -1983,7 +1983,7 @@ L83:
                     End If
                     lrItem.MoveNext()
                 End While
-                lvCalc = ".90"
+                lvStep = ".90"
             End If
             If UCase(App.EXEName) = "AP209" And msDRPrintCashCount = "Y" Then
                 .CurrentY = .CurrentY + 50
@@ -2020,9 +2020,9 @@ L83:
             End If
             muDaySum.POSID = gPOSID
             muDaySum.UserID = gUserID
-            lvCalc = ".91"
-            lvID = GetSetting("SYS", "ID", "IDMENUTITLE")
-            If lvID <> "APClient" Then Exit Sub
+            lvStep = ".91"
+            lvMenuTitle = GetSetting("SYS", "ID", "IDMENUTITLE")
+            If lvMenuTitle <> "APClient" Then Exit Sub
 
         End With
 ExitSub:
@@ -2031,7 +2031,7 @@ ExitSub:
         On Error Resume Next
         Exit Sub
 ErrHand:
-        ErrorProc("DailySummary" & lvCalc)
+        ErrorProc("DailySummary" & lvStep)
         ' Resume Next continues after the failing statement, so the remaining sections still
         ' run on whatever values the variables already hold.
         Resume Next

@@ -23,7 +23,7 @@ Partial Public Class fmAP301
         Dim mvCheckNo As Object
         Dim mvChkSumOrderAmt, mvChkSumDeductAmt, mvDiffOrderAmt, mvChkSumDiscountAmt As Decimal
         Dim mvDisplayX1, mvTitle, mvItemName, mvPrintX, mvOPDate As Object
-        Dim mvMainPayType, mvMainPayName, mvMainESCType, mvLBPayType As String
+        Dim mvPay1Cap, mvPay2Cap, mvPay3Cap, mvPay4Cap As String
         Dim mvSumCheckOrder As Decimal
         Dim mvPOSID As Object
         Dim mvChkSumServiceAmt As Decimal
@@ -35,30 +35,30 @@ Partial Public Class fmAP301
         Dim mvItemSumAmt As Object
         Dim mvShiftAmt1, mvShiftAmt2, mvShiftAmt3 As Decimal
         Dim mvAmt2 As Object
-        Dim mvCrossDayQty As Integer
+        Dim mvCrossDayAmt As Integer
         Dim mvAvgCustAmt As Decimal
         Dim mvCardType As String
-        Dim mvDO_SaleCnt As Object
+        Dim mvDOAdjustAmt As Object
         Dim mvCheckCount, mvSumCustCnt As Integer
         Dim mvTotalSum, mvAmt As Object
         Dim mvPrtLine As String
         Dim mvAdjustAmt As Decimal
-        Dim mvXID, mvFreeAmtDept As Object
+        Dim mvMenuTitle, mvFreeAmtDept As Object
         Dim mvKPType As String
-        Dim mvSumQty_S As Object
+        Dim mvSumAmt_S As Object
         Dim mvDeptName As String
         Dim mvDisplayX2 As Object
         Dim mvSubSQL As String
         Dim mvSumCustAmt As Decimal
-        Dim mvItemCode As Object
+        Dim mvOrderCnt As Object
         Dim mvNIAmt, mvSumNIAmt As Decimal
         Dim mvPayAmt3NI As Object
         Dim mvCustAmt1, mvCustAmt_Pos, mvSalesNetAmt As Decimal
         Dim mvSumQty, mvTakeoutAmt, mvSumOrderCnt, mvSumOrderCust As Object
-        Dim mvItemTran02, mvItemTran03, mvOrderAmt As Object
-        Dim mvTTShiftAmt6 As Decimal
-        Dim mvTemp1 As Object
-        Dim mvItemTran05 As Decimal
+        Dim mvZero, mvItemTran03, mvOrderAmt As Object
+        Dim mvItemSumAmtCopy As Decimal
+        Dim mvDeductTotal As Object
+        Dim mvPreCollectAmt As Decimal
         Dim mvTotalAmt, mvBackItemSumAmt, mvValue1, mvValue, mvDeptFreeAmt As Object
         Dim mvDiscountRemark, mvFreeCustTotal, mvItemType, mvRemark As Object
         Dim mvCountNI, mvListRemark, mvPayAmt3 As Object
@@ -75,12 +75,12 @@ Partial Public Class fmAP301
         mvPrintX = bmBase._T("營業日期: ", "") & pvOPDate : mvAR01SendBuf = mvAR01SendBuf & mvPrintX & vbCrLf
         mvPrintX = bmBase._T("上傳時間: ", "") & bmBase.FormatFS(Now, "YYYY-MM-DD HH:mm") : mvAR01SendBuf = mvAR01SendBuf & mvPrintX & vbCrLf
 
-        mvMainPayType = ""
-        mvMainPayName = ""
-        mvMainESCType = ""
-        mvLBPayType = ""
+        mvPay1Cap = ""
+        mvPay2Cap = ""
+        mvPay3Cap = ""
+        mvPay4Cap = ""
         ' Fills the four strings passed in. The name is compared at 583 and the type at 1213.
-        bmBK3.getMainPayType(mvMainPayType, mvMainPayName, mvMainESCType, mvLBPayType)
+        bmBK3.getMainPayType(mvPay1Cap, mvPay2Cap, mvPay3Cap, mvPay4Cap)
 
         ' mvVersion is a progress marker appended to the error log entry. Move or add
         ' checkpoints along with new stages.
@@ -251,7 +251,7 @@ Partial Public Class fmAP301
             ' UCase lets a lower-case y switch it on.
             If Not goFC.GetParamValue("HS_TXNDetail", mvPrtLine) Then mvPrtLine = "" Else mvPrtLine = UCase(mvPrtLine)
 
-            mvSumQty_S = 0
+            mvSumAmt_S = 0
             Do Until koRS.EOF
                 mvKPType = koRS!KPtype & ""
                 mvSumQty = bmBase.ValFS(koRS!SumQty & "")
@@ -314,7 +314,7 @@ Partial Public Class fmAP301
                 End If
 
                 ' The department's negative-price amounts are added to the slip amount only,
-                ' not to the printed line. mvSumQty_S keeps their running sum for use at 433.
+                ' not to the printed line. mvSumAmt_S keeps their running sum for use at 433.
                 If mvPrtLine = "Y" Then
                     vSQL = "SELECT Sum(Amt) as SumAmt"
                     vSQL = vSQL & " From ORDERI"
@@ -325,7 +325,7 @@ Partial Public Class fmAP301
                     koRS2 = goFC.Execute(vSQL, 0)
                     If Not koRS2.EOF Then
                         mvSumAmt = mvSumAmt + (bmBase.ValFS(koRS2!SumAmt & ""))
-                        mvSumQty_S = mvSumQty_S + (bmBase.ValFS(koRS2!SumAmt & ""))
+                        mvSumAmt_S = mvSumAmt_S + (bmBase.ValFS(koRS2!SumAmt & ""))
                     End If
                 End If
 
@@ -398,7 +398,7 @@ L2010:
             End If
 
             '營收總額
-            mvItemTran02 = 0 : mvItemTran03 = 0
+            mvZero = 0 : mvItemTran03 = 0
             ' Gross revenue is item revenue plus service charge plus the adjustment. Example:
             ' 10,000 + 1,000 + 100 = 11,100.
             mvTotalAmt = mvOrderAmt + mvChkSumServiceAmt + mvDiffOrderAmt
@@ -488,7 +488,7 @@ L2010:
             ' not post them twice. Example: a discount total of -500, of which -200 went into
             ' departments, leaves -300, posted as 300. The printed total and DOAmt keep the
             ' full figure.
-            If mvPrtLine = "Y" Then mvItemSumAmt = mvItemSumAmt - mvSumQty_S
+            If mvPrtLine = "Y" Then mvItemSumAmt = mvItemSumAmt - mvSumAmt_S
 
             fgSlip.AddItem("D" & vbTab & bmBase._T("折價合計", "") & vbTab & mvItemSumAmt * -1)
 
@@ -653,7 +653,7 @@ L3000:
 
             muDaySum.SalesNet = mvAmt
 
-            If mvMainPayName = bmBase._T("簽帳", "") Then
+            If mvPay2Cap = bmBase._T("簽帳", "") Then
                 If mvSumPayAmt2 > 0 Or bmBase.LeftFS(bmBK3.gStoreID, 2) = bmBase._T("老虎", "") Then
                     ' Shows net revenue without PayAmt2. Example: 10,300 - 1,300 = 9,000.
                     mvPrintX = bmBase._T("(不含簽帳金額: ", "") & bmBase.FormatFS(mvAmt - mvSumPayAmt2, gAmtFmt) & ")"
@@ -834,7 +834,7 @@ L3000:
                 moPrintForm.AddFGLine(mvTitle)
             End If
 
-            mvCrossDayQty = 0 : mvAmt2 = 0 : mvItemSumAmt = 0
+            mvCrossDayAmt = 0 : mvAmt2 = 0 : mvItemSumAmt = 0
             Do Until koRS.EOF
                 mvItemName = koRS!ItemName & ""
                 mvSumQty = bmBase.ValFS(koRS!SumQty & "")
@@ -849,7 +849,7 @@ L3000:
 
                 Else
                     If Mid(mvItemName, 1, 3) = "振興券" Then
-                        mvCrossDayQty = mvCrossDayQty - mvSumAmt
+                        mvCrossDayAmt = mvCrossDayAmt - mvSumAmt
                         GoTo L5000
                     End If
                 End If
@@ -962,10 +962,10 @@ L5000:
             .FontBold = True
 
             ' The deduction total is item deductions minus stored-value deductions.
-            ' mvItemTran02 stays 0 throughout this method. Example: -400 - 300 = -700.
-            mvTemp1 = (mvItemSumAmt - mvChkSumDeductAmt - mvItemTran02)
+            ' mvZero stays 0 throughout this method. Example: -400 - 300 = -700.
+            mvDeductTotal = (mvItemSumAmt - mvChkSumDeductAmt - mvZero)
 
-            mvPrintX = bmBase._T("   扣抵合計:", "") & bmBase.FormatFS(mvTemp1, gAmtFmt)
+            mvPrintX = bmBase._T("   扣抵合計:", "") & bmBase.FormatFS(mvDeductTotal, gAmtFmt)
 
             .Paragraph = mvPrintX
             moPrintForm.AddFGLine(mvPrintX)
@@ -976,9 +976,9 @@ L5000:
 
             muDaySum.DeductAmt = mvChkSumDeductAmt
 
-            ' Holds the same value as mvTemp1, since mvItemTran02 is 0.
+            ' Holds the same value as mvDeductTotal, since mvZero is 0.
             muDaySum.PrePayAmt = mvItemSumAmt - mvChkSumDeductAmt
-            mvItemTran05 = 0
+            mvPreCollectAmt = 0
 
             ' Reset so that categories with no items are stored as 0.
             muDaySum.NIAmt = 0
@@ -1041,7 +1041,7 @@ L5000:
                         mvStr = Mid(mvStr, 1, Len(mvStr) - 1)
                     End If
 
-                    mvItemTran05 = mvItemTran05 + mvSumAmt
+                    mvPreCollectAmt = mvPreCollectAmt + mvSumAmt
                     mvItemName = "[" & bmBase.RightFS(mvCheckNo & "", 4) & "]"
 
                     mvPrintX = "" : mvPrintX = mvPrintX & mvShiftName & "#"
@@ -1094,7 +1094,7 @@ L5020:
 
                     If mvSumQty = 0 And mvSumAmt = 0 Then GoTo L5030
 
-                    mvItemTran05 = mvItemTran05 + mvSumAmt
+                    mvPreCollectAmt = mvPreCollectAmt + mvSumAmt
 
                     mvPrintX = ""
                     If mvListRemark <> "" Then
@@ -1124,13 +1124,13 @@ L5030:
             End If
 
             '預收代收
-            If mvItemTran05 > 0 Then
+            If mvPreCollectAmt > 0 Then
 
                 .FontSize = 10 : .FontBold = True
 
                 .CurrentY = .CurrentY + 100
 
-                mvPrintX = bmBase._T("   預收代收: ", "") & bmBase.FormatFS(mvItemTran05, gAmtFmt)
+                mvPrintX = bmBase._T("   預收代收: ", "") & bmBase.FormatFS(mvPreCollectAmt, gAmtFmt)
                 .Paragraph = mvPrintX
 
                 .Paragraph = ""
@@ -1139,7 +1139,7 @@ L5030:
 
                 mvAR01SendBuf = mvAR01SendBuf & mvPrintX & vbCrLf
             End If
-            muDaySum.NIAmt = mvItemTran05
+            muDaySum.NIAmt = mvPreCollectAmt
 
             '支出
             vSQL = "SELECT c.ShiftID, c.ShiftName, c.CheckNo, i.ItemName, i.Remark , i.Amt"
@@ -1179,7 +1179,7 @@ L5030:
                 koRS.MoveNext()
             Loop
 
-            mvTTShiftAmt6 = mvItemSumAmt
+            mvItemSumAmtCopy = mvItemSumAmt
             .FontSize = 10 : .FontBold = True
             mvPrintX = bmBase._T("   支出合計:", "") & bmBase.FormatFS(mvItemSumAmt, gAmtFmt)
 
@@ -1206,9 +1206,9 @@ L5030:
             ' A new section that moves money into or out of net revenue must also be reflected
             ' here, or the difference at 1112 will show it.
             If msDRTaxIsSales = "Y" Then
-                mvTotalSum = mvAmt + mvTTShiftAmt6 + mvItemTran05 + mvTemp1
+                mvTotalSum = mvAmt + mvItemSumAmtCopy + mvPreCollectAmt + mvDeductTotal
             Else
-                mvTotalSum = mvAmt + mvChkSumTaxAmt + mvTTShiftAmt6 + mvItemTran05 + mvTemp1
+                mvTotalSum = mvAmt + mvChkSumTaxAmt + mvItemSumAmtCopy + mvPreCollectAmt + mvDeductTotal
             End If
 
             ' Company-paid amounts were taken out of net revenue at 566 and the NI share was
@@ -1334,7 +1334,7 @@ L5030:
 
                     ' The credit-card line for each POS is taken from PayAmt1 of that POS's
                     ' settled bills.
-                    If mvMainPayType = bmBase._T("信用卡", "") Then
+                    If mvPay1Cap = bmBase._T("信用卡", "") Then
 
                         vSQL = "SELECT Sum(PayAmt1) as SumAmt  "
                         vSQL = vSQL & " FROM OCHECK "
@@ -1422,15 +1422,15 @@ L5030:
 
                 koRS = goFC.Execute(vSQL, 0)
 
-                mvItemCode = 0
+                mvOrderCnt = 0
                 Do Until koRS.EOF
-                    mvItemCode = mvItemCode + 1
+                    mvOrderCnt = mvOrderCnt + 1
                     koRS.MoveNext()
                 Loop
 
                 .FontSize = 10
 
-                mvPrintX = bmBase._T(" 點單數: ", "") & mvItemCode
+                mvPrintX = bmBase._T(" 點單數: ", "") & mvOrderCnt
                 .Paragraph = mvPrintX
                 moPrintForm.AddFGLine(mvPrintX)
 
@@ -1664,7 +1664,7 @@ L5030:
 
                     ' For this card type, selects invoices equal to the bill amount on PayType
                     ' 'X' bills that have a non-zero PayAmt1. Their InvAmt - PayAmt1 is summed
-                    ' into mvDO_SaleCnt, and their bill numbers are excluded from the IA
+                    ' into mvDOAdjustAmt, and their bill numbers are excluded from the IA
                     ' adjustment below.
                     vSQL = "select i.InvNo, i.InvAmt, i.CheckNo"
                     vSQL = vSQL & " , o.PayType, (i.invamt - o.payamt1) as AdjustAmt "
@@ -1678,10 +1678,10 @@ L5030:
                     vSQL = vSQL & "   and i.invamt = o.checkamt "
                     vSQL = vSQL & "   and i.invamt > 0 "
                     koRS2 = goFC.Execute(vSQL, 0)
-                    mvDO_SaleCnt = 0
+                    mvDOAdjustAmt = 0
 
                     Do Until koRS2.EOF
-                        mvDO_SaleCnt = mvDO_SaleCnt + bmBase.ValFS(koRS2!AdjustAmt & "")
+                        mvDOAdjustAmt = mvDOAdjustAmt + bmBase.ValFS(koRS2!AdjustAmt & "")
                         mvSubSQL = mvSubSQL & " and orderi.Refcheckno <> " & bmBase.QuotStr(koRS2!CheckNo & "", False)
 
                         koRS2.MoveNext()
@@ -1739,7 +1739,7 @@ L5030:
 
                     ' The printed amount is the card total minus both adjustments. Example:
                     ' 5,000 - 200 - 100 = 4,700.
-                    mvPrintX = mvPrintX & bmBase.FormatFS(mvSumAmt - mvDO_SaleCnt - mvAdjustAmt, "#,##0") & ";"
+                    mvPrintX = mvPrintX & bmBase.FormatFS(mvSumAmt - mvDOAdjustAmt - mvAdjustAmt, "#,##0") & ";"
                     .AddTable(CStr(mvDisplayX1), CStr(mvTitle), CStr(mvPrintX), "", "", True)
                     moPrintForm.AddFGLine(mvPrintX)
                     koRS.MoveNext()
@@ -1814,8 +1814,8 @@ L5030:
 
             muDaySum.POSID = bmBK3.gPOSID : muDaySum.UserID = gUserID
 
-            mvXID = GetSetting("SYS", "ID", "IDMENUTITLE", "")
-            If mvXID <> "APClient" Then Exit Sub
+            mvMenuTitle = GetSetting("SYS", "ID", "IDMENUTITLE", "")
+            If mvMenuTitle <> "APClient" Then Exit Sub
         End With
 
         On Error Resume Next

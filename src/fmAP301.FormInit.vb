@@ -28,7 +28,7 @@ ErrorHandler:
         'False : 有錯誤
         InvAmtCheck = False
 
-        Dim itmDr As FitsRS, ocashDr As FitsRS, RdinDr As FitsRS
+        Dim itmDr As FitsRS, ocashDr As FitsRS, rsInvoice As FitsRS
         Dim sCheckNo As String, iCheckAmt As Decimal, sInvNo As String
         Dim sErrorType As String = ""
         Dim sMessage As String = ""
@@ -52,16 +52,16 @@ ErrorHandler:
             vSQL = vSQL & "where CheckNo = " & QuotStr(sCheckNo, False)
             ' Invoices marked X are left out, so they count toward no bill.
             vSQL = vSQL & "and Delmark <> 'X' "
-            RdinDr = goFC.Execute(vSQL, 0)
+            rsInvoice = goFC.Execute(vSQL, 0)
 
             ' Reset per bill so one bill's invoices never carry into the next bill's total.
             suminvAmt = 0
-            While Not RdinDr.EOF
-                sInvNo = "" & RdinDr("InvNo")
-                invAmt = ValFS("" & RdinDr("InvAmt"))
+            While Not rsInvoice.EOF
+                sInvNo = "" & rsInvoice("InvNo")
+                invAmt = ValFS("" & rsInvoice("InvAmt"))
 
                 suminvAmt = suminvAmt + invAmt
-                RdinDr.MoveNext()
+                rsInvoice.MoveNext()
             End While
 
             '品項總額
@@ -98,18 +98,18 @@ ErrorHandler:
                 vSQL = vSQL & "From INVOICE "
                 vSQL = vSQL & "where CheckNo = " & QuotStr(sCheckNo, False)
                 vSQL = vSQL & "and Delmark <> 'X' "
-                RdinDr = goFC.Execute(vSQL, 0)
+                rsInvoice = goFC.Execute(vSQL, 0)
 
                 sEachMessage = "帳單:" & sCheckNo & "  金額:" & iCheckAmt & Chr(13) + Chr(10)
 
                 sEachMessage = sEachMessage & _
                     "開立發票金額: " & suminvAmt & Chr(13) + Chr(10)
 
-                While Not RdinDr.EOF
-                    sInvNo = "" & RdinDr("InvNo") & ";"
+                While Not rsInvoice.EOF
+                    sInvNo = "" & rsInvoice("InvNo") & ";"
                     sEachMessage = sEachMessage & _
                         "        號碼: " & sInvNo & Chr(13) + Chr(10)
-                    RdinDr.MoveNext()
+                    rsInvoice.MoveNext()
 
                 End While
 

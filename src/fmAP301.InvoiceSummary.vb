@@ -18,7 +18,7 @@ Partial Public Class fmAP301
         Dim lvVoidAmt As Object, lvSumVoid As Object, lvCountVoid As Object
         Dim lvSumAmt As Decimal, lvSumZeroNT As Decimal = 0, lvDayAmt As Decimal = 0
         Dim lvSumNT As Object, lvAmt As Object, lvSumNetAmt As Object
-        Dim lvMinSeqNo As Object
+        Dim lvRangeCount As Object
         Dim lvMinInvNo As Object, lvMaxInvNo As Object, lvFirstInvNo As Object
         Dim lvLine As Object
         Dim lvInvNo As Object, lvDelMark As Object
@@ -113,10 +113,10 @@ Partial Public Class fmAP301
                 lvLine = "  " & loRs.Item("MinNo") & "-" & Mid(loRs.Item("MaxNo"), 3)
                 ' If the register's numbers have no gaps, the count equals max - min + 1, and
                 ' the single min-max line from above is printed without walking the rows.
-                lvMinSeqNo = ValFS(lvMaxInvNo) - ValFS(lvMinInvNo) + 1
+                lvRangeCount = ValFS(lvMaxInvNo) - ValFS(lvMinInvNo) + 1
                 lvFirstInvNo = ""
                 lvInvNo = ""
-                If (lvMinSeqNo <> lvCountInvoice) Or chkInvoiceByPage.Checked Then
+                If (lvRangeCount <> lvCountInvoice) Or chkInvoiceByPage.Checked Then
                     vSQL = "Select InvNo, DelMark, InvAmt From INVOICE"
                     vSQL = vSQL & " WHERE OPDate = " & goFC.QuotDate(pvOPDate)
                     vSQL = vSQL & "   AND POSID = " & QuotStr(lvPosID)
@@ -309,7 +309,7 @@ Partial Public Class fmAP301
                 End If
             End If
 
-            Dim lvSumInvSum As Decimal = 0
+            Dim lvTaxAmt As Decimal = 0
             If chkInvDelSum.Checked Then
                 vSQL = "SELECT Sum(InvAmt) as SumInvAmt "
                 vSQL = vSQL & " From INVOICE "
@@ -324,11 +324,11 @@ Partial Public Class fmAP301
                 .Paragraph = lvStr
                 ' The same tax-inclusive split as above is used: 2,100 gives 100 tax and 2,000
                 ' before tax.
-                lvSumInvSum = Int(lvSumAmt / 1.05 * 0.05 + 0.5)
-                lvStr = _T("未稅金額: ") & FormatFS(lvSumAmt - lvSumInvSum, "#,##0")
+                lvTaxAmt = Int(lvSumAmt / 1.05 * 0.05 + 0.5)
+                lvStr = _T("未稅金額: ") & FormatFS(lvSumAmt - lvTaxAmt, "#,##0")
                 moPrintForm.AddFGLine(lvStr)
                 .Paragraph = lvStr
-                lvStr = _T("稅金: ") & FormatFS(lvSumInvSum, "#,##0")
+                lvStr = _T("稅金: ") & FormatFS(lvTaxAmt, "#,##0")
                 moPrintForm.AddFGLine(lvStr)
                 .Paragraph = lvStr
             Else

@@ -9,9 +9,9 @@ Partial Public Class fmAP301
         On Error GoTo ErrorHandler
 
         Dim loRs As FitsRS, loRs2 As FitsRS
-        Dim lsHeaderLeft As String = "", lvHeader As Object
+        Dim lsHeaderLeft As String = "", lvGrandAmt As Object
         Dim lvPrevTypeNo As String
-        Dim lsHeaderRight As String = "", lsHeaderParam As String = "", lvHeaderR2 As Object
+        Dim lsHeaderRight As String = "", lsHeaderParam As String = "", lvGrandQty As Object
         Dim lvOPDate As Object, lvItemName As Object, lvPriceCap As Object
         Dim liLine As Integer = 0, lvPrice As Object, lvQty As Object, lvAmt As Object
         Dim lvReturnQty As Object
@@ -70,10 +70,10 @@ Partial Public Class fmAP301
                 moPrintForm.AddFGLine(lsHeaderRight)
             End If
 
-            ' lvHeaderR2 and lvHeader build up the grand total quantity and amount across all
+            ' lvGrandQty and lvGrandAmt build up the grand total quantity and amount across all
             ' categories.
-            lvHeaderR2 = 0
-            lvHeader = 0
+            lvGrandQty = 0
+            lvGrandAmt = 0
             lvPrevTypeNo = ""
             lcSumQty = 0
             lcSumAmt = 0
@@ -121,8 +121,8 @@ Partial Public Class fmAP301
                 '單品價錢不同列為不同項目
                 If lvPriceCap <> "" Then lvItemName = lvItemName & "-" & lvPriceCap
 
-                lvHeaderR2 = lvHeaderR2 + lvQty
-                lvHeader = lvHeader + lvAmt
+                lvGrandQty = lvGrandQty + lvQty
+                lvGrandAmt = lvGrandAmt + lvAmt
 
                 lsHeaderLeft = lvItemName & "#"
                 lsHeaderLeft = lsHeaderLeft & lvPrice & "#"
@@ -176,8 +176,8 @@ Partial Public Class fmAP301
 
             lsHeaderLeft = "" & "#"
             lsHeaderLeft = lsHeaderLeft & _T("合計", "") & "#"
-            lsHeaderLeft = lsHeaderLeft & lvHeaderR2 & "#"
-            lsHeaderLeft = lsHeaderLeft & lvHeader & ";"
+            lsHeaderLeft = lsHeaderLeft & lvGrandQty & "#"
+            lsHeaderLeft = lsHeaderLeft & lvGrandAmt & ";"
             .AddTable(lsHeaderParam, lsHeaderRight, lsHeaderLeft, "", "", True)
 
             moPrintForm.AddFGLine(lsHeaderLeft)

@@ -29,7 +29,7 @@ Partial Public Class fmAP301
 
         Dim vTotOrderAmt As Decimal
         Dim vTotCustTotal As Integer
-        Dim vTotCheckAmt, vTotBillAmt As Decimal
+        Dim vTotCheckAmt, vTotCashAmt As Decimal
         Dim vidxBillCount As Integer
         Dim vTotTaxAmt As Decimal
         Dim vTotDiscAmt, vTotServiceAmt As Decimal
@@ -39,7 +39,7 @@ Partial Public Class fmAP301
         Dim vidxOtherPayType As Object
         Dim vTotOtherPayAmt As Decimal
         Dim vidxTwin As Object
-        Dim vOPAmount As Object
+        Dim vOPDate As Object
         Dim vWriteSlipType As String
         Dim vExpenseQty, vExpenseAmt As Object
 
@@ -47,20 +47,20 @@ Partial Public Class fmAP301
         Dim lsSetRevenue As String
 
         Dim vRemarkCnt As Object
-        Dim vDiscTypeCnt As Object
+        Dim vDiscTotal As Object
         Dim vTotInvAmt As Decimal
         Dim vMiscAmt As Decimal
         Dim vIAQty As Integer
         Dim vIAAmt As Decimal
 
-        Dim vInvoiceType As String
+        Dim vTxnDetail As String
         Dim vfm As Object
         Dim vMenuTitle As Object
         Dim vText As Object
-        Dim vCC As Object
+        Dim vPriceCap As Object
         Dim vDiscRemark As Object
         Dim vLogProgID As Object
-        Dim lsRaCredit1, lsRaCredit2, lsRaCredit3, lsRaCredit4 As String
+        Dim lsPay1Cap, lsPay2Cap, lsPay3Cap, lsPay4Cap As String
         Dim vLineCount As Object
 
         vWriteSlipType = ""
@@ -72,8 +72,8 @@ Partial Public Class fmAP301
             vWriteSlipType = UCase(vWriteSlipType)
         End If
 
-        ' vOPAmount carries the business date, and every query below filters on it.
-        vOPAmount = pvOPDate
+        ' vOPDate carries the business date, and every query below filters on it.
+        vOPDate = pvOPDate
 
         bmADODB.vSQL = " SELECT  CheckNo, BillTime, CheckDate "
         bmADODB.vSQL = bmADODB.vSQL & ", OrderAmt, CustTotal, CheckAmt, CashAmt "
@@ -81,7 +81,7 @@ Partial Public Class fmAP301
         bmADODB.vSQL = bmADODB.vSQL & ", Service,Discount,Tax,PayType "
         bmADODB.vSQL = bmADODB.vSQL & ", (CheckAmt-CashAmt) as PayTypeAmt, Remark, DelMark "
         bmADODB.vSQL = bmADODB.vSQL & "  From OCHECK "
-        bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+        bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
         ' Only rows with a BillTime are reported. The same filter is repeated in every OCHECK
         ' query and join below so the sections agree.
         bmADODB.vSQL = bmADODB.vSQL & "   AND BillTime <> ''"
@@ -92,7 +92,7 @@ Partial Public Class fmAP301
         If rsTmp.EOF Then
             ' With no bills, the report stops only for a date other than bmBK3.gOPDate. For that
             ' date it goes on and prints zero totals.
-            If vOPAmount <> bmBK3.gOPDate Then GoTo EndProc
+            If vOPDate <> bmBK3.gOPDate Then GoTo EndProc
         End If
         vIANotInCash = 0
         vCheckAmtCredit3NI = 0
@@ -113,7 +113,7 @@ Partial Public Class fmAP301
         vTotInvAmt = 0
         vLineCount = 0
         vRemarkCnt = 0
-        vDiscTypeCnt = 0
+        vDiscTotal = 0
 
         lsColFmt = "<1700#>1100;"
         lsLine = bmBase._T("帳單異動明細#備 註;")
@@ -139,9 +139,9 @@ Partial Public Class fmAP301
             vPayType = "" & rsTmp("PayType")
             vDelMark = "" & rsTmp("DelMark")
             ' Discount count and amount are gathered before the DelMark check, so deleted bills
-            ' are included. vDiscTypeCnt holds the summed discount amount, not a count.
+            ' are included. vDiscTotal holds the summed discount amount.
             If vDiscount <> 0 Then
-                vDiscTypeCnt = vDiscTypeCnt + vDiscount
+                vDiscTotal = vDiscTotal + vDiscount
                 vRemarkCnt = vRemarkCnt + 1
             End If
             lsPayTypeDscp = ""
@@ -235,7 +235,7 @@ Partial Public Class fmAP301
                 vTotOrderAmt = vTotOrderAmt + vOrderAmt
                 vTotCustTotal = vTotCustTotal + vCustTotal
                 vTotCheckAmt = vTotCheckAmt + vCheckAmt
-                vTotBillAmt = vTotBillAmt + vCashAmt
+                vTotCashAmt = vTotCashAmt + vCashAmt
                 vTotServiceAmt = vTotServiceAmt + vService
                 vTotDiscAmt = vTotDiscAmt + vDiscount
                 vTotTaxAmt = vTotTaxAmt + vTax
@@ -243,7 +243,7 @@ Partial Public Class fmAP301
                 If chkPayType3NI.Checked Then
                     '統計當天發票現金折抵
                     bmADODB.vSQL = "Select Sum(Amt) as SumAmt From Orderi"
-                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                     bmADODB.vSQL = bmADODB.vSQL & "   AND RefCheckNo = " & QuotStr(vCheckNo)
                     bmADODB.vSQL = bmADODB.vSQL & "   AND RefKPType = 'NI' "
                     rsInvoice = FitsDB.goFC.Execute(bmADODB.vSQL)
@@ -322,13 +322,13 @@ NextBatch:
                 .AddTable(vfm, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
 
-                vText = bmBase._T("折扣金額") & "#" & bmBase.FormatFS(vDiscTypeCnt, gAmtFmt)
+                vText = bmBase._T("折扣金額") & "#" & bmBase.FormatFS(vDiscTotal, gAmtFmt)
                 .AddTable(vfm, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
 
                 vMiscAmt = 0
                 bmADODB.vSQL = "Select Sum(MiscAmt) as MiscAmt From PO_H"
-                bmADODB.vSQL = bmADODB.vSQL & " Where OrderDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                bmADODB.vSQL = bmADODB.vSQL & " Where OrderDate = " & FitsDB.goFC.QuotDate(vOPDate)
                 rsTmp = FitsDB.goFC.Execute(bmADODB.vSQL)
                 If Not rsTmp.EOF Then
                     vMiscAmt = ValFS("" & rsTmp("MiscAmt"))
@@ -348,7 +348,7 @@ NextBatch:
             ' JOIN acts as an inner join.
             bmADODB.vSQL = "SELECT Count(i.ItemName) as CountExpense, Sum(i.Amt) as SumExpense "
             bmADODB.vSQL = bmADODB.vSQL & "  FROM ORDERI i LEFT JOIN OCHECK c ON i.Refcheckno = c.checkno "
-            bmADODB.vSQL = bmADODB.vSQL & "  Where i.OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+            bmADODB.vSQL = bmADODB.vSQL & "  Where i.OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
 
             bmADODB.vSQL = bmADODB.vSQL & "  AND i.ItemName like " & QuotStr(bmBase._T("支出") & "%")
             bmADODB.vSQL = bmADODB.vSQL & "  AND c.BillTime <> '' "
@@ -364,7 +364,7 @@ NextBatch:
             If vExpenseAmt <> 0 Then
                 .FontBold = False
                 vfm = "<1250#>1400;"
-                vText = bmBase._T("現金收入") & "#" & bmBase.FormatFS(vTotBillAmt - vExpenseAmt, gAmtFmt)
+                vText = bmBase._T("現金收入") & "#" & bmBase.FormatFS(vTotCashAmt - vExpenseAmt, gAmtFmt)
                 .AddTable(vfm, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
 
@@ -386,42 +386,42 @@ NextBatch:
 
             ' The labels start empty, so any slot getMainPayType leaves blank is treated as
             ' unconfigured by the tests below.
-            lsRaCredit1 = ""
-            lsRaCredit2 = ""
-            lsRaCredit3 = ""
-            lsRaCredit4 = ""
-            getMainPayType(lsRaCredit1, lsRaCredit2, lsRaCredit3, lsRaCredit4)
+            lsPay1Cap = ""
+            lsPay2Cap = ""
+            lsPay3Cap = ""
+            lsPay4Cap = ""
+            getMainPayType(lsPay1Cap, lsPay2Cap, lsPay3Cap, lsPay4Cap)
             'Print:現金 刷卡 其他
             lsColFmt = "<1200#>900#>1300;"
-            vText = bmBase._T("收銀現金") & "#" & vCashBillCount & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotBillAmt, gAmtFmt)
+            vText = bmBase._T("收銀現金") & "#" & vCashBillCount & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotCashAmt, gAmtFmt)
             .AddTable(lsColFmt, "", vText & ";")
             moPrintForm.AddFGLine(vText)
             ' A slot is skipped only when its count, total and label are all empty. A labelled
             ' slot prints even with zero.
-            If (vCredit1Count = 0) And (vTotPayAmt1 = 0) And (lsRaCredit1 = "") Then
+            If (vCredit1Count = 0) And (vTotPayAmt1 = 0) And (lsPay1Cap = "") Then
             Else
-                vText = lsRaCredit1 & "#" & vCredit1Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt1, gAmtFmt)
+                vText = lsPay1Cap & "#" & vCredit1Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt1, gAmtFmt)
                 .AddTable(lsColFmt, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
             End If
 
-            If (vCredit2Count = 0) And (vTotPayAmt2 = 0) And (lsRaCredit2 = "") Then
+            If (vCredit2Count = 0) And (vTotPayAmt2 = 0) And (lsPay2Cap = "") Then
             Else
-                vText = lsRaCredit2 & "#" & vCredit2Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt2, gAmtFmt)
+                vText = lsPay2Cap & "#" & vCredit2Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt2, gAmtFmt)
                 .AddTable(lsColFmt, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
             End If
 
-            If (vCredit3Count = 0) And (vTotPayAmt3 = 0) And (lsRaCredit3 = "") Then
+            If (vCredit3Count = 0) And (vTotPayAmt3 = 0) And (lsPay3Cap = "") Then
             Else
-                vText = lsRaCredit3 & "#" & vCredit3Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt3, gAmtFmt)
+                vText = lsPay3Cap & "#" & vCredit3Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt3, gAmtFmt)
                 .AddTable(lsColFmt, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
             End If
 
-            If (vCredit4Count = 0) And (vTotPayAmt4 = 0) And (lsRaCredit4 = "") Then
+            If (vCredit4Count = 0) And (vTotPayAmt4 = 0) And (lsPay4Cap = "") Then
             Else
-                vText = lsRaCredit4 & "#" & vCredit4Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt4, gAmtFmt)
+                vText = lsPay4Cap & "#" & vCredit4Count & bmBase._T("筆") & "#" & bmBase.FormatFS(vTotPayAmt4, gAmtFmt)
                 .AddTable(lsColFmt, "", vText & ";")
                 moPrintForm.AddFGLine(vText)
             End If
@@ -438,7 +438,7 @@ NextBatch:
                 bmADODB.vSQL = "SELECT PayType, Count(*) as CountPayType "
                 bmADODB.vSQL = bmADODB.vSQL & "    , Sum(CheckAmt - CashAmt) as PayAmt "
                 bmADODB.vSQL = bmADODB.vSQL & " From OCHECK"
-                bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                 bmADODB.vSQL = bmADODB.vSQL & "   AND BillTime <> ''"
                 bmADODB.vSQL = bmADODB.vSQL & "   and PayType <> ''"
                 bmADODB.vSQL = bmADODB.vSQL & "   and PayType <> '1'"
@@ -476,7 +476,7 @@ NextBatch:
             ' two lines of -500 give 1000.
             bmADODB.vSQL = "SELECT sum(i.qty)  as CountPayIA, Sum(i.Amt) as TotalIAAmt "
             bmADODB.vSQL = bmADODB.vSQL & "  FROM ORDERI i LEFT JOIN OCHECK c ON i.Refcheckno = c.checkno "
-            bmADODB.vSQL = bmADODB.vSQL & "  Where i.OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+            bmADODB.vSQL = bmADODB.vSQL & "  Where i.OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
             bmADODB.vSQL = bmADODB.vSQL & "  AND c.BillTime <> '' "
             bmADODB.vSQL = bmADODB.vSQL & "  AND c.delmark <> 'X' "
             bmADODB.vSQL = bmADODB.vSQL & "  AND Left(i.ItemName, 3) = '振興券' "
@@ -511,37 +511,37 @@ NextBatch:
             moPrintForm.AddFGLine(vText)
 
             'Add to fgSlip: CashIn 
-            fgSlip.AddItem("D" & vbTab & bmBase._T("現金收入") & vbTab & vTotBillAmt)
-            If lsRaCredit1 <> "" Then
-                fgSlip.AddItem("D" & vbTab & lsRaCredit1 & vbTab & ValFS(vTotPayAmt1))
+            fgSlip.AddItem("D" & vbTab & bmBase._T("現金收入") & vbTab & vTotCashAmt)
+            If lsPay1Cap <> "" Then
+                fgSlip.AddItem("D" & vbTab & lsPay1Cap & vbTab & ValFS(vTotPayAmt1))
             End If
-            If lsRaCredit2 <> "" Then
-                fgSlip.AddItem("D" & vbTab & lsRaCredit2 & vbTab & ValFS(vTotPayAmt2))
+            If lsPay2Cap <> "" Then
+                fgSlip.AddItem("D" & vbTab & lsPay2Cap & vbTab & ValFS(vTotPayAmt2))
             End If
-            If lsRaCredit3 <> "" Then
-                fgSlip.AddItem("D" & vbTab & lsRaCredit3 & vbTab & ValFS(vTotPayAmt3))
+            If lsPay3Cap <> "" Then
+                fgSlip.AddItem("D" & vbTab & lsPay3Cap & vbTab & ValFS(vTotPayAmt3))
             End If
-            If lsRaCredit4 <> "" Then
-                fgSlip.AddItem("D" & vbTab & lsRaCredit4 & vbTab & ValFS(vTotPayAmt4))
+            If lsPay4Cap <> "" Then
+                fgSlip.AddItem("D" & vbTab & lsPay4Cap & vbTab & ValFS(vTotPayAmt4))
             End If
 
-            vText = "=>" & bmBase._T("現金收入") & ": " & vTotBillAmt
+            vText = "=>" & bmBase._T("現金收入") & ": " & vTotCashAmt
             mvAR01SendBuf = mvAR01SendBuf & vText & vbCrLf
             If ValFS(vTotPayAmt1) > 0 Then
-                vText = "=>" & lsRaCredit1 & ": " & vTotPayAmt1
+                vText = "=>" & lsPay1Cap & ": " & vTotPayAmt1
                 mvAR01SendBuf = mvAR01SendBuf & vText & vbCrLf
             End If
             If ValFS(vTotPayAmt2) > 0 Then
-                vText = "=>" & lsRaCredit2 & ": " & vTotPayAmt2
+                vText = "=>" & lsPay2Cap & ": " & vTotPayAmt2
                 mvAR01SendBuf = mvAR01SendBuf & vText & vbCrLf
             End If
 
             If ValFS(vTotPayAmt3) > 0 Then
-                vText = "=>" & lsRaCredit3 & ": " & vTotPayAmt3
+                vText = "=>" & lsPay3Cap & ": " & vTotPayAmt3
                 mvAR01SendBuf = mvAR01SendBuf & vText & vbCrLf
             End If
             If ValFS(vTotPayAmt4) > 0 Then
-                vText = "=>" & lsRaCredit4 & ": " & vTotPayAmt4
+                vText = "=>" & lsPay4Cap & ": " & vTotPayAmt4
                 mvAR01SendBuf = mvAR01SendBuf & vText & vbCrLf
             End If
 
@@ -552,7 +552,7 @@ NextBatch:
             If chkSumByDiscType.Checked Then
                 bmADODB.vSQL = "SELECT Remark, Count(*) as CountRemark, Sum(CheckAmt) as SumCheckAmt "
                 bmADODB.vSQL = bmADODB.vSQL & " From OCHECK"
-                bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                 bmADODB.vSQL = bmADODB.vSQL & "   AND BillTime <> '' "
                 bmADODB.vSQL = bmADODB.vSQL & "   AND delmark <> 'X'"
                 bmADODB.vSQL = bmADODB.vSQL & " GROUP BY Remark"
@@ -582,7 +582,7 @@ NextBatch:
                 Loop
                 'Discount with no checknoDetail
                 bmADODB.vSQL = "select distinct pricecap from orderi "
-                bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                 bmADODB.vSQL = bmADODB.vSQL & "   and pricetype = 'D' "
                 bmADODB.vSQL = bmADODB.vSQL & " order by pricecap "
                 rsDiscType = FitsDB.goFC.Execute(bmADODB.vSQL)
@@ -596,12 +596,12 @@ NextBatch:
 
                     bmADODB.vSQL = "SELECT Count(*) as CountRemark, Sum(CheckAmt) as SumCheckAmt "
                     bmADODB.vSQL = bmADODB.vSQL & " From OCHECK"
-                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                     bmADODB.vSQL = bmADODB.vSQL & "   AND BillTime <> '' "
                     bmADODB.vSQL = bmADODB.vSQL & "   AND delmark <> 'X'"
                     bmADODB.vSQL = bmADODB.vSQL & "   And checkno not in ( "
                     bmADODB.vSQL = bmADODB.vSQL & " select distinct refcheckno from orderi "
-                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                     bmADODB.vSQL = bmADODB.vSQL & "   and pricetype = 'D' "
                     bmADODB.vSQL = bmADODB.vSQL & " )"
                     rsTmp = FitsDB.goFC.Execute(bmADODB.vSQL)
@@ -618,23 +618,23 @@ NextBatch:
                 End If
                 ' A bill with discount lines under two price caps is counted under both caps.
                 Do While Not rsDiscType.EOF
-                    vCC = "" & rsDiscType("PriceCap")
+                    vPriceCap = "" & rsDiscType("PriceCap")
 
                     bmADODB.vSQL = "SELECT Count(*) as CountRemark, Sum(CheckAmt) as SumCheckAmt "
                     bmADODB.vSQL = bmADODB.vSQL & " From OCHECK"
-                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                     bmADODB.vSQL = bmADODB.vSQL & "   AND BillTime <> '' "
                     bmADODB.vSQL = bmADODB.vSQL & "   AND delmark <> 'X'"
                     bmADODB.vSQL = bmADODB.vSQL & "   And checkno in ( "
                     bmADODB.vSQL = bmADODB.vSQL & " select distinct refcheckno from orderi "
-                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPAmount)
+                    bmADODB.vSQL = bmADODB.vSQL & " Where OPDate = " & FitsDB.goFC.QuotDate(vOPDate)
                     bmADODB.vSQL = bmADODB.vSQL & "   and pricetype = 'D' "
-                    bmADODB.vSQL = bmADODB.vSQL & "   and pricecap = " & QuotStr(vCC)
+                    bmADODB.vSQL = bmADODB.vSQL & "   and pricecap = " & QuotStr(vPriceCap)
                     bmADODB.vSQL = bmADODB.vSQL & " )"
                     rsTmp = FitsDB.goFC.Execute(bmADODB.vSQL)
                     If ValFS("" & rsTmp("sumCheckAmt")) <> 0 Then
                         lsLine2 = ""
-                        lsLine2 = lsLine2 & vCC & "#"
+                        lsLine2 = lsLine2 & vPriceCap & "#"
                         lsLine2 = lsLine2 & rsTmp("CountRemark") & bmBase._T("筆") & "#"
                         lsLine2 = lsLine2 & bmBase.FormatFS(ValFS("" & rsTmp("sumCheckAmt")), gAmtFmt) & ";"
 
@@ -650,7 +650,7 @@ NextBatch:
             If mvBatchKey <> "" Then
                 .CurrentY = .CurrentY + 100
                 '20110705: With StoreID
-                PrintVCardLog(vOPAmount, pvStoreID)
+                PrintVCardLog(vOPDate, pvStoreID)
             End If
 
 
@@ -704,7 +704,7 @@ NextBatch:
         vMenuTitle = GetSetting("SYS", "ID", "IDMENUTITLE", "")
 
         lsSetRevenue = ""
-        vInvoiceType = ""
+        vTxnDetail = ""
         If Not FitsDB.goFC.GetParamValue("WriteInvoice", lsSetRevenue) Then
             lsSetRevenue = ""
         Else
@@ -712,10 +712,10 @@ NextBatch:
         End If
 
 
-        If Not FitsDB.goFC.GetParamValue("HS_TXNDetail", vInvoiceType) Then
-            vInvoiceType = ""
+        If Not FitsDB.goFC.GetParamValue("HS_TXNDetail", vTxnDetail) Then
+            vTxnDetail = ""
         Else
-            vInvoiceType = UCase(vInvoiceType)
+            vTxnDetail = UCase(vTxnDetail)
         End If
 
         Select Case lsSetRevenue

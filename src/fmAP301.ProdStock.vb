@@ -46,7 +46,7 @@ Partial Public Class fmAP301
         Dim lnDiffAmt As Decimal    ' 2013/04/10, 價差金額
         Dim lnNotKPAmt As Decimal   ' 2013/04/10, 非生產部門
         Dim lnAdjNotKPAmt As Decimal    ' 2013/04/10, 非生產部門調整
-        Dim lnTmp1 As Decimal, lnTmp2 As Decimal
+        Dim lnSalesAmt As Decimal, lnProdSales As Decimal
         Dim lcNotKPTypeB As String  ' 2013/05/14, Get NotKPTypeB
 
         Dim lcProdDate As String
@@ -266,7 +266,7 @@ Partial Public Class fmAP301
 
             lcStep = "13."
             ' 2013/04/10, 轉入生產部門的金額
-            Call CalcProdDiffAmt(lcProdDate, fgTemp, lnTmp1, lnTmp2, lnDiffAmt, lnNotKPAmt, lnAdjNotKPAmt)
+            Call CalcProdDiffAmt(lcProdDate, fgTemp, lnSalesAmt, lnProdSales, lnDiffAmt, lnNotKPAmt, lnAdjNotKPAmt)
             If lnDiffAmt <> 0 Then
                 .CtlText = "價差金額: " & FormatFS(lnDiffAmt, gAmtFmt) & vbCrLf
                 lcMemo = "價差金額: " & FormatFS(lnDiffAmt, gAmtFmt)

@@ -9,8 +9,8 @@ Partial Public Class fmAP301
 
         Dim loRs As FitsRS
         Dim lvLine
-        Dim lvTmp
-        Dim lvBefQty
+        Dim lvProdDate
+        Dim lvProdAmt
         Dim lvBBAmt
         Dim lv庫存金額
         Dim lv轉入金額
@@ -24,7 +24,7 @@ Partial Public Class fmAP301
         Dim lv變價金額
         Dim lv調整金額
 
-        lvTmp = pvOPDate
+        lvProdDate = pvOPDate
 
         vSQL = " Select Sum(PCQty * Price) as SumPCAmt "
         vSQL = vSQL & "  , Sum(BBQty * Price) As SumBBAmt"
@@ -37,14 +37,14 @@ Partial Public Class fmAP301
         vSQL = vSQL & "  , Sum(AdjustQty * Price) As SumAdjustAmt"
         vSQL = vSQL & "  , Sum(SaleQty * Price) As SumSaleAmt"
         vSQL = vSQL & "  From PRODRPT "
-        vSQL = vSQL & "  WHERE ProdDate = " & goFC.QuotDate(lvTmp)
+        vSQL = vSQL & "  WHERE ProdDate = " & goFC.QuotDate(lvProdDate)
         vSQL = vSQL & "    and refKPType = " & QuotStr(pvKPType)
         loRs = goFC.Execute(vSQL)
 
         If loRs.EOF Then
             lvBBAmt = 0
             lv本日庫存 = 0
-            lvBefQty = 0
+            lvProdAmt = 0
             lv轉入金額 = 0
             lv轉出金額 = 0
             lv報廢金額 = 0
@@ -54,8 +54,8 @@ Partial Public Class fmAP301
             lv調整金額 = 0
         Else
             lvBBAmt = ValFS(loRs.Item("SumBBAmt") & "")
-            ' lvBefQty holds the production amount (SumProdAmt) and prints as 生產金額.
-            lvBefQty = ValFS(loRs.Item("SumProdAmt") & "")
+            ' lvProdAmt holds the production amount (SumProdAmt) and prints as 生產金額.
+            lvProdAmt = ValFS(loRs.Item("SumProdAmt") & "")
             lv轉入金額 = ValFS(loRs.Item("SumInAmt") & "")
             lv轉出金額 = ValFS(loRs.Item("SumOutAmt") & "")
             lv公關金額 = ValFS(loRs.Item("SumGAmt") & "")
@@ -69,7 +69,7 @@ Partial Public Class fmAP301
         ' A department is skipped when all these totals are zero; a count-difference amount alone
         ' does not make it print.
         If lvBBAmt = 0 And lv銷售金額 = 0 And lv本日庫存 = 0 Then
-            If lvBefQty = 0 And lv轉入金額 = 0 Then
+            If lvProdAmt = 0 And lv轉入金額 = 0 Then
                 If lv公關金額 = 0 And lv試吃金額 = 0 And lv報廢金額 = 0 And lv轉出金額 = 0 Then
                     GoTo L999
                 End If
@@ -95,8 +95,8 @@ Partial Public Class fmAP301
             .CtlText = "昨日庫存: " & FixLenRight(Format(lv庫存金額, gAmtFmt), 10) & vbCrLf
             lvLine = "昨日庫存: " & FormatFS(lv庫存金額, gAmtFmt)
             moPrintForm.AddFGLine(lvLine)
-            .CtlText = "生產金額: " & FixLenRight(Format(lvBefQty, gAmtFmt), 10) & vbCrLf
-            lvLine = "生產金額: " & FormatFS(lvBefQty, gAmtFmt)
+            .CtlText = "生產金額: " & FixLenRight(Format(lvProdAmt, gAmtFmt), 10) & vbCrLf
+            lvLine = "生產金額: " & FormatFS(lvProdAmt, gAmtFmt)
             moPrintForm.AddFGLine(lvLine)
             ' Transfers, scrap, giveaways and tastings print only when nonzero; the other stock
             ' and sales lines always print.
@@ -140,7 +140,7 @@ Partial Public Class fmAP301
             vSQL = " Select sum( i.Qty * p.Price - i.Amt ) as sumAmt "  '計算出單金額要跟變動成本對照
             vSQL = vSQL & "   From orderi i left join prodrpt p "
             vSQL = vSQL & "     on (i.itemname = p.itemname and i.opdate = p.proddate ) "
-            vSQL = vSQL & " WHERE i.OPDate = " & goFC.QuotDate(lvTmp)
+            vSQL = vSQL & " WHERE i.OPDate = " & goFC.QuotDate(lvProdDate)
             ' Keeps lines with a nonzero amount at a non-negative price, plus lines where both
             ' price and amount are zero.
             vSQL = vSQL & "   and ( (i.Price >= 0 and i.amt <> 0 ) or (i.Price = 0 and i.amt = 0 ) ) "
@@ -170,7 +170,7 @@ Partial Public Class fmAP301
             vSQL = " Select sum( i.Qty * p.Price - i.Amt ) as sumAmt "  '計算出單金額要跟變動成本對照
             vSQL = vSQL & "   From orderi i left join prodrpt p "
             vSQL = vSQL & "     on (i.itemname = p.itemname and i.opdate = p.proddate ) "
-            vSQL = vSQL & " WHERE i.OpDate = " & goFC.QuotDate(lvTmp)
+            vSQL = vSQL & " WHERE i.OpDate = " & goFC.QuotDate(lvProdDate)
             vSQL = vSQL & "   and ( (i.Price >= 0 and i.amt <> 0 ) or (i.Price = 0 and i.amt = 0 ) ) "
             vSQL = vSQL & "   and i.refkptype <> ''"
             vSQL = vSQL & "   and i.refkptype <> 'NI'"

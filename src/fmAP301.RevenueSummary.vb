@@ -10,7 +10,7 @@ Partial Public Class fmAP301
     Private Sub PrintDailyRptByLANRAREL(ByVal psOPDate As String)
         On Error GoTo L1
 
-        Dim msAns As String = ""
+        Dim msLine As String = ""
         Dim TotalCount As Integer = 0    'RS number
 
         Dim oRS, oRS2, oRS3 As FitsRS
@@ -57,7 +57,7 @@ Partial Public Class fmAP301
         With lbmRpt.vsp
 
             dbLeft = 0 : dbTop = 0 : dbRight = 0 : dbBottom = 0
-            msAns = "" : msFmt = ""
+            msLine = "" : msFmt = ""
 
             ' In every format and body string below, "#" separates cells and ";" ends a row.
             .TableSep = "#;"
@@ -77,18 +77,18 @@ Partial Public Class fmAP301
 
             .FontSize = 12
             .TextAlign = CType(7, VSPrinter8Lib.TextAlignSettings)
-            msAns = gCustName & " " & gStoreID
-            .Paragraph = msAns
+            msLine = gCustName & " " & gStoreID
+            .Paragraph = msLine
 
             .Paragraph = "營業彙整總表"
             msFmt = "<5000#>6000;"
 
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
             .TextAlign = CType(6, VSPrinter8Lib.TextAlignSettings)
-            msAns = "資料日期:" & psOPDate
-            msAns = msAns & "#製表人:" & gUserID & "     列印時間:" & FormatFS(Now, "yyyy-MM-dd HH:mm:ss")
-            msAns = msAns & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "資料日期:" & psOPDate
+            msLine = msLine & "#製表人:" & gUserID & "     列印時間:" & FormatFS(Now, "yyyy-MM-dd HH:mm:ss")
+            msLine = msLine & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             iInvCnt = 0 : dbInvAmt = 0 : iInvVoidCnt = 0 : dbInvVoidAmt = 0
             stMaxInvNo = "" : stMinInvNo = ""
@@ -365,37 +365,37 @@ Partial Public Class fmAP301
             ' A single cell 11000 wide, matching the box drawn to dbLeft + 11000.
             msFmt = "<11000;"
 
-            msAns = "營收總額"
-            msAns = msAns & "-折價"
-            msAns = msAns & "-折扣"
-            msAns = msAns & "=營收淨額"
-            msAns = msAns & "-抵扣"
-            msAns = msAns & "+預收"
-            msAns = msAns & "=收銀金額"
-            msAns = msAns & ";"
+            msLine = "營收總額"
+            msLine = msLine & "-折價"
+            msLine = msLine & "-折扣"
+            msLine = msLine & "=營收淨額"
+            msLine = msLine & "-抵扣"
+            msLine = msLine & "+預收"
+            msLine = msLine & "=收銀金額"
+            msLine = msLine & ";"
 
-            .AddTable(msFmt, "", msAns, , , True)
+            .AddTable(msFmt, "", msLine, , , True)
 
 
             msFmt = "<11000;"
 
-            msAns = Format(dbOrdAmt, "#,##0")
+            msLine = Format(dbOrdAmt, "#,##0")
             'Order折價
-            msAns = msAns & "-" & Format(dbMarkdownAmt, "#,##0")
+            msLine = msLine & "-" & Format(dbMarkdownAmt, "#,##0")
             'Order折扣
-            msAns = msAns & "-" & Format(dbCheckDisc, "#,##0")
-            msAns = msAns & "=" & Format(dbNetAmt, "#,##0")
+            msLine = msLine & "-" & Format(dbCheckDisc, "#,##0")
+            msLine = msLine & "=" & Format(dbNetAmt, "#,##0")
 
             'Order抵扣
-            msAns = msAns & "-" & Format(dbDeductAmt, "#,##0")
+            msLine = msLine & "-" & Format(dbDeductAmt, "#,##0")
 
-            msAns = msAns & "+" & Format(dbPrepaidAmt, "#,##0")
+            msLine = msLine & "+" & Format(dbPrepaidAmt, "#,##0")
             'Order收銀金額
-            msAns = msAns & "=" & Format(dbCheckAmt, "#,##0")
+            msLine = msLine & "=" & Format(dbCheckAmt, "#,##0")
 
-            msAns = msAns & ";"
+            msLine = msLine & ";"
 
-            .AddTable(msFmt, "", msAns, , , True)
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbBottom = .CurrentY
             dbRight = dbLeft + 11000
@@ -423,8 +423,8 @@ Partial Public Class fmAP301
 
             '折扣分析
             msFmt = "<1800~#>800#>900;"
-            msAns = "折扣分析#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "折扣分析#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
@@ -526,20 +526,20 @@ Partial Public Class fmAP301
                 stItem = lgd.Item(RowNo, 0)
                 dbQty = ValFS(lgd.Item(RowNo, 1))
                 dbAmt = ValFS(lgd.Item(RowNo, 2))
-                msAns = stItem & "#"
+                msLine = stItem & "#"
                 If dbQty = 0 Then
-                    msAns = msAns & "#"
+                    msLine = msLine & "#"
                 Else
-                    msAns = msAns & CStr(dbQty) & "#"
+                    msLine = msLine & CStr(dbQty) & "#"
                 End If
 
                 If dbAmt = 0 Then
-                    msAns = msAns & ";"
+                    msLine = msLine & ";"
                 Else
-                    msAns = msAns & FormatFS(dbAmt, "#,##0") & ";"
+                    msLine = msLine & FormatFS(dbAmt, "#,##0") & ";"
                 End If
 
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
 
                 dbItemTotal = dbItemTotal + dbAmt
                 iItemQty = iItemQty + dbQty
@@ -551,20 +551,20 @@ Partial Public Class fmAP301
             If lgd.Rows > 11 Then
                 ' The "其它" row is the day's discount totals minus the ten named rows. Both totals
                 ' include item-level 'D' discounts and bill-level discounts.
-                msAns = "其它#" & CStr(dbDiscQty - iItemQty) & "#" & FormatFS(dbDiscAmt - dbItemTotal, "#,##0") & ";"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "其它#" & CStr(dbDiscQty - iItemQty) & "#" & FormatFS(dbDiscAmt - dbItemTotal, "#,##0") & ";"
+                .AddTable(msFmt, "", msLine, , , True)
                 TotalCount = TotalCount + 1
             End If
 
             ' Pads the discount list to 11 rows. When 11 or more rows were written, the loop does
             ' not run.
             For RowNo = 1 To 11 - TotalCount
-                msAns = "##;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "##;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
-            msAns = "合計#" & CStr(dbDiscQty) & "#" & FormatFS(dbDiscAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "合計#" & CStr(dbDiscQty) & "#" & FormatFS(dbDiscAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbBottom = .CurrentY
             dbRight = dbLeft + 3500
@@ -580,8 +580,8 @@ Partial Public Class fmAP301
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
 
             msFmt = "<1800#>800#>900;"
-            msAns = "用餐方式#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "用餐方式#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbLeft = 200
             dbTop = .CurrentY
@@ -590,33 +590,33 @@ Partial Public Class fmAP301
             iTypeQty = 0 : dbPayAmt = 0 : iDineRows = 0
 
             calcTblTypeByLANRAREL(psOPDate, "內用", iTypeQty, dbPayAmt)
-            msAns = "內用#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
+            msLine = "內用#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
 
             If dbPayAmt <> 0 Or iTypeQty <> 0 Then
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
                 iDineRows = iDineRows + 1
             End If
 
 
             calcTblTypeByLANRAREL(psOPDate, "外帶", iTypeQty, dbPayAmt)
-            msAns = "外賣#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
+            msLine = "外賣#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
             If dbPayAmt <> 0 Or iTypeQty <> 0 Then
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
                 iDineRows = iDineRows + 1
             End If
 
             calcTblTypeByLANRAREL(psOPDate, "UE", iTypeQty, dbPayAmt)
-            msAns = "UberEats#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
+            msLine = "UberEats#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
             If dbPayAmt <> 0 Or iTypeQty <> 0 Then
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
                 iDineRows = iDineRows + 1
             End If
 
 
             calcTblTypeByLANRAREL(psOPDate, "FP", iTypeQty, dbPayAmt)
-            msAns = "FoodPanada#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
+            msLine = "FoodPanada#" & CStr(iTypeQty) & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
             If dbPayAmt <> 0 Or iTypeQty <> 0 Then
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
                 iDineRows = iDineRows + 1
             End If
 
@@ -624,8 +624,8 @@ Partial Public Class fmAP301
             ' Pads the channel list to 6 rows. A channel prints only when its count or amount is
             ' nonzero.
             For RowNo = 1 To 6 - iDineRows
-                msAns = "##;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "##;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
             dbBottom = .CurrentY
@@ -642,8 +642,8 @@ Partial Public Class fmAP301
             '統計分析
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
             msFmt = "<2500#>1000;"
-            msAns = "統計分析#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "統計分析#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbAvg = 0
             dbLeft = 200
@@ -651,11 +651,11 @@ Partial Public Class fmAP301
 
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
-            msAns = "總來客數#" & CStr(iCustTotal) & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "總來客數#" & CStr(iCustTotal) & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "總點單數#" & CStr(iOrderCnt) & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "總點單數#" & CStr(iOrderCnt) & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             If iCustTotal = 0 Then
                 dbAvg = 0
@@ -666,8 +666,8 @@ Partial Public Class fmAP301
                 dbAvg = Int((dbNetAmt / iCustTotal) * 10 + 0.5) / 10
             End If
 
-            msAns = "每人平均客單價#" & FormatFS(dbAvg, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "每人平均客單價#" & FormatFS(dbAvg, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             If iOrderCnt = 0 Then
                 dbAvg = 0
@@ -675,28 +675,28 @@ Partial Public Class fmAP301
                 dbAvg = Int((dbNetAmt / iOrderCnt) * 10 + 0.5) / 10
             End If
 
-            msAns = "每單平均消費額#" & FormatFS(dbAvg, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "每單平均消費額#" & FormatFS(dbAvg, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "#;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "#;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             ' Top-up money paid in cash or by card is subtracted so these two lines show spending
             ' only.
-            msAns = "現金消費#" & FormatFS(dbCashAmt - dbCardCashAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "現金消費#" & FormatFS(dbCashAmt - dbCardCashAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "信用卡消費#" & FormatFS(dbPayAmt1 - dbCardCreditAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "信用卡消費#" & FormatFS(dbPayAmt1 - dbCardCreditAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "#;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "#;"
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "作廢帳單張數#" & CStr(iVoidCnt) & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "作廢帳單張數#" & CStr(iVoidCnt) & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "作廢帳單金額#" & FormatFS(dbVoidAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "作廢帳單金額#" & FormatFS(dbVoidAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
 
             dbBottom = .CurrentY
@@ -714,8 +714,8 @@ Partial Public Class fmAP301
 
             '付款方式分析
             msFmt = "<2500#>1000;"
-            msAns = "付款方式#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "付款方式#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
@@ -723,11 +723,11 @@ Partial Public Class fmAP301
             dbLeft = (.PageWidth - 3500) / 2
             dbTop = .CurrentY
 
-            msAns = "現金#" & FormatFS(dbCashAmt, "#,##0") & ";"
+            msLine = "現金#" & FormatFS(dbCashAmt, "#,##0") & ";"
 
             dbBillTol2 = dbBillTol2 + dbCashAmt
 
-            .AddTable(msFmt, "", msAns, , , True)
+            .AddTable(msFmt, "", msLine, , , True)
 
             goFC.SQL = "select Code , Dscp" _
              & " from xxCode" _
@@ -752,16 +752,16 @@ Partial Public Class fmAP301
 
                 Select Case stPayCode
                     Case "1"
-                        msAns = stItemDscp & "#" & FormatFS(dbPayAmt1, "#,##0") & ";"
+                        msLine = stItemDscp & "#" & FormatFS(dbPayAmt1, "#,##0") & ";"
                         dbPayAmt = dbPayAmt1
                     Case "2"
-                        msAns = stItemDscp & "#" & FormatFS(dbPayAmt2, "#,##0") & ";"
+                        msLine = stItemDscp & "#" & FormatFS(dbPayAmt2, "#,##0") & ";"
                         dbPayAmt = dbPayAmt2
                     Case "3"
-                        msAns = stItemDscp & "#" & FormatFS(dbPayAmt3, "#,##0") & ";"
+                        msLine = stItemDscp & "#" & FormatFS(dbPayAmt3, "#,##0") & ";"
                         dbPayAmt = dbPayAmt3
                     Case "4"
-                        msAns = stItemDscp & "#" & FormatFS(dbPayAmt4, "#,##0") & ";"
+                        msLine = stItemDscp & "#" & FormatFS(dbPayAmt4, "#,##0") & ";"
                         dbPayAmt = dbPayAmt4
                     Case Else
 
@@ -778,7 +778,7 @@ Partial Public Class fmAP301
                             dbPayAmt = ValFS(oRS2("SumAmt") & "")
 
                         End If
-                        msAns = stItemDscp & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
+                        msLine = stItemDscp & "#" & FormatFS(dbPayAmt, "#,##0") & ";"
 
 
                 End Select
@@ -787,17 +787,17 @@ Partial Public Class fmAP301
                 ' method slot. When more methods follow, that slot becomes "其它", equal to the
                 ' stored bill total minus cash and all methods listed so far.
                 If TotalCount = 8 And oRS3.EOF = False Then
-                    msAns = "其它#" & FormatFS(dbCheckAmt - dbBillTol2, "#,##0") & ";"
-                    .AddTable(msFmt, "", msAns, , , True)
+                    msLine = "其它#" & FormatFS(dbCheckAmt - dbBillTol2, "#,##0") & ";"
+                    .AddTable(msFmt, "", msLine, , , True)
                     TotalCount = TotalCount + 1
                     Exit Do
                 End If
 
                 ' A method with a zero amount still takes a slot but prints as an empty row.
                 If dbPayAmt = 0 Then
-                    msAns = "#;"
+                    msLine = "#;"
                 End If
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
 
                 dbBillTol2 = dbBillTol2 + dbPayAmt
 
@@ -807,12 +807,12 @@ Partial Public Class fmAP301
             ' Pads the method list to 9 rows so this box keeps a fixed height next to the other
             ' columns. If 9 or more rows were written, the loop does not run.
             For RowNo = 1 To 9 - TotalCount
-                msAns = "#;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "#;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
-            msAns = "合計#" & FormatFS(dbCheckAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "合計#" & FormatFS(dbCheckAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbBottom = .CurrentY
             dbRight = dbLeft + 3500
@@ -827,8 +827,8 @@ Partial Public Class fmAP301
             '類別分析
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
             msFmt = "<1700#>700#>1100;"
-            msAns = "類別分析#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "類別分析#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
@@ -873,14 +873,14 @@ Partial Public Class fmAP301
                 ' whole-day item total minus the rows listed. That total is not limited to typeno
                 ' < 130, so items outside that range also land here.
                 If TotalCount = 9 And oRS2.EOF = False Then
-                    msAns = "其它#" & CStr(dbOrdQty - dbQty2) & "#" & FormatFS(dbOrdAmt - dbAmt2, "#,##0") & ";"
-                    .AddTable(msFmt, "", msAns, , , True)
+                    msLine = "其它#" & CStr(dbOrdQty - dbQty2) & "#" & FormatFS(dbOrdAmt - dbAmt2, "#,##0") & ";"
+                    .AddTable(msFmt, "", msLine, , , True)
                     TotalCount = TotalCount + 1
                     Exit Do
                 End If
 
-                msAns = stItemDscp & "#" & CStr(dbQty) & "#" & FormatFS(dbAmt, "#,##0") & ";"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = stItemDscp & "#" & CStr(dbQty) & "#" & FormatFS(dbAmt, "#,##0") & ";"
+                .AddTable(msFmt, "", msLine, , , True)
 
                 dbAmt2 = dbAmt2 + dbAmt
                 dbQty2 = dbQty2 + dbQty
@@ -890,12 +890,12 @@ Partial Public Class fmAP301
 
             ' Pads the category list to 10 rows.
             For RowNo = 1 To 10 - TotalCount
-                msAns = "##;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "##;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
-            msAns = "合計#" & CStr(dbOrdQty) & "#" & FormatFS(dbOrdAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "合計#" & CStr(dbOrdQty) & "#" & FormatFS(dbOrdAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
 
             dbBottom = .CurrentY
@@ -912,8 +912,8 @@ Partial Public Class fmAP301
 
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
             msFmt = "<1800~#>800#>900;"
-            msAns = "抵扣名稱#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "抵扣名稱#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbLeft = (.PageWidth - 3500) / 2
             dbTop = .CurrentY
@@ -945,14 +945,14 @@ Partial Public Class fmAP301
 
 
                 If TotalCount = 5 And oRS.EOF = False Then
-                    msAns = "其它#" & CStr(dbDeductQty - dbQty2) & "#" & FormatFS(dbDeductAmt - dbAmt2, "#,##0") & ";"
-                    .AddTable(msFmt, "", msAns, , , True)
+                    msLine = "其它#" & CStr(dbDeductQty - dbQty2) & "#" & FormatFS(dbDeductAmt - dbAmt2, "#,##0") & ";"
+                    .AddTable(msFmt, "", msLine, , , True)
                     TotalCount = TotalCount + 1
                     Exit Do
                 End If
 
-                msAns = stItem & "#" & CStr(dbQty) & "#" & FormatFS(dbAmt, "#,##0") & ";"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = stItem & "#" & CStr(dbQty) & "#" & FormatFS(dbAmt, "#,##0") & ";"
+                .AddTable(msFmt, "", msLine, , , True)
 
                 dbAmt2 = dbAmt2 + dbAmt
                 dbQty2 = dbQty2 + dbQty
@@ -962,8 +962,8 @@ Partial Public Class fmAP301
 
             ' Pads the deduction list to 6 rows.
             For RowNo = 1 To 6 - TotalCount
-                msAns = "##;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "##;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
             dbBottom = .CurrentY
@@ -980,8 +980,8 @@ Partial Public Class fmAP301
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
 
             msFmt = "<800#>800#>800#>1100;"
-            msAns = "班別#客單價#人數#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "班別#客單價#人數#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbTop = .CurrentY
 
@@ -1052,9 +1052,9 @@ Partial Public Class fmAP301
                     dbAvg = Int((dbAmt2 / iCust) * 10 + 0.5) / 10
                 End If
 
-                msAns = stItemDscp & "#" & CStr(dbAvg) & "#" _
+                msLine = stItemDscp & "#" & CStr(dbAvg) & "#" _
                                     & CStr(iCust) & "#" & FormatFS(dbAmt2, "#,##0") & ";"
-                .AddTable(msFmt, "", msAns, , , True)
+                .AddTable(msFmt, "", msLine, , , True)
 
                 iShiftCust = iShiftCust + iCust
                 dbShiftTotal = dbShiftTotal + dbAmt2
@@ -1065,8 +1065,8 @@ Partial Public Class fmAP301
             ' Pads the shift list to 10 rows. Shifts have no "其它" row, so more than ten shifts
             ' make the box taller.
             For RowNo = 1 To 10 - TotalCount
-                msAns = "###;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "###;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
             If iShiftCust = 0 Then
@@ -1077,8 +1077,8 @@ Partial Public Class fmAP301
                 dbShiftAvg = Int((dbShiftTotal / iShiftCust) * 10 + 0.5) / 10
             End If
 
-            msAns = "合計#" & CStr(dbShiftAvg) & "#" & CStr(iShiftCust) & "#" & FormatFS(dbShiftTotal, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "合計#" & CStr(dbShiftAvg) & "#" & CStr(iShiftCust) & "#" & FormatFS(dbShiftTotal, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbBottom = .CurrentY
             dbRight = dbLeft + 3500
@@ -1093,23 +1093,23 @@ Partial Public Class fmAP301
             '家族卡分析
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
             msFmt = "<1800#>800#>900;"
-            msAns = "家族卡分析#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "家族卡分析#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbLeft = (.PageWidth - 3700)
             dbTop = .CurrentY
 
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
-            msAns = "家族卡儲金信用#" & CStr(iCardCreditCnt) & "#" & FormatFS(dbCardCreditAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
-            msAns = "家族卡儲金現金#" & CStr(iCardCashCnt) & "#" & FormatFS(dbCardCashAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "家族卡儲金信用#" & CStr(iCardCreditCnt) & "#" & FormatFS(dbCardCreditAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
+            msLine = "家族卡儲金現金#" & CStr(iCardCashCnt) & "#" & FormatFS(dbCardCashAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             ' "Other" top-ups are whatever the credit and cash parts do not explain, both in count
             ' and in amount.
-            msAns = "家族卡儲金其它#" & CStr(iCardCnt - iCardCashCnt - iCardCreditCnt) & "#" & FormatFS(dbCardCheckAmt - dbCardCreditAmt - dbCardCashAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "家族卡儲金其它#" & CStr(iCardCnt - iCardCashCnt - iCardCreditCnt) & "#" & FormatFS(dbCardCheckAmt - dbCardCreditAmt - dbCardCashAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             goFC.SQL = "select sum(amt) as sumAmt " _
              & ", sum(Qty) as sumQty" _
@@ -1125,8 +1125,8 @@ Partial Public Class fmAP301
                 dbCardCheckAmt = ValFS(oRS3("sumAmt") & "")
                 iCardCnt = CInt(ValFS(oRS3("sumQty") & ""))
             End If
-            msAns = "家族卡開卡#" & CStr(iCardCnt) & "#" & FormatFS(dbCardCheckAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "家族卡開卡#" & CStr(iCardCnt) & "#" & FormatFS(dbCardCheckAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             goFC.SQL = "select sum(amt) as sumAmt " _
              & ", sum(Qty) as sumQty" _
@@ -1140,8 +1140,8 @@ Partial Public Class fmAP301
                 dbCardCheckAmt = ValFS(oRS3("sumAmt") & "")
                 iCardCnt = CInt(ValFS(oRS3("sumQty") & ""))
             End If
-            msAns = "家族卡費#" & CStr(iCardCnt) & "#" & FormatFS(dbCardCheckAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "家族卡費#" & CStr(iCardCnt) & "#" & FormatFS(dbCardCheckAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
 
             dbBottom = .CurrentY
@@ -1158,8 +1158,8 @@ Partial Public Class fmAP301
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
 
             msFmt = "<1800~#>800#>900;"
-            msAns = "品項名稱#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "品項名稱#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbLeft = (.PageWidth - 3700)
             dbTop = .CurrentY
@@ -1196,14 +1196,14 @@ Partial Public Class fmAP301
 
                 ' Eleven named rows fit. The twelfth becomes "其它" only when more rows follow.
                 If TotalCount = 11 And oRS.EOF = False Then
-                    msAns = "其它#" & CStr(dbMarkdownQty - dbQty2) & "#" & FormatFS(dbMarkdownAmt - dbAmt2, "#,##0") & ";"
-                    .AddTable(msFmt, "", msAns, , , True)
+                    msLine = "其它#" & CStr(dbMarkdownQty - dbQty2) & "#" & FormatFS(dbMarkdownAmt - dbAmt2, "#,##0") & ";"
+                    .AddTable(msFmt, "", msLine, , , True)
                     TotalCount = TotalCount + 1
                     Exit Do
                 End If
 
-                msAns = stItem & "#" & CStr(dbQty) & "#" & FormatFS(dbAmt, "#,##0") & ";"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = stItem & "#" & CStr(dbQty) & "#" & FormatFS(dbAmt, "#,##0") & ";"
+                .AddTable(msFmt, "", msLine, , , True)
 
                 dbAmt2 = dbAmt2 + dbAmt
                 dbQty2 = dbQty2 + dbQty
@@ -1213,8 +1213,8 @@ Partial Public Class fmAP301
 
             ' Pads to 12 rows so the box height does not depend on the data.
             For RowNo = 1 To 12 - TotalCount
-                msAns = "##;"
-                .AddTable(msFmt, "", msAns, , , True)
+                msLine = "##;"
+                .AddTable(msFmt, "", msLine, , , True)
             Next
 
             dbBottom = .CurrentY
@@ -1235,23 +1235,23 @@ Partial Public Class fmAP301
             dbLeft = 200
             dbTop = .CurrentY
             msFmt = ">2000#<1200#>1500#<2300#>1500#<2500;"
-            msAns = "電子發票有效張數#"
-            msAns = msAns & CStr(iInvCnt) & "#"
-            msAns = msAns & "有效金額#"
-            msAns = msAns & FormatFS(dbInvAmt, "#,##0") & "#"
-            msAns = msAns & "起始號碼#"
-            msAns = msAns & stMinInvNo & ";"
+            msLine = "電子發票有效張數#"
+            msLine = msLine & CStr(iInvCnt) & "#"
+            msLine = msLine & "有效金額#"
+            msLine = msLine & FormatFS(dbInvAmt, "#,##0") & "#"
+            msLine = msLine & "起始號碼#"
+            msLine = msLine & stMinInvNo & ";"
 
-            .AddTable(msFmt, "", msAns, , , True)
+            .AddTable(msFmt, "", msLine, , , True)
 
-            msAns = "電子發票作廢張數#"
-            msAns = msAns & CStr(iInvVoidCnt) & "#"
-            msAns = msAns & "作廢金額#"
-            msAns = msAns & FormatFS(dbInvVoidAmt, "#,##0") & "#"
-            msAns = msAns & "終止號碼#"
-            msAns = msAns & stMaxInvNo & ";"
+            msLine = "電子發票作廢張數#"
+            msLine = msLine & CStr(iInvVoidCnt) & "#"
+            msLine = msLine & "作廢金額#"
+            msLine = msLine & FormatFS(dbInvVoidAmt, "#,##0") & "#"
+            msLine = msLine & "終止號碼#"
+            msLine = msLine & stMaxInvNo & ";"
 
-            .AddTable(msFmt, "", msAns, , , True)
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbBottom = .CurrentY
             dbRight = dbLeft + 11000
@@ -1267,8 +1267,8 @@ Partial Public Class fmAP301
 
             .TableBorder = CType(4, VSPrinter8Lib.TableBorderSettings)
             msFmt = ">2000#^1200#^1500;"
-            msAns = "#數量#金額;"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "#數量#金額;"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbLeft = 200
             dbTop = .CurrentY
@@ -1292,8 +1292,8 @@ Partial Public Class fmAP301
 
             ' Body rows use their own left and right alignment after the centred header format.
             msFmt = "<2000#>1200#>1500;"
-            msAns = "紅利點#" & CStr(iBonusQty) & "#" & FormatFS(dbBonusAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "紅利點#" & CStr(iBonusQty) & "#" & FormatFS(dbBonusAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             goFC.SQL = "select sum(amt) as sumAmt " _
                          & " ,sum(Qty) as sumQty" _
@@ -1307,8 +1307,8 @@ Partial Public Class fmAP301
                 dbBonusAmt = ValFS(oRS("SumAmt"))
                 iBonusQty = CInt(ValFS(oRS("SumQty")))
             End If
-            msAns = "記名禮#" & CStr(iBonusQty) & "#" & FormatFS(dbBonusAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "記名禮#" & CStr(iBonusQty) & "#" & FormatFS(dbBonusAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             goFC.SQL = "select sum(amt) as sumAmt " _
                          & " ,sum(Qty) as sumQty" _
@@ -1322,8 +1322,8 @@ Partial Public Class fmAP301
                 dbBonusAmt = ValFS(oRS("SumAmt"))
                 iBonusQty = CInt(ValFS(oRS("SumQty")))
             End If
-            msAns = "生日禮#" & CStr(iBonusQty) & "#" & FormatFS(dbBonusAmt, "#,##0") & ";"
-            .AddTable(msFmt, "", msAns, , , True)
+            msLine = "生日禮#" & CStr(iBonusQty) & "#" & FormatFS(dbBonusAmt, "#,##0") & ";"
+            .AddTable(msFmt, "", msLine, , , True)
 
             dbBottom = .CurrentY
             dbRight = dbLeft + 4700

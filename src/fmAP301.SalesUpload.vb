@@ -175,8 +175,8 @@ ErrorHandler:
         Dim vYear As Integer
 
         Dim oRs As FitsRS
-        Dim vSalesMonth0 As String
-        Dim vSalesMonth5 As String
+        Dim vSalesThisMonth As String
+        Dim vSalesLastMonth As String
         Dim vDateB As String = ""
         Dim vDateE As String = ""
 
@@ -202,8 +202,8 @@ ErrorHandler:
         ' an empty month.
         oRs = FitsDB.goFC.Execute(vSQL, 0)
         If oRs.EOF = False Then
-            vSalesMonth0 = ValFS((oRs("sales") & ""))
-            vMsg = _T("本月累計: ", "") & FormatFS(vSalesMonth0, "#,##0")
+            vSalesThisMonth = ValFS((oRs("sales") & ""))
+            vMsg = _T("本月累計: ", "") & FormatFS(vSalesThisMonth, "#,##0")
             ' The totals are appended to whatever mvAR01SendBuf already holds.
             mvAR01SendBuf = mvAR01SendBuf & vbCrLf & vMsg
         End If
@@ -228,8 +228,8 @@ ErrorHandler:
 
         oRs = FitsDB.goFC.Execute(vSQL, 0)
         If oRs.EOF = False Then
-            vSalesMonth5 = ValFS((oRs("sales") & ""))
-            vMsg = _T("上月累計: ", "") & FormatFS(vSalesMonth5, "#,##0")
+            vSalesLastMonth = ValFS((oRs("sales") & ""))
+            vMsg = _T("上月累計: ", "") & FormatFS(vSalesLastMonth, "#,##0")
             mvAR01SendBuf = mvAR01SendBuf & "  " & vMsg
         End If
 
@@ -364,8 +364,8 @@ ErrorHandler:
         Dim vMonth As Integer
         Dim vYear As Integer
         Dim oRs As FitsRS
-        Dim vSalesMonth0 As String
-        Dim vSalesMonth5 As String
+        Dim vSalesThisMonth As String
+        Dim vSalesLastMonth As String
         Dim vDateB As String = ""
         Dim vDateE As String = ""
 
@@ -387,8 +387,8 @@ ErrorHandler:
 
         oRs = FitsDB.goFC.Execute(vSQL, 0)
         If oRs.EOF = False Then
-            vSalesMonth0 = ValFS((oRs("sales") & ""))
-            vMsg = _T("本月累計: ", "") & FormatFS(vSalesMonth0, "#,##0")
+            vSalesThisMonth = ValFS((oRs("sales") & ""))
+            vMsg = _T("本月累計: ", "") & FormatFS(vSalesThisMonth, "#,##0")
             mvAR01SendBuf = mvAR01SendBuf & vbCrLf & vMsg
         End If
 
@@ -410,8 +410,8 @@ ErrorHandler:
 
         oRs = FitsDB.goFC.Execute(vSQL, 0)
         If oRs.EOF = False Then
-            vSalesMonth5 = ValFS((oRs("sales") & ""))
-            vMsg = _T("上月累計: ", "") & FormatFS(vSalesMonth5, "#,##0")
+            vSalesLastMonth = ValFS((oRs("sales") & ""))
+            vMsg = _T("上月累計: ", "") & FormatFS(vSalesLastMonth, "#,##0")
             mvAR01SendBuf = mvAR01SendBuf & "  " & vMsg
         End If
 

@@ -19,7 +19,7 @@ Partial Public Class fmAP301
 		Dim pvItemName As Object
 		Dim lvTableStyle As String
 		Dim lvTableData1 As String
-		Dim vFTR As String
+		Dim vLine As String
 		Dim pvPrice As Object
 		Dim pvPriceCap As Object
 		Dim pvTypeNo As Object
@@ -63,9 +63,9 @@ Partial Public Class fmAP301
 			If moR.EOF = False Then
 				.FontBold = False
 				.FontSize = 10
-				vFTR = _T("單品銷售統計")
-				.Paragraph = vFTR
-				moPrintForm.AddFGLine(vFTR)
+				vLine = _T("單品銷售統計")
+				.Paragraph = vLine
+				moPrintForm.AddFGLine(vLine)
 				
 				.AddTable(lvTableStyle, "", lvTableData1)
 				moPrintForm.AddFGLine(lvTableData1)
@@ -115,33 +115,33 @@ Partial Public Class fmAP301
 				
 				
 				
-				vFTR = pvItemName & "#"
-				vFTR = vFTR & pvPrice & "#"
+				vLine = pvItemName & "#"
+				vLine = vLine & pvPrice & "#"
 				' Shows quantity net of complimentary portions, and leaves the cell blank when
 				' that is zero. For example, 5 sold with 2 complimentary prints 3 here and 2 on
 				' the line below.
 				If pvSumQty - pvInviteSumQty = 0 Then
-					vFTR = vFTR & "#"
+					vLine = vLine & "#"
 				Else
-					vFTR = vFTR & pvSumQty - pvInviteSumQty & "#"
+					vLine = vLine & pvSumQty - pvInviteSumQty & "#"
 				End If
 				If pvSumAmt = 0 Then
-					vFTR = vFTR & ";"
+					vLine = vLine & ";"
 				Else
-					vFTR = vFTR & pvSumAmt & ";"
+					vLine = vLine & pvSumAmt & ";"
 				End If
 				
 				
-				.AddTable(lvTableStyle, lvTableData1, vFTR, "", "", True)
-				moPrintForm.AddFGLine(vFTR)
+				.AddTable(lvTableStyle, lvTableData1, vLine, "", "", True)
+				moPrintForm.AddFGLine(vLine)
 				
 				If pvInviteSumQty <> 0 Then
-					vFTR = _T("  -招待份數-") & "#"
-					vFTR = vFTR & pvPrice & "#"
-					vFTR = vFTR & pvInviteSumQty & "#"
-					vFTR = vFTR & ";"
-					.AddTable(lvTableStyle, lvTableData1, vFTR, "", "", True)
-					moPrintForm.AddFGLine(vFTR)
+					vLine = _T("  -招待份數-") & "#"
+					vLine = vLine & pvPrice & "#"
+					vLine = vLine & pvInviteSumQty & "#"
+					vLine = vLine & ";"
+					.AddTable(lvTableStyle, lvTableData1, vLine, "", "", True)
+					moPrintForm.AddFGLine(vLine)
 				End If
 				
 				
@@ -150,12 +150,12 @@ Partial Public Class fmAP301
 			Loop 
 			
 			'合計,
-			vFTR = "#"
-			vFTR = vFTR & _T("合計") & "#"
-			vFTR = vFTR & pvTotInviteSumQty & "#"
-			vFTR = vFTR & pvTotInviteSumAmt & ";"
-			.AddTable(lvTableStyle, lvTableData1, vFTR, "", "", True)
-			moPrintForm.AddFGLine(vFTR)
+			vLine = "#"
+			vLine = vLine & _T("合計") & "#"
+			vLine = vLine & pvTotInviteSumQty & "#"
+			vLine = vLine & pvTotInviteSumAmt & ";"
+			.AddTable(lvTableStyle, lvTableData1, vLine, "", "", True)
+			moPrintForm.AddFGLine(vLine)
 			
 			moPrintForm.AddFGLine("")
 			

@@ -8,7 +8,7 @@ Partial Public Class fmEDC
     ''' </summary>
     Public Function ProcEDC(ByVal pvEDCType As String, ByVal pvCardAmt As Decimal, ByRef pvCardNo As String, ByRef pData As UDT_EDCData_EXT) As Boolean
 
-        Dim strMsg As String, strOutData14 As String, strOutData16 As String, strOutData17 As String, cFile As String, status As Object
+        Dim strMsg As String, strApprCode As String, strCardNo As String, strRespCode As String, cFile As String, sEDCType As Object
         Dim i As Integer, RetCode As Object
 
         On Error GoTo ErrHandle
@@ -33,7 +33,7 @@ Partial Public Class fmEDC
                     ' CallEDC receives pData so it can set its own error message before this
                     ' returns False.
                     If Not CallEDC("ECRTool.exe", pData) Then Exit Function
-                    If Not ReadOutData(strOutData16, strOutData14, strOutData17, pvEDCType) Then
+                    If Not ReadOutData(strCardNo, strApprCode, strRespCode, pvEDCType) Then
                         ' Checking for the file tells an unreadable response apart from a link
                         ' program that never wrote one, and each case gets its own message.
                         If FileExists(msECR_PATH & "OutData.dat") Then
@@ -56,9 +56,9 @@ Partial Public Class fmEDC
                     ' file into the Log folder beside the application folder, named
                     ' ECROut_<type>_YYMMDD_HHmm.dat. The name has minute resolution, so two
                     ' failures of one type in the same minute share a file name.
-                    If strOutData17 = "0000" Then
+                    If strRespCode = "0000" Then
                     Else
-                        strMsg = "EDC連線回應錯誤:" & strOutData17
+                        strMsg = "EDC連線回應錯誤:" & strRespCode
                         WriteLog(strMsg, gLOGFile)
                         If FileExists(msECR_PATH & "OutData.dat") Then
                             FileCopy(msECR_PATH & "OutData.dat", "" & App.Path & "\..\Log\ECROut_" & pvEDCType & "_" & FormatFS(Now, "YYMMDD_HHmm") & ".dat")
@@ -75,7 +75,7 @@ Partial Public Class fmEDC
                     Exit Function
                 Else
                     If Not CallEDC("ecr.exe", pData) Then Exit Function
-                    If Not ReadOutData(strOutData16, strOutData14, strOutData17, pvEDCType) Then
+                    If Not ReadOutData(strCardNo, strApprCode, strRespCode, pvEDCType) Then
                         If FileExists(msECR_PATH & "Out.dat") Then
                             strMsg = "EDC刷卡機資料讀取有問題"
                             WriteLog(strMsg, gLOGFile)
@@ -89,7 +89,7 @@ Partial Public Class fmEDC
                         DoEvents()
                         Exit Function
                     End If
-                    If strOutData17 = "0000" Then
+                    If strRespCode = "0000" Then
                     Else
                         strMsg = "EDC連線回應錯誤"
                         WriteLog(strMsg, gLOGFile)
@@ -105,8 +105,8 @@ Partial Public Class fmEDC
             Case "遠百AS"
                 Dim tmClassName As Object = ""
 
-                status = pvEDCType
-                If WriteEDCData(status, pvCardAmt, tmClassName) = False Then
+                sEDCType = pvEDCType
+                If WriteEDCData(sEDCType, pvCardAmt, tmClassName) = False Then
                     strMsg = "WriteEDCData錯誤"
                     pData.ErrorMsg = strMsg
                     Exit Function
@@ -129,13 +129,13 @@ Partial Public Class fmEDC
                         Exit Function
                     End If
 
-                    ' This branch passes status rather than pvEDCType, and an unreadable output
+                    ' This branch passes sEDCType rather than pvEDCType, and an unreadable output
                     ' file is also copied into the Log folder.
-                    If Not ReadOutData(strOutData16, strOutData14, strOutData17, status) Then 'Out.dat resp. code = 0000 or 0
+                    If Not ReadOutData(strCardNo, strApprCode, strRespCode, sEDCType) Then 'Out.dat resp. code = 0000 or 0
                         If FileExists(msECR_PATH & "Out.dat") Then
                             strMsg = "EDC刷卡機資料讀取有問題"
                             WriteLog(strMsg, gLOGFile)
-                            FileCopy(msECR_PATH & "Out.dat", "" & App.Path & "\..\Log\ECROut_" & status & "_" & FormatFS(Now, "YYMMDD_HHmm") & ".dat")
+                            FileCopy(msECR_PATH & "Out.dat", "" & App.Path & "\..\Log\ECROut_" & sEDCType & "_" & FormatFS(Now, "YYMMDD_HHmm") & ".dat")
                         Else
                             strMsg = "EDC刷卡機沒有產生Out.Dat"
                             WriteLog(strMsg, gLOGFile)
@@ -144,11 +144,11 @@ Partial Public Class fmEDC
                         Exit Function
                     End If
 
-                    If strOutData17 = "0000" Then      'Out.dat resp. code = 0000 or 0
+                    If strRespCode = "0000" Then      'Out.dat resp. code = 0000 or 0
                     Else
                         strMsg = "EDC連線授權失敗"
                         WriteLog(strMsg, gLOGFile)
-                        FileCopy(msECR_PATH & "Out.dat", "" & App.Path & "\..\Log\ECROut_" & status & "_" & FormatFS(Now, "YYMMDD_HHmm") & ".dat")
+                        FileCopy(msECR_PATH & "Out.dat", "" & App.Path & "\..\Log\ECROut_" & sEDCType & "_" & FormatFS(Now, "YYMMDD_HHmm") & ".dat")
                         pData.ErrorMsg = strMsg
                         Exit Function
                     End If
@@ -158,38 +158,38 @@ Partial Public Class fmEDC
                 Dim cSourceFile As String
 
                 ' The combined types ask the cashier which acquiring bank to use. The chosen
-                ' bank's settings file is copied over ECR.DAT, and status carries the single-bank
+                ' bank's settings file is copied over ECR.DAT, and sEDCType carries the single-bank
                 ' type into WriteEDCData and ReadOutData. If that source file is missing, the
                 ' ECR.DAT already in the folder is used as it is.
                 Select Case pvEDCType
                     Case "中信聯信"
                         If frmSure.ShowMsg("請選擇收單銀行", , "中信", "聯信") Then
                             cSourceFile = msECR_PATH & "ECR中信.DAT"
-                            status = "中信VF"
+                            sEDCType = "中信VF"
                         Else
                             cSourceFile = msECR_PATH & "ECR聯信.DAT"
-                            status = "聯信VF"
+                            sEDCType = "聯信VF"
                         End If
                         If FileExists(cSourceFile) Then FileCopy(cSourceFile, msECR_PATH & "ECR.DAT")
                     Case "玉山聯信"
                         If frmSure.ShowMsg("請選擇收單銀行", , "玉山", "聯信") Then
                             cSourceFile = msECR_PATH & "ECR玉山.DAT"
-                            status = "玉山VF"
+                            sEDCType = "玉山VF"
                         Else
                             cSourceFile = msECR_PATH & "ECR聯信.DAT"
-                            status = "玉山VF"
+                            sEDCType = "玉山VF"
                         End If
                         If FileExists(cSourceFile) Then FileCopy(cSourceFile, msECR_PATH & "ECR.DAT")
                     Case Else
-                        status = pvEDCType
+                        sEDCType = pvEDCType
                 End Select
 
-                If WriteEDCData(status, pvCardAmt) = False Then
+                If WriteEDCData(sEDCType, pvCardAmt) = False Then
                     strMsg = "WriteEDCData錯誤"
                     pData.ErrorMsg = strMsg
                     Exit Function
                 Else
-                    ' --- A300 has it own return status ---
+                    ' --- A300 has it own return sEDCType ---
                     RetCode = ECRCOMM()
                     ' ECRCOMM reports success only as 1. Any other value is shown to the cashier
                     ' in the message.
@@ -202,11 +202,11 @@ Partial Public Class fmEDC
 
                     ' When the read fails, the message includes the response code if one was read
                     ' back.
-                    If Not ReadOutData(strOutData16, strOutData14, strOutData17, status) Then 'Out.dat resp. code = 0000 or 0
-                        If strOutData17 = "" Then
+                    If Not ReadOutData(strCardNo, strApprCode, strRespCode, sEDCType) Then 'Out.dat resp. code = 0000 or 0
+                        If strRespCode = "" Then
                             strMsg = "刷卡機回應訊息錯誤"
                         Else
-                            strMsg = "刷卡機連線失敗, 代碼:" & strOutData17
+                            strMsg = "刷卡機連線失敗, 代碼:" & strRespCode
                         End If
                         WriteLog(strMsg, gLOGFile)
                         pData.ErrorMsg = strMsg
@@ -215,7 +215,7 @@ Partial Public Class fmEDC
                         ' This group has no "0000" check. Instead, an approval code whose first
                         ' six characters are all blanks or all zeros counts as not authorised,
                         ' even after a successful read.
-                        Select Case LeftFS(strOutData14, 6)
+                        Select Case LeftFS(strApprCode, 6)
                             Case "      ", "000000"
                                 strMsg = "EDC連線授權失敗"
                                 WriteLog(strMsg, gLOGFile)
@@ -237,7 +237,7 @@ Partial Public Class fmEDC
                     If Not CallEDC("ECR.exe", pData) Then Exit Function
                 End If
 
-                If Not ReadOutData(strOutData16, strOutData14, strOutData17, pvEDCType) Then
+                If Not ReadOutData(strCardNo, strApprCode, strRespCode, pvEDCType) Then
                     If FileExists(msECR_PATH & "Out.dat") Then
                         strMsg = _T("EDC刷卡機資料讀取有問題")
                         WriteLog(strMsg, gLOGFile)
@@ -259,7 +259,7 @@ Partial Public Class fmEDC
                     pData.ErrorMsg = _T("ReadOutData失敗")
                     Exit Function
                 End If
-                If strOutData17 = "0000" Then      'Out.dat resp. code = 0000 or 0
+                If strRespCode = "0000" Then      'Out.dat resp. code = 0000 or 0
                 Else
                     strMsg = _T("EDC通信回應碼異常")
                     WriteLog(strMsg, gLOGFile)
@@ -271,9 +271,9 @@ Partial Public Class fmEDC
                 End If
 
             Case "聯邦VTI"
-                status = pvEDCType
+                sEDCType = pvEDCType
 
-                If WriteEDCData(status, pvCardAmt) = False Then
+                If WriteEDCData(sEDCType, pvCardAmt) = False Then
                     strMsg = "WriteCTIData錯誤"
                     pData.ErrorMsg = strMsg
                     Exit Function
@@ -284,7 +284,7 @@ Partial Public Class fmEDC
                 End If
 
                 ' 聯邦VTI reads its result with ReadOutData_VTI instead of ReadOutData.
-                If Not ReadOutData_VTI(strOutData16, strOutData14, strOutData17, pvEDCType) Then
+                If Not ReadOutData_VTI(strCardNo, strApprCode, strRespCode, pvEDCType) Then
                     If FileExists(msECR_PATH & "Out.dat") Then
                         strMsg = "EDC刷卡機資料讀取有問題"
                         WriteLog(strMsg, gLOGFile)
@@ -299,7 +299,7 @@ Partial Public Class fmEDC
                     Exit Function
                 End If
 
-                If strOutData17 = "0000" Then      'Out.dat resp. code = 0000 or 0
+                If strRespCode = "0000" Then      'Out.dat resp. code = 0000 or 0
                 Else
                     strMsg = "EDC連線回應錯誤"
                     WriteLog(strMsg, gLOGFile)
@@ -327,7 +327,7 @@ Partial Public Class fmEDC
                         pData.ErrorMsg = _T("取消作業")
                         Exit Function
                     End If
-                    If Not ReadOutData(strOutData16, strOutData14, strOutData17, pvEDCType) Then
+                    If Not ReadOutData(strCardNo, strApprCode, strRespCode, pvEDCType) Then
                         ' These types read their result from ecr_Out.dat instead of Out.dat.
                         If FileExists(msECR_PATH & "ecr_Out.dat") Then
                             strMsg = _T("EDC刷卡機資料讀取有問題")
@@ -342,9 +342,9 @@ Partial Public Class fmEDC
                         DoEvents()
                         Exit Function
                     End If
-                    If strOutData17 = "0000" Then      'Out.dat resp. code = 0000 or 0
+                    If strRespCode = "0000" Then      'Out.dat resp. code = 0000 or 0
                     Else
-                        strMsg = _T("EDC連線回應錯誤:") & strOutData17
+                        strMsg = _T("EDC連線回應錯誤:") & strRespCode
                         WriteLog(strMsg, gLOGFile)
                         If FileExists(msECR_PATH & "ecr_Out.dat") Then
                             FileCopy(msECR_PATH & "ecr_Out.dat", "" & App.Path & "\..\Log\ECROut_" & pvEDCType & "_" & FormatFS(Now, "YYMMDD_HHmm") & ".dat")
@@ -367,7 +367,7 @@ Partial Public Class fmEDC
                         pData.ErrorMsg = _T("取消作業")
                         Exit Function
                     End If
-                    If Not ReadOutData(strOutData16, strOutData14, strOutData17, pvEDCType) Then
+                    If Not ReadOutData(strCardNo, strApprCode, strRespCode, pvEDCType) Then
                         If FileExists(msECR_PATH & "Out.dat") Then
                             strMsg = _T("EDC刷卡機資料讀取有問題")
                             WriteLog(strMsg, gLOGFile)
@@ -381,7 +381,7 @@ Partial Public Class fmEDC
                         DoEvents()
                         Exit Function
                     End If
-                    If strOutData17 = "0000" Then      'Out.dat resp. code = 0000 or 0
+                    If strRespCode = "0000" Then      'Out.dat resp. code = 0000 or 0
                     Else
                         strMsg = _T("EDC連線回應錯誤")
                         WriteLog(strMsg, gLOGFile)
@@ -395,12 +395,12 @@ Partial Public Class fmEDC
         End Select
 
         ' Only a branch that passed all its checks reaches here.
-        pvCardNo = strOutData16
-        pData.ApprCode = strOutData14
-        pData.RespCode = strOutData17
+        pvCardNo = strCardNo
+        pData.ApprCode = strApprCode
+        pData.RespCode = strRespCode
 
         ' Only the approval code is logged, never the card number.
-        strMsg = _T("取得EDC授權碼:") & strOutData14
+        strMsg = _T("取得EDC授權碼:") & strApprCode
         WriteLog(strMsg, gLOGFile)
 
         '---------------------------------------------------------------------------------------------------------------------

@@ -25,7 +25,7 @@ Partial Public Class fmEDC
         Dim sCardNo As String
         Dim sMsg As String
         Dim sEDCType As Object
-        Dim x As Object
+        Dim sAuthAmt As Object
         Dim sExe As String
 
         ProcECR2 = False
@@ -123,9 +123,9 @@ Partial Public Class fmEDC
                     End If
                 End If
             Case "遠百AS"
-                x = "" '授權金額
+                sAuthAmt = "" '授權金額
                 sEDCType = pvEDCType
-                If WriteEDCData(sEDCType, CStr(pvCardAmt), x, "") = False Then
+                If WriteEDCData(sEDCType, CStr(pvCardAmt), sAuthAmt, "") = False Then
                     sMsg = "WriteEDCData錯誤"
                     pData.ErrorMsg = sMsg
                     GoTo Exit_Function

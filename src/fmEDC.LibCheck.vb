@@ -254,7 +254,7 @@ ErrorHandler:
         Dim sReadData As String = ""
         Dim iPosETX As Integer
         Dim iPosSTX As Integer
-        Dim XRetry As Boolean
+        Dim bDone As Boolean
         Dim XStr As String
         Dim CountRetry As Integer
         Dim lsMsg As String = ""
@@ -277,12 +277,12 @@ ErrorHandler:
 
         ReadDataLen = 0
         sReadData = ""
-        XRetry = False
+        bDone = False
         XStr = ""
         CountRetry = 0
 
         '3 retry
-        While XRetry = False
+        While bDone = False
             CountRetry = CountRetry + 1
             ' A frame still open after the third read is given up, not returned partly.
             If CountRetry > 3 Then
@@ -307,7 +307,7 @@ ErrorHandler:
                             ' The text excludes both markers. For example, STX at 0 and ETX at 10
                             ' give the 9 bytes at 1..9.
                             XStr = System.Text.Encoding.Default.GetString(lbData, (iPosSTX + 1), (iPosETX - iPosSTX) - 1)
-                            XRetry = True
+                            bDone = True
                         Else
                             ' If no ETX has arrived yet, the rest of this chunk after STX is kept.
                             ' For example, STX at 2 with 20 bytes read gives the 17 bytes at
@@ -325,7 +325,7 @@ ErrorHandler:
                         ' In a follow-up chunk, everything before ETX is part of the frame. For
                         ' example, ETX at 5 adds bytes 0..4.
                         XStr = XStr & System.Text.Encoding.Default.GetString(lbData, 0, iPosETX)
-                        XRetry = True
+                        bDone = True
                     Else
 
                         XStr = XStr & System.Text.Encoding.Default.GetString(lbData, 0, ReadDataLen)

@@ -15,7 +15,7 @@ Public Class fmPayType
     Dim lsPayType As String, lsPayDscp As String
     Dim lsSQL As String, loRs As FitsRS
     Dim lsErrMsg As String, loRec As OCHECK
-    Dim lsSpace As String
+    Dim lsNoInvCardType As String
     Dim lvServId As Object
 
 
@@ -157,13 +157,13 @@ Public Class fmPayType
 
     ' ServID is written only when parameter NoInvCardType is "Y" in any case. A missing parameter
     ' counts as not "Y".
-    If goFC.GetParamValue("NoInvCardType", lsSpace) = False Then
-      lsSpace = ""
+    If goFC.GetParamValue("NoInvCardType", lsNoInvCardType) = False Then
+      lsNoInvCardType = ""
     Else
-      lsSpace = UCase(lsSpace)
+      lsNoInvCardType = UCase(lsNoInvCardType)
     End If
 
-    If lsSpace = "Y" Then
+    If lsNoInvCardType = "Y" Then
       vSQL = vSQL & " , ServID = " & QuotStr(lvServId, False)
     End If
 

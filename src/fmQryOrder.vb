@@ -37,16 +37,16 @@ Public Class fmQryOrder
     Private Sub ChkGrpRightCode()
         Dim rs As FitsRS
         Dim blnValid As Boolean
-        Dim sts, gCode
+        Dim sDscp, sCode
         On Error GoTo ErrorPart
         vSQL = "Select * From XXCODE Where CodeType = " & QuotStr(gGrpID)
         vSQL = vSQL & " Or CodeType = 'ALL' "
         rs = goFC.Execute(vSQL)
         If rs.EOF Then Exit Sub
         While Not rs.EOF
-            gCode = "" & rs!Code
-            sts = "" & rs!Dscp
-            Select Case sts
+            sCode = "" & rs!Code
+            sDscp = "" & rs!Dscp
+            Select Case sDscp
                 Case "v", "V"
                     blnValid = True
                 Case "x", "X"
@@ -54,7 +54,7 @@ Public Class fmQryOrder
                 Case Else
                     GoTo nextRec
             End Select
-            Select Case gCode
+            Select Case sCode
                 Case _T("退單")
                     cmdReturnItem.Enabled = blnValid
                 Case "Fire"
@@ -546,7 +546,7 @@ ErrorPart:
 
         Dim ServType As String
         Dim KPSkipMark As String
-        Dim OrderTypes As String
+        Dim sRowList As String
         On Error GoTo ErrorPart
         MsgStr = ""
         orderPID = ""
@@ -555,7 +555,7 @@ ErrorPart:
         rowCnt = 0
         sQty = 0
         qty = 0
-        OrderTypes = ""
+        sRowList = ""
         ' The form is disabled for the whole run. Every exit goes through ProcExit, which enables
         ' it again.
         Me.Enabled = False
@@ -606,7 +606,7 @@ ErrorPart:
             End Select
             rowCnt = rowCnt + 1
             sQty = sQty + qty
-            OrderTypes = OrderTypes & "," & i
+            sRowList = sRowList & "," & i
         Next
         If rowCnt < 1 Then
             MsgStr = _T("沒有選擇要退單的品項")
@@ -812,7 +812,7 @@ ErrorPart:
         Dim sPrinter As String
         Dim vOrderTime As String
         Dim sOrderPID As String
-        Dim sOrderPIDx As String
+        Dim sOrderUserID As String
         Dim vQuery As String
         Dim MsgStr As String
         Dim msTableNo As String
@@ -821,7 +821,7 @@ ErrorPart:
         On Error GoTo ErrorPart
         MsgStr = ""
         vOrderTime = ""
-        sOrderPIDx = ""
+        sOrderUserID = ""
         sOrderPID = lblTitle.Text
         sPrinter = GetSetting("AP7", "KP", "OrderPrinter", "")
         msTableNo = Mid(sOrderPID, 1, InStr(sOrderPID, "-") - 1)
@@ -843,7 +843,7 @@ ErrorPart:
         vQuery = vQuery & "   AND OrderPID = " & QuotStr(sOrderPID)
         vQuery = vQuery & " Group By OrderTime, OrderUserID "
         vQuery = vQuery & " Order By OrderTime "
-        If Not frmCombo.PickSQL(vQuery, vOrderTime, sOrderPIDx, "點單時間", "點單人") Then
+        If Not frmCombo.PickSQL(vQuery, vOrderTime, sOrderUserID, "點單時間", "點單人") Then
             Exit Sub
         End If
         If vOrderTime = "" Then Exit Sub
@@ -1051,10 +1051,10 @@ ErrorPart:
         If sOKPrinter <> "" Then
             PrintFire("", sOrderPID, sOKPrinter)
         End If
-        Dim vKeyV
+        Dim vRNo
         For C1 = 1 To fgOrder.Rows - 1
             If fgOrder.RowData(C1) <> "S" Then Continue For
-            vKeyV = ValFS(fgOrder(C1, fgOrder_RNo))
+            vRNo = ValFS(fgOrder(C1, fgOrder_RNo))
             ItemName = fgOrder(C1, 2)
             orderQty = fgOrder(C1, 5)
             KPMark = fgOrder(C1, fgOrder_Remark)
@@ -1062,7 +1062,7 @@ ErrorPart:
             ' prefixed regardless. Each fire prepends again, so a row fired twice reads "*>*>...".
             vSQL = "Update OrderI set Remark = '*>' + COALESCE(Remark, '')"
             vSQL = vSQL & " Where OPDate is NULL "
-            vSQL = vSQL & "   And RNo = " & vKeyV
+            vSQL = vSQL & "   And RNo = " & vRNo
             goFC.Execute(vSQL)
 
             fgOrder(C1, fgOrder_Remark) = "*>" + fgOrder(C1, fgOrder_Remark)
@@ -1091,7 +1091,7 @@ ErrorPart:
         Dim ItemName As Object, Qty As Object, KPMark As Object
         Dim KPort As Object
         Dim vPrinter As Object
-        Dim keyV As Object
+        Dim vItemName As Object
         Dim orderPID As Object
         Dim vbPrintFire As frmTM88
         On Error GoTo ErrorPart
@@ -1129,9 +1129,9 @@ ErrorPart:
         vsp.CurrentY = vsp.CurrentY + 100
         vsp.FontSize = 16
         For C1 = 1 To fgOrder.Rows - 1
-            keyV = fgOrder(C1, 2)
+            vItemName = fgOrder(C1, 2)
             If fgOrder.RowData(C1) <> "S" Then Continue For
-            If keyV = "------" Then Continue For
+            If vItemName = "------" Then Continue For
 
             Qty = fgOrder(C1, 5)
             KPMark = fgOrder(C1, 8)
@@ -1144,12 +1144,12 @@ ErrorPart:
             End If
             If pvKPort = "" Then
                 If InStr(1, fgOrder(C1, fgOrder_RefKPType), "K", CompareMethod.Text) >= 1 Then
-                    Msg = "  ** " & keyV & " X " & Qty & "  " & KPMark
+                    Msg = "  ** " & vItemName & " X " & Qty & "  " & KPMark
                     vsp.Paragraph = Msg
                 End If
             Else
                 If pvKPort = fgOrder(C1, fgOrder_KPort) Then
-                    Msg = "  ** " & keyV & " X " & Qty & "  " & KPMark
+                    Msg = "  ** " & vItemName & " X " & Qty & "  " & KPMark
                     vsp.Paragraph = Msg
                 End If
             End If

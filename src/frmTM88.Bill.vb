@@ -11,7 +11,7 @@ Partial Public Class frmTM88
     ''' </summary>
     Function PrintCheckS1(ByVal pvCPrinter As String, ByVal pvCheckNo As String, ByVal pvPreview As Boolean, Optional ByVal pvChangeMsg As String = "", Optional ByVal pvRePrintFlag As String = "") As Boolean
         Dim vPrintCheckBatchKey As Integer
-        Dim bDrawLine As IntPtr
+        Dim hPrinter As IntPtr
         Dim vCTotalBalance As Decimal
         Dim vTxnData As String
         Dim vCLastBalance As Decimal
@@ -20,34 +20,34 @@ Partial Public Class frmTM88
         Dim rsH As FitsRS
         Dim rs As FitsRS
         Dim rsOrderH As FitsRS
-        Dim xTemp1 As String
-        Dim xTemp2 As Decimal
+        Dim xSavedDevice As String
+        Dim xCheckAmt As Decimal
         Dim i, k As Integer
         Dim vVIPDiscPrice As Object
         Dim vVIPTotalAmt As Object
         Dim vTemp1 As Decimal
         Dim vErrMsg As String
-        Dim vRemark, vS1 As String
+        Dim vRemark, vPayTypeDscp As String
         Dim vPrintCheckFreeTotal As Decimal
         Dim vSlipRemark As String
-        Dim vPrintCheckDscp As String
+        Dim vOrderCustName As String
         Dim vChangeMsg As Object
         Dim vBonusPrice As Object
-        Dim vPayAmt1 As Decimal
+        Dim vCashAmt As Decimal
         Dim vPrintCheckDscp1 As String
         Dim vData, vData1, vData2 As String
         Dim vPrintCheck58mm As String
         Dim vChkNoPrintCheck As Object
         Dim vPrintQty, vPrintQty1 As Decimal
+        Dim vPayAmt1 As Decimal
         Dim vPayAmt2 As Decimal
         Dim vPayAmt3 As Decimal
         Dim vPayAmt4 As Decimal
-        Dim vPayAmt5 As Decimal
         Dim vPrintCheckESC As String
         Dim vRePrintFlag As String
         Dim xQty As Decimal
         Dim xTypeNo As String
-        Dim xPrice As Integer
+        Dim xService As Integer
         Dim xAmt As Decimal
         Dim xTotal As Decimal
         Dim xItemName As String
@@ -116,7 +116,7 @@ Partial Public Class frmTM88
             End Select
         End If
 
-        xTemp1 = vsp.Device
+        xSavedDevice = vsp.Device
         If IsPrinterInstalled(pvCPrinter) = False Then
             vMsg = _T("沒有安裝印表機") & ":" & pvCPrinter
             frmMsg.ShowMsg(vMsg)
@@ -142,15 +142,15 @@ Partial Public Class frmTM88
             Exit Function
         End If
 
-        ' Fields are read with & "" so Null becomes "" and Val gives 0. From here on, xTemp2 is
-        ' the check amount, xTotal the order amount, xPrice the service charge, i the tax and k
+        ' Fields are read with & "" so Null becomes "" and Val gives 0. From here on, xCheckAmt is
+        ' the check amount, xTotal the order amount, xService the service charge, i the tax and k
         ' the discount. The totals section relies on these names.
         vCheckDate = rsH("CheckDate") & ""
         mvCheckNo = rsH("CheckNo") & ""
-        xTemp2 = Val(rsH("CheckAmt") & "")
+        xCheckAmt = Val(rsH("CheckAmt") & "")
         vBillTime = rsH("BillTime") & ""
         vCustNo = rsH("CustNO") & ""
-        xPrice = Val(rsH("Service") & "")
+        xService = Val(rsH("Service") & "")
         xTotal = Val(rsH("OrderAmt") & "")
         i = Val(rsH("Tax") & "")
         k = Val(rsH("Discount") & "")
@@ -167,43 +167,43 @@ Partial Public Class frmTM88
         If mvPrintCheckBarCode <> "" Then
             vData = LeftFS(mvPrintCheckBarCode, 3)
             vData1 = Mid(mvPrintCheckBarCode, 5)
-            If Not EscP_Open(pvCPrinter, bDrawLine) Then
+            If Not EscP_Open(pvCPrinter, hPrinter) Then
                 vErrMsg = _T("出單機連線錯誤") & ":" & pvCPrinter
                 frmMsg.ShowMsg(vErrMsg)
                 Exit Function
             End If
-            EscBarCode(bDrawLine, vData, vData1, xTemp2, pvCheckNo)
-            EscP_Close(bDrawLine)
+            EscBarCode(hPrinter, vData, vData1, xCheckAmt, pvCheckNo)
+            EscP_Close(hPrinter)
 
         End If
 
 
-        vPayAmt1 = Val(rsH("CashAmt") & "")
-        vPayAmt2 = Val(rsH("PayAmt1") & "")
-        vPayAmt3 = Val(rsH("PayAmt2") & "")
-        vPayAmt4 = Val(rsH("PayAmt3") & "")
-        vPayAmt5 = Val(rsH("PayAmt4") & "")
+        vCashAmt = Val(rsH("CashAmt") & "")
+        vPayAmt1 = Val(rsH("PayAmt1") & "")
+        vPayAmt2 = Val(rsH("PayAmt2") & "")
+        vPayAmt3 = Val(rsH("PayAmt3") & "")
+        vPayAmt4 = Val(rsH("PayAmt4") & "")
         vPayType = rsH("PayType") & ""
 
-        vS1 = ""
+        vPayTypeDscp = ""
 
         ' With an empty pay type, a check amount of 0 or less shows 結帳 instead of 現收. An unknown
         ' PayType code shows 複式. A known code adds 現金 when cash was also paid.
         If vPayType = "" Then
-            vS1 = _T("現收")
-            If xTemp2 > 0 Then
+            vPayTypeDscp = _T("現收")
+            If xCheckAmt > 0 Then
                 mvPayTypeDscp = "(" & _T("現收") & ")"
             Else
                 mvPayTypeDscp = "(" & _T("結帳") & ")"
             End If
         Else
-            If Not GetCodeDscp("PayType", vPayType, vS1) Then
+            If Not GetCodeDscp("PayType", vPayType, vPayTypeDscp) Then
                 mvPayTypeDscp = "(" & _T("複式") & ")"
             Else
-                If vPayAmt1 > 0 Then
-                    mvPayTypeDscp = "(" & vS1 & "+" & _T("現金") & ")"
+                If vCashAmt > 0 Then
+                    mvPayTypeDscp = "(" & vPayTypeDscp & "+" & _T("現金") & ")"
                 Else
-                    mvPayTypeDscp = "(" & vS1 & ")"
+                    mvPayTypeDscp = "(" & vPayTypeDscp & ")"
                 End If
             End If
         End If
@@ -265,7 +265,7 @@ Partial Public Class frmTM88
                 vCarrierNo = rs("LineText") & ""
             End If
         End If
-        If vS1 = _T("信用卡") Then
+        If vPayTypeDscp = _T("信用卡") Then
             If gvInputCardType = "Y" Then
                 mvPayTypeDscp = mvPayTypeDscp & "" & vCardType
             End If
@@ -420,29 +420,29 @@ Partial Public Class frmTM88
 
 
             .FontSize = miPrintCheckFontSize - 1
-            Dim CN0 As String = ""
-            Dim CN1 As String = ""
-            Dim CN2 As String = ""
-            Dim CN3 As String = ""
+            Dim vHead0 As String = ""
+            Dim vHead1 As String = ""
+            Dim vHead2 As String = ""
+            Dim vHead3 As String = ""
             If msPrintCheckInvHead = "Y" Then ''為是否列印發票註頭
                 ' Each head is upper-cased only when the parameter was found. InvHead0 is always
                 ' printed, even when empty, while the others print only when non-empty.
-                If goFC.GetParamValue("InvHead0", CN0) = True Then CN0 = UCase(CN0)
-                If goFC.GetParamValue("InvHead1", CN1) = True Then CN1 = UCase(CN1)
-                If goFC.GetParamValue("InvHead2", CN2) = True Then CN2 = UCase(CN2)
-                If goFC.GetParamValue("InvHead3", CN3) = True Then CN3 = UCase(CN3)
-                vData = vLogoHeight & CN0
+                If goFC.GetParamValue("InvHead0", vHead0) = True Then vHead0 = UCase(vHead0)
+                If goFC.GetParamValue("InvHead1", vHead1) = True Then vHead1 = UCase(vHead1)
+                If goFC.GetParamValue("InvHead2", vHead2) = True Then vHead2 = UCase(vHead2)
+                If goFC.GetParamValue("InvHead3", vHead3) = True Then vHead3 = UCase(vHead3)
+                vData = vLogoHeight & vHead0
                 .CtlText = vData & vbCrLf
-                If CN1 <> "" Then
-                    vData = CN1
+                If vHead1 <> "" Then
+                    vData = vHead1
                     .CtlText = vData & vbCrLf
                 End If
-                If CN2 <> "" Then
-                    vData = CN2
+                If vHead2 <> "" Then
+                    vData = vHead2
                     .CtlText = vData & vbCrLf
                 End If
-                If CN3 <> "" Then
-                    vData = CN3
+                If vHead3 <> "" Then
+                    vData = vHead3
                     .CtlText = vData & vbCrLf
                 End If
             End If
@@ -528,7 +528,7 @@ Partial Public Class frmTM88
             .FontBold = False
 
             Dim vBonusAmt As Decimal = 0
-            vPrintCheckDscp = ""
+            vOrderCustName = ""
             vPrintCheckDscp1 = ""
 
 
@@ -543,16 +543,16 @@ Partial Public Class frmTM88
                 vSQL = vSQL & " Where CustNo = " & QuotStr(mvVIPNo)
                 rsOrderH = goFC.Execute(vSQL, 0)
                 If Not rsOrderH.EOF Then
-                    vPrintCheckDscp = rsOrderH("CustName") & ""
+                    vOrderCustName = rsOrderH("CustName") & ""
                     vBonusAmt = Val(rsOrderH("TBonusAmt") & "")
                     vPrintCheckDscp1 = rsOrderH("Tel1") & "." & rsOrderH("BillAddr1") & rsOrderH("BillAddr2")
                 End If
 
                 If msPrintCheckVipName = "Y" Then
                     If Val(mvCustTotal) > 0 Then
-                        vData2 = _T("客數") & ":" & mvCustTotal & " (VIP: " & mvVIPNo & " " & vPrintCheckDscp & ")"
+                        vData2 = _T("客數") & ":" & mvCustTotal & " (VIP: " & mvVIPNo & " " & vOrderCustName & ")"
                     Else
-                        vData2 = "(VIP: " & mvVIPNo & " " & vPrintCheckDscp & ")"
+                        vData2 = "(VIP: " & mvVIPNo & " " & vOrderCustName & ")"
                     End If
                 Else
                     If Val(mvCustTotal) > 0 Then
@@ -596,7 +596,7 @@ Partial Public Class frmTM88
 
         vTemp1 = 0
         Dim vDiscTotal As Decimal = 0
-        Dim DCX As Decimal = 0
+        Dim vPreCollectAmt As Decimal = 0
 
 
         vsp.FontSize = miPrintCheckFontSize
@@ -625,7 +625,7 @@ Partial Public Class frmTM88
         Dim vND_Remark As String = ""
         vShipTerm = ""
         vShipAddr = ""
-        Dim I1 As Decimal = 0
+        Dim vDrinkAmt As Decimal = 0
         While Not rs.EOF
 
 
@@ -694,7 +694,7 @@ Partial Public Class frmTM88
             Else
                 If xAmt1 = 0 And RightFS(xItemName, 2) = ".." Then
                     ' Every GoTo Loop1 drops the row completely: no line is printed and it adds
-                    ' nothing to vCount, I1, DCX, vDiscTotal or the free total.
+                    ' nothing to vCount, vDrinkAmt, vPreCollectAmt, vDiscTotal or the free total.
                     GoTo Loop1
                 End If
                 If LeftFS(gvCustApp, 3) = "LY9" Then
@@ -863,7 +863,7 @@ Partial Public Class frmTM88
                 End Select
 
                 If LeftFS(xRefKPType, 1) = "B" Then
-                    I1 = I1 + xAmt1
+                    vDrinkAmt = vDrinkAmt + xAmt1
                 End If
 
                 vDscp = ""
@@ -925,7 +925,7 @@ Partial Public Class frmTM88
 
                 Else
                     If xRefKPType = "NI" Then
-                        DCX = DCX + xAmt1
+                        vPreCollectAmt = vPreCollectAmt + xAmt1
                     End If
 
                     ' In sort mode Y, remarks come from the ungrouped rows of the same item. Rows
@@ -1161,10 +1161,10 @@ Loop1b:
         vsp.TableBorder = tbNone
         vsp.TextAlign = taCenterBaseline
         vTempS = ">1800#>1700;"
-        If DCX <> 0 Then
-            vData2 = _T("預代收") & ":#" & Format(DCX, gAmtFmt) & _T("元") & ";"
+        If vPreCollectAmt <> 0 Then
+            vData2 = _T("預代收") & ":#" & Format(vPreCollectAmt, gAmtFmt) & _T("元") & ";"
             vsp.AddTable(vTempS, "", vData2, "", "", True)
-            xTotal = xTotal - DCX     '' 預代收要先減金額
+            xTotal = xTotal - vPreCollectAmt     '' 預代收要先減金額
         End If
 
         If vPrintCheckFreeTotal > 0 Then
@@ -1186,9 +1186,9 @@ Loop1b:
 
         End If
 
-        If Val(xPrice) > 0 Then
+        If Val(xService) > 0 Then
 
-            vData2 = mvPrintCheckServiceCap & ":" & "#" & Format(xPrice, gAmtFmt) & _T("元") & ";"    ''服务费
+            vData2 = mvPrintCheckServiceCap & ":" & "#" & Format(xService, gAmtFmt) & _T("元") & ";"    ''服务费
             vsp.AddTable(vTempS, "", vData2, "", "", True)
         End If
 
@@ -1218,7 +1218,7 @@ Loop1b:
         End If
 
         If GetSetting("AP7", "KP", "chkPrintSalesTotal", "") = "Y" Then
-            vData2 = "  " & _T("合計") & ":#" & Format(xTotal + DCX - k - vDiscTotal - vVIPDiscPrice + xPrice, gAmtFmt) & _T("元") & ";"
+            vData2 = "  " & _T("合計") & ":#" & Format(xTotal + vPreCollectAmt - k - vDiscTotal - vVIPDiscPrice + xService, gAmtFmt) & _T("元") & ";"
             vsp.TableBorder = tbBoxOut
             vsp.AddTable(vTempS, "", vData2, "", "", True)
             vsp.TableBorder = tbNone
@@ -1255,25 +1255,25 @@ Loop1b:
         End If
 
         vsp.TableBorder = tbBoxOut
-        vData2 = _T("結帳額") & ":#" & Format(xTemp2, gAmtFmt) & _T("元") & ";"    ''結帳額
+        vData2 = _T("結帳額") & ":#" & Format(xCheckAmt, gAmtFmt) & _T("元") & ";"    ''結帳額
         vsp.AddTable(vTempS, "", vData2, "", "", True)
         vsp.TableBorder = tbNone
         If gvCustApp = "SMY" Then
             vsp.FontSize = 12
             vsp.CurrentY = vsp.CurrentY + 50
-            ' Meal amount is check amount minus the I1 rows minus service. For example, 1100 - 300
+            ' Meal amount is check amount minus the vDrinkAmt rows minus service. For example, 1100 - 300
             ' - 100 gives 700.
-            vData2 = _T("餐費") & ": " & Format(xTemp2 - I1 - xPrice, gAmtFmt) & _T("元")
+            vData2 = _T("餐費") & ": " & Format(xCheckAmt - vDrinkAmt - xService, gAmtFmt) & _T("元")
             vsp.Paragraph = vData2
-            vData2 = _T("酒水") & ": " & Format(I1, gAmtFmt) & _T("元")
+            vData2 = _T("酒水") & ": " & Format(vDrinkAmt, gAmtFmt) & _T("元")
             vsp.Paragraph = vData2
-            vData2 = _T("服務費") & ": " & Format(xPrice, gAmtFmt) & _T("元")
+            vData2 = _T("服務費") & ": " & Format(xService, gAmtFmt) & _T("元")
             vsp.Paragraph = vData2
         End If
 
         If mvPrintCheckNTAmt = "Y" Then
             ' Taxable is check amount minus the NT rows. For example, 1000 - 200 gives 800.
-            vData2 = _T("免稅金額") & ": " & vNTAmt & ", " & _T("應稅") & ": " & (xTemp2 - vNTAmt)
+            vData2 = _T("免稅金額") & ": " & vNTAmt & ", " & _T("應稅") & ": " & (xCheckAmt - vNTAmt)
             vsp.FontSize = 11
             vsp.CurrentX = mvXLT + 50
             vsp.CurrentY = vsp.CurrentY + 50
@@ -1304,60 +1304,60 @@ Loop1b:
 
         End If
 
-        Dim vPayType1 As String = ""
-        Dim getPayType As String = ""
-        Dim getOPType As String = ""
-        Dim getCPType As String = ""
+        Dim vPay1Cap As String = ""
+        Dim vPay2Cap As String = ""
+        Dim vPay3Cap As String = ""
+        Dim vPay4Cap As String = ""
         '點值卡付法顯示方式pos金額含點卡金額，故在此直接拆成前台所設定付法列印
         vsp.FontSize = 11
         vsp.CurrentX = mvXLT + 50
         vsp.CurrentY = vsp.CurrentY + 50
-        ' Column PayAmt1 is shown with vPayType1, PayAmt2 with getPayType, and so on. Cash shows
+        ' Column PayAmt1 is shown with vPay1Cap, PayAmt2 with vPay2Cap, and so on. Cash shows
         ' when it is non-zero, even if negative, while the other parts show only when above 0.
         If vPayType = "X" Then 'X為含點卡金額
-            getMainPayType(vPayType1, getPayType, getOPType, getCPType)
+            getMainPayType(vPay1Cap, vPay2Cap, vPay3Cap, vPay4Cap)
             vData2 = "("
-            If vPayAmt1 <> 0 Then
-                vData2 = vData2 & _T("現金") & ":" & Format(vPayAmt1, "#,##0") & " "
+            If vCashAmt <> 0 Then
+                vData2 = vData2 & _T("現金") & ":" & Format(vCashAmt, "#,##0") & " "
+            End If
+            If vPayAmt1 > 0 Then
+                vData2 = vData2 & vPay1Cap & ":" & Format(vPayAmt1, "#,##0") & " "
             End If
             If vPayAmt2 > 0 Then
-                vData2 = vData2 & vPayType1 & ":" & Format(vPayAmt2, "#,##0") & " "
+                vData2 = vData2 & vPay2Cap & ":" & Format(vPayAmt2, "#,##0") & " "
             End If
             If vPayAmt3 > 0 Then
-                vData2 = vData2 & getPayType & ":" & Format(vPayAmt3, "#,##0") & " "
+                vData2 = vData2 & vPay3Cap & ":" & Format(vPayAmt3, "#,##0") & " "
             End If
             If vPayAmt4 > 0 Then
-                vData2 = vData2 & getOPType & ":" & Format(vPayAmt4, "#,##0") & " "
-            End If
-            If vPayAmt5 > 0 Then
-                vData2 = vData2 & getCPType & ":" & Format(vPayAmt5, "#,##0")
+                vData2 = vData2 & vPay4Cap & ":" & Format(vPayAmt4, "#,##0")
             End If
             vData2 = vData2 & ")"
             vsp.Paragraph = vData2
-        ElseIf vPayType <> "" And vPayAmt1 <> 0 Then
-            getMainPayType(vPayType1, getPayType, getOPType, getCPType)
+        ElseIf vPayType <> "" And vCashAmt <> 0 Then
+            getMainPayType(vPay1Cap, vPay2Cap, vPay3Cap, vPay4Cap)
             vData2 = "("
-            If vPayAmt1 <> 0 Then
-                vData2 = vData2 & _T("現金") & ":" & Format(vPayAmt1, "#,##0") & " "
+            If vCashAmt <> 0 Then
+                vData2 = vData2 & _T("現金") & ":" & Format(vCashAmt, "#,##0") & " "
+            End If
+            If vPayAmt1 > 0 Then
+                vData2 = vData2 & vPay1Cap & ":" & Format(vPayAmt1, "#,##0") & " "
             End If
             If vPayAmt2 > 0 Then
-                vData2 = vData2 & vPayType1 & ":" & Format(vPayAmt2, "#,##0") & " "
+                vData2 = vData2 & vPay2Cap & ":" & Format(vPayAmt2, "#,##0") & " "
             End If
             If vPayAmt3 > 0 Then
-                vData2 = vData2 & getPayType & ":" & Format(vPayAmt3, "#,##0") & " "
+                vData2 = vData2 & vPay3Cap & ":" & Format(vPayAmt3, "#,##0") & " "
             End If
             If vPayAmt4 > 0 Then
-                vData2 = vData2 & getOPType & ":" & Format(vPayAmt4, "#,##0") & " "
-            End If
-            If vPayAmt5 > 0 Then
-                vData2 = vData2 & getCPType & ":" & Format(vPayAmt5, "#,##0")
+                vData2 = vData2 & vPay4Cap & ":" & Format(vPayAmt4, "#,##0")
             End If
             vData2 = vData2 & ")"
             vsp.Paragraph = vData2
         Else
             Select Case gvCustApp
                 Case "CYT"
-                    vData2 = "(" & vS1 & ":" & Format(xTemp2, "#,##0") & ")"
+                    vData2 = "(" & vPayTypeDscp & ":" & Format(xCheckAmt, "#,##0") & ")"
                     vsp.Paragraph = vData2
             End Select
         End If

@@ -14,36 +14,36 @@ Partial Public Class frmTM88
         PrintCheck58S1 = False
 
         Dim rsH As FitsRS, rsI As FitsRS, rsC As FitsRS
-        Dim vPID As String, IPID As String
-        Dim J1 As String, iK1 As Decimal, B1 As Decimal, H1 As String, J7 As String, C1 As String, J2 As String
-        Dim J3 As String, K3 As Decimal, B3 As String, Qty3 As Decimal, J9 As String, ID3 As String, J6 As String
-        Dim vLenPID As String, vStr As String, VStr4 As String, vInvNo As String, vInvList As String, vSpace As String, vTopY As String
-        Dim iT As Integer, J6a As String, DiscAmt As Integer, custAddr As String, custAddr1 As String, VStr5 As String
-        Dim sPayTypeIDA As Integer, sPayTypeIDy As Integer, sPayDscp As String
-        Dim pICheckNo As String
-        Dim IS2 As Double, Y As String, VStr2 As String
+        Dim vPID As String, vBonusBal As String
+        Dim iStarPos As String, vItemAmt As Decimal, B1 As Decimal, vCustTelAddr As String, vItemType As String, vCustName As String, vRefKPType As String
+        Dim vItemName As String, vPrice As Decimal, vPriceCap As String, vQty As Decimal, vOrderPID As String, vRemark As String, vCardTypes As String
+        Dim vLenPID As String, vStr As String, vInvHead1 As String, vInvNo As String, vBNo As String, vSpace As String, vTopY As String
+        Dim vTax As Integer, vCardTails As String, DiscAmt As Integer, vCustRemark As String, vCustRemark1 As String, vInvHead0 As String
+        Dim sPayTypeIDA As Integer, vTotQty As Integer, sPayDscp As String
+        Dim vShowCheckNo As String
+        Dim vDepositDeduct As Double, vColFmt As String, VStr2 As String
         Dim sPayTypeID As String, mCheckAmt As Decimal, mCashAmt As Decimal, vCardType As String
-        Dim vDept As String, VAmtFmtx As String, ISUDRemark As Decimal, IQD As Decimal
-        Dim VStr3 As String, VAmtFmt As String
-        Dim C1B As String, Iq2 As String
-        Dim tTNO As String
-        Dim vPayTypeID1 As Decimal, vDate As String, vTime As String, vCustNo As String
-        Dim mBarCode1 As String, mBarCode2 As String, mhTemp As IntPtr
-        Dim vPayTypeID2 As Decimal, vPayTypeID3 As Decimal, vPayTypeID4 As Decimal
-        Dim tB2 As String
-        Dim mNonTaxAmt As Decimal
-        Dim AllowStock As Decimal, BStock As Decimal, C1A As String
-        Dim Iq3 As String, [iS] As Integer
+        Dim vDelMark As String, vInvHead3 As String, vDeductAmt As Decimal, vPreCollectAmt As Decimal
+        Dim VStr3 As String, vInvHead2 As String
+        Dim vItemText As String, vHeadLine As String
+        Dim vTypeNo As String
+        Dim vPayAmt1 As Decimal, vDate As String, vTime As String, vCustNo As String
+        Dim mBarCode1 As String, mBarCode2 As String, mhPrinter As IntPtr
+        Dim vPayAmt2 As Decimal, vPayAmt3 As Decimal, vPayAmt4 As Decimal
+        Dim vCheckRemark As String
+        Dim mOrderAmt As Decimal
+        Dim vLineDelQty As Decimal, vLineQty As Decimal, C1A As String
+        Dim Iq3 As String, vService As Integer
         Dim vMemo As String
-        Dim C2 As String
-        Dim IQD2 As Decimal
+        Dim vRePrintFlag As String
+        Dim vTaxFreeAmt As Decimal
 
-        ' C2 is appended after the pay description on the check-number line, which carries it only
+        ' vRePrintFlag is appended after the pay description on the check-number line, which carries it only
         ' for settled checks.
         If pvRePrintFlag = "" Then
-            C2 = ""
+            vRePrintFlag = ""
         Else
-            C2 = pvRePrintFlag
+            vRePrintFlag = pvRePrintFlag
         End If
 
         vStr = vsp.Device
@@ -75,15 +75,15 @@ Partial Public Class frmTM88
         mCheckAmt = Val(rsH.Item("CheckAmt") & "")
         vTime = rsH.Item("BillTime") & ""
         vCustNo = rsH.Item("CustNO") & ""
-        [iS] = Val(rsH.Item("Service") & "")
-        mNonTaxAmt = Val(rsH.Item("OrderAmt") & "")
-        iT = Val(rsH.Item("Tax") & "")
+        vService = Val(rsH.Item("Service") & "")
+        mOrderAmt = Val(rsH.Item("OrderAmt") & "")
+        vTax = Val(rsH.Item("Tax") & "")
         DiscAmt = Val(rsH.Item("Discount") & "")
-        ISUDRemark = Val(rsH.Item("DeductAmt") & "")
+        vDeductAmt = Val(rsH.Item("DeductAmt") & "")
         mvCustTotal = Val(rsH.Item("CustTotal") & "")
         mvServID = rsH.Item("ServID") & ""
         mvUserID = rsH.Item("UserID") & ""
-        tB2 = rsH.Item("Remark") & ""
+        vCheckRemark = rsH.Item("Remark") & ""
         mvVIPNo = rsH.Item("VIPNo") & ""
         '印條碼
         If mvPrintCheckBarCode <> "" Then
@@ -91,21 +91,21 @@ Partial Public Class frmTM88
             mBarCode2 = Mid(mvPrintCheckBarCode, 5)
             ' If the printer cannot be opened, the function returns False before anything else is
             ' printed.
-            If EscP_Open(pvCPrinter, mhTemp) = False Then
+            If EscP_Open(pvCPrinter, mhPrinter) = False Then
                 VStr2 = _T("出單機連線錯誤", "") & ":" & pvCPrinter
                 frmMsg.ShowMsg(VStr2, "", False)
                 Exit Function
             End If
-            EscBarCode(mhTemp, mBarCode1, mBarCode2, mCheckAmt, pvCheckNo)
-            EscP_Close(mhTemp)
+            EscBarCode(mhPrinter, mBarCode1, mBarCode2, mCheckAmt, pvCheckNo)
+            EscP_Close(mhPrinter)
         End If
 
 
         mCashAmt = Val(rsH.Item("CashAmt") & "")
-        vPayTypeID1 = Val(rsH.Item("PayAmt1") & "")
-        vPayTypeID2 = Val(rsH.Item("PayAmt2") & "")
-        vPayTypeID3 = Val(rsH.Item("PayAmt3") & "")
-        vPayTypeID4 = Val(rsH.Item("PayAmt4") & "")
+        vPayAmt1 = Val(rsH.Item("PayAmt1") & "")
+        vPayAmt2 = Val(rsH.Item("PayAmt2") & "")
+        vPayAmt3 = Val(rsH.Item("PayAmt3") & "")
+        vPayAmt4 = Val(rsH.Item("PayAmt4") & "")
         sPayTypeID = rsH.Item("PayType") & ""
 
         sPayDscp = ""
@@ -132,9 +132,9 @@ Partial Public Class frmTM88
 
         '得到發票號碼範圍
         vInvNo = ""
-        J6a = ""
-        J6 = ""
-        vInvList = ""
+        vCardTails = ""
+        vCardTypes = ""
+        vBNo = ""
         ' A non-empty BillTime marks a settled check. Invoice numbers and the settled wording
         ' print only in that case.
         If vTime <> "" And msPrintCheckInvNo = "Y" Then
@@ -146,7 +146,7 @@ Partial Public Class frmTM88
             Do While rsI.EOF = False
                 Iq3 = rsI.Item("Remark") & ""
                 If rsI.Item("BNo") & "" <> "" Then
-                    vInvList = rsI.Item("BNo") & ""
+                    vBNo = rsI.Item("BNo") & ""
                 End If
                 ' Only the last four characters of a "C/N:" remark are kept, so "C/N:12345678"
                 ' becomes "5678". Any other remark contributes an empty entry.
@@ -160,12 +160,12 @@ Partial Public Class frmTM88
                 ' the same invoice. An empty card type or C/N still adds its slash.
                 If vInvNo = "" Then
                     vInvNo = rsI.Item("InvNo") & ""
-                    J6 = rsI.Item("CardType") & ""
-                    J6a = Iq3
+                    vCardTypes = rsI.Item("CardType") & ""
+                    vCardTails = Iq3
                 Else
                     vInvNo = vInvNo & "/" & rsI.Item("InvNo") & ""
-                    J6 = J6 & "/" & rsI.Item("CardType") & ""
-                    J6a = J6a & "/" & Iq3
+                    vCardTypes = vCardTypes & "/" & rsI.Item("CardType") & ""
+                    vCardTails = vCardTails & "/" & Iq3
                 End If
                 rsI.MoveNext()
             Loop
@@ -174,7 +174,7 @@ Partial Public Class frmTM88
         ' entry is on.
         If sPayDscp = _T("信用卡", "") Then
             If gvInputCardType = "Y" Then
-                mvPayTypeDscp = mvPayTypeDscp & "" & J6
+                mvPayTypeDscp = mvPayTypeDscp & "" & vCardTypes
             End If
         End If
 
@@ -304,36 +304,36 @@ Partial Public Class frmTM88
 
             '印單號
             .FontSize = miPrintCheckFontSize - 1
-            VStr5 = ""
-            VStr4 = ""
-            VAmtFmt = ""
-            VAmtFmtx = ""
+            vInvHead0 = ""
+            vInvHead1 = ""
+            vInvHead2 = ""
+            vInvHead3 = ""
             If msPrintCheckInvHead = "Y" Then
-                If goFC.GetParamValue("InvHead0", VStr5) = True Then
-                    VStr5 = UCase(VStr5)
+                If goFC.GetParamValue("InvHead0", vInvHead0) = True Then
+                    vInvHead0 = UCase(vInvHead0)
                 End If
-                If goFC.GetParamValue("InvHead1", VStr4) = True Then
-                    VStr4 = UCase(VStr4)
+                If goFC.GetParamValue("InvHead1", vInvHead1) = True Then
+                    vInvHead1 = UCase(vInvHead1)
                 End If
-                If goFC.GetParamValue("InvHead2", VAmtFmt) = True Then
-                    VAmtFmt = UCase(VAmtFmt)
+                If goFC.GetParamValue("InvHead2", vInvHead2) = True Then
+                    vInvHead2 = UCase(vInvHead2)
                 End If
-                If goFC.GetParamValue("InvHead3", VAmtFmtx) = True Then
-                    VAmtFmtx = UCase(VAmtFmtx)
+                If goFC.GetParamValue("InvHead3", vInvHead3) = True Then
+                    vInvHead3 = UCase(vInvHead3)
                 End If
-                Iq2 = vSpace & VStr5
-                .CtlText = Iq2 & vbCrLf
-                If VStr4 <> "" Then
-                    Iq2 = VStr4
-                    .CtlText = Iq2 & vbCrLf
+                vHeadLine = vSpace & vInvHead0
+                .CtlText = vHeadLine & vbCrLf
+                If vInvHead1 <> "" Then
+                    vHeadLine = vInvHead1
+                    .CtlText = vHeadLine & vbCrLf
                 End If
-                If VAmtFmt <> "" Then
-                    Iq2 = VAmtFmt
-                    .CtlText = Iq2 & vbCrLf
+                If vInvHead2 <> "" Then
+                    vHeadLine = vInvHead2
+                    .CtlText = vHeadLine & vbCrLf
                 End If
-                If VAmtFmtx <> "" Then
-                    Iq2 = VAmtFmtx
-                    .CtlText = Iq2 & vbCrLf
+                If vInvHead3 <> "" Then
+                    vHeadLine = vInvHead3
+                    .CtlText = vHeadLine & vbCrLf
                 End If
             End If
 
@@ -371,7 +371,7 @@ Partial Public Class frmTM88
                 .CtlText = _T("人員", "") & ":" & FixLenLeft(mvUserID, 6) & vbCrLf
             Else
                 If msPrintCheckNoNo <> "Y" Then
-                    .CtlText = _T("單號", "") & ":" & Iq3 & " " & mvPayTypeDscp & "" & C2 & vbCrLf
+                    .CtlText = _T("單號", "") & ":" & Iq3 & " " & mvPayTypeDscp & "" & vRePrintFlag & vbCrLf
                 End If
                 If mvPrintCheckNoTime <> "Y" Then
                     .CtlText = _T("印單", "") & ":" & Format(Now, "HH:mm") & "   "
@@ -387,8 +387,8 @@ Partial Public Class frmTM88
                 rsH = goFC.Execute(vSQL)
 
                 If rsH.EOF = False Then
-                    C1B = rsH.Item("Remark") & ""
-                    .CtlText = C1B & vbCrLf
+                    vItemText = rsH.Item("Remark") & ""
+                    .CtlText = vItemText & vbCrLf
                 End If
             End If
 
@@ -404,9 +404,9 @@ Partial Public Class frmTM88
             End If
 
             .FontBold = False
-            IPID = 0
-            C1 = ""
-            H1 = ""
+            vBonusBal = 0
+            vCustName = ""
+            vCustTelAddr = ""
             '客數及VIP
             If mvVIPNo = "" Then
                 If Val(mvCustTotal) > 0 Then
@@ -419,12 +419,12 @@ Partial Public Class frmTM88
                 vSQL = vSQL & " Where CustNo = " & QuotStr(mvVIPNo)
                 rsC = goFC.Execute(vSQL)
                 If rsC.EOF = False Then
-                    C1 = rsC.Item("CustName") & ""
-                    IPID = Val(rsC.Item("TBonusAmt") & "")
-                    H1 = rsC.Item("Tel1") & "." & rsC.Item("BillAddr1") & rsC.Item("BillAddr2")
+                    vCustName = rsC.Item("CustName") & ""
+                    vBonusBal = Val(rsC.Item("TBonusAmt") & "")
+                    vCustTelAddr = rsC.Item("Tel1") & "." & rsC.Item("BillAddr1") & rsC.Item("BillAddr2")
                 End If
                 If msPrintCheckVipName = "Y" Then
-                    vStr = _T("客數", "") & ":" & mvCustTotal & " (VIP: " & mvVIPNo & " " & C1 & ")"
+                    vStr = _T("客數", "") & ":" & mvCustTotal & " (VIP: " & mvVIPNo & " " & vCustName & ")"
                 Else
                     vStr = _T("客數", "") & ":" & mvCustTotal & " (VIP:" & mvVIPNo & ")"
                 End If
@@ -441,55 +441,55 @@ Partial Public Class frmTM88
 
             If vTime <> "" And msPrintCheckInvNo = "Y" Then
                 vStr = _T("發票號碼", "") & ": " & vInvNo
-                If J6a <> "" Then
-                    vStr = vStr & " C/N:" & J6a
+                If vCardTails <> "" Then
+                    vStr = vStr & " C/N:" & vCardTails
                 End If
                 vsp.Paragraph = vStr
             End If
 
 
             '印品名
-            Y = "<1580#^490#>690"
+            vColFmt = "<1580#^490#>690"
             ' Both layouts total 2760 (1580+490+690 and 1520+490+750). Only the split between the
             ' name and amount columns differs.
             If gvCustApp = "DORRALIO" Then
-                Y = "<1520#^490#>750"
+                vColFmt = "<1520#^490#>750"
             End If
             .DrawLine(mvXLT, .CurrentY, 2800, .CurrentY)
             .TableBorder = TableBorderSettings.tbNone
             vStr = "      " & _T("品名", "") & "#" & _T("數量", "") & "#" & _T("金額", "") & ";"
-            .AddTable(Y, "", vStr)
+            .AddTable(vColFmt, "", vStr)
             .FontBold = False
             .DrawLine(mvXLT, .CurrentY, 2800, .CurrentY)
             .CurrentY = .CurrentY + 20
         End With
 
-        Dim C3 As Decimal, C2A As Decimal
-        C3 = 0
-        IQD = 0
+        Dim vDeductSum As Decimal, C2A As Decimal
+        vDeductSum = 0
+        vPreCollectAmt = 0
         vsp.FontSize = 10
         vsp.TableBorder = TableBorderSettings.tbNone
         ' This must match the heading layout so the item columns line up under the headings.
-        Y = "<1580#^490#>690"
+        vColFmt = "<1580#^490#>690"
         If gvCustApp = "DORRALIO" Then
-            Y = "<1520#^490#>750"
+            vColFmt = "<1520#^490#>750"
         End If
 
-        sPayTypeIDy = 0
-        IS2 = 0
+        vTotQty = 0
+        vDepositDeduct = 0
         C2A = 0
-        IQD2 = 0
+        vTaxFreeAmt = 0
         Do While rsI.EOF = False
-            J3 = rsI.Item("ItemName") & ""
-            J7 = rsI.Item("ItemType") & ""
-            B3 = rsI.Item("PriceCap") & ""
-            K3 = Val(rsI.Item("Price") & "" & "")
-            tTNO = Val(rsI.Item("TypeNo") & "")
-            Qty3 = Val(rsI.Item("Qty") & "")
-            iK1 = Val(rsI.Item("Amt") & "")
-            J9 = rsI.Item("OrderPID") & ""
+            vItemName = rsI.Item("ItemName") & ""
+            vItemType = rsI.Item("ItemType") & ""
+            vPriceCap = rsI.Item("PriceCap") & ""
+            vPrice = Val(rsI.Item("Price") & "" & "")
+            vTypeNo = Val(rsI.Item("TypeNo") & "")
+            vQty = Val(rsI.Item("Qty") & "")
+            vItemAmt = Val(rsI.Item("Amt") & "")
+            vOrderPID = rsI.Item("OrderPID") & ""
             C1A = rsI.Item("ServType") & ""
-            J2 = rsI.Item("RefKPType") & ""
+            vRefKPType = rsI.Item("RefKPType") & ""
             Iq3 = rsI.Item("ItemName") & ""
 
             If msPrintCheckSort = "NR" Then
@@ -497,23 +497,23 @@ Partial Public Class frmTM88
                 ' select it. Its value is subtracted from the quantity: Qty 3, DelMark 1 and Price
                 ' 120 give Qty 2 and amount 240. A line reduced to zero drops out at the
                 ' zero-quantity check.
-                vDept = rsI.Item("DelMark") & ""
-                If ValFS(vDept) > 0 Then
-                    Qty3 = Qty3 - ValFS(vDept)
-                    iK1 = Qty3 * K3
+                vDelMark = rsI.Item("DelMark") & ""
+                If ValFS(vDelMark) > 0 Then
+                    vQty = vQty - ValFS(vDelMark)
+                    vItemAmt = vQty * vPrice
                 End If
             End If
 
 
             ' For names ending in ")", the regular and small size captions are dropped, leaving
             ' only the name.
-            If J3.EndsWith(")") Then
-                Select Case B3
+            If vItemName.EndsWith(")") Then
+                Select Case vPriceCap
                     Case _T("例", ""), _T("小", "")
-                        B3 = ""
+                        vPriceCap = ""
                 End Select
             End If
-            C1B = J3
+            vItemText = vItemName
 
             ' The service type is appended unless the table name begins with one of the three
             ' takeaway or delivery prefixes, or the option turns it off.
@@ -522,156 +522,156 @@ Partial Public Class frmTM88
                     Select Case Mid(vPID, 1, 2)
                         Case _T("外賣", ""), _T("外帶", ""), _T("外送", "")
                         Case Else
-                            C1B = C1B & "[" & C1A & "]"
+                            vItemText = vItemText & "[" & C1A & "]"
                     End Select
                 End If
             End If
 
             ' A TypeNo of 100 or more, or item type "ND", gets a trailing "*".
-            If ValFS(tTNO) >= 100 Or J7 = "ND" Then
-                C1B = C1B & "*"
+            If ValFS(vTypeNo) >= 100 Or vItemType = "ND" Then
+                vItemText = vItemText & "*"
             End If
 
             '併單桌
-            If J9 <> mvOrderPID Then
-                vStr = " ." & _T("併單桌", "") & ":" & J9 & ".##;"
-                vsp.AddTable(Y, "", vStr)
-                mvOrderPID = J9
+            If vOrderPID <> mvOrderPID Then
+                vStr = " ." & _T("併單桌", "") & ":" & vOrderPID & ".##;"
+                vsp.AddTable(vColFmt, "", vStr)
+                mvOrderPID = vOrderPID
             End If
 
 
             ' This check comes after the merged-table heading and the "NR" adjustment, so lines
             ' with nothing left to charge drop out here.
-            If Qty3 = 0 Then GoTo NextRec
-            Select Case J7
+            If vQty = 0 Then GoTo NextRec
+            Select Case vItemType
                 Case "S1", "SN"
                     Select Case msPrintCheckSkip
                         Case "Y"
                             ' A zero-price line of this type takes its price from the numeric
                             ' Remark of the matching menu item, but only when that value is
                             ' positive.
-                            If K3 = 0 Then
+                            If vPrice = 0 Then
                                 B1 = 0
                                 vSQL = "Select Remark From MenuItem"
-                                vSQL = vSQL & " Where ItemName = " & QuotStr(J3)
-                                vSQL = vSQL & "   And TypeNo = " & ValFS(tTNO)
+                                vSQL = vSQL & " Where ItemName = " & QuotStr(vItemName)
+                                vSQL = vSQL & "   And TypeNo = " & ValFS(vTypeNo)
                                 rsH = goFC.Execute(vSQL)
                                 If rsH.EOF = False Then
                                     B1 = Val(rsH.Item("Remark") & "")
                                     If B1 > 0 Then
-                                        K3 = B1
-                                        iK1 = K3 * Qty3
+                                        vPrice = B1
+                                        vItemAmt = vPrice * vQty
                                     End If
                                 End If
                             End If
                         Case "S"
                             ' Skip mode "S" takes the price from the name: "Soup*85" with Qty 2
                             ' prints "Soup" at price 85 with amount 170. A "*" in first place is
-                            ' ignored because J1 must exceed 1.
-                            J1 = InStr(1, J3, "*")
-                            If J1 > 1 Then
-                                C1B = Mid(J3, 1, J1 - 1)
-                                K3 = Val(Mid(J3, J1 + 1))
-                                iK1 = K3 * Qty3
+                            ' ignored because iStarPos must exceed 1.
+                            iStarPos = InStr(1, vItemName, "*")
+                            If iStarPos > 1 Then
+                                vItemText = Mid(vItemName, 1, iStarPos - 1)
+                                vPrice = Val(Mid(vItemName, iStarPos + 1))
+                                vItemAmt = vPrice * vQty
                             End If
                         Case "F"
-                            If iK1 = 0 Then GoTo NextRec
+                            If vItemAmt = 0 Then GoTo NextRec
                     End Select
                 Case "S2", "S3", "SX"
                     Select Case msPrintCheckSkip
                         Case "Y"
-                            If iK1 = 0 Then GoTo NextRec
-                            If K3 > 0 And Mid(J3, 1, 1) = "^" Then GoTo NextRec
-                            C1B = " -" & C1B
+                            If vItemAmt = 0 Then GoTo NextRec
+                            If vPrice > 0 And Mid(vItemName, 1, 1) = "^" Then GoTo NextRec
+                            vItemText = " -" & vItemText
                         Case "S"
-                            J1 = InStr(1, J3, "*")
-                            If J1 > 1 Then
-                                C1B = Mid(J3, 1, J1 - 1)
-                                K3 = Val(Mid(J3, J1 + 1))
-                                iK1 = K3 * Qty3
+                            iStarPos = InStr(1, vItemName, "*")
+                            If iStarPos > 1 Then
+                                vItemText = Mid(vItemName, 1, iStarPos - 1)
+                                vPrice = Val(Mid(vItemName, iStarPos + 1))
+                                vItemAmt = vPrice * vQty
                             Else
                                 GoTo NextRec
                             End If
                         Case "F"
-                            If iK1 = 0 Then GoTo NextRec
+                            If vItemAmt = 0 Then GoTo NextRec
                         Case Else
-                            C1B = " -" & C1B
+                            vItemText = " -" & vItemText
                     End Select
                     ' The item count printed under the list counts only non-negative-price lines
                     ' of these types, of "NT" and of the default case. S1, SN and the A1/T1/AN/TN
                     ' group never add to it.
-                    If K3 >= 0 Then
-                        sPayTypeIDy = sPayTypeIDy + Qty3
+                    If vPrice >= 0 Then
+                        vTotQty = vTotQty + vQty
                     End If
                 Case "A1", "T1", "AN", "TN"
                     Select Case msPrintCheckSkip
                         Case "S"
-                            J1 = InStr(1, J3, "*")
-                            If J1 > 1 Then
-                                C1B = Mid(J3, 1, J1 - 1)
-                                K3 = Val(Mid(J3, J1 + 1))
-                                iK1 = K3 * Qty3
+                            iStarPos = InStr(1, vItemName, "*")
+                            If iStarPos > 1 Then
+                                vItemText = Mid(vItemName, 1, iStarPos - 1)
+                                vPrice = Val(Mid(vItemName, iStarPos + 1))
+                                vItemAmt = vPrice * vQty
                             Else
-                                If iK1 = 0 Then GoTo NextRec
-                                If Mid(J3, 1, 1) = "^" Then GoTo NextRec
+                                If vItemAmt = 0 Then GoTo NextRec
+                                If Mid(vItemName, 1, 1) = "^" Then GoTo NextRec
                             End If
                         Case "Y"
-                            If iK1 = 0 Then GoTo NextRec
-                            If K3 > 0 And Mid(J3, 1, 1) = "^" Then GoTo NextRec
+                            If vItemAmt = 0 Then GoTo NextRec
+                            If vPrice > 0 And Mid(vItemName, 1, 1) = "^" Then GoTo NextRec
                         Case "F"
-                            If iK1 = 0 Then GoTo NextRec
+                            If vItemAmt = 0 Then GoTo NextRec
                     End Select
-                    C1B = " (" & C1B & ") "
+                    vItemText = " (" & vItemText & ") "
                 Case "NT"
                     ' NT amounts are totalled for the tax-free figure. That figure is printed
                     ' together with CheckAmt minus it as the taxable part.
-                    IQD2 = IQD2 + iK1
-                    If K3 >= 0 Then
-                        sPayTypeIDy = sPayTypeIDy + Qty3
+                    vTaxFreeAmt = vTaxFreeAmt + vItemAmt
+                    If vPrice >= 0 Then
+                        vTotQty = vTotQty + vQty
                     End If
                 Case Else
                     Select Case msPrintCheckSkip
                         Case "F"
-                            If iK1 = 0 Then GoTo NextRec
+                            If vItemAmt = 0 Then GoTo NextRec
                     End Select
-                    If K3 >= 0 Then
-                        sPayTypeIDy = sPayTypeIDy + Qty3
+                    If vPrice >= 0 Then
+                        vTotQty = vTotQty + vQty
                     End If
             End Select
 
-            ID3 = ""
-            If K3 < 0 Then
-                ' Deposit deductions are summed into IS2 and never printed as item lines. They
+            vRemark = ""
+            If vPrice < 0 Then
+                ' Deposit deductions are summed into vDepositDeduct and never printed as item lines. They
                 ' appear once, as a total, below the list.
-                If J3 = _T("訂金抵扣", "") Then
-                    IS2 = IS2 + Val(iK1)
+                If vItemName = _T("訂金抵扣", "") Then
+                    vDepositDeduct = vDepositDeduct + Val(vItemAmt)
                     GoTo NextRec
                 End If
 
-                ' With this option, qualifying deductions are summed into C3 and not listed.
-                ' Expense lines are never summed into C3 and always print.
+                ' With this option, qualifying deductions are summed into vDeductSum and not listed.
+                ' Expense lines are never summed into vDeductSum and always print.
                 If mvChkNoDeductDetail = "Y" Then
-                    If J3 <> _T("支出", "") Then
-                        Select Case J7
+                    If vItemName <> _T("支出", "") Then
+                        Select Case vItemType
                             Case "IA", "NS", "SN", "SX"
-                                C3 = C3 + Val(iK1)
+                                vDeductSum = vDeductSum + Val(vItemAmt)
                                 GoTo NextRec
                             Case Else
-                                If J2 = "" Then
-                                    C3 = C3 + Val(iK1)
+                                If vRefKPType = "" Then
+                                    vDeductSum = vDeductSum + Val(vItemAmt)
                                     GoTo NextRec
                                 End If
                         End Select
                     End If
                 End If
                 If msPrintCheckSort = "Y" Then
-                    If J3 <> _T("支出", "") Then
-                        Select Case J7
+                    If vItemName <> _T("支出", "") Then
+                        Select Case vItemType
                             Case "IA", "NS", "SN", "SX"
-                                C3 = C3 + Val(iK1)
+                                vDeductSum = vDeductSum + Val(vItemAmt)
                             Case Else
-                                If J2 = "" Then
-                                    C3 = C3 + Val(iK1)
+                                If vRefKPType = "" Then
+                                    vDeductSum = vDeductSum + Val(vItemAmt)
                                 End If
                         End Select
                     End If
@@ -680,89 +680,89 @@ Partial Public Class frmTM88
                     vSQL = "Select Remark, Amt "
                     vSQL = vSQL & " From ORDERI"
                     vSQL = vSQL & " WHERE RefCheckNo = " & QuotStr(pvCheckNo)
-                    vSQL = vSQL & "   AND OrderPID = " & QuotStr(J9)
-                    vSQL = vSQL & "   AND ItemName = " & QuotStr(J3)
-                    vSQL = vSQL & "   AND Price = " & Val(K3)
+                    vSQL = vSQL & "   AND OrderPID = " & QuotStr(vOrderPID)
+                    vSQL = vSQL & "   AND ItemName = " & QuotStr(vItemName)
+                    vSQL = vSQL & "   AND Price = " & Val(vPrice)
                     vSQL = vSQL & " order by OrderTime"
                     rsH = goFC.Execute(vSQL)
                     Do While rsH.EOF = False
-                        ID3 = ID3 & rsH.Item("Remark")
+                        vRemark = vRemark & rsH.Item("Remark")
                         rsH.MoveNext()
                     Loop
-                    If Len(ID3) > 20 Then ID3 = Mid(ID3, 1, 20)
+                    If Len(vRemark) > 20 Then vRemark = Mid(vRemark, 1, 20)
                 Else
-                    If J3 <> _T("支出", "") Then
-                        Select Case J7
+                    If vItemName <> _T("支出", "") Then
+                        Select Case vItemType
                             Case "IA", "NS", "SN", "SX"
-                                C3 = C3 + iK1
+                                vDeductSum = vDeductSum + vItemAmt
                             Case Else
-                                If J2 = "" Then
-                                    C3 = C3 + iK1
+                                If vRefKPType = "" Then
+                                    vDeductSum = vDeductSum + vItemAmt
                                 End If
                         End Select
                     End If
-                    ID3 = rsI.Item("Remark") & ""
+                    vRemark = rsI.Item("Remark") & ""
                 End If
             Else
-                ' NI amounts are totalled as IQD, which is shown on its own line and taken out of
+                ' NI amounts are totalled as vPreCollectAmt, which is shown on its own line and taken out of
                 ' the consumption figure.
-                If J2 = "NI" Then
-                    IQD = IQD + iK1
+                If vRefKPType = "NI" Then
+                    vPreCollectAmt = vPreCollectAmt + vItemAmt
                 End If
 
                 If msPrintCheckItemRemark = "Y" Then
                     If msPrintCheckSort = "Y" Then
-                        ID3 = ""
+                        vRemark = ""
                         vSQL = "Select Qty, DelMark , Remark "
                         vSQL = vSQL & " From ORDERI"
                         vSQL = vSQL & " WHERE RefCheckNo = " & QuotStr(pvCheckNo)
-                        vSQL = vSQL & "   AND OrderPID = " & QuotStr(J9)
-                        vSQL = vSQL & "   AND ItemName = " & QuotStr(J3)
-                        vSQL = vSQL & "   AND TypeNo = " & ValFS(tTNO)
-                        vSQL = vSQL & "   AND Price = " & ValFS(K3)
+                        vSQL = vSQL & "   AND OrderPID = " & QuotStr(vOrderPID)
+                        vSQL = vSQL & "   AND ItemName = " & QuotStr(vItemName)
+                        vSQL = vSQL & "   AND TypeNo = " & ValFS(vTypeNo)
+                        vSQL = vSQL & "   AND Price = " & ValFS(vPrice)
                         vSQL = vSQL & "   AND Qty > 0 "
                         rsH = goFC.Execute(vSQL)
                         Do While rsH.EOF = False
-                            BStock = ValFS(rsH.Item("Qty") & "")
-                            AllowStock = Val(rsH.Item("DelMark") & "")
+                            vLineQty = ValFS(rsH.Item("Qty") & "")
+                            vLineDelQty = Val(rsH.Item("DelMark") & "")
                             ' Rows whose quantity equals DelMark add no remark. The remaining rows
                             ' are joined with "/".
-                            If BStock = AllowStock Then
+                            If vLineQty = vLineDelQty Then
                             Else
-                                If ID3 = "" Then
-                                    ID3 = rsH.Item("Remark") & ""
+                                If vRemark = "" Then
+                                    vRemark = rsH.Item("Remark") & ""
                                 Else
-                                    ID3 = ID3 & "/" & rsH.Item("Remark")
+                                    vRemark = vRemark & "/" & rsH.Item("Remark")
                                 End If
                             End If
 
                             rsH.MoveNext()
                         Loop
                     Else
-                        ID3 = rsI.Item("Remark") & ""
+                        vRemark = rsI.Item("Remark") & ""
                     End If
                 End If
             End If
 
 
             vStr = ""
-            If B3 = "" Then
-                vStr = vStr & C1B & "#"
+            If vPriceCap = "" Then
+                vStr = vStr & vItemText & "#"
             Else
                 ' For the market-price caption, the unit price goes in parentheses in place of the
                 ' caption.
-                If B3 = _T("時價", "") Then
-                    vStr = vStr & C1B & "(" & K3 & ")#"
+                If vPriceCap = _T("時價", "") Then
+                    vStr = vStr & vItemText & "(" & vPrice & ")#"
                 Else
-                    vStr = vStr & C1B & "-" & B3 & "#"
+                    vStr = vStr & vItemText & "-" & vPriceCap & "#"
                 End If
             End If
 
-            vStr = vStr & Qty3 & "#"
-            vStr = vStr & iK1 & ";"
-            vsp.AddTable(Y, "", vStr)
-            If ID3 <> "" Then
-                vsp.AddTable("3000", "", "  [" & ID3 & "]")
+            vStr = vStr & vQty & "#"
+            vStr = vStr & vItemAmt & ";"
+            vsp.AddTable(vColFmt, "", vStr)
+            If vRemark <> "" Then
+                vsp.AddTable("3000", "", "  [" & vRemark & "]")
             End If
 
 ' Every skip in the loop jumps here so MoveNext still runs; jumping past it would read the same
@@ -774,18 +774,18 @@ NextRec:
         vsp.DrawLine(mvXLT, vsp.CurrentY, 2800, vsp.CurrentY)
 
         If GetSetting("AP7", "WS", "chkCountItem", "") = "Y" Then
-            vStr = "<" & _T("合計", "") & ":" & sPayTypeIDy & _T("份", "") & ">"
+            vStr = "<" & _T("合計", "") & ":" & vTotQty & _T("份", "") & ">"
             vsp.Paragraph = vStr
         End If
 
-        pICheckNo = ""
+        vShowCheckNo = ""
         If GetSetting("AP7", "KP", "CheckFreeRemark", "") = "Y" Then
-            pICheckNo = "Y"
+            vShowCheckNo = "Y"
         End If
 
         ' Free items get their own list only in grouped mode when the skip mode is not "F".
         If msPrintCheckSort = "Y" And msPrintCheckSkip <> "F" Then
-            If pICheckNo = "Y" Then
+            If vShowCheckNo = "Y" Then
                 vSQL = "SELECT i.OrderPID "
                 vSQL = vSQL & "   , i.ItemName"
                 vSQL = vSQL & "   , PriceType, PriceCap, i.ServType, i.Price, i.Remark "
@@ -813,14 +813,14 @@ NextRec:
 
             rsI = goFC.Execute(vSQL)
             Do While rsI.EOF = False
-                J3 = rsI.Item("ItemName") & ""
-                B3 = rsI.Item("PriceCap") & ""
-                Qty3 = Val(rsI.Item("Qty") & "")
-                K3 = Val(rsI.Item("Price") & "")
+                vItemName = rsI.Item("ItemName") & ""
+                vPriceCap = rsI.Item("PriceCap") & ""
+                vQty = Val(rsI.Item("Qty") & "")
+                vPrice = Val(rsI.Item("Price") & "")
                 ' The value shown for a free item is quantity times list price. It appears only
                 ' when positive and not suppressed by mvPrintCheckNoFreeAmt.
-                B1 = Qty3 * K3
-                If pICheckNo = "Y" Then
+                B1 = vQty * vPrice
+                If vShowCheckNo = "Y" Then
                     C1A = rsI.Item("Remark") & ""
                 Else
                     C1A = ""
@@ -832,22 +832,22 @@ NextRec:
                 Else
                     vCardType = C1A
                 End If
-                If Qty3 = 0 Then GoTo NextFreeRec
+                If vQty = 0 Then GoTo NextFreeRec
                 If mvPrintCheckNoFreeAmt = "Y" Then B1 = 0
                 vStr = ""
-                If B3 = "" Then
-                    vStr = vStr & J3
+                If vPriceCap = "" Then
+                    vStr = vStr & vItemName
                 Else
-                    vStr = vStr & J3 & "-" & B3
+                    vStr = vStr & vItemName & "-" & vPriceCap
                 End If
                 If B1 > 0 Then
                     vStr = vStr & "(" & B1 & ")#"
                 Else
                     vStr = vStr & "#"
                 End If
-                vStr = vStr & Qty3 & "#"
+                vStr = vStr & vQty & "#"
                 vStr = vStr & vCardType & ";"
-                vsp.AddTable(Y, "", vStr)
+                vsp.AddTable(vColFmt, "", vStr)
 NextFreeRec:
                 rsI.MoveNext()
             Loop
@@ -858,29 +858,29 @@ NextFreeRec:
         vsp.FontBold = True
         vsp.TableBorder = TableBorderSettings.tbNone
         vsp.TextAlign = TextAlignSettings.taCenterBottom
-        Y = ">1450#>1350;"
+        vColFmt = ">1450#>1350;"
 
-        If IQD <> 0 Then
-            vStr = _T("預代收", "") & ":#" & Format(IQD, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
-            mNonTaxAmt = mNonTaxAmt - IQD
+        If vPreCollectAmt <> 0 Then
+            vStr = _T("預代收", "") & ":#" & Format(vPreCollectAmt, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
+            mOrderAmt = mOrderAmt - vPreCollectAmt
         End If
 
 
-        If C3 + IS2 <> 0 Then
-            ' C3 and IS2 are sums of negative-price lines, so subtracting them adds the deductions
-            ' back. OrderAmt 900 with C3 of -100 prints 1000, and the deduction line below then
+        If vDeductSum + vDepositDeduct <> 0 Then
+            ' vDeductSum and vDepositDeduct are sums of negative-price lines, so subtracting them adds the deductions
+            ' back. OrderAmt 900 with vDeductSum of -100 prints 1000, and the deduction line below then
             ' shows -100.
-            vStr = _T("消費額", "") & ":#" & Format(mNonTaxAmt - C3 - IS2, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+            vStr = _T("消費額", "") & ":#" & Format(mOrderAmt - vDeductSum - vDepositDeduct, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         Else
-            vStr = _T("消費額", "") & ":#" & Format(mNonTaxAmt, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+            vStr = _T("消費額", "") & ":#" & Format(mOrderAmt, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
-        If Val([iS]) > 0 Then
-            vStr = mvPrintCheckServiceCap & ":" & "#" & Format([iS], gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+        If Val(vService) > 0 Then
+            vStr = mvPrintCheckServiceCap & ":" & "#" & Format(vService, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
         ' The setting forces the plain discount label. Otherwise a remark longer than three
@@ -888,56 +888,56 @@ NextFreeRec:
         If Val(DiscAmt) > 0 Then
             If GetSetting("AP7", "KP", "chkNoDiscountNote", "") = "Y" Then
                 vStr = _T("折扣", "") & ":#-" & Format(DiscAmt, gAmtFmt) & _T("元", "") & ";"
-            ElseIf Len(tB2) > 3 Then
-                vStr = "(" & tB2 & ")#-" & Format(DiscAmt, gAmtFmt) & _T("元", "") & ";"
-            ElseIf tB2 = "" Then
+            ElseIf Len(vCheckRemark) > 3 Then
+                vStr = "(" & vCheckRemark & ")#-" & Format(DiscAmt, gAmtFmt) & _T("元", "") & ";"
+            ElseIf vCheckRemark = "" Then
                 vStr = _T("折扣", "") & ":#-" & Format(DiscAmt, gAmtFmt) & _T("元", "") & ";"
             Else
-                vStr = _T("折扣", "") & ":(" & tB2 & ")#-" & Format(DiscAmt, gAmtFmt) & _T("元", "") & ";"
+                vStr = _T("折扣", "") & ":(" & vCheckRemark & ")#-" & Format(DiscAmt, gAmtFmt) & _T("元", "") & ";"
             End If
-            vsp.AddTable(Y, "", vStr, "", "", True)
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
         If GetSetting("AP7", "KP", "chkPrintSalesTotal", "") = "Y" Then
-            ' Adding IQD undoes its earlier subtraction from mNonTaxAmt. OrderAmt 900, IQD 100,
-            ' discount 50, C3 -100, IS2 0 and service 90 give 800 + 100 - 50 + 100 + 90 = 1040.
-            vStr = "  " & _T("合計", "") & ":#" & Format(mNonTaxAmt + IQD - DiscAmt - C3 - IS2 + [iS], gAmtFmt) & _T("元", "") & ";"
+            ' Adding vPreCollectAmt undoes its earlier subtraction from mOrderAmt. OrderAmt 900, vPreCollectAmt 100,
+            ' discount 50, vDeductSum -100, vDepositDeduct 0 and service 90 give 800 + 100 - 50 + 100 + 90 = 1040.
+            vStr = "  " & _T("合計", "") & ":#" & Format(mOrderAmt + vPreCollectAmt - DiscAmt - vDeductSum - vDepositDeduct + vService, gAmtFmt) & _T("元", "") & ";"
             vsp.TableBorder = TableBorderSettings.tbTop
-            vsp.AddTable(Y, "", vStr, "", "", True)
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
             vsp.TableBorder = TableBorderSettings.tbNone
         End If
 
-        If C3 <> 0 Then
-            ' C3 is already negative, so no minus sign is added here. The discount line differs:
+        If vDeductSum <> 0 Then
+            ' vDeductSum is already negative, so no minus sign is added here. The discount line differs:
             ' it prints only positive values behind a "-".
-            vStr = _T("抵扣額", "") & ":#" & Format(C3, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+            vStr = _T("抵扣額", "") & ":#" & Format(vDeductSum, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
 
-        If IS2 <> 0 Then
-            vStr = _T("訂金抵扣", "") & ":#" & Format(IS2, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+        If vDepositDeduct <> 0 Then
+            vStr = _T("訂金抵扣", "") & ":#" & Format(vDepositDeduct, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
-        If Val(iT) > 0 Then
-            vStr = mvTaxCap & "#" & Format(iT, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+        If Val(vTax) > 0 Then
+            vStr = mvTaxCap & "#" & Format(vTax, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
 
-        If Val(ISUDRemark) <> 0 Then
-            vStr = gvDeductAmtCap & "#-" & Format(ISUDRemark, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(Y, "", vStr, "", "", True)
+        If Val(vDeductAmt) <> 0 Then
+            vStr = gvDeductAmtCap & "#-" & Format(vDeductAmt, gAmtFmt) & _T("元", "") & ";"
+            vsp.AddTable(vColFmt, "", vStr, "", "", True)
         End If
 
         vsp.TableBorder = TableBorderSettings.tbTop
         ' The amount due comes from the stored CheckAmt, not from the figures printed above.
         vStr = _T("結帳額", "") & ":#" & Format(mCheckAmt, gAmtFmt) & _T("元", "") & ";"
-        vsp.AddTable(Y, "", vStr, "", "", True)
+        vsp.AddTable(vColFmt, "", vStr, "", "", True)
         vsp.TableBorder = TableBorderSettings.tbNone
         If mvPrintCheckNTAmt = "Y" Then
-            vStr = _T("免稅金額", "") & ": " & IQD2 & ", " & _T("應稅", "") & ": " & mCheckAmt - IQD2
+            vStr = _T("免稅金額", "") & ": " & vTaxFreeAmt & ", " & _T("應稅", "") & ": " & mCheckAmt - vTaxFreeAmt
             vsp.FontSize = 11
             vsp.CurrentX = mvXLT + 50
             vsp.CurrentY = vsp.CurrentY + 50
@@ -959,17 +959,17 @@ NextFreeRec:
             If mCashAmt <> 0 Then
                 vStr = vStr & _T("現金", "") & ":" & Format(mCashAmt, "#,##0") & " "
             End If
-            If vPayTypeID1 > 0 Then
-                vStr = vStr & vPayTypeDscpx & ":" & Format(vPayTypeID1, "#,##0") & " "
+            If vPayAmt1 > 0 Then
+                vStr = vStr & vPayTypeDscpx & ":" & Format(vPayAmt1, "#,##0") & " "
             End If
-            If vPayTypeID2 > 0 Then
-                vStr = vStr & vPayTypeDscp2x & ":" & Format(vPayTypeID2, "#,##0") & " "
+            If vPayAmt2 > 0 Then
+                vStr = vStr & vPayTypeDscp2x & ":" & Format(vPayAmt2, "#,##0") & " "
             End If
-            If vPayTypeID3 > 0 Then
-                vStr = vStr & vPayTypeDscp3x & ":" & Format(vPayTypeID3, "#,##0") & " "
+            If vPayAmt3 > 0 Then
+                vStr = vStr & vPayTypeDscp3x & ":" & Format(vPayAmt3, "#,##0") & " "
             End If
-            If vPayTypeID4 > 0 Then
-                vStr = vStr & vPayTypeDscp4x & ":" & Format(vPayTypeID4, "#,##0")
+            If vPayAmt4 > 0 Then
+                vStr = vStr & vPayTypeDscp4x & ":" & Format(vPayAmt4, "#,##0")
             End If
             vStr = vStr & ")"
             vsp.FontSize = 11
@@ -982,17 +982,17 @@ NextFreeRec:
             If mCashAmt <> 0 Then
                 vStr = vStr & _T("現金", "") & ":" & Format(mCashAmt, "#,##0") & " "
             End If
-            If vPayTypeID1 > 0 Then
-                vStr = vStr & vPayTypeDscpx & ":" & Format(vPayTypeID1, "#,##0") & " "
+            If vPayAmt1 > 0 Then
+                vStr = vStr & vPayTypeDscpx & ":" & Format(vPayAmt1, "#,##0") & " "
             End If
-            If vPayTypeID2 > 0 Then
-                vStr = vStr & vPayTypeDscp2x & ":" & Format(vPayTypeID2, "#,##0") & " "
+            If vPayAmt2 > 0 Then
+                vStr = vStr & vPayTypeDscp2x & ":" & Format(vPayAmt2, "#,##0") & " "
             End If
-            If vPayTypeID3 > 0 Then
-                vStr = vStr & vPayTypeDscp3x & ":" & Format(vPayTypeID3, "#,##0") & " "
+            If vPayAmt3 > 0 Then
+                vStr = vStr & vPayTypeDscp3x & ":" & Format(vPayAmt3, "#,##0") & " "
             End If
-            If vPayTypeID4 > 0 Then
-                vStr = vStr & vPayTypeDscp4x & ":" & Format(vPayTypeID4, "#,##0")
+            If vPayAmt4 > 0 Then
+                vStr = vStr & vPayTypeDscp4x & ":" & Format(vPayAmt4, "#,##0")
             End If
             vStr = vStr & ")"
             vsp.FontSize = 11
@@ -1037,7 +1037,7 @@ NextFreeRec:
 
         ' Y is reused here. It stays empty unless the earliest FileDate of the check's orders is
         ' found, so the slip remark below prints either way.
-        Y = ""
+        vColFmt = ""
         If mvPrintCheckEnterTime = "Y" Then
             vSQL = "SELECT *"
             vSQL = vSQL & " FROM ORDERH h "
@@ -1045,27 +1045,27 @@ NextFreeRec:
             vSQL = vSQL & " order by FileDate "
             rsH = goFC.Execute(vSQL)
             If rsH.EOF = False Then
-                Y = "<" & _T("入座時間", "") & ":" & FormatFS(rsH.Item("FileDate"), "HH:mm") & ">"
+                vColFmt = "<" & _T("入座時間", "") & ":" & FormatFS(rsH.Item("FileDate"), "HH:mm") & ">"
             End If
         End If
 
         vsp.CurrentX = mvXLT + 50
         vsp.FontBold = False
         vsp.FontSize = 10
-        vsp.Paragraph = Y & " " & mvSlipRemark
+        vsp.Paragraph = vColFmt & " " & mvSlipRemark
 
         If gsBatchKey <> "" Then
             sPayTypeIDA = 1
         End If
         If mvVIPNo <> "" Then
-            VStr4 = goFC.Param("PrintCheckCustAddr", "")
-            If VStr4 = "Y" Then
+            vInvHead1 = goFC.Param("PrintCheckCustAddr", "")
+            If vInvHead1 = "Y" Then
                 vCardType = ""
                 vStr = ""
-                VAmtFmt = ""
+                vInvHead2 = ""
                 VStr3 = ""
-                custAddr = ""
-                custAddr1 = ""
+                vCustRemark = ""
+                vCustRemark1 = ""
                 vSQL = "Select CUSTNO, CUSTNAME, Tel1 , BillAddr1 , BillAddr2, Remark, Remark1 From Cust "
                 vSQL = vSQL & " Where CustNo = " & QuotStr(mvVIPNo)
 
@@ -1074,15 +1074,15 @@ NextFreeRec:
                     VStr3 = rsC.Item("CustName") & ""
                     vCardType = rsC.Item("Tel1") & ""
                     vStr = rsC.Item("BillAddr1") & ""
-                    VAmtFmt = rsC.Item("BillAddr2") & ""
-                    custAddr1 = rsC.Item("Remark1") & ""
-                    custAddr = rsC.Item("Remark") & ""
+                    vInvHead2 = rsC.Item("BillAddr2") & ""
+                    vCustRemark1 = rsC.Item("Remark1") & ""
+                    vCustRemark = rsC.Item("Remark") & ""
                 End If
                 vsp.Paragraph = "."
                 vsp.Paragraph = _T("客戶", "") & ":" & VStr3
                 vsp.Paragraph = _T("電話", "") & ":" & vCardType
-                vsp.Paragraph = _T("地址", "") & ":" & vStr & "" & VAmtFmt
-                vsp.Paragraph = _T("備註", "") & ":" & custAddr & "" & custAddr1
+                vsp.Paragraph = _T("地址", "") & ":" & vStr & "" & vInvHead2
+                vsp.Paragraph = _T("備註", "") & ":" & vCustRemark & "" & vCustRemark1
             End If
         End If
 
@@ -1118,7 +1118,7 @@ NextFreeRec:
 
 ExitHere:
         On Error Resume Next
-        EscP_Close(mhTemp)
+        EscP_Close(mhPrinter)
         Exit Function
 ErrHand:
         ErrorProc("frmTM88_PrintCheck58S1")

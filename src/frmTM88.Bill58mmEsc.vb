@@ -6,7 +6,7 @@ Partial Public Class frmTM88
                   Optional ByVal pvChangeMsg As String = "",
                   Optional ByVal pvRePrintFlag As String = "") As Boolean
 
-        Dim bcdHxx As IntPtr
+        Dim vhPrinter As IntPtr
 
         On Error GoTo errHand
         PrintCheck58mm = False
@@ -18,7 +18,7 @@ Partial Public Class frmTM88
 
         Dim vstrData As String
         Dim vPayType As String
-        Dim v_CEditor As String = ""
+        Dim v_CEscDH As String = ""
         Dim vrsPID As String
         vstrData = ""
 
@@ -29,7 +29,7 @@ Partial Public Class frmTM88
         Dim vbarCodePID As String
 
         Dim vBillTime As Object
-        Dim v_CCardNo As String
+        Dim v_CCardType As String
         Dim v_CCustNo As Object
 
         Dim v_CCashAmt As Object
@@ -43,8 +43,8 @@ Partial Public Class frmTM88
         Dim v_CAddOn As Object
 
         Dim vItemRemark As String
-        Dim vItemRemark1 As String
-        Dim vItemRemark2 As String
+        Dim vInvHead1 As String
+        Dim vInvHead2 As String
         Dim vRemark As String
         Dim vInvNo As String
 
@@ -54,13 +54,13 @@ Partial Public Class frmTM88
         Dim vItemType As Object
         Dim v_vItemName As String
         Dim v_vAddOn As Object
-        Dim vPlanAmt As Decimal
+        Dim vOrderAmt As Decimal
         Dim vPID As String
 
-        Dim vpayType2 As String
-        Dim vpayType3 As String
-        Dim vpayType4 As String
-        Dim vpayType5 As String
+        Dim vPay1Cap As String
+        Dim vPay2Cap As String
+        Dim vPay3Cap As String
+        Dim vPay4Cap As String
 
         Dim v_CDeduct As Object
         Dim v_CPayAmt1 As Object
@@ -75,7 +75,7 @@ Partial Public Class frmTM88
         Dim v_CQty As Decimal
         Dim vRefKPType As Object
         Dim vCheckRemark As String
-        Dim getCardType As Object
+        Dim vRePrintFlag As Object
         Dim v_CAmt As Decimal
 
         Dim v_CServiceAmt As Decimal
@@ -90,14 +90,14 @@ Partial Public Class frmTM88
         Dim vCountFree As Object
         Dim v_CTitle As String
         Dim v_CServDscp As Object
-        Dim bcdI As Integer
+        Dim vRecAffected As Integer
 
         If pvRePrintFlag = "" Then
-            getCardType = ""
+            vRePrintFlag = ""
         Else
-            getCardType = pvRePrintFlag
+            vRePrintFlag = pvRePrintFlag
         End If
-        If Not EP_Open(pvCPrinter, bcdHxx, 9600, 0) Then
+        If Not EP_Open(pvCPrinter, vhPrinter, 9600, 0) Then
             vMsg = _T("出單機連線錯誤") & ":" & pvCPrinter
             frmMsg.ShowMsg(vMsg)
             GoTo lExit
@@ -105,26 +105,26 @@ Partial Public Class frmTM88
 
         vPayTypeDscp = ""
         If pvRePrintFlag = "" Then
-            getCardType = ""
+            vRePrintFlag = ""
         Else
-            getCardType = pvRePrintFlag
+            vRePrintFlag = pvRePrintFlag
         End If
 
         DoEvents()
 
         vstrData = Chr(27) & "@"
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         DoEvents()
         vstrData = Chr(27) & "a" & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vSQL = "SELECT *"
         vSQL = vSQL & " From OCHECK"
         vSQL = vSQL & " WHERE CheckNo = " & QuotStr(pvCheckNo)
         vSQL = vSQL & " ORDER BY CheckNo"
-        bcdI = 0
-        oRst2 = goFC.Execute(vSQL, bcdI)
+        vRecAffected = 0
+        oRst2 = goFC.Execute(vSQL, vRecAffected)
         If oRst2.EOF Then GoTo lExit
 
         v_CCheckDate = oRst2("CheckDate") & ""
@@ -132,7 +132,7 @@ Partial Public Class frmTM88
 
         vBillTime = oRst2("BillTime") & ""
         v_CServiceAmt = ValFS(oRst2("Service") & "")
-        vPlanAmt = Val(oRst2("OrderAmt") & "")
+        vOrderAmt = Val(oRst2("OrderAmt") & "")
         v_CTaxAmt = ValFS(oRst2("Tax") & "")
         v_CDiscAmt = ValFS(oRst2("Discount") & "")
         v_CDeductAmt = ValFS(oRst2("DeductAmt") & "")
@@ -175,29 +175,29 @@ Partial Public Class frmTM88
 
 
         vInvNo = ""
-        v_CCardNo = ""
+        v_CCardType = ""
         If vBillTime <> "" And msPrintCheckInvNo = "Y" Then
             '加入發票號
             vSQL = "Select * From INVOICE "
             vSQL = vSQL & " WHERE CheckNo = " & QuotStr(pvCheckNo)
             vSQL = vSQL & "   AND DelMark = '' "
             vSQL = vSQL & " ORDER BY InvNo"
-            bcdI = 0
-            oRst = goFC.Execute(vSQL, bcdI)
+            vRecAffected = 0
+            oRst = goFC.Execute(vSQL, vRecAffected)
             Do While Not oRst.EOF
                 If vInvNo = "" Then
                     vInvNo = oRst("InvNo") & ""
-                    v_CCardNo = oRst("CardType") & ""
+                    v_CCardType = oRst("CardType") & ""
                 Else
                     vInvNo = vInvNo & "/" & oRst("InvNo") & ""
-                    v_CCardNo = v_CCardNo & "/" & oRst("CardType") & ""
+                    v_CCardType = v_CCardType & "/" & oRst("CardType") & ""
                 End If
                 oRst.MoveNext()
             Loop
         End If
         If vPayType = _T("信用卡") Then '10.18.2006 增加列印信用卡末四碼
             If gvInputCardType = "Y" Then
-                mvPayTypeDscp = mvPayTypeDscp & "" & v_CCardNo
+                mvPayTypeDscp = mvPayTypeDscp & "" & v_CCardType
             End If
         End If
         vTableName = ""
@@ -222,8 +222,8 @@ Partial Public Class frmTM88
             vSQL = vSQL & " WHERE RefCheckNo = " & QuotStr(pvCheckNo)
             vSQL = vSQL & " order by OrderPID, OrderTime, ListNo"
         End If
-        bcdI = 0
-        oRst = goFC.Execute(vSQL, bcdI)
+        vRecAffected = 0
+        oRst = goFC.Execute(vSQL, vRecAffected)
 
         If Not oRst.EOF Then
             vrsPID = oRst("OrderPID") & ""
@@ -235,8 +235,8 @@ Partial Public Class frmTM88
             vSQL = vSQL & " FROM ORDERH h "
             vSQL = vSQL & " WHERE CheckNo = " & QuotStr(pvCheckNo)
             vSQL = vSQL & " order by OrderPID "
-            bcdI = 0
-            oRst1 = goFC.Execute(vSQL, bcdI)
+            vRecAffected = 0
+            oRst1 = goFC.Execute(vSQL, vRecAffected)
             If Not oRst1.EOF Then
                 vrsPID = oRst1("OrderPID") & ""
                 vTableName = oRst1("TblName") & ""
@@ -246,19 +246,19 @@ Partial Public Class frmTM88
 
         If gvCustApp = "TALNONOR" Then
             vstrData = Chr(27) & "!0"
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
 
             vstrData = Chr(28) & "!" & Chr(12)
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
 
             vstrData = "    " & gCorpName & vbCrLf
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
 
             vstrData = Chr(27) & "!" & Chr(0)
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
 
             vstrData = Chr(28) & "!" & Chr(0)
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         End If
 
@@ -278,13 +278,13 @@ Partial Public Class frmTM88
         End If
 
         vstrData = Chr(27) & "!0"
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = Chr(28) & "!" & Chr(12)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = Chr(27) & "a" & Chr(0) & ""
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
         If mvPrintCheckNoTblName = "Y" Then
         Else
             If msPrintNoSeqNo = "Y" Then
@@ -292,81 +292,81 @@ Partial Public Class frmTM88
             Else
                 vstrData = "[" & _T("帳單") & "] " & vTableName & "-" & vTableSeq & vbCrLf
             End If
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         vstrData = Chr(27) & "!" & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = Chr(28) & "!" & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = Chr(27) & "a" & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)         '靠左列印
+        EP_Put(pvCPrinter, vhPrinter, vstrData)         '靠左列印
 
-        EscSetSpace(bcdHxx)
+        EscSetSpace(vhPrinter)
 
         vItemRemark = ""
-        vItemRemark1 = ""
-        vItemRemark2 = ""
+        vInvHead1 = ""
+        vInvHead2 = ""
         vRemark = ""
         If msPrintCheckInvHead = "Y" Then
             If goFC.GetParamValue("InvHead0", vItemRemark) Then vItemRemark = UCase(vItemRemark)
-            If goFC.GetParamValue("InvHead1", vItemRemark1) Then vItemRemark1 = UCase(vItemRemark1)
-            If goFC.GetParamValue("InvHead2", vItemRemark2) Then vItemRemark2 = UCase(vItemRemark2)
+            If goFC.GetParamValue("InvHead1", vInvHead1) Then vInvHead1 = UCase(vInvHead1)
+            If goFC.GetParamValue("InvHead2", vInvHead2) Then vInvHead2 = UCase(vInvHead2)
             If goFC.GetParamValue("InvHead3", vRemark) Then vRemark = UCase(vRemark)
 
             vstrData = Chr(27) & "a" & Chr(1) & ""
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
             vstrData = "" & vItemRemark
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
-            If vItemRemark1 <> "" Then
-                vstrData = vItemRemark1
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
+            If vInvHead1 <> "" Then
+                vstrData = vInvHead1
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             End If
-            If vItemRemark2 <> "" Then
-                vstrData = vItemRemark2
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+            If vInvHead2 <> "" Then
+                vstrData = vInvHead2
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             End If
-            If vItemRemark1 & vItemRemark2 = "" Then
+            If vInvHead1 & vInvHead2 = "" Then
                 vRemark = ""
             End If
             If vRemark <> "" Then
                 vstrData = vRemark
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             End If
             vstrData = Chr(27) & "a" & Chr(0) & ""
-            EP_Put(pvCPrinter, bcdHxx, vstrData)           'set Print Left
+            EP_Put(pvCPrinter, vhPrinter, vstrData)           'set Print Left
         End If
         If msPrintCheckNoNo <> "Y" Then
-            vstrData = "" & _T("單號") & ": " & vPrintCheckNo & " " & mvPayTypeDscp & "" & getCardType
+            vstrData = "" & _T("單號") & ": " & vPrintCheckNo & " " & mvPayTypeDscp & "" & vRePrintFlag
         Else
-            vstrData = " " & mvPayTypeDscp & "" & getCardType
+            vstrData = " " & mvPayTypeDscp & "" & vRePrintFlag
         End If
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
         If v_CCustNo <> "" Then
             If Len(v_CCustNo) >= 16 And v_CPayType <> "" Then
                 vstrData = "[XXXX-XXXX-XXXX-" & RightFS(v_CCustNo, 4) & "]"
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             Else
                 vstrData = "[" & v_CCustNo & "]"
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             End If
         End If
 
         If mvUserID = "" Then
             vstrData = "" & _T("機台") & ": " & gPOSID
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         Else
             vstrData = "" & _T("收銀") & ": " & mvUserID
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
         If Val(v_CCustTotal) < 1 Then
             vstrData = _T("印單") & ": " & gOPDate & "  " & Format$(Now, "HH:mm")
         Else
             vstrData = _T("印單") & ": " & gOPDate & "  " & Format$(Now, "HH:mm")
         End If
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         If v_CVipNo <> "" Then
             vstrData = "" & _T("會員編號") & ": " & v_CVipNo & ""
@@ -374,8 +374,8 @@ Partial Public Class frmTM88
                 vSQL = "select CustNo, CustName, TBonusAmt, TPoint "
                 vSQL = vSQL & " From CUST "
                 vSQL = vSQL & " Where CustNo = " & QuotStr(v_CVipNo)
-                bcdI = 0
-                oRst2 = goFC.Execute(vSQL, bcdI)
+                vRecAffected = 0
+                oRst2 = goFC.Execute(vSQL, vRecAffected)
                 If Not oRst2.EOF Then
                     If Val(gdVIPPointRate) > 0 Then
                         vstrData = _T("會員") & ": " & oRst2("CustName") & "(" & v_CVipNo & ")" & " " & _T("點數") & ":" & oRst2("TPoint")
@@ -385,33 +385,33 @@ Partial Public Class frmTM88
                     v_CVipBonus = Val(oRst2("TBonusAmt") & "")
                 End If
             End If
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         If vBillTime <> "" And msPrintCheckInvNo = "Y" Then
             vstrData = _T("發票號碼") & ": " & vInvNo
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         vstrData = Chr(27) & "!" & Chr(0)
         vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = "------------------------------"
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = " " & _T("品名") & " x " & _T("數量") & "             " & _T("金額")
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = "------------------------------"
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
-        v_CEditor = GetSetting("AP7", "KP", "EscP_DH", "")
-        If v_CEditor = "Y" Then
+        v_CEscDH = GetSetting("AP7", "KP", "EscP_DH", "")
+        If v_CEscDH = "Y" Then
             vstrData = Chr(27) & "!" & Chr(16)
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
             vstrData = Chr(28) & "!" & Chr(8)
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
         End If
 
         v_CCount = 0
@@ -454,11 +454,11 @@ Partial Public Class frmTM88
             If vPID <> mvOrderPID Then      '併單桌_Modify 20070108
                 vstrData = " ." & _T("併單桌") & ":" & vPID & "."
                 vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-                EP_Put(pvCPrinter, bcdHxx, vstrData)
+                EP_Put(pvCPrinter, vhPrinter, vstrData)
 
                 vstrData = Chr(27) & "d" & Chr(1)
                 vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-                EP_Put(pvCPrinter, bcdHxx, vstrData)
+                EP_Put(pvCPrinter, vhPrinter, vstrData)
                 mvOrderPID = vPID
             End If
             If v_CQty = 0 Then GoTo NextRecord
@@ -471,8 +471,8 @@ Partial Public Class frmTM88
                         vSQL = "Select Remark From MenuItem"
                         vSQL = vSQL & " Where ItemName = " & QuotStr(vItemName)
                         vSQL = vSQL & "   And TypeNo = " & Val(v_CTypeNo)
-                        bcdI = 0
-                        oRst1 = goFC.Execute(vSQL, bcdI)
+                        vRecAffected = 0
+                        oRst1 = goFC.Execute(vSQL, vRecAffected)
                         If Not oRst1.EOF Then
                             vCountFree = Val(oRst1("Remark") & "")
                             If vCountFree > 0 Then
@@ -526,8 +526,8 @@ Partial Public Class frmTM88
                     vSQL = vSQL & "   AND ItemName = " & QuotStr(vItemName)
                     vSQL = vSQL & "   AND Price = " & Val(v_CChgPrice)
                     vSQL = vSQL & " order by OrderTime"
-                    bcdI = 0
-                    oRst1 = goFC.Execute(vSQL, bcdI)
+                    vRecAffected = 0
+                    oRst1 = goFC.Execute(vSQL, vRecAffected)
                     Do While Not oRst1.EOF
 
                         If vItemName <> _T("支出") Then
@@ -565,8 +565,8 @@ Partial Public Class frmTM88
                         vSQL = vSQL & "   AND ItemName = " & QuotStr(vItemName)
                         vSQL = vSQL & "   AND Price = " & Val(v_CChgPrice)
                         vSQL = vSQL & " order by OrderTime"
-                        bcdI = 0
-                        oRst1 = goFC.Execute(vSQL, bcdI)
+                        vRecAffected = 0
+                        oRst1 = goFC.Execute(vSQL, vRecAffected)
                         Do While Not oRst1.EOF
                             vItemRemark = vItemRemark & oRst1("Remark")
                             oRst1.MoveNext()
@@ -601,11 +601,11 @@ Partial Public Class frmTM88
                 If LenB(v_vItemName) <= 24 Then
                     vstrData = FixLenLeft(v_vItemName, 24)
                     vstrData = vstrData & " " & _T("招待")
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                 Else
                     vstrData = FixLenLeft(v_vItemName, 24)
                     vstrData = vstrData & " " & _T("招待")
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                 End If
             Else
                 If vPriceCap = "" Then
@@ -619,12 +619,12 @@ Partial Public Class frmTM88
                 If LenB(v_vItemName) <= 24 Then
                     vstrData = FixLenLeft(v_vItemName, 24)
                     vstrData = vstrData & " " & FixLenRight(FormatFS(v_CAmt, gAmtFmt), 5)
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                 Else
                     vstrData = v_vItemName
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                     vstrData = Space(25) & FixLenRight(FormatFS(v_CAmt, gAmtFmt), 5)
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                 End If
             End If
 NextRecord:
@@ -644,8 +644,8 @@ NextRecord:
             vSQL = vSQL & "   , i.ItemName"
             vSQL = vSQL & "   , PriceType, PriceCap, i.ServType, i.Price "
             vSQL = vSQL & " ORDER BY i.OrderPID, i.ItemName, PriceType, PriceCap, i.ServType"
-            bcdI = 0
-            oRst = goFC.Execute(vSQL, bcdI)
+            vRecAffected = 0
+            oRst = goFC.Execute(vSQL, vRecAffected)
             Do While Not oRst.EOF
                 vItemName = oRst("ItemName") & ""
                 vPriceCap = oRst("PriceCap") & ""
@@ -674,11 +674,11 @@ NextRecord:
                 If LenB(v_vItemName) <= 24 Then
                     vstrData = FixLenLeft(v_vItemName, 24)
                     vstrData = vstrData & " " & _T("招待")
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                 Else
                     vstrData = FixLenLeft(v_vItemName, 24)
                     vstrData = vstrData & " " & _T("招待")
-                    EP_Line(pvCPrinter, bcdHxx, vstrData)
+                    EP_Line(pvCPrinter, vhPrinter, vstrData)
                 End If
 NextCheckItem:
                 oRst.MoveNext()
@@ -687,28 +687,28 @@ NextCheckItem:
         End If
 
         vstrData = Chr(27) & "!" & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)     '還原大小
+        EP_Put(pvCPrinter, vhPrinter, vstrData)     '還原大小
 
         vstrData = Chr(28) & "!" & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = "------------------------------"
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         If GetSetting("AP7", "WS", "chkCountItem", "") = "Y" Then
             vstrData = "                  <" & _T("合計") & ": " & v_CCount & _T("份") & ">"
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         If v_CDeduct <> 0 Then
-            vstrData = "" & _T("消費額") & ": " & FixLenRight(Format$(vPlanAmt - v_CDeduct, gAmtFmt), 8) & _
+            vstrData = "" & _T("消費額") & ": " & FixLenRight(Format$(vOrderAmt - v_CDeduct, gAmtFmt), 8) & _
         _T("元")
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         Else
 
-            vstrData = "" & _T("消費額") & ": " & FixLenRight(Format$(vPlanAmt, gAmtFmt), 8) & _
+            vstrData = "" & _T("消費額") & ": " & FixLenRight(Format$(vOrderAmt, gAmtFmt), 8) & _
         _T("元")
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         End If
 
@@ -716,14 +716,14 @@ NextCheckItem:
             vstrData = FixLenRight(Format$(v_CServiceAmt, gAmtFmt), 8) & _
            _T("元")
             vstrData = mvPrintCheckServiceCap & ": " & vstrData
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
 
         If v_CDeduct <> 0 Then
             vstrData = "" & _T("抵扣額") & ": " & FixLenRight(Format$(v_CDeduct, gAmtFmt), 8) & _
         _T("元")
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         If Val(v_CDiscAmt) > 0 Then
@@ -741,7 +741,7 @@ NextCheckItem:
                 End If
                 vstrData = "折扣額: " & vstrData
             End If
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         If Val(v_CTaxAmt) > 0 Then
@@ -749,7 +749,7 @@ NextCheckItem:
            _T("元") & " "
 
             vstrData = mvTaxCap & ":" & vstrData        '2003/03/03 需可由參數設定
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         If Val(v_CDeductAmt) <> 0 Then
@@ -760,37 +760,37 @@ NextCheckItem:
             If gvCustCheckType = "4" Then    '20081017 POS列印額度餘額
                 vstrData = vstrData & ", " & _T("餘額") & ": " & Format$(v_CVipBonus, "#,##0")   '2009/01/12 目前會員餘額
             End If
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         If vTableName = _T("會員加值") Then
             If gvCustCheckType = "4" Then    '20081017 POS列印額度餘額
                 vstrData = _T("加值後餘額") & ": " & Format$(v_CVipBonus, "#,##0")   '2009/01/12 目前會員餘額
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             End If
         End If
 
 
         vstrData = ""
-        EP_Line(pvCPrinter, bcdHxx, vstrData)      '空一行
+        EP_Line(pvCPrinter, vhPrinter, vstrData)      '空一行
 
         vstrData = Chr(27) & "!0"
         vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
         vstrData = Chr(28) & "!" & Chr(12)      '使用倍高倍寬
         vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = _T("總計") & ":" & Format(v_CCheckAmt, gAmtFmt) & _T("元")
         vstrData = FixLenLeft(vstrData, PASSTHROUGH)
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         vstrData = Chr(27) & "!" & Chr(0)         ''還原正常大小
         vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
         vstrData = Chr(28) & "!" & Chr(0)
         vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         If msPrintCheckChange = "Y" And vBillTime <> "" Then    '餘額_Add 20070328
             If pvChangeMsg = "" Then
@@ -800,11 +800,11 @@ NextCheckItem:
             End If
             If v_CServDscp <> "" Then
                 vstrData = v_CServDscp
-                EP_Put(pvCPrinter, bcdHxx, vstrData)
+                EP_Put(pvCPrinter, vhPrinter, vstrData)
             End If
         End If
         vstrData = ""
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         vstrData2 = ""
         vbarCodePID = ""
@@ -812,23 +812,23 @@ NextCheckItem:
             vstrData2 = Mid$(pvBarCodeNo, 1, 3)
             vbarCodePID = Mid$(pvBarCodeNo, 5)
         End If
-        EscBarCode(bcdHxx, vstrData2, vbarCodePID, v_CCheckAmt, pvCheckNo)
+        EscBarCode(vhPrinter, vstrData2, vbarCodePID, v_CCheckAmt, pvCheckNo)
 
         vstrData = ""
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
 
-        vpayType2 = ""
-        vpayType3 = ""
-        vpayType4 = ""
-        vpayType5 = ""
+        vPay1Cap = ""
+        vPay2Cap = ""
+        vPay3Cap = ""
+        vPay4Cap = ""
 
         vstrData = ""
 
         If v_CPayType = "X" Then
-            Call getMainPayType(vpayType2, vpayType3, vpayType4, vpayType5)
+            Call getMainPayType(vPay1Cap, vPay2Cap, vPay3Cap, vPay4Cap)
 
             vstrData = "  ("
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
             vstrData = ""
 
             If v_CCashAmt <> 0 Then
@@ -836,54 +836,54 @@ NextCheckItem:
             End If
 
             If v_CPayAmt1 > 0 Then
-                vstrData = vstrData & vpayType2 & ":" & Format(v_CPayAmt1, gAmtFmt) & " "
+                vstrData = vstrData & vPay1Cap & ":" & Format(v_CPayAmt1, gAmtFmt) & " "
             End If
 
             If v_CPayAmt2 > 0 Then
-                vstrData = vstrData & vpayType3 & ":" & Format(v_CPayAmt2, gAmtFmt) & " "
+                vstrData = vstrData & vPay2Cap & ":" & Format(v_CPayAmt2, gAmtFmt) & " "
             End If
 
             If v_CPayAmt3 > 0 Then
-                vstrData = vstrData & vpayType4 & ":" & Format(v_CPayAmt3, gAmtFmt) & " "
+                vstrData = vstrData & vPay3Cap & ":" & Format(v_CPayAmt3, gAmtFmt) & " "
             End If
 
             If v_CPayAmt4 > 0 Then
-                vstrData = vstrData & vpayType5 & ":" & Format(v_CPayAmt4, gAmtFmt)
+                vstrData = vstrData & vPay4Cap & ":" & Format(v_CPayAmt4, gAmtFmt)
             End If
 
-            EP_Put(pvCPrinter, bcdHxx, vstrData)
+            EP_Put(pvCPrinter, vhPrinter, vstrData)
 
             vstrData = ")"
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
 
         Else    '2002/08/27 修正多種付款方式沒有印到
             If v_CPayType <> "" And v_CCashAmt <> 0 Then
-                Call getMainPayType(vpayType2, vpayType3, vpayType4, vpayType5)
+                Call getMainPayType(vPay1Cap, vPay2Cap, vPay3Cap, vPay4Cap)
                 vstrData = "  ("
-                EP_Put(pvCPrinter, bcdHxx, vstrData)
+                EP_Put(pvCPrinter, vhPrinter, vstrData)
                 vstrData = ""
                 If v_CCashAmt <> 0 Then
                     vstrData = vstrData & _T("現金") & ":" & Format(v_CCashAmt, gAmtFmt) & " "   '2002/09/21 加空白
                 End If
                 If v_CPayAmt1 > 0 Then
-                    vstrData = vstrData & vpayType2 & ":" & Format(v_CPayAmt1, gAmtFmt) & " "   '2002/09/21 加空白
+                    vstrData = vstrData & vPay1Cap & ":" & Format(v_CPayAmt1, gAmtFmt) & " "   '2002/09/21 加空白
                 End If
 
                 If v_CPayAmt2 > 0 Then
-                    vstrData = vstrData & vpayType3 & ":" & Format(v_CPayAmt2, gAmtFmt) & " "   '2002/09/21 加空白
+                    vstrData = vstrData & vPay2Cap & ":" & Format(v_CPayAmt2, gAmtFmt) & " "   '2002/09/21 加空白
                 End If
 
                 If v_CPayAmt3 > 0 Then
-                    vstrData = vstrData & vpayType4 & ":" & Format(v_CPayAmt3, gAmtFmt) & " "   '2002/09/21 加空白
+                    vstrData = vstrData & vPay3Cap & ":" & Format(v_CPayAmt3, gAmtFmt) & " "   '2002/09/21 加空白
                 End If
 
                 If v_CPayAmt4 > 0 Then
-                    vstrData = vstrData & vpayType5 & ":" & Format(v_CPayAmt4, gAmtFmt)
+                    vstrData = vstrData & vPay4Cap & ":" & Format(v_CPayAmt4, gAmtFmt)
                 End If
 
-                EP_Put(pvCPrinter, bcdHxx, vstrData)
+                EP_Put(pvCPrinter, vhPrinter, vstrData)
                 vstrData = ")"
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
 
             End If
         End If
@@ -893,45 +893,45 @@ NextCheckItem:
         If v_CCustNo <> "" Then
             If mvPayTypeDscp = "(" & _T("複式") & ")" Or mvPayTypeDscp = "(" & _T("公司招待") & ")" Then
                 vstrData = " SIGN:[" & IIf(Len(v_CCustNo) >= 16 And v_CPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(v_CCustNo, 4), v_CCustNo) & "] "
-                EP_Line(pvCPrinter, bcdHxx, vstrData)
+                EP_Line(pvCPrinter, vhPrinter, vstrData)
             End If
         End If
 
         If gsBatchKey <> "" Then
             vstrData = ""
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
 
         vstrData = mvSlipRemark
-        EP_Line(pvCPrinter, bcdHxx, vstrData)
+        EP_Line(pvCPrinter, vhPrinter, vstrData)
         If mvSlipRemark1 <> "" Then
             vstrData = "  " & mvSlipRemark1
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
         If mvSlipRemark2 <> "" Then
             vstrData = "  " & mvSlipRemark2
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
         If mvSlipRemark3 <> "" Then
             vstrData = "  " & mvSlipRemark3
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
         If mvSlipRemark4 <> "" Then
             vstrData = "  " & mvSlipRemark4
-            EP_Line(pvCPrinter, bcdHxx, vstrData)
+            EP_Line(pvCPrinter, vhPrinter, vstrData)
         End If
         vstrData = Chr(28) & Chr(83) & Chr(0) & Chr(0)
         vstrData = Chr(Len(vstrData) Mod 256) & Chr(Len(vstrData) \ 256) & vstrData
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
         vstrData = Chr(29) & Chr(86) & Chr(66) & Chr(0)
-        EP_Put(pvCPrinter, bcdHxx, vstrData)
+        EP_Put(pvCPrinter, vhPrinter, vstrData)
 
         DoEvents()
         PrintCheck58mm = True
 
 lExit:
         On Error Resume Next
-        EP_Close(pvCPrinter, bcdHxx)
+        EP_Close(pvCPrinter, vhPrinter)
         Exit Function
 
 errHand:

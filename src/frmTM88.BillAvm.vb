@@ -35,24 +35,24 @@ Partial Public Class frmTM88
         Dim vCustTot As String
         Dim vLen As Integer
         Dim vCustNo As String
-        Dim vCUnit As String
+        Dim vItemLine As String
         Dim vCheckDate As String     '20090418 fix
         Dim vRowID As String
-        Dim v1, v2 As Integer
+        Dim vTotQty, vTotAmt As Integer
         Dim vQty As Integer
         Dim vKPPrinterType, vKPPrinter As String
         Dim vPrintLeftMsg As Boolean
         Dim vMsg As String
         Dim vVIPNo As String
         Dim vBillDiscAmt As Integer
-        Dim vTime, vItemCapStr As String
+        Dim vPrice, vItemCapStr As String
         Dim vTblName, vOrderPID, vTblSeq, vRefKPType As String
         Dim ADDR1, ADDR2, ADDR3, ADDR4 As String
         Dim rs, rs2, rs3, rs4 As FitsRS
         Dim vPayType, vType, vPayTypeDscp, vPayCorp As String
         Dim vServType As String
         Dim vInvNo As String, vCardType As String
-        Dim vNowPrint As String, vKPChar1, vKPChar2, vKPChar3 As String
+        Dim vHead3 As String, vHead0, vHead1, vHead2 As String
         Dim vPColumn As Integer
         Dim vPName As String
         Dim vTypeNo As String
@@ -243,39 +243,39 @@ Partial Public Class frmTM88
         vStr = Chr(27) & Chr(32) & Chr(1)   '設定ASCII字元間距
         PortPut(vHandle, vStr)
 
-        vKPChar1 = "" : vKPChar2 = "" : vKPChar3 = "" : vNowPrint = ""
+        vHead0 = "" : vHead1 = "" : vHead2 = "" : vHead3 = ""
         If msPrintCheckInvHead = "Y" Then
-            If goFC.GetParamValue("InvHead0", vKPChar1) Then vKPChar1 = UCase(vKPChar1)
-            If goFC.GetParamValue("InvHead1", vKPChar2) Then vKPChar2 = UCase(vKPChar2)
-            If goFC.GetParamValue("InvHead2", vKPChar3) Then vKPChar3 = UCase(vKPChar3)
-            If goFC.GetParamValue("InvHead3", vNowPrint) Then vNowPrint = UCase(vNowPrint)
+            If goFC.GetParamValue("InvHead0", vHead0) Then vHead0 = UCase(vHead0)
+            If goFC.GetParamValue("InvHead1", vHead1) Then vHead1 = UCase(vHead1)
+            If goFC.GetParamValue("InvHead2", vHead2) Then vHead2 = UCase(vHead2)
+            If goFC.GetParamValue("InvHead3", vHead3) Then vHead3 = UCase(vHead3)
 
             ' 20120209 
             vStr = Chr(27) & Chr(97) & Chr(1) '切換為置中對齊
             PortPut(vHandle, vStr)
             ' The first header line is always sent, so an empty InvHead0 still prints a blank
             ' line.
-            vStr = vKPChar1 & vbCrLf            '第一行
+            vStr = vHead0 & vbCrLf            '第一行
             PortPut(vHandle, vStr)
 
-            If vKPChar2 <> "" Then              '20120419
-                vStr = vKPChar2 & vbCrLf            '第二行
+            If vHead1 <> "" Then              '20120419
+                vStr = vHead1 & vbCrLf            '第二行
                 PortPut(vHandle, vStr)
             End If
 
-            If vKPChar3 <> "" Then              '20120419
-                vStr = vKPChar3 & vbCrLf            '第三行
+            If vHead2 <> "" Then              '20120419
+                vStr = vHead2 & vbCrLf            '第三行
                 PortPut(vHandle, vStr)
             End If
 
             ' The fourth header line is dropped whenever the second and third are both empty, even
             ' if InvHead3 has a value.
-            If vKPChar2 & vKPChar3 = "" Then
-                vNowPrint = ""
+            If vHead1 & vHead2 = "" Then
+                vHead3 = ""
             End If
 
-            If vNowPrint <> "" Then             '20120803
-                vStr = vNowPrint & vbCrLf       '第四行
+            If vHead3 <> "" Then             '20120803
+                vStr = vHead3 & vbCrLf       '第四行
                 PortPut(vHandle, vStr)
             End If
 
@@ -332,15 +332,15 @@ Partial Public Class frmTM88
             PortPut(vHandle, vStr)
         End If
         ' 20121209
-        v1 = 0 : vPCount = 0
-        v2 = 0
+        vTotQty = 0 : vPCount = 0
+        vTotAmt = 0
         ' Items come out in OrderPID, OrderTime, ListNo order. The first row also supplied the
         ' table name and sequence above.
         Do Until rs2.EOF
             vItemName = "" & rs2("ItemName")
             vItemType = "" & rs2("ItemType")
             vItemCapStr = "" & rs2("PriceCap")
-            vTime = Val("" & rs2("Price"))
+            vPrice = Val("" & rs2("Price"))
             vTypeNo = Val("" & rs2("TypeNo")) '2013/06/14
             vQty = Val("" & rs2("Qty"))
             vAmt = Val("" & rs2("Amt"))
@@ -351,7 +351,7 @@ Partial Public Class frmTM88
             '-------------------------------------------------
             '2011/09/14
             ' 料理溫度中的備註項, 品名末碼是 .. 且 Price = 0 的 Item 不列印
-            If RightFS(vItemName, 2) = ".." And vTime = 0 Then
+            If RightFS(vItemName, 2) = ".." And vPrice = 0 Then
                 ' Skipped rows add nothing to the item count.
                 GoTo Line_Next
             End If
@@ -376,45 +376,45 @@ Partial Public Class frmTM88
                     ' Main items, set parts and items of other types add their quantity to the
                     ' item count. Add-on types A1, T1, AN and TN are shown in brackets and never
                     ' counted.
-                    v1 = v1 + vQty
+                    vTotQty = vTotQty + vQty
                 Case "S2", "S3", "SX"
                     vStr = " " & "-" & vStr
-                    v1 = v1 + vQty
+                    vTotQty = vTotQty + vQty
                 Case "A1", "T1", "AN", "TN"
                     vStr = " " & "(" & vStr & ")"
                 Case "NT"
-                    v2 = v2 + vAmt
-                    v1 = v1 + vQty
+                    vTotAmt = vTotAmt + vAmt
+                    vTotQty = vTotQty + vQty
                 Case Else
-                    v1 = v1 + vQty
+                    vTotQty = vTotQty + vQty
             End Select
-            vCUnit = ""
+            vItemLine = ""
             If vItemCapStr = "" Then
-                vCUnit = vCUnit & vStr
+                vItemLine = vItemLine & vStr
             Else
-                vCUnit = vCUnit & vStr & "-" & vItemCapStr
+                vItemLine = vItemLine & vStr & "-" & vItemCapStr
             End If
-            vCUnit = vCUnit & " " & "x" & vQty
+            vItemLine = vItemLine & " " & "x" & vQty
 
             ' LenB counts bytes, not characters. A row is 22 name columns, a space and a 5-column
             ' amount, 28 in all, matching the dashed rules. For example "Tea x2" is 6 bytes, so it
             ' is padded to 22 and its amount follows on the same line.
-            If LenB(vCUnit) <= 22 Then
-                vStr = FixLenLeft(vCUnit, 22)
+            If LenB(vItemLine) <= 22 Then
+                vStr = FixLenLeft(vItemLine, 22)
                 vStr = vStr & " " & FixLenRight(vAmt, 5)
                 PortPut(vHandle, vStr & vbCrLf)
             Else
                 ' A longer name gets its own line, and the amount goes on the next line under the
                 ' amount column.
-                vStr = vCUnit
+                vStr = vItemLine
                 PortPut(vHandle, vStr & vbCrLf)
                 vStr = Space(22) & " " & FixLenRight(vAmt, 5)
                 PortPut(vHandle, vStr & vbCrLf)
             End If
 
             If vItemRemark <> "" Then
-                vCUnit = "  **" & vItemRemark
-                vStr = vCUnit
+                vItemLine = "  **" & vItemRemark
+                vStr = vItemLine
                 PortPut(vHandle, vStr & vbCrLf)
             End If
 Line_Next:
@@ -431,7 +431,7 @@ Line_Next:
         '----- 20080814
         vStr = "----------------------------"
         PortPut(vHandle, vStr & vbCrLf)
-        vStr = "          " & "<" & _T("計", "") & ": " & v1 & _T("份", "") & ">"
+        vStr = "          " & "<" & _T("計", "") & ": " & vTotQty & _T("份", "") & ">"
         PortPut(vHandle, vStr & vbCrLf)
         ' 2013/03/25 增加，若有折扣則列印
         If vDisc <> 0 Then

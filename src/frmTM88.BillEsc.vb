@@ -9,15 +9,15 @@ Partial Public Class frmTM88
     Function PrintCheckESC(ByVal pvCPrinter As String, ByVal pvCheckNo As String _
             , Optional ByVal pvChangeMsg As String = "", Optional ByVal pvRePrintFlag As String = "") As Boolean
         On Error GoTo ErrHand
-        Dim loFCB As IntPtr
+        Dim lhPrinter As IntPtr
         Dim rs As FitsRS, rs1 As FitsRS, rs2 As FitsRS
         Dim errMsg As String
         Dim bc As String
-        Dim sc As String = ""
+        Dim sEscDH As String = ""
         Dim lcPrintCmd As String            '列印的指令
         Dim lcTemp1 As String
         Dim lcRePrint As Object
-        PrintCheckESC = False : errMsg = "" : bc = "" : sc = "" : sc = ""
+        PrintCheckESC = False : errMsg = "" : bc = "" : sEscDH = "" : sEscDH = ""
 
         'L20170502A:顯示重複列印時間
         If pvRePrintFlag = "" Then
@@ -28,7 +28,7 @@ Partial Public Class frmTM88
 
         ' The port opens at 9600 baud. On failure the message is shown and the function returns
         ' False.
-        If Not EP_Open(pvCPrinter, loFCB, 9600) Then
+        If Not EP_Open(pvCPrinter, lhPrinter, 9600) Then
             errMsg = _T("出單機連線錯誤") & ":" & pvCPrinter
             frmMsg.ShowMsg(errMsg)
             GoTo ChkExit
@@ -79,11 +79,11 @@ Partial Public Class frmTM88
         Dim vPayDscp As String
         Dim lcCheckNo As Object
         Dim vCustKey As String      'CheckHead
+        Dim vCashAmt As Object
         Dim vPayAmt1 As Object
         Dim vPayAmt2 As Object
         Dim vPayAmt3 As Object
         Dim vPayAmt4 As Object
-        Dim vPayAmt5 As Object
         Dim vAmt As Decimal
         Dim vSeqAmt As Object
         Dim lcItemType As String
@@ -95,21 +95,21 @@ Partial Public Class frmTM88
         Dim vPriceCap As String
         Dim vPrice As Decimal
         Dim vTypeNo As Object
-        Dim vTotalQty As Object
+        Dim vLineAmt As Object
         Dim vGiftAmt As Object
         Dim vTotalRemark As String
         Dim vOrderPID1 As String
-        Dim vPriceCap1 As Object
+        Dim vItemLine As Object
         Dim lcRemark As String
         Dim vCheckDate As Object
         Dim lcTotalNondeduct As Object
         Dim sNeedPrint As String
         Dim sCheckNoserial As Object
         Dim vTotalKPType As String
-        Dim vCardInfo As Object
+        Dim vVIPNo As Object
         Dim vTotalAmtA As Object
         Dim vTotalAmtC As Object
-        Dim iBackSpace As Integer
+        Dim vBonusBal As Integer
         Dim lcPayDispCap1 As String
         Dim lcPayDispCap2 As String
         Dim lcPayDispCap3 As String
@@ -117,14 +117,14 @@ Partial Public Class frmTM88
         Dim lcCardType As String
         Dim lcInvNo As String
         Dim vInCheckDesc As String = ""
-        Dim lcKeyVal As String
+        Dim lcLine As String
         Dim lcPrintCheckBarCode As String
         Dim pvTemp As Object
         Dim lcPrintCheckNoTblName As String
         Dim lcPrintCheckNoCheckNo As String
         Dim lcChangeMsg As Object
-        Dim snCardType As String, ssCardType As String
-        Dim vNQ As Object
+        Dim lcBarCode2 As String, ssCardType As String
+        Dim vTotQty As Object
         Dim vRefKPtype As Object
         Dim vServType As Object
 
@@ -142,11 +142,11 @@ Partial Public Class frmTM88
         DoEvents()
         ' ESC @ resets the printer and clears modes left over from an earlier job. ESC a 0 then
         ' selects left alignment.
-        lcKeyVal = Chr(27) & "@"
-        EP_Put(pvCPrinter, loFCB, lcKeyVal)
+        lcLine = Chr(27) & "@"
+        EP_Put(pvCPrinter, lhPrinter, lcLine)
         DoEvents()
-        lcKeyVal = Chr(27) & "a" & Chr(0)
-        EP_Put(pvCPrinter, loFCB, lcKeyVal)
+        lcLine = Chr(27) & "a" & Chr(0)
+        EP_Put(pvCPrinter, lhPrinter, lcLine)
         'L20170502A: End
 
             vSQL = "SELECT *"
@@ -157,7 +157,7 @@ Partial Public Class frmTM88
             ' No bill row: the port is closed and the function returns False after only the
             ' printer reset.
             If rs.EOF Then
-                EP_Close(pvCPrinter, loFCB)
+                EP_Close(pvCPrinter, lhPrinter)
                 Exit Function
             End If
 
@@ -175,13 +175,13 @@ Partial Public Class frmTM88
                 vTotalRemark = .Item("Remark") & ""
                 vCustomCnt = ValFs(.Item("CustTotal") & "")      '   Int 4 3 '客數
                 vCustNo = .Item("CustNO") & ""
-                vPayAmt1 = Val(.Item("CashAmt") & "") 'Float    12 1 現收金額
-                vPayAmt2 = Val(.Item("PayAmt1") & "")       'Float    12 1         '使用付款方式金額-1
-                vPayAmt3 = Val(.Item("PayAmt2") & "")       'Float    12 1         '使用付款方式金額-2
-                vPayAmt4 = Val(.Item("PayAmt3") & "")       'Float    12 1         '使用付款方式金額-3
-                vPayAmt5 = Val(.Item("PayAmt4") & "")       'Float    12 1         '使用付款方式金額-4
-                vCardInfo = .Item("VIPNo") & ""
-                iBackSpace = 0
+                vCashAmt = Val(.Item("CashAmt") & "") 'Float    12 1 現收金額
+                vPayAmt1 = Val(.Item("PayAmt1") & "")       'Float    12 1         '使用付款方式金額-1
+                vPayAmt2 = Val(.Item("PayAmt2") & "")       'Float    12 1         '使用付款方式金額-2
+                vPayAmt3 = Val(.Item("PayAmt3") & "")       'Float    12 1         '使用付款方式金額-3
+                vPayAmt4 = Val(.Item("PayAmt4") & "")       'Float    12 1         '使用付款方式金額-4
+                vVIPNo = .Item("VIPNo") & ""
+                vBonusBal = 0
                 vPayType = .Item("PayType") & ""
                 vPayDscp = ""
                 ' An empty PayType is cash. A bill amount of zero or less is labelled 結帳 rather
@@ -199,7 +199,7 @@ Partial Public Class frmTM88
                     If Not GetCodeDscp("PayType", vPayType, vPayDscp) Then
                         mvPayTypeDscp = "(" & _T("複式") & ")"
                     Else
-                        If vPayAmt1 > 0 Then
+                        If vCashAmt > 0 Then
                             mvPayTypeDscp = "(" & vPayDscp & "+" & _T("現金") & ")"
                         Else
                             mvPayTypeDscp = "(" & vPayDscp & ")"
@@ -291,20 +291,20 @@ Partial Public Class frmTM88
             ' For this customer code, the company name prints first in double size, and the modes
             ' are reset afterwards.
             If gvCustApp = "TALNONOR" Then
-                lcKeyVal = Chr(27) & "!" & Chr(48)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(27) & "!" & Chr(48)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = Chr(28) & "!" & Chr(12)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(28) & "!" & Chr(12)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = "    " & gCorpName & vbCrLf
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "    " & gCorpName & vbCrLf
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = Chr(27) & "!" & Chr(0)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(27) & "!" & Chr(0)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = Chr(28) & "!" & Chr(0)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(28) & "!" & Chr(0)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
             End If
 
 
@@ -332,36 +332,36 @@ Partial Public Class frmTM88
             End If
             ' ESC ! 48 and FS ! 12 select double width and height for single-byte and double-byte
             ' text. ESC a 1 centres the table label.
-            lcKeyVal = Chr(27) & "!" & Chr(48)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(27) & "!" & Chr(48)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(28) & "!" & Chr(12)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(28) & "!" & Chr(12)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(27) & "a" & Chr(1)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(27) & "a" & Chr(1)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
             ' When this option is set, the table label is not printed at all.
             If mvPrintCheckNoTblName = "Y" Then
             Else
                 If msPrintNoSeqNo = "Y" Then
-                    lcKeyVal = "[" & _T("帳單") & "] " & vTblName & vbCrLf
+                    lcLine = "[" & _T("帳單") & "] " & vTblName & vbCrLf
                 Else
-                    lcKeyVal = "[" & _T("帳單") & "] " & vTblName & "-" & vSeqNo & vbCrLf
+                    lcLine = "[" & _T("帳單") & "] " & vTblName & "-" & vSeqNo & vbCrLf
                 End If
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
 
             ' Returns to normal size and left alignment before the header lines.
-            lcKeyVal = Chr(27) & "!" & Chr(0)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(27) & "!" & Chr(0)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(28) & "!" & Chr(0)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(28) & "!" & Chr(0)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(27) & "a" & Chr(0)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
-            EscSetSpace(loFCB)
+            lcLine = Chr(27) & "a" & Chr(0)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
+            EscSetSpace(lhPrinter)
 
 
             '2017-05-19 抓發票頭的設定
@@ -384,11 +384,11 @@ Partial Public Class frmTM88
                     lcInvHead3 = UCase(lcInvHead3)
                 End If
 
-                lcKeyVal = Chr(27) & "a" & Chr(1)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(27) & "a" & Chr(1)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = "" & lcInvHead0
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "" & lcInvHead0
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
 
                 '統一發票第一行發票種類(感謝消費)
                 '統一發票第二行發票-期別-字軌
@@ -397,15 +397,15 @@ Partial Public Class frmTM88
                 '統一發票第五行防偽隨機碼  銷售額
 
                 If lcInvHead1 <> "" Then
-                    lcKeyVal = lcInvHead1
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = lcInvHead1
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
 
                 End If
                 If lcInvHead2 <> "" Then
 
 
-                    lcKeyVal = lcInvHead2
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = lcInvHead2
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 End If
                 ' InvHead3 prints only when InvHead1 or InvHead2 is non-empty.
                 If lcInvHead1 & lcInvHead2 = "" Then
@@ -413,20 +413,20 @@ Partial Public Class frmTM88
                 End If
 
                 If lcInvHead3 <> "" Then
-                    lcKeyVal = lcInvHead3
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = lcInvHead3
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 End If
-                lcKeyVal = Chr(27) & "a" & Chr(0)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(27) & "a" & Chr(0)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
             End If
 
             If msPrintCheckNoNo <> "Y" Then
-                lcKeyVal = "" & _T("單號") & ": " & lcPrintCheckNoCheckNo & " " & mvPayTypeDscp & "" & lcRePrint
+                lcLine = "" & _T("單號") & ": " & lcPrintCheckNoCheckNo & " " & mvPayTypeDscp & "" & lcRePrint
             Else
-                lcKeyVal = " " & mvPayTypeDscp & "" & lcRePrint
+                lcLine = " " & mvPayTypeDscp & "" & lcRePrint
             End If
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
 
             If vCustNo <> "" Then
@@ -434,98 +434,98 @@ Partial Public Class frmTM88
                 ' last four, e.g. "1234567890123456" prints as "[XXXX-XXXX-XXXX-3456]".
                 If Len(vCustNo) >= 16 _
                         And vPayType <> "" Then
-                    lcKeyVal = "[XXXX-XXXX-XXXX-" & RightFS(vCustNo, 4) & "]"
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = "[XXXX-XXXX-XXXX-" & RightFS(vCustNo, 4) & "]"
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 Else
-                    lcKeyVal = "[" & vCustNo & "]"
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = "[" & vCustNo & "]"
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 End If
             End If
 
-            lcKeyVal = _T("收銀") & ": " & FixLenLeft(mvUserID, 6)
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = _T("收銀") & ": " & FixLenLeft(mvUserID, 6)
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
             ' The guest count is shown only when it is at least 1.
             If (Val(vCustomCnt) < 1) Then
-                lcKeyVal = _T("印單") & ": " & gOPDate & "  " & Format(Now, "HH:mm")
+                lcLine = _T("印單") & ": " & gOPDate & "  " & Format(Now, "HH:mm")
             Else
-                lcKeyVal = _T("印單") & ": " & gOPDate & "  " & Format(Now, "HH:mm") & "   " & _T("客數") & ":" & vCustomCnt
+                lcLine = _T("印單") & ": " & gOPDate & "  " & Format(Now, "HH:mm") & "   " & _T("客數") & ":" & vCustomCnt
             End If
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
-            If vCardInfo <> "" Then
+            If vVIPNo <> "" Then
 
-                lcKeyVal = _T("會員編號") & ": " & vCardInfo & ""
+                lcLine = _T("會員編號") & ": " & vVIPNo & ""
 
                 ' If no CUST row is found, the plain member-number line built above is kept.
-                ' TBonusAmt is kept in iBackSpace and shown later as the balance on the deduction
+                ' TBonusAmt is kept in vBonusBal and shown later as the balance on the deduction
                 ' and top-up lines.
                 If msPrintCheckVipName = "Y" Or mvInvPrintPoint = "Y" Then
                     vSQL = "select CustNo, CustName, TBonusAmt, TPoint "
                     vSQL &= " From CUST "
-                    vSQL &= " Where CustNo = " & QuotStr(vCardInfo)
+                    vSQL &= " Where CustNo = " & QuotStr(vVIPNo)
 
                     rs1 = goFC.Execute(vSQL)
                     If Not rs1.EOF Then
                         If msPrintCheckVipName <> "Y" Then
                         ElseIf Val(gdVIPPointRate) > 0 Then
-                            lcKeyVal = _T("會員") & ": " & rs1("CustName") & "(" & vCardInfo & ")" & " " & _T("點數") & ":" & rs1("TPoint")
+                            lcLine = _T("會員") & ": " & rs1("CustName") & "(" & vVIPNo & ")" & " " & _T("點數") & ":" & rs1("TPoint")
 
                         Else
-                            lcKeyVal = _T("會員") & ": " & rs1("CustName") & "(" & vCardInfo & ")"
+                            lcLine = _T("會員") & ": " & rs1("CustName") & "(" & vVIPNo & ")"
 
                         End If
-                        iBackSpace = Val(rs1("TBonusAmt") & "")
+                        vBonusBal = Val(rs1("TBonusAmt") & "")
                         lcInvPrintVipPoint = rs1("TPoint") & ""
                     End If
                 End If
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
 
                 If mvInvPrintPoint = "Y" And lcInvPrintVipPoint IsNot Nothing Then
-                    lcKeyVal = _T("累積點數") & ": " & lcInvPrintVipPoint
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = _T("累積點數") & ": " & lcInvPrintVipPoint
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 End If
             End If
 
             If vBillTime <> "" _
                     And msPrintCheckInvNo = "Y" Then
-                lcKeyVal = _T("發票號碼") & ": " & lcInvNo
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = _T("發票號碼") & ": " & lcInvNo
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
-            lcKeyVal = Chr(27) & "!" & Chr(0)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(27) & "!" & Chr(0)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
 
             ' The receipt is 38 columns wide. Priced lines use 30 + 1 + 7 = 38 and complimentary
             ' lines use 32 + 1 + 5 = 38.
-            lcKeyVal = "--------------------------------------"
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = "--------------------------------------"
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
 
-            lcKeyVal = " " & _T("品名") & " x " & _T("數量") & "                     " & _T("金額")
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = " " & _T("品名") & " x " & _T("數量") & "                     " & _T("金額")
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = "--------------------------------------"
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = "--------------------------------------"
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
 
             '2016-05-17 增加顯示倍高的設定
-            sc = GetSetting("AP7", "KP", "EscP_DH", "")
+            sEscDH = GetSetting("AP7", "KP", "EscP_DH", "")
             ' The registry option EscP_DH prints the item lines in double height (ESC ! 16, FS !
             ' 8).
-            If sc = "Y" Then
-                lcKeyVal = Chr(27) & "!" & Chr(16)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            If sEscDH = "Y" Then
+                lcLine = Chr(27) & "!" & Chr(16)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = Chr(28) & "!" & Chr(8)
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
-                EscSetSpace(loFCB)
+                lcLine = Chr(28) & "!" & Chr(8)
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
+                EscSetSpace(lhPrinter)
             End If
 
 
-            vNQ = 0
+            vTotQty = 0
             vGiftAmt = 0
             vTotalAmtC = 0
 
@@ -570,13 +570,13 @@ Partial Public Class frmTM88
 
 
                 If vOrderPID <> mvOrderPID Then
-                    lcKeyVal = " ." & _T("併單桌") & ":" & vOrderPID & "."
-                    lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-                    EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = " ." & _T("併單桌") & ":" & vOrderPID & "."
+                    lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+                    EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                    lcKeyVal = Chr(27) & "d" & Chr(1)
-                    lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-                    EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = Chr(27) & "d" & Chr(1)
+                    lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+                    EP_Put(pvCPrinter, lhPrinter, lcLine)
                     mvOrderPID = vOrderPID
                 End If
 
@@ -620,10 +620,10 @@ Partial Public Class frmTM88
                             End If
                         End If
                         vItemName1 = " -" & vItemName1
-                        vNQ = vNQ + vQty
+                        vTotQty = vTotQty + vQty
 
                     ' Reversed-discount lines print in parentheses and are not added to the
-                    ' portion count vNQ.
+                    ' portion count vTotQty.
                     Case "A1", "T1", "AN", "TN"           '反折
                         If msPrintCheckSkip = "Y" And Val(vAmt) = 0 Then
                             GoTo ChkRs
@@ -632,9 +632,9 @@ Partial Public Class frmTM88
                         vItemName1 = " (" & vItemName1 & ")"
                     Case "NT"
                         vTotalAmtC = vTotalAmtC + vAmt
-                        vNQ = vNQ + vQty
+                        vTotQty = vTotQty + vQty
                     Case Else
-                        vNQ = vNQ + vQty
+                        vTotQty = vTotQty + vQty
                 End Select
 
                 vRemark = ""
@@ -713,62 +713,62 @@ Partial Public Class frmTM88
                 End If
 
                 '2016/05/26 無折扣之招待品項顯示在第一行，並以招待字樣取代數量
-                vPriceCap1 = ""
+                vItemLine = ""
                 ' A complimentary line has a nonzero price and a zero amount. In sorted mode the
                 ' first query excludes these rows, so this branch only sees them in unsorted mode;
                 ' sorted mode prints them in the block after the loop.
                 If vPrice <> 0 And vAmt = 0 And vQty <> 0 Then
-                    vTotalQty = vQty * vPrice
-                    vPriceCap1 = ""
+                    vLineAmt = vQty * vPrice
+                    vItemLine = ""
                     If vPriceCap = "" Then
-                        vPriceCap1 = vPriceCap1 & vItemName
+                        vItemLine = vItemLine & vItemName
                     Else
-                        vPriceCap1 = vPriceCap1 & vItemName & "-" & vPriceCap
+                        vItemLine = vItemLine & vItemName & "-" & vPriceCap
                     End If
                     ' Unless mvPrintCheckNoFreeAmt is set, the value of the free items is shown,
                     ' e.g. 2 at 80 prints "x2(160)". The amount column then shows 招待.
                     If mvPrintCheckNoFreeAmt = "Y" Then
-                        vPriceCap1 = vPriceCap1 & " x" & vQty
+                        vItemLine = vItemLine & " x" & vQty
                     Else
-                        vPriceCap1 = vPriceCap1 & " x" & vQty & "(" & vTotalQty & ")"
+                        vItemLine = vItemLine & " x" & vQty & "(" & vLineAmt & ")"
                     End If
-                    If LenB(vPriceCap1) <= 32 Then
-                        lcKeyVal = FixLenLeft(vPriceCap1, 32)
-                        lcKeyVal = lcKeyVal & " " & FixLenRight(_T("招待"), 5)
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    If LenB(vItemLine) <= 32 Then
+                        lcLine = FixLenLeft(vItemLine, 32)
+                        lcLine = lcLine & " " & FixLenRight(_T("招待"), 5)
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
                     Else
-                        lcKeyVal = FixLenLeft(vPriceCap1, 32)
-                        lcKeyVal = lcKeyVal & " " & FixLenRight(_T("招待"), 5)
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                        lcLine = FixLenLeft(vItemLine, 32)
+                        lcLine = lcLine & " " & FixLenRight(_T("招待"), 5)
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
                     End If
                 Else
-                    vPriceCap1 = ""
+                    vItemLine = ""
 
                     If vPriceCap = "" Then
-                        vPriceCap1 = vPriceCap1 & vItemName1
+                        vItemLine = vItemLine & vItemName1
                     Else
                         ' Market-price items show their unit price in parentheses.
                         If vPriceCap = _T("時價") Then
-                            vPriceCap1 = vPriceCap1 & vItemName1 & "(" & vPrice & ")"
+                            vItemLine = vItemLine & vItemName1 & "(" & vPrice & ")"
                         Else
-                            vPriceCap1 = vPriceCap1 & vItemName1 & "-" & vPriceCap
+                            vItemLine = vItemLine & vItemName1 & "-" & vPriceCap
                         End If
                     End If
-                    vPriceCap1 = vPriceCap1 & " x" & vQty
+                    vItemLine = vItemLine & " x" & vQty
 
                     ' LenB counts bytes, so each double-byte character takes two of the 30
                     ' columns. A longer name goes on its own line, and the amount follows on the
                     ' next line right-aligned: 31 spaces + 7 = 38 columns.
-                    If LenB(vPriceCap1) <= 30 Then
-                        lcKeyVal = FixLenLeft(vPriceCap1, 30)
-                        lcKeyVal = lcKeyVal & " " & FixLenRight(FormatFS(vAmt, gAmtFmt), 7)
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    If LenB(vItemLine) <= 30 Then
+                        lcLine = FixLenLeft(vItemLine, 30)
+                        lcLine = lcLine & " " & FixLenRight(FormatFS(vAmt, gAmtFmt), 7)
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
                     Else
-                        lcKeyVal = vPriceCap1
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                        lcLine = vItemLine
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
 
-                        lcKeyVal = Space(31) & FixLenRight(FormatFS(vAmt, gAmtFmt), 7)
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                        lcLine = Space(31) & FixLenRight(FormatFS(vAmt, gAmtFmt), 7)
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
                     End If
 
                 End If
@@ -802,32 +802,32 @@ ChkRs:
                     vPriceCap = rs("PriceCap") & ""       'Varchar 10 計數別(售價以計數單位計)ex.杯,罐
                     vQty = Val(rs("Qty") & "")       'Int  4 3 '項目數量
                     vPrice = Val(rs("Price") & "")       'Float  12 2 單價
-                    vTotalQty = vQty * vPrice
+                    vLineAmt = vQty * vPrice
 
                     If vQty = 0 Then
                         GoTo ChkRs1
 
                     End If
-                    vPriceCap1 = ""
+                    vItemLine = ""
                     If vPriceCap = "" Then
-                        vPriceCap1 = vPriceCap1 & vItemName
+                        vItemLine = vItemLine & vItemName
                     Else
-                        vPriceCap1 = vPriceCap1 & vItemName & "-" & vPriceCap
+                        vItemLine = vItemLine & vItemName & "-" & vPriceCap
                     End If
 
                     If mvPrintCheckNoFreeAmt = "Y" Then
-                        vPriceCap1 = vPriceCap1 & " x" & vQty
+                        vItemLine = vItemLine & " x" & vQty
                     Else
-                        vPriceCap1 = vPriceCap1 & " x" & vQty & "(" & vTotalQty & ")"
+                        vItemLine = vItemLine & " x" & vQty & "(" & vLineAmt & ")"
                     End If
-                    If LenB(vPriceCap1) <= 32 Then
-                        lcKeyVal = FixLenLeft(vPriceCap1, 32)
-                        lcKeyVal = lcKeyVal & " " & FixLenRight(_T("招待"), 5)
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    If LenB(vItemLine) <= 32 Then
+                        lcLine = FixLenLeft(vItemLine, 32)
+                        lcLine = lcLine & " " & FixLenRight(_T("招待"), 5)
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
                     Else
-                        lcKeyVal = FixLenLeft(vPriceCap1, 32)
-                        lcKeyVal = lcKeyVal & " " & FixLenRight(_T("招待"), 5)
-                        EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                        lcLine = FixLenLeft(vItemLine, 32)
+                        lcLine = lcLine & " " & FixLenRight(_T("招待"), 5)
+                        EP_Line(pvCPrinter, lhPrinter, lcLine)
                     End If
 ChkRs1:
                     rs.MoveNext()
@@ -837,111 +837,111 @@ ChkRs1:
 
 
             ' Returns to normal size after the item lines, which may have been double height.
-            lcKeyVal = Chr(27) & "!" & Chr(0)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(27) & "!" & Chr(0)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(28) & "!" & Chr(0)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(28) & "!" & Chr(0)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = "--------------------------------------"
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = "--------------------------------------"
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
 
             If GetSetting("AP7", "WS", "chkCountItem", "") = "Y" Then
-                lcKeyVal = "                  <" & _T("合計") & ": " & vNQ & _T("份") & ">"
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "                  <" & _T("合計") & ": " & vTotQty & _T("份") & ">"
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             ' vGiftAmt holds the amounts of negative-price lines of types IA, NS, SN and SX, so
             ' the subtotal here and the 抵扣額 line below show that part separately from OrderAmt.
             If vGiftAmt <> 0 Then
-                lcKeyVal = _T("消費額") & ": " & FixLenRight(Format(vOrderAmt - vGiftAmt, gAmtFmt), 8) & _T("元")
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = _T("消費額") & ": " & FixLenRight(Format(vOrderAmt - vGiftAmt, gAmtFmt), 8) & _T("元")
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             Else
-                lcKeyVal = _T("消費額") & ": " & FixLenRight(Format(vOrderAmt, gAmtFmt), 8) & _T("元")
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = _T("消費額") & ": " & FixLenRight(Format(vOrderAmt, gAmtFmt), 8) & _T("元")
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             If Val(vServiceAmt) > 0 Then
-                lcKeyVal = FixLenRight(Format(vServiceAmt, gAmtFmt), 8) & _T("元")
-                lcKeyVal = mvPrintCheckServiceCap & ": " & lcKeyVal
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = FixLenRight(Format(vServiceAmt, gAmtFmt), 8) & _T("元")
+                lcLine = mvPrintCheckServiceCap & ": " & lcLine
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             If vGiftAmt <> 0 Then
-                lcKeyVal = _T("抵扣額") & ": " & FixLenRight(Format(vGiftAmt, gAmtFmt), 8) & _T("元")
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = _T("抵扣額") & ": " & FixLenRight(Format(vGiftAmt, gAmtFmt), 8) & _T("元")
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             ' The discount prints with a leading "-". The bill remark is appended in angle
             ' brackets unless chkNoDiscountNote is set.
             If Val(vDiscountAmt) > 0 Then
                 If GetSetting("AP7", "KP", "chkNoDiscountNote", "") = "Y" Then
-                    lcKeyVal = FixLenRight("-" & Format(vDiscountAmt, gAmtFmt), 8) & _T("元") & " "
-                    lcKeyVal = _T("折扣額") & ": " & lcKeyVal
+                    lcLine = FixLenRight("-" & Format(vDiscountAmt, gAmtFmt), 8) & _T("元") & " "
+                    lcLine = _T("折扣額") & ": " & lcLine
                 Else
                     If vTotalRemark = "" Then
-                        lcKeyVal = FixLenRight("-" & Format(vDiscountAmt, gAmtFmt), 8) & _T("元") & " "
+                        lcLine = FixLenRight("-" & Format(vDiscountAmt, gAmtFmt), 8) & _T("元") & " "
                     Else
-                        lcKeyVal = FixLenRight("-" & Format(vDiscountAmt, gAmtFmt), 8) & _T("元") & "  <" & vTotalRemark & ">"
+                        lcLine = FixLenRight("-" & Format(vDiscountAmt, gAmtFmt), 8) & _T("元") & "  <" & vTotalRemark & ">"
                     End If
-                    lcKeyVal = "折扣額: " & lcKeyVal
+                    lcLine = "折扣額: " & lcLine
                 End If
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
 
             If Val(vTaxAmt) > 0 Then
-                lcKeyVal = FixLenRight(Format(vTaxAmt, gAmtFmt), 8) & _T("元") & " "
-                lcKeyVal = mvTaxCap & ":" & lcKeyVal
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = FixLenRight(Format(vTaxAmt, gAmtFmt), 8) & _T("元") & " "
+                lcLine = mvTaxCap & ":" & lcLine
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             ' The deduction is printed without decimals. The member balance is added only when
             ' gvCustCheckType is 4.
             If Val(vDeductAmt) <> 0 Then
-                lcKeyVal = FixLenRight(Format(vDeductAmt, "#,##0"), 8) & _T("元") & " "
-                lcKeyVal = gvDeductAmtCap + ": " + lcKeyVal
+                lcLine = FixLenRight(Format(vDeductAmt, "#,##0"), 8) & _T("元") & " "
+                lcLine = gvDeductAmtCap + ": " + lcLine
 
                 If gvCustCheckType = "4" Then
-                    lcKeyVal = lcKeyVal & ", " & _T("餘額") & ": " & Format(iBackSpace, "#,##0")
+                    lcLine = lcLine & ", " & _T("餘額") & ": " & Format(vBonusBal, "#,##0")
                 End If
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             If vTblName = _T("會員加值") Then
 
                 If gvCustCheckType = "4" Then
-                    lcKeyVal = _T("加值後餘額") & ": " & Format(iBackSpace, "#,##0")
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = _T("加值後餘額") & ": " & Format(vBonusBal, "#,##0")
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 End If
             End If
 
-            lcKeyVal = ""
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = ""
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
             ' The total prints in double width and height.
-            lcKeyVal = Chr(27) & "!" & Chr(48)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(27) & "!" & Chr(48)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(28) & "!" & Chr(12)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
-
-
-            lcKeyVal = _T("總金額") & ":" & Format(vCheckAmt, gAmtFmt) & _T("元")
-            lcKeyVal = FixLenRight(lcKeyVal, PASSTHROUGH)
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(28) & "!" & Chr(12)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
 
-            lcKeyVal = Chr(27) & "!" & Chr(0)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = _T("總金額") & ":" & Format(vCheckAmt, gAmtFmt) & _T("元")
+            lcLine = FixLenRight(lcLine, PASSTHROUGH)
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(28) & "!" & Chr(0)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+
+            lcLine = Chr(27) & "!" & Chr(0)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
+
+            lcLine = Chr(28) & "!" & Chr(0)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
             '-- print 現收
             If msPrintCheckChange = "Y" Then
@@ -951,29 +951,29 @@ ChkRs1:
                     lcChangeMsg = pvChangeMsg
                 End If
                 If lcChangeMsg <> "" Then
-                    lcKeyVal = lcChangeMsg
-                    EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = lcChangeMsg
+                    EP_Put(pvCPrinter, lhPrinter, lcLine)
                 End If
 
             End If
 
-            lcKeyVal = ""
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = ""
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
             '2016/03/23 修改SD列印
             lcPrintCheckBarCode = ""
-            snCardType = ""
+            lcBarCode2 = ""
             ' The first three characters select the barcode type and the text from position 5 on
             ' is the card type, e.g. "SK2:ABC" gives "SK2" and "ABC". The 4th character is not
             ' used.
             If mvPrintCheckBarCode <> "" Then
                 lcPrintCheckBarCode = Mid(mvPrintCheckBarCode, 1, 3)
-                snCardType = Mid(mvPrintCheckBarCode, 5)
+                lcBarCode2 = Mid(mvPrintCheckBarCode, 5)
             End If
             If mvPrintCheckBarCode <> "" Then
-                EscBarCode(loFCB, lcPrintCheckBarCode, snCardType, vCheckAmt, pvCheckNo)
-                lcKeyVal = ""
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                EscBarCode(lhPrinter, lcPrintCheckBarCode, lcBarCode2, vCheckAmt, pvCheckNo)
+                lcLine = ""
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
 
@@ -981,70 +981,70 @@ ChkRs1:
             lcPayDispCap2 = ""
             lcPayDispCap3 = ""
             lcPayDispCap4 = ""
-            lcKeyVal = ""
+            lcLine = ""
             ' A payment breakdown is printed for pay type X, or for any other pay type that has a
             ' cash part. Cash is listed when nonzero, and the other four slots only when positive,
             ' labelled with the captions from getMainPayType in slot order.
             If vPayType = "X" Then
                 getMainPayType(lcPayDispCap1, lcPayDispCap2, lcPayDispCap3, lcPayDispCap4)
 
-                lcKeyVal = "  ("
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
-                lcKeyVal = ""
+                lcLine = "  ("
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
+                lcLine = ""
 
-                If vPayAmt1 <> 0 Then
-                    lcKeyVal = lcKeyVal & _T("現金") & ":" & Format(vPayAmt1, gAmtFmt) & " "
+                If vCashAmt <> 0 Then
+                    lcLine = lcLine & _T("現金") & ":" & Format(vCashAmt, gAmtFmt) & " "
+                End If
+
+                If vPayAmt1 > 0 Then
+                    lcLine = lcLine & lcPayDispCap1 & ":" & Format(vPayAmt1, gAmtFmt) & " "
                 End If
 
                 If vPayAmt2 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap1 & ":" & Format(vPayAmt2, gAmtFmt) & " "
+                    lcLine = lcLine & lcPayDispCap2 & ":" & Format(vPayAmt2, gAmtFmt) & " "
                 End If
 
                 If vPayAmt3 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap2 & ":" & Format(vPayAmt3, gAmtFmt) & " "
+                    lcLine = lcLine & lcPayDispCap3 & ":" & Format(vPayAmt3, gAmtFmt) & " "
                 End If
 
                 If vPayAmt4 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap3 & ":" & Format(vPayAmt4, gAmtFmt) & " "
+                    lcLine = lcLine & lcPayDispCap4 & ":" & Format(vPayAmt4, gAmtFmt)
                 End If
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                If vPayAmt5 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap4 & ":" & Format(vPayAmt5, gAmtFmt)
-                End If
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = ")"
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
 
-                lcKeyVal = ")"
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
-
-            ElseIf (vPayType <> "") And (vPayAmt1 <> 0) Then '  '複式收帳
+            ElseIf (vPayType <> "") And (vCashAmt <> 0) Then '  '複式收帳
                 getMainPayType(lcPayDispCap1, lcPayDispCap2, lcPayDispCap3, lcPayDispCap4)
-                lcKeyVal = "  ("
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
-                lcKeyVal = ""
+                lcLine = "  ("
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
+                lcLine = ""
 
-                If vPayAmt1 <> 0 Then
-                    lcKeyVal = lcKeyVal & _T("現金") & ":" & Format(vPayAmt1, gAmtFmt) & " "
+                If vCashAmt <> 0 Then
+                    lcLine = lcLine & _T("現金") & ":" & Format(vCashAmt, gAmtFmt) & " "
+                End If
+
+                If vPayAmt1 > 0 Then
+                    lcLine = lcLine & lcPayDispCap1 & ":" & Format(vPayAmt1, gAmtFmt) & " "
                 End If
 
                 If vPayAmt2 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap1 & ":" & Format(vPayAmt2, gAmtFmt) & " "
+                    lcLine = lcLine & lcPayDispCap2 & ":" & Format(vPayAmt2, gAmtFmt) & " "
                 End If
 
                 If vPayAmt3 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap2 & ":" & Format(vPayAmt3, gAmtFmt) & " "
+                    lcLine = lcLine & lcPayDispCap3 & ":" & Format(vPayAmt3, gAmtFmt) & " "
                 End If
 
                 If vPayAmt4 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap3 & ":" & Format(vPayAmt4, gAmtFmt) & " "
+                    lcLine = lcLine & lcPayDispCap4 & ":" & Format(vPayAmt4, gAmtFmt)
                 End If
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-                If vPayAmt5 > 0 Then
-                    lcKeyVal = lcKeyVal & lcPayDispCap4 & ":" & Format(vPayAmt5, gAmtFmt)
-                End If
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
-
-                lcKeyVal = ")"
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = ")"
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             ' A signature line is added only for bills labelled 複式 or 公司招待 that carry a customer
@@ -1052,67 +1052,67 @@ ChkRs1:
             If vCustNo <> "" Then
                 If mvPayTypeDscp = "(" & _T("複式") & ")" _
                         Or mvPayTypeDscp = "(" & _T("公司招待") & ")" Then
-                    lcKeyVal = " SIGN:[" & IIf(Len(vCustNo) >= 16 And vPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(vCustNo, 4), vCustNo) & "] "
-                    EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                    lcLine = " SIGN:[" & IIf(Len(vCustNo) >= 16 And vPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(vCustNo, 4), vCustNo) & "] "
+                    EP_Line(pvCPrinter, lhPrinter, lcLine)
                 End If
             End If
 
             If gsBatchKey <> "" Then
-                lcKeyVal = ""
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = ""
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
-            lcKeyVal = mvSlipRemark
-            EP_Line(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = mvSlipRemark
+            EP_Line(pvCPrinter, lhPrinter, lcLine)
 
             If mvSlipRemark1 <> "" Then
-                lcKeyVal = "  " & mvSlipRemark1
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "  " & mvSlipRemark1
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             If mvSlipRemark2 <> "" Then
-                lcKeyVal = "  " & mvSlipRemark2
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "  " & mvSlipRemark2
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             If mvSlipRemark3 <> "" Then
-                lcKeyVal = "  " & mvSlipRemark3
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "  " & mvSlipRemark3
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
             If mvSlipRemark4 <> "" Then
-                lcKeyVal = "  " & mvSlipRemark4
-                EP_Line(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = "  " & mvSlipRemark4
+                EP_Line(pvCPrinter, lhPrinter, lcLine)
             End If
 
 
             ' FS S 0 0 sets double-byte character spacing to zero. ESC d 5 then feeds five lines
             ' so the last text clears the cutter.
-            lcKeyVal = Chr(&H1C) & "S" & Chr(0) & Chr(0)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(&H1C) & "S" & Chr(0) & Chr(0)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
-            lcKeyVal = Chr(&H1B) & "d" & Chr(5)
-            lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(&H1B) & "d" & Chr(5)
+            lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
 
             ' GS V 1 is a partial cut, sent when the option is on or the barcode type is SK2. The
             ' GS V 66 0 that follows always feeds and cuts, so these bills get two cut commands.
             If mvChkPrintCheck455Cut = "Y" Then
-                lcKeyVal = Chr(&H1D) & "V" & Chr(1)
-                lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-                EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                lcLine = Chr(&H1D) & "V" & Chr(1)
+                lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+                EP_Put(pvCPrinter, lhPrinter, lcLine)
             Else
                 Select Case lcPrintCheckBarCode
                     Case "SK2"
-                        lcKeyVal = Chr(&H1D) & "V" & Chr(1)
-                        lcKeyVal = Chr(Len(lcKeyVal) Mod 256) & Chr(Len(lcKeyVal) \ 256) & lcKeyVal
-                        EP_Put(pvCPrinter, loFCB, lcKeyVal)
+                        lcLine = Chr(&H1D) & "V" & Chr(1)
+                        lcLine = Chr(Len(lcLine) Mod 256) & Chr(Len(lcLine) \ 256) & lcLine
+                        EP_Put(pvCPrinter, lhPrinter, lcLine)
                 End Select
             End If
 
-            lcKeyVal = Chr(&H1D) & Chr(86) & Chr(66) & Chr(0)
-            EP_Put(pvCPrinter, loFCB, lcKeyVal)
+            lcLine = Chr(&H1D) & Chr(86) & Chr(66) & Chr(0)
+            EP_Put(pvCPrinter, lhPrinter, lcLine)
             DoEvents()
 
             ' Set only here, after the last printer command.
@@ -1122,7 +1122,7 @@ ChkRs1:
 ChkExit:
             On Error Resume Next
 
-            EP_Close(pvCPrinter, loFCB)
+            EP_Close(pvCPrinter, lhPrinter)
 
             Exit Function
 

@@ -8,7 +8,7 @@ Partial Public Class frmTM88
     ''' msPrintCheckChange is "Y".
     ''' </summary>
     Function PrintCheck_RPSC(ByVal pvCPrinter As String, ByVal pvCheckNo As String, Optional ByVal pvChangeMsg As String = "", Optional ByVal pvRePrintFlag As String = "") As Boolean
-        Dim fp As IntPtr
+        Dim lhPrinter As IntPtr
         On Error GoTo EH
         Const PROC_NAME As String = "frmTM88_PrintCheck_RPSC"
         ' Every early exit and every error goes through L_END, so the printer port is closed and
@@ -28,7 +28,7 @@ Partial Public Class frmTM88
         Dim iPayType As String
         Dim iParam As String
         Dim iTol As Object
-        Dim iPrtNo As Object
+        Dim iBillTime As Object
         Dim iCheckDate As String
         Dim iTolCheckAmt, iTolDiscount As Object
         Dim iTolOrderAmt As Decimal
@@ -37,13 +37,13 @@ Partial Public Class frmTM88
         Dim iCustNo As String
         Dim iCustTotal As Integer
         Dim iCashAmt, iCardAmt As Object
-        Dim iDSCardAmt, iOtherCardAmt, iI5CardAmt, iOKCardAmt As Object
+        Dim iPay4Amt, iPay2Amt, iPay3Amt, iPay1Amt As Object
         Dim iSlipRemark, iSLipRemark1, iSLipRemark2, iSLipRemark3, iSLipRemark4 As String
         Dim iDiscount As Decimal
         Dim iDiscountNote As String
         Dim n, iQty, iPrice As Decimal
         Dim iAmt As Object
-        Dim iItemNo, iItemName, iPriceType, iPriceCap, iPayAmount, iRemark As String
+        Dim iItemDisp, iItemName, iPriceType, iPriceCap, iItemLine, iRemark As String
         Dim sFreeItem, sFreeItemName, iItemType, iServType As Object
         Dim jTotDeduct, jTotAmt As Object
         Dim iFreeAmt, iDeductAmt2 As Decimal
@@ -51,7 +51,7 @@ Partial Public Class frmTM88
         Dim iRefKPType As Object
         Dim iVIPNo As String
         Dim iBonusAmt As Integer
-        Dim iSkipAmt As Object
+        Dim iRemarkPrice As Object
         Dim iRePrint As Object
         Dim iInvNo As String
         Dim iCardType As String
@@ -74,7 +74,7 @@ Partial Public Class frmTM88
         End If
 
         '-- 開啟出單機連線 --'
-        If EP_Open(pvCPrinter, fp, 9600, 0) = False Then
+        If EP_Open(pvCPrinter, lhPrinter, 9600, 0) = False Then
             iBufferStr = _T("出單機連線錯誤", "") & ":" & pvCPrinter
             frmMsg.ShowMsg(iBufferStr, "", False)
             GoTo L_END
@@ -92,10 +92,10 @@ Partial Public Class frmTM88
 
         DoEvents()
         iBufferStr = ESC & "@"
-        EP_Put(pvCPrinter, fp, iBufferStr)  '初始化印表機 ESC 64
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)  '初始化印表機 ESC 64
         DoEvents()
         iBufferStr = ESC & "a" & NUL  '對齊 ESC 97 n  n＝0左，1中，2右
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '-- 帳單主檔資料 --'
         vSQL = "SELECT *"
@@ -112,7 +112,7 @@ Partial Public Class frmTM88
         ' an error.
         iCheckDate = rsTBL("CheckDate") & ""
         iTolCheckAmt = Val(rsTBL("CheckAmt") & "")
-        iPrtNo = rsTBL("BillTime") & ""
+        iBillTime = rsTBL("BillTime") & ""
         iServAmt = CDec(Val(rsTBL("Service") & ""))
         iTolOrderAmt = CDec(Val(rsTBL("OrderAmt") & ""))
         iTaxAmt = CDec(Val(rsTBL("Tax") & ""))
@@ -124,10 +124,10 @@ Partial Public Class frmTM88
         iCustTotal = ValFS(rsTBL("CustTotal") & "")
         iCustNo = rsTBL("CustNO") & ""
         iCashAmt = Val(rsTBL("CashAmt") & "")
-        iOKCardAmt = Val(rsTBL("PayAmt1") & "")
-        iOtherCardAmt = Val(rsTBL("PayAmt2") & "")
-        iI5CardAmt = Val(rsTBL("PayAmt3") & "")
-        iDSCardAmt = Val(rsTBL("PayAmt4") & "")
+        iPay1Amt = Val(rsTBL("PayAmt1") & "")
+        iPay2Amt = Val(rsTBL("PayAmt2") & "")
+        iPay3Amt = Val(rsTBL("PayAmt3") & "")
+        iPay4Amt = Val(rsTBL("PayAmt4") & "")
         iVIPNo = rsTBL("VIPNo") & ""
         iBonusAmt = 0
         '-------------------------------------
@@ -161,7 +161,7 @@ Partial Public Class frmTM88
         ' Invoice numbers are listed only when BillTime is set and msPrintCheckInvNo is "Y".
         ' Several invoices are joined with "/", for example "A1/A2", and card types are joined in
         ' the same order.
-        If iPrtNo <> "" And msPrintCheckInvNo = "Y" Then
+        If iBillTime <> "" And msPrintCheckInvNo = "Y" Then
             vSQL = "Select * From INVOICE "
             vSQL = vSQL & " WHERE CheckNo = " & QuotStr(pvCheckNo, False)
             vSQL = vSQL & "   AND DelMark = '' "
@@ -245,19 +245,19 @@ Partial Public Class frmTM88
         If mvPrintCheckNoCheckNo = "Y" Then
             ' This replaces the whole number with the bill time in hhmm format followed by its
             ' last character.
-            iPrintCheckTime = Format(iPrtNo, "hhmm") & RightFS(iPrintCheckTime, 1)
+            iPrintCheckTime = Format(iBillTime, "hhmm") & RightFS(iPrintCheckTime, 1)
         End If
 
         iBufferStr = ESC & "!" & (&H0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '-- 放大標題(國字)
         iBufferStr = FS & "!" & Chr(&HC)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '-- 對齊:置中
         iBufferStr = ESC & "a" & Chr(1)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '-- 帳單桌號
         If mvPrintCheckNoTblName = "Y" Then
@@ -269,23 +269,23 @@ Partial Public Class frmTM88
             Else
                 iBufferStr = "[" & _T("帳單", "") & "] " & iTblName & "-" & iTblSeq & vbCrLf
             End If
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         '-- 取消放大
         iBufferStr = ESC & "!" & Chr(&H0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '-- 取消放大(國字)
         iBufferStr = FS & "!" & Chr(&H0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '-- 對齊:靠左
         iBufferStr = ESC & "a" & Chr(0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
 
-        Call EscSetSpace(fp)       '設定印表機行距
+        Call EscSetSpace(lhPrinter)       '設定印表機行距
         Dim InvHead0, InvHead1, InvHead2, InvHead3 As String
         InvHead0 = "" : InvHead1 = "" : InvHead2 = "" : InvHead3 = ""
         ' The flag is set just before it is tested, so the header block is always printed whatever
@@ -307,17 +307,17 @@ Partial Public Class frmTM88
 
 
             iBufferStr = ESC & "a" & Chr(1)      '置中對齊
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
             iBufferStr = "" & InvHead0
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             If InvHead1 <> "" Then
                 iBufferStr = InvHead1
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             End If
             If InvHead2 <> "" Then
                 iBufferStr = InvHead2
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             End If
 
             ' The third header line is printed only when at least one of the first two lines is
@@ -325,12 +325,12 @@ Partial Public Class frmTM88
             If (InvHead1 & InvHead2) = "" Then InvHead3 = ""
             If InvHead3 <> "" Then
                 iBufferStr = InvHead3
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             End If
 
             '向左對齊
             iBufferStr = ESC & "a" & Chr(0)
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         End If
 
@@ -339,22 +339,22 @@ Partial Public Class frmTM88
         Else
             iBufferStr = " " & mvPayTypeDscp & "" & iRePrint
         End If
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         If iCustNo <> "" Then
             ' Customer numbers of 16 or more characters on a non-cash pay type are masked down to
             ' their last four characters.
             If Len(iCustNo) >= 16 And iPayType <> "" Then
                 iBufferStr = "[XXXX-XXXX-XXXX-" & RightFS(iCustNo, 4) & "]"
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             Else
                 iBufferStr = "[" & iCustNo & "]"
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             End If
         End If
 
         iBufferStr = _T("收銀", "") & ": " & FixLenLeft(mvUserID, 6)
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         ' The guest count is printed only when it is at least 1.
         If Val(iCustTotal) < 1 Then
@@ -362,7 +362,7 @@ Partial Public Class frmTM88
         Else
             iBufferStr = _T("印單", "") & ": " & gOPDate & "  " & Format(Now, "HH:mm") & "   " & _T("客數", "") & ":" & iCustTotal
         End If
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         If iVIPNo <> "" Then
             iBufferStr = _T("會員編號", "") & ": " & iVIPNo & ""
@@ -385,37 +385,37 @@ Partial Public Class frmTM88
                     iBonusAmt = Val(rsTBL("TBonusAmt") & "")
                 End If
             End If
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
-        If iPrtNo <> "" And msPrintCheckInvNo = "Y" Then
+        If iBillTime <> "" And msPrintCheckInvNo = "Y" Then
             iBufferStr = _T("發票號碼", "") & ": " & iInvNo
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         iBufferStr = ESC & "!" & Chr(&H0)
         ' Prefixes the low byte and then the high byte of the length. This three-character command
         ' gets Chr(3) & Chr(0).
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         '----------------------------------
         iBufferStr = "--------------------------------------"
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         iBufferStr = " " & _T("品名", "") & " x " & _T("數量", "") & "             單價    " & _T("金額", "")
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         iBufferStr = "--------------------------------------"
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         Dim escDH As String
         ' Optional double-height item text, read from the registry. It is reset to normal size
         ' after the complimentary list.
         escDH = GetSetting("AP7", "KP", "EscP_DH", "")
         If escDH = "Y" Then
             iBufferStr = ESC & "!" & Chr(&H10)
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
             iBufferStr = FS & "!" & Chr(&H8)
-            EP_Put(pvCPrinter, fp, iBufferStr)
-            Call EscSetSpace(fp)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
+            Call EscSetSpace(lhPrinter)
         End If
 
         iTol = 0 : iFreeAmt1 = 0 : iFreeAmt2 = 0
@@ -441,7 +441,7 @@ Partial Public Class frmTM88
                         iPriceCap = ""
                 End Select
             End If
-            iItemNo = iItemName
+            iItemDisp = iItemName
             If iServType <> "" Then
                 If mvChkNoServType <> "Y" Then
                     ' Tables whose first two characters name one of the takeaway or delivery types
@@ -450,7 +450,7 @@ Partial Public Class frmTM88
                         Case _T("外賣", ""), _T("外帶", ""), _T("外送", "")
 
                         Case Else
-                            iItemNo = iItemNo & "[" & iServType & "]"
+                            iItemDisp = iItemDisp & "[" & iServType & "]"
 
                     End Select
                 End If
@@ -458,7 +458,7 @@ Partial Public Class frmTM88
 
             ' TypeNo 100 or above, or ItemType ND, adds the "*ND" marker.
             If iTypeNo >= 100 Or iItemType = "ND" Then
-                iItemNo = iItemNo & "*ND"
+                iItemDisp = iItemDisp & "*ND"
             End If
 
             ' This separator is printed before the zero-quantity check, so a merged order whose
@@ -466,10 +466,10 @@ Partial Public Class frmTM88
             If iOrderPID <> mvOrderPID Then
                 iBufferStr = " ." & _T("併單桌", "") & ":" & iOrderPID & "."
                 iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-                EP_Put(pvCPrinter, fp, iBufferStr)
+                EP_Put(pvCPrinter, lhPrinter, iBufferStr)
                 iBufferStr = ESC & "d" & Chr(&H1)
                 iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-                EP_Put(pvCPrinter, fp, iBufferStr)
+                EP_Put(pvCPrinter, lhPrinter, iBufferStr)
                 mvOrderPID = iOrderPID
             End If
 
@@ -481,15 +481,15 @@ Partial Public Class frmTM88
                     ' A free S1/SN item takes its price from the numeric MenuItem Remark, and the
                     ' amount is recomputed. A remark of 50 with quantity 2 gives 100.
                     If msPrintCheckSkip = "Y" And iPrice = 0 Then
-                        iSkipAmt = 0
+                        iRemarkPrice = 0
                         vSQL = "Select Remark From MenuItem"
                         vSQL = vSQL & " Where ItemName = " & QuotStr(iItemName, False)
                         vSQL = vSQL & "   And TypeNo = " & Val(iTypeNo)
                         rs4 = goFC.Execute(vSQL, 0)
                         If rs4.EOF = False Then
-                            iSkipAmt = Val(rs4("Remark") & "")
-                            If iSkipAmt > 0 Then
-                                iPrice = iSkipAmt
+                            iRemarkPrice = Val(rs4("Remark") & "")
+                            If iRemarkPrice > 0 Then
+                                iPrice = iRemarkPrice
                                 '輸入價格的品項>價格改->帳單沒更新
                                 iItemAmt = iPrice * iQty
                             End If
@@ -501,12 +501,12 @@ Partial Public Class frmTM88
                         If Val(iItemAmt) = 0 Then GoTo NEXT_RECORD
                         If iPrice > 0 And LeftFS(iItemName, 1) = "^" Then GoTo NEXT_RECORD
                     End If
-                    iItemNo = " -" & iItemNo
+                    iItemDisp = " -" & iItemDisp
                     iTol = iTol + iQty
                 ' These rows are wrapped in brackets and never add to iTol.
                 Case "A1", "T1", "AN", "TN"     '-- 類別調整 ('A1', 'T1', 'AN', 'TN') 現打
                     If msPrintCheckSkip = "Y" And Val(iItemAmt) = 0 Then GoTo NEXT_RECORD
-                    iItemNo = " (" & iItemNo & ")"
+                    iItemDisp = " (" & iItemDisp & ")"
                 Case "NT"   '-- 類別調整 ('NT') 電子支出
                     iFreeAmt2 = iFreeAmt2 + iItemAmt
                     iTol = iTol + iQty
@@ -559,7 +559,7 @@ Partial Public Class frmTM88
                     iRemark = rsDTL("Remark") & ""
                 End If
 
-                If iRemark <> "" Then iItemNo = iItemNo & "[" & iRemark & "]"
+                If iRemark <> "" Then iItemDisp = iItemDisp & "[" & iRemark & "]"
             Else
                 '-- 列印其他四項備註
                 If msPrintCheckItemRemark = "Y" Then
@@ -580,64 +580,64 @@ Partial Public Class frmTM88
                         iRemark = rsDTL("Remark") & ""
                     End If
 
-                    If iRemark <> "" Then iItemNo = iItemNo & "[" & iRemark & "]"
+                    If iRemark <> "" Then iItemDisp = iItemDisp & "[" & iRemark & "]"
                 End If
 
             End If
 
-            iPayAmount = ""
+            iItemLine = ""
             ' A non-zero price with zero amount is a complimentary line. Its value is quantity
             ' times price, so 2 x 150 prints "(300)", and a fixed caption takes the amount column.
             If iPrice <> 0 And iItemAmt = 0 And iQty <> 0 Then
                 iAmt = iQty * iPrice
-                iPayAmount = ""
+                iItemLine = ""
                 If iPriceCap = "" Then
-                    iPayAmount = iPayAmount & iItemName
+                    iItemLine = iItemLine & iItemName
                 Else
-                    iPayAmount = iPayAmount & iItemName & "-" & iPriceCap
+                    iItemLine = iItemLine & iItemName & "-" & iPriceCap
                 End If
                 If mvPrintCheckNoFreeAmt = "Y" Then
-                    iPayAmount = iPayAmount & " x" & iQty
+                    iItemLine = iItemLine & " x" & iQty
                 Else
-                    iPayAmount = iPayAmount & " x" & iQty & "(" & iAmt & ")"
+                    iItemLine = iItemLine & " x" & iQty & "(" & iAmt & ")"
                 End If
 
-                If LenB(iPayAmount) <= 32 Then
+                If LenB(iItemLine) <= 32 Then
                     ' A 32-column name, one space and a 5-column caption give the same 38 columns
                     ' as the priced layout below.
-                    iBufferStr = FixLenLeft(iPayAmount, 32)
+                    iBufferStr = FixLenLeft(iItemLine, 32)
                     iBufferStr = iBufferStr & " " & FixLenRight(_T("招待", ""), 5)
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 Else
-                    iBufferStr = FixLenLeft(iPayAmount, 32)
+                    iBufferStr = FixLenLeft(iItemLine, 32)
                     iBufferStr = iBufferStr & " " & FixLenRight(_T("招待", ""), 5)
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 End If
             Else
                 If iPriceCap = "" Then
-                    iPayAmount = iPayAmount & iItemNo
+                    iItemLine = iItemLine & iItemDisp
                 ElseIf iPriceCap = _T("時價", "") Then
                     ' For one caption the unit price is printed in brackets after the name.
-                    iPayAmount = iPayAmount & iItemNo & "(" & iPrice & ")"
+                    iItemLine = iItemLine & iItemDisp & "(" & iPrice & ")"
                 Else
-                    iPayAmount = iPayAmount & iItemNo & "-" & iPriceCap
+                    iItemLine = iItemLine & iItemDisp & "-" & iPriceCap
                 End If
-                iPayAmount = iPayAmount & " x" & iQty
+                iItemLine = iItemLine & " x" & iQty
 
                 ' The name gets 24 columns, then 1 + 5 for the price and 1 + 7 for the amount, 38
                 ' in all. Longer names get their own line, with the figures on the next line under
                 ' the same columns.
-                If LenB(iPayAmount) <= 24 Then
-                    iBufferStr = FixLenLeft(iPayAmount, 24)
+                If LenB(iItemLine) <= 24 Then
+                    iBufferStr = FixLenLeft(iItemLine, 24)
                     iBufferStr = iBufferStr & " " & FixLenRight(FormatFS(iPrice, gAmtFmt), 5)
                     iBufferStr = iBufferStr & " " & FixLenRight(FormatFS(iItemAmt, gAmtFmt), 7)
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 Else
-                    iBufferStr = iPayAmount
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    iBufferStr = iItemLine
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                     iBufferStr = Space(24) & " " & FixLenRight(FormatFS(iPrice, gAmtFmt), 5)
                     iBufferStr = iBufferStr & " " & FixLenRight(FormatFS(iItemAmt, gAmtFmt), 7)
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 End If
             End If
 NEXT_RECORD:
@@ -667,26 +667,26 @@ NEXT_RECORD:
                 ' iAmt is computed before this check but is used only when the quantity is not
                 ' zero.
                 If iQty = 0 Then GoTo Next_Record1
-                iPayAmount = ""
+                iItemLine = ""
                 If iPriceCap = "" Then
-                    iPayAmount = iPayAmount & iItemName
+                    iItemLine = iItemLine & iItemName
                 Else
-                    iPayAmount = iPayAmount & iItemName & "-" & iPriceCap
+                    iItemLine = iItemLine & iItemName & "-" & iPriceCap
                 End If
                 If mvPrintCheckNoFreeAmt = "Y" Then
-                    iPayAmount = iPayAmount & " x" & iQty
+                    iItemLine = iItemLine & " x" & iQty
                 Else
-                    iPayAmount = iPayAmount & " x" & iQty & "(" & iAmt & ")"
+                    iItemLine = iItemLine & " x" & iQty & "(" & iAmt & ")"
                 End If
 
-                If LenB(iPayAmount) <= 32 Then
-                    iBufferStr = FixLenLeft(iPayAmount, 32)
+                If LenB(iItemLine) <= 32 Then
+                    iBufferStr = FixLenLeft(iItemLine, 32)
                     iBufferStr = iBufferStr & " " & FixLenRight(_T("招待", ""), 5)
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 Else
-                    iBufferStr = FixLenLeft(iPayAmount, 32)
+                    iBufferStr = FixLenLeft(iItemLine, 32)
                     iBufferStr = iBufferStr & " " & FixLenRight(_T("招待", ""), 5)
-                    EP_Line(pvCPrinter, fp, iBufferStr)
+                    EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 End If
 Next_Record1:
                 rsDTL.MoveNext()
@@ -695,39 +695,39 @@ Next_Record1:
         '-- End of List 印帳單招待項目
 
         iBufferStr = ESC & "!" & Chr(&H0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
         iBufferStr = FS & "!" & Chr(&H0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         iBufferStr = "--------------------------------------"
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         ' The count shows iTol, which leaves out zero-quantity rows and the bracketed A1/T1/AN/TN
         ' rows.
         If GetSetting("AP7", "WS", "chkCountItem", "") = "Y" Then
             iBufferStr = "                  <" & _T("合計", "") & ": " & iTol & _T("份", "") & ">"
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         ' iFreeAmt1 is subtracted with whatever sign the rows carry. An order of 1000 with
         ' iFreeAmt1 of 100 prints 900, and the 100 then appears on its own line.
         If iFreeAmt1 <> 0 Then
             iBufferStr = _T("消費額", "") & ": " & FixLenRight(Format(iTolOrderAmt - iFreeAmt1, gAmtFmt), 8) & _T("元", "")
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         Else
             iBufferStr = _T("消費額", "") & ": " & FixLenRight(Format(iTolOrderAmt, gAmtFmt), 8) & _T("元", "")
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         If Val(iServAmt) > 0 Then
             iBufferStr = FixLenRight(Format(iServAmt, gAmtFmt), 8) & _T("元", "")
             iBufferStr = _T("服務費", "") & ": " & iBufferStr
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         If iFreeAmt1 <> 0 Then
             iBufferStr = _T("抵扣額", "") & ": " & FixLenRight(Format(iFreeAmt1, gAmtFmt), 8) & _T("元", "")
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         ' A positive discount prints with a leading minus sign.
@@ -743,7 +743,7 @@ Next_Record1:
                 End If
                 iBufferStr = "折扣額: " & iBufferStr
             End If
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         ' A negative discount is printed as a member price adjustment with its sign flipped, so
@@ -751,14 +751,14 @@ Next_Record1:
         If Val(iDiscount) < 0 Then
             iBufferStr = FixLenRight("" & Format(CDec(iDiscount * -1), gAmtFmt), 7) & _T("元", "") & " "
             iBufferStr = _T("會員調價", "") & ": " & iBufferStr
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
 
         If Val(iTaxAmt) > 0 Then
             iBufferStr = FixLenRight(Format(iTaxAmt, gAmtFmt), 8) & _T("元", "") & " "
             iBufferStr = mvTaxCap & ":" & iBufferStr
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         ' This line always uses a whole-number format, not gAmtFmt. The balance is added only when
@@ -769,39 +769,39 @@ Next_Record1:
             If gvCustCheckType = "4" Then
                 iBufferStr = iBufferStr & ", " & _T("餘額", "") & ": " & Format(iBonusAmt, "#,##0")
             End If
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         If iTblName = _T("會員加值", "") Then
             If gvCustCheckType = "4" Then
                 iBufferStr = _T("加值後餘額", "") & ": " & Format(iBonusAmt, "#,##0")
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             End If
         End If
 
         '-----------------------------------
         iBufferStr = ""
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         iBufferStr = ESC & "!" & (&H0)
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
         ' The total is printed in enlarged Kanji mode and reset straight afterwards, so the lines
         ' that follow print at normal size.
         iBufferStr = FS & "!" & Chr(&HC)
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         iBufferStr = _T("總金額", "") & ":" & Format(iTolCheckAmt, gAmtFmt) & _T("元", "")
         iBufferStr = FixLenRight(iBufferStr, PASSTHROUGH)
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         iBufferStr = ESC & "!" & Chr(&H0)
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
         iBufferStr = FS & "!" & Chr(&H0)
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         If msPrintCheckChange = "Y" Then
             Dim iChangeMsg As Object
@@ -812,27 +812,27 @@ Next_Record1:
             End If
             If iChangeMsg <> "" Then
                 iBufferStr = ""
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
                 iBufferStr = iChangeMsg
-                EP_Put(pvCPrinter, fp, iBufferStr)
+                EP_Put(pvCPrinter, lhPrinter, iBufferStr)
             End If
         End If
 
         iBufferStr = ""
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         '增加券號+券金額
-        Dim iTicketNo, ip1, ip2 As String
-        iTicketNo = "" : ip1 = "" : ip2 = ""
+        Dim iTicketNo, iBarCode2, ip2 As String
+        iTicketNo = "" : iBarCode2 = "" : ip2 = ""
         ' The first three characters of the barcode become the ticket number, and everything from
-        ' the fifth character on becomes ip1. For example, "ABC-123" gives "ABC" and "123".
+        ' the fifth character on becomes iBarCode2. For example, "ABC-123" gives "ABC" and "123".
         If iBarCode <> "" Then
             iTicketNo = Mid(iBarCode, 1, 3)
-            ip1 = Mid(iBarCode, 5)
+            iBarCode2 = Mid(iBarCode, 5)
         End If
 
         iBufferStr = ""
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         Dim iPayName5 As String
         iPayName1 = "" : iPayName2 = "" : iPayName3 = "" : iPayName4 = ""
         iBufferStr = ""
@@ -843,49 +843,49 @@ Next_Record1:
         If iPayType = "X" Then
             getMainPayType(iPayName1, iPayName2, iPayName3, iPayName4)
             iBufferStr = "  ("
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
             iBufferStr = ""
             If iCashAmt <> 0 Then
                 iBufferStr = iBufferStr & _T("現金", "") & ":" & Format(iCashAmt, gAmtFmt) & " "
             End If
-            If iOKCardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName1 & ":" & Format(iOKCardAmt, gAmtFmt) & " "
+            If iPay1Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName1 & ":" & Format(iPay1Amt, gAmtFmt) & " "
             End If
-            If iOtherCardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName2 & ":" & Format(iOtherCardAmt, gAmtFmt) & " "
+            If iPay2Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName2 & ":" & Format(iPay2Amt, gAmtFmt) & " "
             End If
-            If iI5CardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName3 & ":" & Format(iI5CardAmt, gAmtFmt) & " "
+            If iPay3Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName3 & ":" & Format(iPay3Amt, gAmtFmt) & " "
             End If
-            If iDSCardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName4 & ":" & Format(iDSCardAmt, gAmtFmt)
+            If iPay4Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName4 & ":" & Format(iPay4Amt, gAmtFmt)
             End If
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
             iBufferStr = ")"
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         ElseIf iPayType <> "" And iCashAmt <> 0 Then
             getMainPayType(iPayName1, iPayName2, iPayName3, iPayName4)
             iBufferStr = "  ("
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
             iBufferStr = ""
             If iCashAmt <> 0 Then
                 iBufferStr = iBufferStr & _T("現金", "") & ":" & Format(iCashAmt, gAmtFmt) & " "
             End If
-            If iOKCardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName1 & ":" & Format(iOKCardAmt, gAmtFmt) & " "
+            If iPay1Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName1 & ":" & Format(iPay1Amt, gAmtFmt) & " "
             End If
-            If iOtherCardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName2 & ":" & Format(iOtherCardAmt, gAmtFmt) & " "
+            If iPay2Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName2 & ":" & Format(iPay2Amt, gAmtFmt) & " "
             End If
-            If iI5CardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName3 & ":" & Format(iI5CardAmt, gAmtFmt) & " "
+            If iPay3Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName3 & ":" & Format(iPay3Amt, gAmtFmt) & " "
             End If
-            If iDSCardAmt > 0 Then
-                iBufferStr = iBufferStr & iPayName4 & ":" & Format(iDSCardAmt, gAmtFmt)
+            If iPay4Amt > 0 Then
+                iBufferStr = iBufferStr & iPayName4 & ":" & Format(iPay4Amt, gAmtFmt)
             End If
-            EP_Put(pvCPrinter, fp, iBufferStr)
+            EP_Put(pvCPrinter, lhPrinter, iBufferStr)
             iBufferStr = ")"
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         '-- SIGN --
@@ -894,58 +894,58 @@ Next_Record1:
             ' strings exactly.
             If mvPayTypeDscp = "(" & _T("複式", "") & ")" Or mvPayTypeDscp = "(" & _T("公司招待", "") & ")" Then
                 iBufferStr = " SIGN:[" & IIf(Len(iCustNo) >= 16 And iPayType <> "", "XXXX-XXXX-XXXX-" & RightFS(iCustNo, 4), iCustNo) & "] "
-                EP_Line(pvCPrinter, fp, iBufferStr)
+                EP_Line(pvCPrinter, lhPrinter, iBufferStr)
             End If
         End If
 
         If gsBatchKey <> "" Then
             iBufferStr = ""
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         iBufferStr = mvSlipRemark
-        EP_Line(pvCPrinter, fp, iBufferStr)
+        EP_Line(pvCPrinter, lhPrinter, iBufferStr)
 
         If mvSlipRemark1 <> "" Then
             iBufferStr = "  " & mvSlipRemark1
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         If mvSlipRemark2 <> "" Then
             iBufferStr = "  " & mvSlipRemark2
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         If mvSlipRemark3 <> "" Then
             iBufferStr = "  " & mvSlipRemark3
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         If mvSlipRemark4 <> "" Then
             iBufferStr = "  " & mvSlipRemark4
-            EP_Line(pvCPrinter, fp, iBufferStr)
+            EP_Line(pvCPrinter, lhPrinter, iBufferStr)
         End If
 
         ' FS S with two zero bytes sets the left and right Kanji character spacing to zero before
         ' the closing feed.
         iBufferStr = FS & "S" & NUL & NUL
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
         ' Feeds one line before the cut.
         iBufferStr = ESC & "d" & Chr(&H1)
         iBufferStr = Chr(Len(iBufferStr) Mod 256) & Chr(Len(iBufferStr) \ 256) & iBufferStr
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         ' GS V with function B feeds the paper to the cutting position and then cuts.
         iBufferStr = GS & "VB" & Chr(0)
-        EP_Put(pvCPrinter, fp, iBufferStr)
+        EP_Put(pvCPrinter, lhPrinter, iBufferStr)
 
         DoEvents()
         PrintCheck_RPSC = True
 ' On Error Resume Next stops a failing close from jumping back to EH and looping.
 L_END:
         On Error Resume Next
-        EP_Close(pvCPrinter, fp)
+        EP_Close(pvCPrinter, lhPrinter)
 
         Exit Function
 ' The error is logged and then L_END closes the port, leaving the result False.

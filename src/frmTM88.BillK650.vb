@@ -21,7 +21,7 @@ Partial Public Class frmTM88
         Dim vSNo As String
         Dim vItemName2 As String
         Dim j As Integer
-        Dim sKPFormat As String
+        Dim sMsg As String
         Dim lsComPort As String
         Dim vQty As Integer
         Dim vAmt As Integer
@@ -68,14 +68,14 @@ Partial Public Class frmTM88
 
         PrintCheck_K650 = False
         sPrnItemBig = ""
-        sKPFormat = ""
+        sMsg = ""
         sData = ""
         lnPortHn = 0
 
         lsComPort = psComPort
         If Not PortOpen(lsComPort, lnPortHn, 9600, 0, 1000, 8) Then
-            sKPFormat = _T("無法開啟出單機連接埠", "") & ":" & lsComPort
-            frmMsg.ShowMsg(sKPFormat, "", False)
+            sMsg = _T("無法開啟出單機連接埠", "") & ":" & lsComPort
+            frmMsg.ShowMsg(sMsg, "", False)
             GoTo NormalExit
         End If
 

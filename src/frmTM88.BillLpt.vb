@@ -21,11 +21,11 @@ Partial Public Class frmTM88
 
         Dim vAmt1, vBillTime As Object
         Dim vCardType As String
-        Dim vTotCash, vTotAmt, vCustNoN, vCheckNoOpDate, vCustTotal, vMainPayment As Object
+        Dim vTotCash, vTotAmt, vCustNoN, vCheckNoOpDate, vCustTotal, vDeductAmt As Object
         Dim vAmt, vAmt0 As Object
         Dim vTmp As String
         Dim vInvNo As String
-        Dim vTotAmt0, vItemRemark, vItemName, vRemark, vItemType, vStrItem, vNP As Object
+        Dim vTotQty, vItemRemark, vItemName, vRemark, vItemType, vStrItem, vOrderAmt As Object
         Dim vOrderPID As String = ""
         Dim vFreeAmt As Object
         Dim vMainPayment1, vMainPayment2, vMainPayment3, vMainPayment4 As Object
@@ -36,7 +36,7 @@ Partial Public Class frmTM88
         Dim vKPType As String
         Dim vMemo As String
         Dim vServAmt, vServType, vTaxAmt As Object
-        Dim vStr3, vStr4, vStr5 As String
+        Dim vTblName, vTblSeq, vStr5 As String
         Dim vTBonusAmt As Integer
         Dim vTypeNo, vVIPNo As Object
         Dim vChangeMsg As Object
@@ -77,10 +77,10 @@ Partial Public Class frmTM88
                 vTotAmt = Val(oRs.Item("CheckAmt") & "")
                 vBillTime = oRs.Item("BillTime") & ""
                 vServAmt = Val(oRs.Item("Service") & "")
-                vNP = Val(oRs.Item("OrderAmt") & "")
+                vOrderAmt = Val(oRs.Item("OrderAmt") & "")
                 vTaxAmt = Val(oRs.Item("Tax") & "")
                 vAmt = Val(oRs.Item("Discount") & "")
-                vMainPayment = Val(oRs.Item("DeductAmt") & "")
+                vDeductAmt = Val(oRs.Item("DeductAmt") & "")
                 mvServID = oRs.Item("ServID") & ""
                 mvUserID = oRs.Item("UserID") & ""
                 vMemo = oRs.Item("Remark") & ""
@@ -142,9 +142,9 @@ Partial Public Class frmTM88
                     End If
                 End If
 
-                vStr3 = ""
+                vTblName = ""
                 vStr5 = ""
-                vStr4 = ""
+                vTblSeq = ""
 
                 If msPrintCheckSort = "Y" Then
                     vSQL = "SELECT i.OrderPID, i.TblName, i.TblSeq, i.TypeNo "
@@ -168,8 +168,8 @@ Partial Public Class frmTM88
                 If oRsO.EOF = False Then
                     vOrderPID = oRsO.Item("OrderPID") & ""
 
-                    vStr3 = oRsO.Item("TblName") & ""
-                    vStr4 = oRsO.Item("TblSeq") & ""
+                    vTblName = oRsO.Item("TblName") & ""
+                    vTblSeq = oRsO.Item("TblSeq") & ""
                     mvOrderPID = vOrderPID
                 Else
                     vSQL = "SELECT *"
@@ -180,8 +180,8 @@ Partial Public Class frmTM88
                     If oRsDt.EOF = False Then
 
                         vOrderPID = oRsDt.Item("OrderPID") & ""
-                        vStr3 = oRsDt.Item("TblName") & ""
-                        vStr4 = oRsDt.Item("TblSeq") & ""
+                        vTblName = oRsDt.Item("TblName") & ""
+                        vTblSeq = oRsDt.Item("TblSeq") & ""
                     End If
 
                 End If
@@ -202,9 +202,9 @@ Partial Public Class frmTM88
                     bmBase.PortPut(vPort, vStr0)
                 End If
                 If mvPrintTakeOutNo = "Y" Then 'show out TakeOutNo
-                    Select Case Mid(vStr3, 1, 2)
+                    Select Case Mid(vTblName, 1, 2)
                         Case bmBase._T("外帶"), bmBase._T("外賣")
-                            vStr0 = "      " & bmBase._T("號碼") & ": " & vStr4 & ""
+                            vStr0 = "      " & bmBase._T("號碼") & ": " & vTblSeq & ""
                             bmBase.PortPut(vPort, vStr0 & vbCrLf)
                     End Select
 
@@ -229,10 +229,10 @@ Partial Public Class frmTM88
                     If mvPrintCheckNoTblName = "Y" Then
                     Else
                         If msPrintNoSeqNo = "Y" Then
-                            vStr0 = "     " & vStr3
+                            vStr0 = "     " & vTblName
                             bmBase.PortPut(vPort, vStr0 & vbCrLf)
                         Else
-                            vStr0 = "     " & vStr3 & "-" & vStr4
+                            vStr0 = "     " & vTblName & "-" & vTblSeq
                             bmBase.PortPut(vPort, vStr0 & vbCrLf)
 
                         End If
@@ -243,9 +243,9 @@ Partial Public Class frmTM88
 
                     Else
                         If msPrintNoSeqNo = "Y" Then
-                            vStr0 = "[" & bmBase._T("帳單") & "] " & vStr3
+                            vStr0 = "[" & bmBase._T("帳單") & "] " & vTblName
                         Else
-                            vStr0 = "[" & bmBase._T("帳單") & "] " & vStr3 & "-" & vStr4
+                            vStr0 = "[" & bmBase._T("帳單") & "] " & vTblName & "-" & vTblSeq
                         End If
                         bmBase.PortPut(vPort, vStr0 & vbCrLf)
                     End If
@@ -406,7 +406,7 @@ Partial Public Class frmTM88
                 vStr0 = Chr(27) & Chr(51) & Chr(70)
                 bmBase.PortPut(vPort, vStr0)
 
-                vTotAmt0 = 0
+                vTotQty = 0
                 vFreeAmt = 0
                 While oRsO.EOF = False
                     vItemName = oRsO.Item("ItemName") & ""
@@ -431,7 +431,7 @@ Partial Public Class frmTM88
 
                     If vServType <> "" Then
                         If mvChkNoServType <> "Y" Then
-                            Select Case Mid(vStr3, 1, 2)
+                            Select Case Mid(vTblName, 1, 2)
                                 Case bmBase._T("外賣")
                                 Case bmBase._T("外帶")
                                 Case bmBase._T("外送")
@@ -486,7 +486,7 @@ Partial Public Class frmTM88
                                 End If
                                 '縮排表示為中類
                                 vItemRemark = " -" & vItemRemark
-                                vTotAmt0 = vTotAmt0 + vQty
+                                vTotQty = vTotQty + vQty
                             Case "A1", "T1", "AN", "TN"
                                 If msPrintCheckSkip = "Y" And Val(vAmt1) = 0 Then
                                     '相同品名為0元, 不印
@@ -495,7 +495,7 @@ Partial Public Class frmTM88
                                 '小類要包含括號
                                 vItemRemark = " (" & vItemRemark & ")"
                             Case Else
-                                vTotAmt0 = vTotAmt0 + vQty
+                                vTotQty = vTotQty + vQty
                         End Select
 
                         vRemark = ""
@@ -702,7 +702,7 @@ NextDt:
                 vStr0 = "---------------------------------------"
                 bmBase.PortPut(vPort, vStr0 & vbCrLf)
                 If GetSetting("AP7", "WS", "chkCountItem", "") = "Y" Then
-                    vStr0 = "                  <" & bmBase._T("合計") & ": " & vTotAmt0 & bmBase._T("份") & ">"
+                    vStr0 = "                  <" & bmBase._T("合計") & ": " & vTotQty & bmBase._T("份") & ">"
                     bmBase.PortPut(vPort, vStr0 & vbCrLf)
                 End If
 
@@ -710,10 +710,10 @@ NextDt:
                 bmBase.PortPut(vPort, vStr0)
 
                 If vFreeAmt <> 0 Then
-                    vStr0 = bmBase._T("消費額") & ": " & bmBase.FixLenRight(Format(vNP - vFreeAmt, gAmtFmt), 8) & bmBase._T("元")
+                    vStr0 = bmBase._T("消費額") & ": " & bmBase.FixLenRight(Format(vOrderAmt - vFreeAmt, gAmtFmt), 8) & bmBase._T("元")
                     bmBase.PortPut(vPort, vStr0 & vbCrLf)
                 Else
-                    vStr0 = bmBase._T("消費額") & ": " & bmBase.FixLenRight(Format(vNP, gAmtFmt), 8) & bmBase._T("元")
+                    vStr0 = bmBase._T("消費額") & ": " & bmBase.FixLenRight(Format(vOrderAmt, gAmtFmt), 8) & bmBase._T("元")
                     bmBase.PortPut(vPort, vStr0 & vbCrLf)
                 End If
 
@@ -728,7 +728,7 @@ NextDt:
                     bmBase.PortPut(vPort, vStr0)
                     vStr0 = Chr(28) & Chr(33) & Chr(4)
                     bmBase.PortPut(vPort, vStr0)
-                    vStr0 = bmBase._T("應收金額") & ": " & Format(vNP - vFreeAmt + vServAmt, gAmtFmt) & bmBase._T("元")
+                    vStr0 = bmBase._T("應收金額") & ": " & Format(vOrderAmt - vFreeAmt + vServAmt, gAmtFmt) & bmBase._T("元")
                     bmBase.PortPut(vPort, vStr0 & vbCrLf)
                     vStr0 = Chr(27) & Chr(33) & Chr(0)
                     bmBase.PortPut(vPort, vStr0)
@@ -774,8 +774,8 @@ NextDt:
                     bmBase.PortPut(vPort, vStr0)
                 End If
 
-                If Val(vMainPayment) <> 0 Then
-                    vStr0 = bmBase.FixLenRight(Format(vMainPayment, "#,##0"), 8) & bmBase._T("元") & " "
+                If Val(vDeductAmt) <> 0 Then
+                    vStr0 = bmBase.FixLenRight(Format(vDeductAmt, "#,##0"), 8) & bmBase._T("元") & " "
                     vStr0 = gvDeductAmtCap + ": " + vStr0
                     '會員餘額
                     If gvCustCheckType = "4" Then    'TCARD
@@ -786,7 +786,7 @@ NextDt:
                     bmBase.PortPut(vPort, vStr0)
                 End If
 
-                If vStr3 = bmBase._T("會員加值") Then
+                If vTblName = bmBase._T("會員加值") Then
 
                     If gvCustCheckType = "4" Then    'TCARD
                         vStr0 = bmBase._T("加值後餘額") & ": " & Format(vTBonusAmt, "#,##0")

@@ -230,10 +230,10 @@ ErrorPoint:
         Dim lvItem As String
         Dim lvRs As FitsRS
         Dim lvRsI As FitsRS
-        Dim lvPrice As String
-        Dim lvZhuang As String
+        Dim lvPriceCap As String
+        Dim lvItemName As String
         Dim lvGLRemark As String
-        Dim lvClassHead As String
+        Dim lvPrintLine As String
         Dim lvPrinter As String
         Dim X As String
         Dim Y As String
@@ -243,7 +243,7 @@ ErrorPoint:
         Dim lvLine As String
         Dim lvCustName As String
         Dim lvTel As String
-        Dim lvAdvance As String
+        Dim lvMsg As String
         On Error GoTo ErrorPoint
         Print_POESC = False
 
@@ -284,8 +284,8 @@ ErrorPoint:
         bmADODB.vSQL = bmADODB.vSQL & " Where orderno = " & bmBase.QuotStr(psOrderNo, False)
         lvRs = FitsDB.goFC.Execute(bmADODB.vSQL, 0)
         If lvRs.EOF Then
-            lvAdvance = bmBase._T("查不到訂單資料:" & psOrderNo, "")
-            bmADODB.WriteAPLog(App.EXEName, "Print_PO", lvAdvance, Nothing)
+            lvMsg = bmBase._T("查不到訂單資料:" & psOrderNo, "")
+            bmADODB.WriteAPLog(App.EXEName, "Print_PO", lvMsg, Nothing)
             Exit Function
         End If
 
@@ -304,15 +304,15 @@ ErrorPoint:
             ' "customer order" with the type beneath, which is an empty line when no type is
             ' given.
             If psType = bmBase._T("出貨單", "") Then
-                lvClassHead = bmBase._T("出貨單", "")
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("出貨單", "")
+                .Paragraph = lvPrintLine
 
                 .FontBold = False
                 .TextAlign = TextAlignSettings.taCenterBottom
                 .FontSize = 12
             Else
-                lvClassHead = bmBase._T("客戶訂單", "")
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("客戶訂單", "")
+                .Paragraph = lvPrintLine
 
                 .FontBold = False
                 .TextAlign = TextAlignSettings.taCenterBottom
@@ -329,87 +329,87 @@ ErrorPoint:
             .TextAlign = TextAlignSettings.taCenterBottom
             If lvInvHead2 <> "" Then .Paragraph = lvInvHead2
             If lvInvHead3 <> "" Then
-                lvClassHead = bmBase._T("電話:", "") & lvInvHead3
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("電話:", "") & lvInvHead3
+                .Paragraph = lvPrintLine
             End If
 
             .CurrentY += 200
-            lvClassHead = bmBase._T("訂單編號:", "") & lvRs("OrderNo") & ""
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("訂單編號:", "") & lvRs("OrderNo") & ""
+            .Paragraph = lvPrintLine
 
-            lvClassHead = bmBase._T("訂貨日期:", "") & lvRs("OrderDate") & ""
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("訂貨日期:", "") & lvRs("OrderDate") & ""
+            .Paragraph = lvPrintLine
 
-            lvClassHead = bmBase._T("交貨日期:", "") & lvRs("ShipDate") & ""
-            .Paragraph = lvClassHead
-            lvClassHead = "交貨時間:" & lvRs("ShipTime") & ""
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("交貨日期:", "") & lvRs("ShipDate") & ""
+            .Paragraph = lvPrintLine
+            lvPrintLine = "交貨時間:" & lvRs("ShipTime") & ""
+            .Paragraph = lvPrintLine
 
-            lvClassHead = bmBase._T("取貨方式:", "") & lvRs("ShipTerm") & ""
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("取貨方式:", "") & lvRs("ShipTerm") & ""
+            .Paragraph = lvPrintLine
 
             .CurrentY += 150
-            lvClassHead = bmBase._T("客戶姓名:", "") & lvRs("CustName") & ""
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("客戶姓名:", "") & lvRs("CustName") & ""
+            .Paragraph = lvPrintLine
 
             lvTel = lvRs("Tel1") & ""
             If lvTel <> "" Then
-                lvClassHead = bmBase._T("電話: ", "") & lvTel
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("電話: ", "") & lvTel
+                .Paragraph = lvPrintLine
             End If
 
             lvTel = lvRs("Tel2") & ""
             If lvTel <> "" Then
-                lvClassHead = bmBase._T("手機: ", "") & lvTel
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("手機: ", "") & lvTel
+                .Paragraph = lvPrintLine
             End If
 
             .CurrentY += 150
             lvCustName = lvRs("ShipCustName") & ""
             If lvCustName <> "" Then
-                lvClassHead = bmBase._T("收貨人:", "") & lvCustName
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("收貨人:", "") & lvCustName
+                .Paragraph = lvPrintLine
             End If
             lvCustAddr = lvRs("ShipAddr") & ""
             If lvCustAddr <> "" Then
-                lvClassHead = bmBase._T("收貨地址:", "") & lvCustAddr
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("收貨地址:", "") & lvCustAddr
+                .Paragraph = lvPrintLine
             End If
 
             lvTel = lvRs("ShipTel1") & ""
             If lvTel <> "" Then
-                lvClassHead = bmBase._T("收貨人電話: ", "") & lvTel
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("收貨人電話: ", "") & lvTel
+                .Paragraph = lvPrintLine
             End If
 
             lvTel = lvRs("ShipTel2") & ""
             If lvTel <> "" Then
-                lvClassHead = bmBase._T("收貨人手機: ", "") & lvTel
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("收貨人手機: ", "") & lvTel
+                .Paragraph = lvPrintLine
             End If
 
             lvTel = lvRs("PayType") & ""
             If lvTel <> "" Then
-                lvClassHead = bmBase._T("付款別: ", "") & lvTel
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("付款別: ", "") & lvTel
+                .Paragraph = lvPrintLine
             End If
 
             lvTel = lvRs("InvType") & ""
             If lvTel <> "" Then
-                lvClassHead = bmBase._T("發票別:", "") & lvTel
-                .Paragraph = lvClassHead
+                lvPrintLine = bmBase._T("發票別:", "") & lvTel
+                .Paragraph = lvPrintLine
             End If
 
             .CurrentY += 150
             ' The deposit and the amount use the shared amount format.
-            lvClassHead = bmBase._T("訂金:", "") & bmBase.FormatFS(lvRs("PayedAmt") & "", bmBase.gAmtFmt)
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("訂金:", "") & bmBase.FormatFS(lvRs("PayedAmt") & "", bmBase.gAmtFmt)
+            .Paragraph = lvPrintLine
 
-            lvClassHead = bmBase._T("金額:", "") & bmBase.FormatFS(lvRs("Amt") & "", bmBase.gAmtFmt)
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("金額:", "") & bmBase.FormatFS(lvRs("Amt") & "", bmBase.gAmtFmt)
+            .Paragraph = lvPrintLine
 
-            lvClassHead = bmBase._T("備註:", "") & lvRs("Remark") & ""
-            .Paragraph = lvClassHead
+            lvPrintLine = bmBase._T("備註:", "") & lvRs("Remark") & ""
+            .Paragraph = lvPrintLine
 
             .MarginLeft = 300
             .FontSize = 10
@@ -419,7 +419,7 @@ ErrorPoint:
             lvLineA = "<1500#>700#^650#<800;"
             lvTableI = bmBase._T("品名#單價#數量#備註;", "")
             .CurrentY += 200
-            lvClassHead = ""
+            lvPrintLine = ""
             .TextAlign = TextAlignSettings.taJustBottom
             .TableSep = "#;"
             ' The heading row has a yellow background.
@@ -431,15 +431,15 @@ ErrorPoint:
             Do While lvRsI.EOF = False
                 lvItem = ""
 
-                lvZhuang = lvRsI("ItemName") & ""
+                lvItemName = lvRsI("ItemName") & ""
                 lvCustAddr = lvRsI("Remark") & ""
-                lvPrice = lvRsI("PriceCap") & ""
+                lvPriceCap = lvRsI("PriceCap") & ""
                 ' The price caption is appended with a dash, for example "Cake" and "L" give
                 ' "Cake-L". With no caption, only the name is printed.
-                If lvPrice <> "" Then
-                    lvTel = lvZhuang & "-" & lvPrice
+                If lvPriceCap <> "" Then
+                    lvTel = lvItemName & "-" & lvPriceCap
                 Else
-                    lvTel = lvZhuang
+                    lvTel = lvItemName
                 End If
                 ' The remark column prints the remark exactly as stored.
                 X = lvCustAddr

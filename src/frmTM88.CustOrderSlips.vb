@@ -15,7 +15,7 @@ Partial Public Class frmTM88
         Dim lsShipTel1 As String, lsShipTel2 As String       '收貨人電話, 客戶電話
         Dim lsShipAddr As String, lsShipDate As String             '送貨地址, 送貨日
         Dim lsItemName As String, lnQty As Integer, lsRemark As String
-        Dim lsItemName2 As String, lsItemRemark As String
+        Dim lsRowText As String, lsItemRemark As String
         Dim lsShipTime As String
         Dim lsPriceCap As String         '價格標註
         Dim lcAmt As Decimal, lcPrice As Decimal
@@ -107,10 +107,10 @@ Partial Public Class frmTM88
                 '20160714 修改列印格式
                 '訂單層資料
                 .TextAlign = TextAlignSettings.taLeftBottom
-                lsItemName2 = _T("  品 名#數量#金額;", "")
+                lsRowText = _T("  品 名#數量#金額;", "")
                 .TableBorder = TableBorderSettings.tbNone
                 .FontBold = True
-                .AddTable(lsPageWidth, "", lsItemName2)
+                .AddTable(lsPageWidth, "", lsRowText)
                 .FontBold = False
 
                 'Line 取代
@@ -180,17 +180,17 @@ Partial Public Class frmTM88
                         ' small-straw figure is lnQtyN - lnQtyY - lnQty2; for example, 10 cups, 3
                         ' large straws and 2 bag rows print 小吸管 5.
                         If InStr(1, lsItemName, "袋") > 0 Then lnQty2 = lnQty2 + 1
-                        lsItemName2 = ""
+                        lsRowText = ""
                         If lsPriceCap = "" Then
-                            lsItemName2 = lsItemName2 & lsItemName + "#"
+                            lsRowText = lsRowText & lsItemName + "#"
                         Else
-                            lsItemName2 = lsItemName2 & lsItemName & "-" & lsPriceCap + "#"
+                            lsRowText = lsRowText & lsItemName & "-" & lsPriceCap + "#"
                         End If
-                        lsItemName2 = lsItemName2 & lnQty & "#"
+                        lsRowText = lsRowText & lnQty & "#"
                         ' Item amounts use the default Decimal text, while the totals line formats
                         ' with gAmtFmt.
-                        lsItemName2 = lsItemName2 & lcAmt & ";"
-                        .AddTable(lsPageWidth, "", lsItemName2)
+                        lsRowText = lsRowText & lcAmt & ";"
+                        .AddTable(lsPageWidth, "", lsRowText)
                         '異動備註
                         If Trim(lsItemRemark) <> "" Then
                             ' Remark rows use a fixed single column 2800 wide, whatever the paper
@@ -262,7 +262,7 @@ ErrPROC:
         Dim lsPageWidth As String
         Dim lsInvHead2 As String, lsInvHead3 As String
         Dim lsCustName As String
-        Dim lsTel1 As String, lsTel2 As String, lsRemark As String
+        Dim lsTel2 As String, lsTel1 As String, lsRemark As String
         Dim lsShipDate As String, lsShipTime As String
         Dim lsMsg As String, lsOrderDate As String
 
@@ -303,10 +303,10 @@ ErrPROC:
         End If
 
         lsCustName = loRS("CustName") + ""   '客戶
-        ' lsTel1 holds Tel2 and is printed as 客戶手機; lsTel2 holds Tel1 and is printed as 客戶電話. This
+        ' lsTel2 holds Tel2 and is printed as 客戶手機; lsTel1 holds Tel1 and is printed as 客戶電話. This
         ' matches Print_PO, where Tel1 is shown as 電話 and Tel2 as 手機.
-        lsTel2 = loRS("Tel1") + ""
-        lsTel1 = loRS("Tel2") + ""
+        lsTel1 = loRS("Tel1") + ""
+        lsTel2 = loRS("Tel2") + ""
         lsRemark = loRS("Remark") + ""  '備註
         lsShipDate = loRS("ShipDate") + ""   '送貨日
         lsShipTime = loRS("ShipTime") + ""   '送貨時間
@@ -354,10 +354,10 @@ ErrPROC:
             lsItem = "客戶姓名：#" & lsCustName & ";"
             .AddTable(lsPageWidth, "", lsItem, "", "", True) '可以換行
 
-            lsItem = "客戶手機：#" & lsTel1 & ";"
+            lsItem = "客戶手機：#" & lsTel2 & ";"
             .AddTable(lsPageWidth, "", lsItem, "", "", True) '可以換行
 
-            lsItem = "客戶電話：#" & lsTel2 & ";"
+            lsItem = "客戶電話：#" & lsTel1 & ";"
             .AddTable(lsPageWidth, "", lsItem, "", "", True) '可以換行
 
             lsItem = "付訂日期：#" & lsOrderDate & ";"

@@ -14,11 +14,11 @@ Partial Public Class frmTM88
         Dim lsDocName As String
         Dim lsAddToMNo As String
         Dim lrRST As FitsRS
-        Dim lsOneMana, lsLogMsg As Object
-        Dim lvOneMana, lvDocName, lvTblFmt As Object
+        Dim lsDocTitle, lsLogMsg As Object
+        Dim lvOrderUserID, lvDocName, lvTblFmt As Object
         Dim lvRNo, lvListNo, lvPrintSNo, lvTblName, lvOrderTime, lvRemark As Object
-        Dim lvPrice, lvQty, lvItemname, lvPriceCap, lvDelMK As Object
-        Dim lvNowTypeNo, lvItemType, lvItemCode, lvQty1 As Object
+        Dim lvAmt, lvQty, lvItemname, lvPriceCap, lvDelMK As Object
+        Dim lvNowTypeNo, lvItemType, lvItemCode, lvPrice As Object
         Dim lbPrintErr As Boolean = False
         PrintKPortRed = False
 
@@ -27,11 +27,11 @@ Partial Public Class frmTM88
         lvItemname = pRST("ItemName") : lvItemType = pRST("ItemType")
         lvQty = ValFS(CStr(pRST("Qty")) & "") : lvPriceCap = pRST("PriceCap")
         lvRemark = pRST("Remark")
-        lvPrice = ValFS(CStr(pRST("Amt")) & "")
+        lvAmt = ValFS(CStr(pRST("Amt")) & "")
 
 
         lvNowTypeNo = pRST("TypeNo") : lvDelMK = CStr(pRST("DelMark")) & ""
-        lvQty1 = ValFS(CStr(pRST("Price")) & "")
+        lvPrice = ValFS(CStr(pRST("Price")) & "")
 
         ' For item names ending in ")", these two price captions are dropped.
         If RightFS(lvItemname, 1) = ")" Then
@@ -41,7 +41,7 @@ Partial Public Class frmTM88
             End Select
         End If
 
-        lvOneMana = CStr(pRST("OrderUserID")) & ""
+        lvOrderUserID = CStr(pRST("OrderUserID")) & ""
 
         ' When a MENUITEM code is found and is not empty, it replaces the printed name. Otherwise
         ' the name stays.
@@ -89,14 +89,14 @@ Partial Public Class frmTM88
             .CtlText = lsAddToMNo
             ' The header label is kept so it can be repeated at the foot when mvKPAddTblName is
             ' "Y".
-            lsOneMana = lsAddToMNo
+            lsDocTitle = lsAddToMNo
 
             .FontBold = False
             .TextAlign = VSPrinter8Lib.TextAlignSettings.taRightTop
             .CurrentX = 0 : .CurrentY = .CurrentY + 420
             .FontSize = 9
             ' Padding the taker part to 20 characters keeps the print time in a fixed column.
-            lsLogMsg = FixLenLeft(_T(" 點單: ") & lvOneMana, 20)
+            lsLogMsg = FixLenLeft(_T(" 點單: ") & lvOrderUserID, 20)
             lsLogMsg = lsLogMsg & _T("印單時間:") & FormatFS(Now, "HH:mm:ss")
             .CtlText = lsLogMsg & vbCrLf
             If mvChkPrintKPremark = "Y" Then
@@ -121,11 +121,11 @@ Partial Public Class frmTM88
                 lvItemname = lvItemname & "-" & lvPriceCap
                 ' A market-price item also shows the value of the Price column in brackets.
                 If lvPriceCap = _T("時價") Then
-                    lvItemname = lvItemname & "(" & lvQty1 & ")"
+                    lvItemname = lvItemname & "(" & lvPrice & ")"
                 End If
             End If
             ' The complimentary tag needs both a zero amount and a DelMark of "F" in either case.
-            If lvPrice = 0 And UCase(lvDelMK) = "F" Then lvItemname = lvItemname & _T("[招待]")
+            If lvAmt = 0 And UCase(lvDelMK) = "F" Then lvItemname = lvItemname & _T("[招待]")
             ' A negative quantity prints as a return, zero as a rush item, and a positive value as
             ' a normal order.
             Select Case lvQty
@@ -204,7 +204,7 @@ Partial Public Class frmTM88
                 '增加在出單時寫上桌名
                 .FontSize = 16 : .FontBold = True
                 .Paragraph = "" : .CurrentY = .CurrentY + (300)
-                lsLogMsg = "" & lsOneMana
+                lsLogMsg = "" & lsDocTitle
                 .Paragraph = lsLogMsg
             End If
             ' The bell rings only on the first ticket for this form instance, because the flag is

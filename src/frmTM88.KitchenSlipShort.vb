@@ -14,15 +14,15 @@ Partial Public Class frmTM88
 		' failed, so the rest of the slip is still attempted.
 		On Error GoTo PrintKPortShortSize_Err
 		'======================================================================
-		Dim vsText As Object
+		Dim vsOrderPID As Object
 		Dim VSText1 As Object
 		Dim vsTblName As Object
 		Dim vsOrderTime As Object
 		
 		Dim vwOrderI As FitsRS
 		
-		Dim vsTAID As Object
-		Dim vsNextTAID As Object
+		Dim vsItemType As Object
+		Dim vsNextItemType As Object
 		
 		'2002.10.03
 		
@@ -39,9 +39,9 @@ Partial Public Class frmTM88
 		'2005.09.01擇餐牌菜條號不放桌名
 		Dim vsPagerSNo As Object
 		Dim vsTableText As Object
-		Dim vsPrintSNo As Object
+		Dim vsOrderUserID As Object
 		
-		Dim vnSearchNext As Object
+		Dim vnTypeNo As Object
 		Dim vnDelMark As Object
 		Dim vnPriceCap As Object
 		Dim vsPriceCap As Object
@@ -55,19 +55,19 @@ Partial Public Class frmTM88
 		
 		PrintKPortShortSize = False
 		vnRNO = pRST.Item("RNo")
-		vsText = pRST.Item("OrderPID") & ""
+		vsOrderPID = pRST.Item("OrderPID") & ""
 		vsTblName = pRST.Item("TblName") & ""
 		vsOrderTime = pRST.Item("OrderTime") & ""
 		
 		vsPagerSNo = pRST.Item("ListNo")
 		vsPrevItemName = pRST.Item("ItemName")
-		vsTAID = pRST.Item("ItemType")
+		vsItemType = pRST.Item("ItemType")
 		vnCurrentQty = ValFS(pRST.Item("Qty") & "")
 		vnPriceCap = pRST.Item("PriceCap")
 		vsPrevRemark = pRST.Item("Remark")
 		vnMinusAmt = ValFS(pRST.Item("Amt") & "")
 		
-		vnSearchNext = pRST.Item("TypeNo")
+		vnTypeNo = pRST.Item("TypeNo")
 		vnDelMark = pRST.Item("DelMark") & ""
 		
 		vnItemPrice = ValFS(pRST.Item("Price") & "")
@@ -87,11 +87,11 @@ Partial Public Class frmTM88
 					vnPriceCap = ""
 			End Select
 		End If
-		vsPrintSNo = pRST.Item("OrderUserID") & ""
+		vsOrderUserID = pRST.Item("OrderUserID") & ""
 		vsMenuRemark = "" '2010.06.18新政策不要出單之Remark
 		
 		If mvKPPrintMenuRemark = "Y" Then
-			Select Case vsTAID
+			Select Case vsItemType
 				' Set meals are matched by name alone, excluding TypeNo 900 and above. Ordering by
 				' TypeNo means the remark of the lowest TypeNo match is used.
 				Case "S2", "SX", "S3" '套餐用節目資料的REMARK
@@ -107,7 +107,7 @@ Partial Public Class frmTM88
 				Case Else
 					
 					vSQL = "Select * FROM MENUITEM"
-					vSQL = vSQL & " WHERE TypeNo = " & vnSearchNext
+					vSQL = vSQL & " WHERE TypeNo = " & vnTypeNo
 					vSQL = vSQL & "   AND ItemName = " & QuotStr(vsPrevItemName, False)
 					vwOrderI = goFC.Execute(vSQL)
 					If Not vwOrderI.EOF Then
@@ -120,7 +120,7 @@ Partial Public Class frmTM88
 		'若此時要求出單時出品項代號，此時需蓋掉品名
 		If gvKPPrintItemCode = "Y" Then
 			vSQL = "Select * FROM MENUITEM"
-			vSQL = vSQL & " WHERE TypeNo = " & vnSearchNext
+			vSQL = vSQL & " WHERE TypeNo = " & vnTypeNo
 			vSQL = vSQL & "   AND ItemName = " & QuotStr(vsPrevItemName, False)
 			vwOrderI = goFC.Execute(vSQL)
 			vsItemCode = ""
@@ -137,7 +137,7 @@ Partial Public Class frmTM88
 		
 		vsp.Preview = False
 		
-		vsp.DocName = _T("[出單機_", "") & vsp.Device & "]" & _T("[部門_", "") & pvKPName & "]" & _T("[桌次_", "") & vsText & "]" & _T(" 菜條號: ", "") & pvPrintSNo
+		vsp.DocName = _T("[出單機_", "") & vsp.Device & "]" & _T("[部門_", "") & pvKPName & "]" & _T("[桌次_", "") & vsOrderPID & "]" & _T(" 菜條號: ", "") & pvPrintSNo
 		
 		
 		vsp.StartDoc()
@@ -169,7 +169,7 @@ Partial Public Class frmTM88
 				If msPrintNoSeqNo = "Y" Then
 					vsTableText = vsTblName
 				Else
-					vsTableText = vsText
+					vsTableText = vsOrderPID
 				End If
 		End Select
 		
@@ -219,7 +219,7 @@ Partial Public Class frmTM88
 				vsp.CtlText = VSText1 & vbCrLf
 			Else
 				vsp.FontSize = 9
-				VSText1 = FixLenLeft(_T(" 點單: ", "") & vsPrintSNo, 20)
+				VSText1 = FixLenLeft(_T(" 點單: ", "") & vsOrderUserID, 20)
 				VSText1 = VSText1 & _T("印單時間:", "") & FormatFS(Now, "HH:mm:ss")
 				vsp.CtlText = VSText1 & vbCrLf
 			End If
@@ -314,7 +314,7 @@ Partial Public Class frmTM88
 		
 		
 		' Side items are collected only under a main item, never under another side item.
-		Select Case vsTAID
+		Select Case vsItemType
 			Case "A1", "T1", "AN", "TN"
 			Case Else
 				vsPrevRemark2 = ""
@@ -327,8 +327,8 @@ Partial Public Class frmTM88
 						pRST.MoveLast()
 						Exit Do
 					Else
-						vsNextTAID = pRST.Item("ItemType") & ""
-						Select Case vsNextTAID
+						vsNextItemType = pRST.Item("ItemType") & ""
+						Select Case vsNextItemType
 							'2002.10.03 A1T1的共通組合屬性
 							Case "A1", "T1", "AN", "TN"
 								vnRNO = ValFS(pRST.Item("RNo") & "")
@@ -390,7 +390,7 @@ PrintKPortShortSize_Tail:
 		
 		If mvChkKPortItemTime = "Y" Then
 			vsp.FontSize = 10
-			VSText1 = " (" & gOPDate & _T(")  [人員: ", "") & vsPrintSNo & "]"
+			VSText1 = " (" & gOPDate & _T(")  [人員: ", "") & vsOrderUserID & "]"
 			vsp.CtlText = VSText1
 		Else
 			vsp.FontSize = 10

@@ -33,16 +33,16 @@ Partial Public Class frmTM88
         Dim sTypeNo As String
         Dim sDscp As String
         Dim sRet As Object
-        Dim sItemPX As String
+        Dim sServType As String
         Dim sTKID, sTKDesc As String
         Dim iPrice As Decimal
         Dim iCustTotal As Object
         Dim sItemType, sItemDscp As String
-        Dim sItemNo As Object
-        Dim sFD As String
+        Dim sItemName As Object
+        Dim sColFmt As String
         Dim iI As Object
         Dim iS1 As Object
-        Dim iTotalCount As Decimal
+        Dim iTotalAmt As Decimal
         Dim mvHead As ORDERH
         Dim sNoShort As Object
         Dim sPID As Object
@@ -50,7 +50,7 @@ Partial Public Class frmTM88
         Dim sKSMarkBR As String
         Dim sKSMark As String
         Dim sMemo As String
-        Dim iTotalAmt As Object
+        Dim iTotalQty As Object
         Dim sPriceOrg, sPriceDscp As String
         Dim sSubItems As Object
         Dim sChangeOrder As Object
@@ -350,24 +350,24 @@ Partial Public Class frmTM88
                 .TableBorder = TableBorderSettings.tbNone
                 ' KPortFORM picks the columns. "ORDER" prints name, quantity and amount;
                 ' "KPAlertQty" puts quantity first; anything else prints name then quantity. For
-                ' the last two, the sFD set here is also used for every item row, because only
+                ' the last two, the sColFmt set here is also used for every item row, because only
                 ' "ORDER" sets a new one below.
                 Select Case KPortFORM
                     Case "ORDER"
                         .FontSize = 11
-                        sFD = "<2150#^650#>850"
+                        sColFmt = "<2150#^650#>850"
                         sTmp = _T("      品名#數量#金額;")
                     Case "KPAlertQty"
                         .FontSize = 8
-                        sFD = "<650#<3000"
+                        sColFmt = "<650#<3000"
                         sTmp = _T("數量#        品名;")
                     Case Else
                         .FontSize = 8
-                        sFD = "<3000#<650"
+                        sColFmt = "<3000#<650"
                         sTmp = _T("        品名#數量;")
                 End Select
 
-                .AddTable(sFD, "", sTmp)
+                .AddTable(sColFmt, "", sTmp)
                 .DrawLine(.MarginLeft, .CurrentY, mvWidth, .CurrentY)
                 .CurrentY = .CurrentY + 50
             End With
@@ -377,7 +377,7 @@ Partial Public Class frmTM88
                     vsp.TextAlign = TextAlignSettings.taLeftBaseline
                     vsp.FontSize = 13
                     vsp.FontBold = False
-                    sFD = "2170#^570#^910"
+                    sColFmt = "2170#^570#^910"
                 Case "KPAlertQty"
                     vsp.TableBorder = TableBorderSettings.tbNone
                     vsp.TextAlign = TextAlignSettings.taLeftBaseline
@@ -451,13 +451,13 @@ Partial Public Class frmTM88
 
             iLineNo = 0
             iS1 = 0
-            iTotalAmt = 0
+            iTotalQty = 0
 
             ' Marker rows: "---" starts a new page with a continuation heading, and "------" draws
             ' a separator. Neither is counted.
             Do While RsOrders.EOF = False
-                sItemNo = RsOrders.Item("ItemName") & ""
-                If sItemNo = "---" Then
+                sItemName = RsOrders.Item("ItemName") & ""
+                If sItemName = "---" Then
                     vsp.DrawLine(.MarginLeft, .CurrentY, mvWidth, .CurrentY)
                     vsp.Paragraph = _T("      (續次頁)")
                     vsp.NewPage()
@@ -473,7 +473,7 @@ Partial Public Class frmTM88
                         GoTo NextKPort
                     End If
 
-                    If sItemNo = "------" Then
+                    If sItemName = "------" Then
                         vsp.CurrentY = vsp.CurrentY + 100
                         vsp.DrawLine(vsp.MarginLeft + 100, vsp.CurrentY, mvWidth, vsp.CurrentY)
                         vsp.CurrentY = vsp.CurrentY + 200
@@ -487,7 +487,7 @@ Partial Public Class frmTM88
 
                         sChangeOrder = False
 
-                        sItemDscp = sItemNo : sItemType = RsOrders.Item("ItemType") & ""
+                        sItemDscp = sItemName : sItemType = RsOrders.Item("ItemType") & ""
                         iQty = ValFS(RsOrders.Item("Qty") & "")
                         iAmt = ValFS(RsOrders.Item("Amt") & "") : sTKID = RsOrders.Item("PriceCap") & ""
                         ' The "G" set has no TypeNo column, so "0" is used for the menu lookups
@@ -516,7 +516,7 @@ Partial Public Class frmTM88
                                 Case "S2", "SX", "S3"
                                     'S3(份數價格不為0) 可指定顯示 Remark
                                     vSQL = "Select * FROM MENUITEM"
-                                    vSQL = vSQL & " WHERE ItemName = " & QuotStr(sItemNo)
+                                    vSQL = vSQL & " WHERE ItemName = " & QuotStr(sItemName)
                                     vSQL = vSQL & "  and typeno < 900 "
                                     vSQL = vSQL & "  Order By TypeNo "
                                     Rs2 = FitsDB.goFC.Execute(vSQL)
@@ -529,7 +529,7 @@ Partial Public Class frmTM88
                                     '一般菜
                                     vSQL = "Select * FROM MENUITEM"
                                     vSQL = vSQL & " WHERE TypeNo = " & sTypeNo
-                                    vSQL = vSQL & "   AND ItemName = " & QuotStr(sItemNo)
+                                    vSQL = vSQL & "   AND ItemName = " & QuotStr(sItemName)
                                     Rs2 = FitsDB.goFC.Execute(vSQL)
                                     If Rs2.EOF = False Then
                                         If Not Rs2.Item("Remark") & "" = "" And Not IsNumeric(Rs2.Item("Remark") & "") Then
@@ -544,35 +544,35 @@ Partial Public Class frmTM88
                         If gvKPPrintItemCode = "Y" Then
                             vSQL = "Select * FROM MENUITEM"
                             vSQL = vSQL & " WHERE TypeNo = " & sTypeNo
-                            vSQL = vSQL & "   AND ItemName = " & QuotStr(sItemNo)
+                            vSQL = vSQL & "   AND ItemName = " & QuotStr(sItemName)
                             Rs2 = FitsDB.goFC.Execute(vSQL)
-                            Dim sCALLID As String
-                            sCALLID = ""
+                            Dim sItemCode As String
+                            sItemCode = ""
                             If Rs2.EOF = False Then
-                                sCALLID = Rs2.Item("ItemCode") & ""
-                                If sCALLID <> "" Then
-                                    sItemDscp = sCALLID
+                                sItemCode = Rs2.Item("ItemCode") & ""
+                                If sItemCode <> "" Then
+                                    sItemDscp = sItemCode
                                 End If
                             End If
                         End If
 
                         ' Counting rule: S1/SN and unlisted types count as one line each. Set
                         ' parts S2/S3/SX also count and are indented with " -". Add-ons
-                        ' A1/T1/AN/TN are wrapped in " -(...)" and are not counted. iTotalAmt sums
+                        ' A1/T1/AN/TN are wrapped in " -(...)" and are not counted. iTotalQty sums
                         ' quantities, not amounts, and is the N in the [共N項] footer.
                         Select Case sItemType
                             Case "S1", "SN"
                                 iS1 = iS1 + 1
-                                iTotalAmt = iTotalAmt + iQty
+                                iTotalQty = iTotalQty + iQty
                             Case "S2", "S3", "SX"
                                 iS1 = iS1 + 1
                                 sItemDscp = " -" & sItemDscp
-                                iTotalAmt = iTotalAmt + iQty
+                                iTotalQty = iTotalQty + iQty
                             Case "A1", "T1", "AN", "TN"
                                 sItemDscp = " -(" & sItemDscp & ")"
                             Case Else
                                 iS1 = iS1 + 1
-                                iTotalAmt = iTotalAmt + iQty
+                                iTotalQty = iTotalQty + iQty
                         End Select
 
                         ' PriceCap is appended to the name, or placed in front with "*" in the
@@ -610,7 +610,7 @@ Partial Public Class frmTM88
                         ' gets a blank red marker line above the row, with CurrentY pulled back so
                         ' it takes no extra space.
                         If ValFS(iQty) > 0 Then
-                            If RightFS(sItemNo, 2) = "!R" Then '2015/07/15
+                            If RightFS(sItemName, 2) = "!R" Then '2015/07/15
                                 vsp.FontName = "8 cpi (RED)"
                                 vsp.FontSize = 12
                                 vsp.CtlText = "          " & vbCrLf
@@ -636,7 +636,7 @@ Partial Public Class frmTM88
                         Else
                             ' A zero or negative quantity is a return notice. The line count added
                             ' above is taken back, and the quantity prints as a positive figure,
-                            ' e.g. Qty -2 gives " 退2份". iTotalAmt has already added the negative
+                            ' e.g. Qty -2 gives " 退2份". iTotalQty has already added the negative
                             ' quantity, so three dishes with one returned give [共2項].
                             iS1 = iS1 - 1
                             vsp.FontName = "8 cpi (RED)"
@@ -689,7 +689,7 @@ Partial Public Class frmTM88
                                         sTmp = _T("退!#") & sItemDscp & "<" & sPriceDscp & ">" & _T(" 退") & (iQty * -1) & _T("份") & ";"
                                     End If
                                     If iQty = 0 And iAmt = 0 Then
-                                        sTmp = _T("快!#") & sItemNo & " " & iQty & _T("份") & ";"
+                                        sTmp = _T("快!#") & sItemName & " " & iQty & _T("份") & ";"
                                     End If
                                 End If
 
@@ -698,7 +698,7 @@ Partial Public Class frmTM88
 
                         End Select
 
-                        vsp.AddTable(sFD, "", sTmp)
+                        vsp.AddTable(sColFmt, "", sTmp)
                         ' After a red marker line, a blank line in the plain "8 cpi" font is
                         ' printed and CurrentY is pulled back by 300, so the next row starts at
                         ' the same height. This pairs with every place that sets sChangeOrder.
@@ -710,7 +710,7 @@ Partial Public Class frmTM88
                             sChangeOrder = False
                         End If
 
-                        iTotalCount = iTotalCount + ValFS(RsOrders.Item("Amt") & "")
+                        iTotalAmt = iTotalAmt + ValFS(RsOrders.Item("Amt") & "")
                         ' Add-on rows (A1, T1, AN, TN) that directly follow a dish are folded into
                         ' one indented line under it, e.g. "-Egg*2-mild Rice ". A quantity of 1
                         ' drops the "*1". The scan must leave the cursor on the last row it
@@ -767,7 +767,7 @@ NextKPort:
             vsp.TextAlign = TextAlignSettings.taLeftBaseline
             If ValFS(mvHead.CustTotal) > 0 Then sTmp = _T("人數: ") & mvHead.CustTotal Else sTmp = ""
             'Print Total Count
-            sTmp = FixLenLeft(_T("[共") & iTotalAmt & _T("項") & "]", 12) & FixLenRight(sTmp, 12)
+            sTmp = FixLenLeft(_T("[共") & iTotalQty & _T("項") & "]", 12) & FixLenRight(sTmp, 12)
             .Paragraph = sTmp
             If RightFS(sKPDscp, 1) = "*" Then  '2015/02/27
                 vSQL = " SELECT PriceCap, Sum(Qty) as SumQty "
@@ -835,12 +835,12 @@ PrintItem:
             Do While RsOrders.EOF = False
                 iL = iL + 1
                 sKPType = RsOrders.Item("RefKPType") & ""
-                sItemNo = RsOrders.Item("ItemName") & ""
+                sItemName = RsOrders.Item("ItemName") & ""
                 sItemType = RsOrders.Item("ItemType") & ""
                 iQty = ValFS(RsOrders.Item("Qty") & "")
                 sKSMarkBR = RsOrders.Item("KSMark") & ""
-                sItemPX = RsOrders.Item("ServType") & ""
-                If sItemNo = "------" Or sItemNo = "---" Then
+                sServType = RsOrders.Item("ServType") & ""
+                If sItemName = "------" Or sItemName = "---" Then
                 Else
                     sPriceRateOrg = LeftFS(RsOrders.Item("Remark") & "", 1)
                     If Not mvKPFire = "" And sPriceRateOrg = "^" Then
@@ -877,14 +877,14 @@ PrintItem:
                             sTO = True
                         End If
                     Else
-                        Select Case sItemPX
+                        Select Case sServType
                             Case _T("外帶")
                                 If mvKPTakeOutRED = "Y" Then
                                     sTO = True
                                 End If
                         End Select
                     End If
-                    If RightFS(sItemNo, 2) = "!R" Then
+                    If RightFS(sItemName, 2) = "!R" Then
                         sPriceRateOrg = "!"
                     End If
                     If iQty < 0 Then
@@ -907,10 +907,10 @@ PrintItem:
                         vSQL = vSQL & "   AND OPDate Is Null"
                         vSQL = vSQL & "   AND OrderTime = " & QuotStr(pvOrderTime)
                         vSQL = vSQL & "   AND KPort = " & QuotStr(pvKPort)
-                        vSQL = vSQL & "   AND ItemName = " & QuotStr(sItemNo)
+                        vSQL = vSQL & "   AND ItemName = " & QuotStr(sItemName)
                         vSQL = vSQL & "   AND KSMark = " & QuotStr(sKSMarkBR)
                         vSQL = vSQL & "   AND ItemType = " & QuotStr(sItemType)
-                        vSQL = vSQL & "   AND ServType = " & QuotStr(sItemPX)
+                        vSQL = vSQL & "   AND ServType = " & QuotStr(sServType)
                         vSQL = vSQL & "   AND Price = " & ValFS(RsOrders.Item("Price") & "")
                         vSQL = vSQL & "   AND RefKPType = " & QuotStr(RsOrders.Item("RefKPType") & "")
                         vSQL = vSQL & "   AND Remark = " & QuotStr(RsOrders.Item("Remark") & "")
@@ -939,15 +939,15 @@ ReadKPortItem:
 
             RsOrders.MoveFirst()
             Do While RsOrders.EOF = False
-                sItemNo = RsOrders.Item("ItemName") & ""
+                sItemName = RsOrders.Item("ItemName") & ""
                 sItemType = RsOrders.Item("ItemType") & ""
                 iQty = ValFS(RsOrders.Item("Qty") & "")
                 sRNo = RsOrders.Item("RNo") & ""
                 sKSMarkBR = RsOrders.Item("KSMark") & ""
-                sItemPX = RsOrders.Item("ServType") & ""
+                sServType = RsOrders.Item("ServType") & ""
                 ' When mvBELL_ALL is "Y", the flag is cleared before every item slip.
                 If mvBELL_ALL = "Y" Then mvBELL_FLAG = False
-                If sItemNo = "------" Or sItemNo = "---" Then
+                If sItemName = "------" Or sItemName = "---" Then
                 Else
                     ' When mvKPReturnNoSlip is "Y", returned lines get no slip and no number.
                     If iQty < 0 Then
@@ -959,7 +959,7 @@ ReadKPortItem:
                     If Not mvKPFire = "" And sPriceRateOrg = "^" Then
                         GoTo NextKPType
                     End If
-                    If RightFS(sItemNo, 2) = "!R" Then '2015/07/15
+                    If RightFS(sItemName, 2) = "!R" Then '2015/07/15
                         sPriceRateOrg = "!"
                     End If
                     iL = iL + 1
@@ -1026,7 +1026,7 @@ ReadKPortItem:
                             sTO = True
                         End If
                     Else
-                        Select Case sItemPX
+                        Select Case sServType
                             Case _T("外帶")
                                 If mvKPTakeOutSplit <> "Y" Then
                                     bSplit = False

@@ -6,13 +6,13 @@ Partial Public Class frmTM88
     '----------------------------
 
     Function PrintOrderMPO(ByVal psOrderNo As String, ByVal psPrinter As String)
-        Dim lrs As FitsRS, lrs1 As FitsRS, ls, lsOrderDate, lsShipDate, lsFileDate, lsX, lsPayType, lsRemark As String
+        Dim lrs As FitsRS, lrs1 As FitsRS, ls, lsOrderDate, lsShipDate, lsFileDate, lsStep, lsPayType, lsRemark As String
         Dim lsErr As String = ""
         Dim lsCustName, lsTmp, lsLine3, lsBType, lsMPOType, lsMPOInfoType, lsShipCustName, ls58 As String
         Dim ldAmt, ldQty, ldAmtT, ldQtyT, ldAmtS As Decimal, lsTel1, lsItemType, lsAmt, lsPayedAmt As String
         Dim liInd, liQtyT, liItemAmt As Integer, lsName, lsType, lsItem As String
         Dim lsTime, lsPriceCap, lsTitle As String
-        Dim lsPrinter As String = vbNullString, lvUser As Object, ldPrice, ldAmtI, ldAmtS1 As Decimal
+        Dim lsPORemark As String = vbNullString, lvUser As Object, ldPrice, ldAmtI, ldAmtS1 As Decimal
         Dim lsBarcode, lsCode, lsCmd As String, lhPrinter As IntPtr
         Dim lbDocStarted As Boolean = False
 
@@ -144,8 +144,8 @@ Partial Public Class frmTM88
             .AbortWindow = False
         End With
 
-        lsX = ""
-        lsX = "00."
+        lsStep = ""
+        lsStep = "00."
 
         vSQL = "Select * From PO_I Where " & "" _
              & "orderno = " & QuotStr(psOrderNo, False)
@@ -159,13 +159,13 @@ Partial Public Class frmTM88
             Exit Function
         End If
 
-        lsX = "10."
+        lsStep = "10."
 
         lsTitle = ""
         lvUser = "MPO"
         lsTitle = _T("預點單", "") & " - " & psOrderNo
 
-        lsX = "11."
+        lsStep = "11."
 
         vsp.StartDoc()
         lbDocStarted = True
@@ -188,7 +188,7 @@ Partial Public Class frmTM88
             .LineSpacing = 110
             .SpaceBefore = 50
 
-            lsX = "21."
+            lsStep = "21."
             Select Case lsMPOInfoType
                 Case "A"
                     ls = "取餐日期: " & lsShipDate
@@ -285,7 +285,7 @@ Partial Public Class frmTM88
             .FontBold = False
             .TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
 
-            lsX = "22."
+            lsStep = "22."
             If msPrintOrderNoAmt = "Y" Then
                 ' Header and row widths must match. Without amounts both use 2650+900. With
                 ' amounts, the header uses 2250+700+700 and rows use 2400+450+800, both 3650 wide.
@@ -304,7 +304,7 @@ Partial Public Class frmTM88
         End With
 
 
-        lsX = "23."
+        lsStep = "23."
 
         ldAmtT = 0
         liInd = 0
@@ -329,7 +329,7 @@ Partial Public Class frmTM88
 
             lsMPOType = FitsDB.goFC.Param("PrintMPOItemRemark", "")
             Do While lrs.EOF = False
-                lsX = "31."
+                lsStep = "31."
                 lsName = "" & lrs.Item("ItemName")
                 lsType = "" & lrs.Item("ItemType")
                 ldQty = ValFS("" & lrs.Item("Qty"))
@@ -350,7 +350,7 @@ Partial Public Class frmTM88
                     If lsPriceCap = _T("時價", "") Then lsPriceCap = ""
                 End If
 
-                lsX = "32."
+                lsStep = "32."
                 If lsName.Length > 1 Then
                     ' Rows whose names end in ".." are skipped entirely: they are not printed,
                     ' counted or summed.
@@ -387,7 +387,7 @@ Partial Public Class frmTM88
                         liInd = liInd + 1
                     End If
 
-                    lsX = "33."
+                    lsStep = "33."
                     Select Case lsType
                         Case "S1", "SN"
                             ' liQtyT is an Integer, so fractional quantities round on assignment;
@@ -449,7 +449,7 @@ Partial Public Class frmTM88
                         End If
                     End If
 
-                    lsX = "34."
+                    lsStep = "34."
                     .AddTable(lsTmp, "", ls)
 
                     If lsRemark <> "" Then
@@ -466,7 +466,7 @@ NextLrs2:
             Loop
 
 
-            lsX = "40."
+            lsStep = "40."
 
             .DrawLine(mvXLT, .CurrentY, mvXLT + mvWidth, .CurrentY)
 
@@ -477,14 +477,14 @@ NextLrs2:
             .Paragraph = " <" & _T("共", "") & liInd & _T("項", "") & "  數量:" & liQtyT & ">"
 
 
-            lsPrinter = ""
-            If FitsDB.goFC.GetParamValue("PrintPORemark", lsPrinter) Then lsPrinter = TrimFS(lsPrinter)
-            If lsPrinter <> "" Then
+            lsPORemark = ""
+            If FitsDB.goFC.GetParamValue("PrintPORemark", lsPORemark) Then lsPORemark = TrimFS(lsPORemark)
+            If lsPORemark <> "" Then
                 .CurrentY = .CurrentY + 100
                 .FontSize = miPrintOrderFontSizeH
                 .FontBold = True
                 .TextAlign = VSPrinter8Lib.TextAlignSettings.taLeftTop
-                .Paragraph = lsPrinter
+                .Paragraph = lsPORemark
             End If
 
             .CurrentY = .CurrentY + 100

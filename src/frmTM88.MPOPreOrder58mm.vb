@@ -28,14 +28,14 @@ Partial Public Class frmTM88
         Dim lsRemark As String
         Dim lsPayedAmt As String
         Dim lsAmt As String
-        Dim lsPORemark As String
+        Dim lsPrintTime As String
 
         Dim lsHeader As String
         Dim lsFooter As String
         Dim lvAmt As Decimal
         Dim lsMPOInfoType As String
-        Dim lsFormat As String
-        Dim lsLine As String
+        Dim lsText As String
+        Dim lsStep As String
         Dim liAmt As Integer
         Dim lsItemName As String
         Dim lsItemType As String
@@ -43,7 +43,7 @@ Partial Public Class frmTM88
         Dim lcUnitPrice As Decimal
         Dim lcQty As Decimal
         Dim lsPriceCap As String
-        Dim lsKArg1P As String
+        Dim lsColFmt As String
         Dim lcTotalQty As Decimal
         Dim lsRemark1 As String
         Dim lsOrderType As String
@@ -160,8 +160,8 @@ Partial Public Class frmTM88
                 .Preview = False
                 .AbortWindow = False
             End With
-            lsLine = ""
-            lsLine = "00."
+            lsStep = ""
+            lsStep = "00."
             vSQL = "Select * From PO_I Where orderno = " & QuotStr(psOrderNo, False)
             vSQL = vSQL & " Order By ListNo "
             rsD = goFC.Execute(vSQL, 0)
@@ -171,13 +171,13 @@ Partial Public Class frmTM88
                 WriteLog(lsInfo)
             Else
 
-                lsLine = "10."
+                lsStep = "10."
                 lsFooter = ""
-                Dim fcName As Object
-                fcName = "MPO"
+                Dim lsUser As Object
+                lsUser = "MPO"
 
                 lsFooter = _T("預點單", "") & " - " & psOrderNo
-                lsLine = "11."
+                lsStep = "11."
 
                 vsp.StartDoc()
                 lbDocStarted = True
@@ -197,86 +197,86 @@ Partial Public Class frmTM88
                     .LineSpacing = 110
                     .SpaceBefore = 50
 
-                    lsLine = "21."
+                    lsStep = "21."
 
                     Select Case lsMPOInfoType
                         Case "A"
-                            lsFormat = "取餐日期: " & lsShipDate
-                            .Paragraph = lsFormat
-                            lsFormat = "取餐時間: " & lsShipTime
-                            .Paragraph = lsFormat
-                            lsFormat = "客戶名稱: " & lsCustName
-                            .Paragraph = lsFormat
-                            lsFormat = "聯絡電話: " & lsTel
-                            .Paragraph = lsFormat
-                            lsFormat = "金額: " & lsAmt
-                            .Paragraph = lsFormat
-                            lsFormat = "已付: " & lsPayedAmt
-                            .Paragraph = lsFormat
-                            lsFormat = "付款別: " & lsPayType     '103/11/25
-                            .Paragraph = lsFormat
+                            lsText = "取餐日期: " & lsShipDate
+                            .Paragraph = lsText
+                            lsText = "取餐時間: " & lsShipTime
+                            .Paragraph = lsText
+                            lsText = "客戶名稱: " & lsCustName
+                            .Paragraph = lsText
+                            lsText = "聯絡電話: " & lsTel
+                            .Paragraph = lsText
+                            lsText = "金額: " & lsAmt
+                            .Paragraph = lsText
+                            lsText = "已付: " & lsPayedAmt
+                            .Paragraph = lsText
+                            lsText = "付款別: " & lsPayType     '103/11/25
+                            .Paragraph = lsText
                         Case "B"
-                            lsFormat = "取餐日期: " & lsShipDate
-                            .Paragraph = lsFormat
-                            lsFormat = "取餐時間: " & lsShipTime
-                            .Paragraph = lsFormat
-                            lsFormat = "客戶名稱: " & lsCustName
-                            .Paragraph = lsFormat
+                            lsText = "取餐日期: " & lsShipDate
+                            .Paragraph = lsText
+                            lsText = "取餐時間: " & lsShipTime
+                            .Paragraph = lsText
+                            lsText = "客戶名稱: " & lsCustName
+                            .Paragraph = lsText
                             ' The pickup name is printed only when it is set and differs from the
                             ' customer name.
                             If lsCustName <> lsShipCustName And lsShipCustName <> "" Then
-                                lsFormat = "[" & lsShipCustName & "]"
-                                .Paragraph = lsFormat
+                                lsText = "[" & lsShipCustName & "]"
+                                .Paragraph = lsText
                             End If
-                            lsFormat = "聯絡電話: " & lsTel
-                            .Paragraph = lsFormat
+                            lsText = "聯絡電話: " & lsTel
+                            .Paragraph = lsText
 
-                            lsFormat = "訂金: " & lsPayedAmt
-                            .Paragraph = lsFormat
+                            lsText = "訂金: " & lsPayedAmt
+                            .Paragraph = lsText
 
                             If lsRemark <> "" Then
                                 .FontSize = 13
                                 .CurrentY = .CurrentY + 30
-                                lsFormat = "  " & lsRemark
-                                .Paragraph = lsFormat        '103/05/02
+                                lsText = "  " & lsRemark
+                                .Paragraph = lsText        '103/05/02
                             End If
 
 
                         Case Else
                             If lsCustName <> "" Then
-                                lsFormat = "[" & lsCustName & "]"
-                                .Paragraph = lsFormat
+                                lsText = "[" & lsCustName & "]"
+                                .Paragraph = lsText
                             End If
                             If lsCustName <> lsShipCustName And lsShipCustName <> "" Then
-                                lsFormat = "[" & lsShipCustName & "]"
-                                .Paragraph = lsFormat
+                                lsText = "[" & lsShipCustName & "]"
+                                .Paragraph = lsText
                             End If
                             If lsShipTime <> "" Then
-                                lsFormat = "時間: " & lsShipTime
-                                .CtlText = lsFormat & Chr(13) & Chr(10)
+                                lsText = "時間: " & lsShipTime
+                                .CtlText = lsText & Chr(13) & Chr(10)
                             End If
                             If lsPayedAmt <> "" Then
-                                lsFormat = "訂金: " & lsPayedAmt
-                                .Paragraph = lsFormat
+                                lsText = "訂金: " & lsPayedAmt
+                                .Paragraph = lsText
                             End If
                             If lsRemark <> "" Then
                                 .FontSize = 13
                                 .CurrentY = .CurrentY + 30
-                                lsFormat = "  " & lsRemark
-                                .CtlText = lsFormat & Chr(13) & Chr(10)      '103/05/02
+                                lsText = "  " & lsRemark
+                                .CtlText = lsText & Chr(13) & Chr(10)      '103/05/02
                             End If
                     End Select
                     .FontSize = 12
                     .CurrentY = .CurrentY + 90
                     .Paragraph = lsFooter
                     ' This is the print time, not the order time.
-                    lsPORemark = Format(Date.Now, "HH:mm")
+                    lsPrintTime = Format(Date.Now, "HH:mm")
 
                     ' OSEAT slips leave out the staff field.
                     If bmBK3.gvCustApp = "OSEAT" Then
-                        .Paragraph = _T("點單:", "") & " " & lsPORemark
+                        .Paragraph = _T("點單:", "") & " " & lsPrintTime
                     Else
-                        .Paragraph = _T("點單:", "") & " " & lsPORemark & "   " & _T("人員:", "") & FixLenLeft(fcName, 6)
+                        .Paragraph = _T("點單:", "") & " " & lsPrintTime & "   " & _T("人員:", "") & FixLenLeft(lsUser, 6)
                     End If
 
                     '102/04/10
@@ -285,19 +285,19 @@ Partial Public Class frmTM88
                     .FontBold = False
                     .TableBorder = TableBorderSettings.tbNone
 
-                    lsLine = "22."
+                    lsStep = "22."
                     ' The header and the item rows must have the same column count: two columns
                     ' without amounts, three with them.
                     If msPrintOrderNoAmt = "Y" Then
-                        lsKArg1P = "<1920#>650"
-                        lsFormat = "      " & _T("品名", "") & "#" & _T("數量", "") & ";"
+                        lsColFmt = "<1920#>650"
+                        lsText = "      " & _T("品名", "") & "#" & _T("數量", "") & ";"
                     Else
                         '102/04/17 因nosing colwidth
-                        lsKArg1P = "<1650#^500#>500"
-                        lsFormat = "      " & _T("品名", "") & "#" & _T("數量", "") & "#" & _T("金額", "") & ";"
+                        lsColFmt = "<1650#^500#>500"
+                        lsText = "      " & _T("品名", "") & "#" & _T("數量", "") & "#" & _T("金額", "") & ";"
                     End If
 
-                    .AddTable(lsKArg1P, "", lsFormat)
+                    .AddTable(lsColFmt, "", lsText)
 
                     .FontBold = False
                     '102/04/17 一定要
@@ -307,7 +307,7 @@ Partial Public Class frmTM88
                 End With
 
 
-                lsLine = "23."
+                lsStep = "23."
                 ' Totals and counts are reset here because the same form variables may hold values
                 ' from a previous call.
                 lcTotalAmt = 0
@@ -318,15 +318,15 @@ Partial Public Class frmTM88
                 vsp.FontSize = miPrintOrderFontSize
                 vsp.FontBold = False
                 If msPrintOrderNoAmt = "Y" Then
-                    lsKArg1P = "<1920#>650"
+                    lsColFmt = "<1920#>650"
                 Else
                     '102/04/17 因nosing colwidth
-                    lsKArg1P = "1750#>330#>560"
+                    lsColFmt = "1750#>330#>560"
                 End If
                 lsPriceCap = ""
                 Dim iPayAmt As Integer = 0
                 Do Until rsD.EOF
-                    lsLine = "31."
+                    lsStep = "31."
                     lsItemName = "" & rsD("ItemName")
                     lsItemType = "" & rsD("ItemType")
                     lcQty = ValFS("" & rsD("Qty"))
@@ -344,7 +344,7 @@ Partial Public Class frmTM88
                     Else
                         If lsPriceCap = _T("時價", "") Then lsPriceCap = ""    '102/03/29
                     End If
-                    lsLine = "32."
+                    lsStep = "32."
                     If lsItemName.Length > 1 Then
                         ' Names ending in ".." are skipped entirely: no line, no item count, no
                         ' subtotal, no service base. The length check keeps RightFS on at least
@@ -366,7 +366,7 @@ Partial Public Class frmTM88
                     End If
 
                     '103/12/14 增加WAPPS ItemType
-                    lsLine = "33."
+                    lsStep = "33."
                     Select Case lsItemType
                         Case "S1", "SN"
                         Case "S2", "SX"
@@ -398,33 +398,33 @@ Partial Public Class frmTM88
                     End Select
 
                     If msPrintOrderNoAmt = "Y" Then
-                        lsFormat = lsItemName
+                        lsText = lsItemName
                         If lsPriceCap <> "" Then
-                            lsFormat = lsFormat & "-" & lsPriceCap
+                            lsText = lsText & "-" & lsPriceCap
                         End If
                         If lvAmt = 0 And UCase(lsOrderType) = "F" Then
-                            lsFormat = lsFormat & "[" & _T("招待", "") & "]"
+                            lsText = lsText & "[" & _T("招待", "") & "]"
                         End If
                         ' Qty is converted to text with the current culture, so decimals follow
                         ' the system settings.
-                        lsFormat = lsFormat & "#" & lcQty & ";"      '102/04/12
+                        lsText = lsText & "#" & lcQty & ";"      '102/04/12
                     Else
-                        lsFormat = ""       '103/11/18
+                        lsText = ""       '103/11/18
                         If lsPriceCap = "" Then
-                            lsFormat = lsFormat & lsItemName & "#"
+                            lsText = lsText & lsItemName & "#"
                         Else
-                            lsFormat = lsFormat & lsItemName & "-" & lsPriceCap & "#"
+                            lsText = lsText & lsItemName & "-" & lsPriceCap & "#"
                         End If
-                        lsFormat = lsFormat & lcQty & "#"    '103/11/18
+                        lsText = lsText & lcQty & "#"    '103/11/18
 
                         If lvAmt = 0 And UCase(lsOrderType) = "F" Then
-                            lsFormat = lsFormat & _T("招待", "") & ";"
+                            lsText = lsText & _T("招待", "") & ";"
                         Else
-                            lsFormat = lsFormat & lvAmt & ";"
+                            lsText = lsText & lvAmt & ";"
                         End If
                     End If
-                    lsLine = "34."
-                    vsp.AddTable(lsKArg1P, "", lsFormat)
+                    lsStep = "34."
+                    vsp.AddTable(lsColFmt, "", lsText)
 
                     If lsRemark1 <> "" Then
                         ' A remark that did not fit on the item line prints on its own single-cell
@@ -441,7 +441,7 @@ ContinueDo:
                     rsD.MoveNext()
                 Loop
 
-                lsLine = "40."
+                lsStep = "40."
                 vsp.DrawLine(mvXLT, vsp.CurrentY, mvXLT + mvWidth, vsp.CurrentY)
                 vsp.FontSize = 11 '--- 解決小數點第一筆的screenShow為10
                 vsp.FontBold = False
@@ -469,9 +469,9 @@ ContinueDo:
                 vsp.TextAlign = TextAlignSettings.taCenterMiddle
                 ' The service charge and grand total print only when the subtotal is also enabled.
                 If msPrintOrderTotal = "Y" Then
-                    lsKArg1P = ">1300#<1250;"
-                    lsFormat = _T("小計", "") & ":#" & FormatFS(lcTotalAmt, gAmtFmt) & _T("元", "") & ";"
-                    vsp.AddTable(lsKArg1P, "", lsFormat)
+                    lsColFmt = ">1300#<1250;"
+                    lsText = _T("小計", "") & ":#" & FormatFS(lcTotalAmt, gAmtFmt) & _T("元", "") & ";"
+                    vsp.AddTable(lsColFmt, "", lsText)
 
                     '----- 102/02/17 -----
                     If mvCalcService = "Y" Then
@@ -484,10 +484,10 @@ ContinueDo:
                         ' The grand total adds the charge to the full subtotal, so exempt amounts
                         ' are still paid, just not charged on.
                         liTotalAmt = Int(lcTotalAmt + lcServiceCharge)
-                        lsFormat = _T(mvPrintCheckServiceCap, "") & ":#" & FormatFS(lcServiceCharge, gAmtFmt) & _T("元", "") & ";"
-                        vsp.AddTable(lsKArg1P, "", lsFormat)
-                        lsFormat = _T("總金額", "") & ":#" & FormatFS(liTotalAmt, gAmtFmt) & _T("元", "") & ";"
-                        vsp.AddTable(lsKArg1P, "", lsFormat)
+                        lsText = _T(mvPrintCheckServiceCap, "") & ":#" & FormatFS(lcServiceCharge, gAmtFmt) & _T("元", "") & ";"
+                        vsp.AddTable(lsColFmt, "", lsText)
+                        lsText = _T("總金額", "") & ":#" & FormatFS(liTotalAmt, gAmtFmt) & _T("元", "") & ";"
+                        vsp.AddTable(lsColFmt, "", lsText)
                     End If
                 End If
                 vsp.FontBold = True

@@ -92,7 +92,6 @@ Partial Public Class frmTM88
         msgQR = EPSON_TM.ESC_QRCode_CMD(50, 6, 49, (lsQRCode))
         EP_Put(psPrinter, mnPort, msgQR)
 
-m_Open:
         msString = vbLf + Chr(27) + "!" + Chr(0)
         EP_Put(psPrinter, mnPort, msString)
 
@@ -357,10 +356,8 @@ ErrHandle:
         End If
 ' The raw ESC/POS port is closed here, before vsp starts its own driver document on the same
 ' device, so the two print streams don't mix. ErrProc closes the port again under Resume Next.
-mop:
         EP_Close(psPrinter, mnPort)
         Pause(0.1)
-op:
         '開桌日期時間
         lsStr = "select filedate, userid from orderh"
         lsStr = lsStr & " where opdate is null"
@@ -591,7 +588,6 @@ ErrHandle:
         End With
         vsp.EndDoc()
 
-nopa:
 ErrProc:
         On Error Resume Next
         EP_Close(psPrinter, mnPort)

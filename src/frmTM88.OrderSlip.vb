@@ -20,19 +20,19 @@ Partial Public Class frmTM88
         Dim lvMsg As String = ""
         Dim vPrinter As String, vSkipPrint58mm As String, vSkipPrintESC As String
         Dim vTitle As String, vAmt As Decimal
-        Dim vPid As String
+        Dim vOrderDate As String
         Dim vServType As String
         Dim vOrderUserID As String = ""
         Dim vAutoDBX As Boolean, vIsBXTbl As Boolean, vRunPrinter As Boolean
         Dim pODSeq As Integer, pODNO As String = ""
-        Dim V1 As Integer, V2 As Integer
+        Dim vItemCnt As Integer, vTotQty As Integer
         Dim vItemName As String, vItemType As String, vOrderTime As String, vDelMark As String = "", vMkCopy As String
         Dim vPrice As Decimal, vQty As Decimal
         Dim vTypeNo As Integer, vTmpLine As String
         Dim vDetailFormat As String
         Dim vOrderSumAmt As Decimal, vOrderSumTotal As Decimal = 0D, vTmpMsg As String
         Dim vItemSpec As String, vRemark As String, vRefKPType As String
-        Dim vCURDate As String, vOrderListAll As String, vFSSEQCount As Decimal
+        Dim vCaption As String, vOrderListAll As String, vFSSEQCount As Decimal
         Dim vOrderAmtTotal As Decimal, vServAmtTotal As Decimal = 0D, vTotalAmtTotal As Decimal
         Dim vFileDate As String
         Dim vCustNo As String, vCustName As String, vTel As String
@@ -40,9 +40,9 @@ Partial Public Class frmTM88
         Dim lvOrderH As ORDERH
 
         vPrinter = ""
-        vPid = ""
+        vOrderDate = ""
         If pvOrderDate <> "" Then
-            vPid = pvOrderDate
+            vOrderDate = pvOrderDate
         End If
 
         ' Stage marker updated before each step. The error handler appends it to the log name, so
@@ -94,10 +94,10 @@ Partial Public Class frmTM88
             vSQL = vSQL & " From ORDERH"
             ' An empty date selects the open order (OPDate Is Null). Otherwise the order is looked
             ' up by its order date.
-            If vPid = "" Then
+            If vOrderDate = "" Then
                 vSQL = vSQL & " Where OPDate Is Null"
             Else
-                vSQL = vSQL & " Where OrderDate = " & goFC.QuotDate(vPid)
+                vSQL = vSQL & " Where OrderDate = " & goFC.QuotDate(vOrderDate)
             End If
             vSQL = vSQL & "   AND OrderPID = " & QuotStr(pvOrderPID)
             If poFC Is Nothing Then
@@ -136,10 +136,10 @@ Partial Public Class frmTM88
                 If Mid(vRemark, 1, 3) = _T("桌數") & ":" Then
                     vSQL = "SELECT TblName, OrderPID, OrderAmt "
                     vSQL = vSQL & " From OrderH "
-                    If vPid = "" Then
+                    If vOrderDate = "" Then
                         vSQL = vSQL & " Where OPDate Is Null"
                     Else
-                        vSQL = vSQL & " Where OrderDate = " & goFC.QuotDate(vPid)
+                        vSQL = vSQL & " Where OrderDate = " & goFC.QuotDate(vOrderDate)
                     End If
                     vSQL = vSQL & "   AND Remark = " & QuotStr(_T("主") & ":" & .TblName)
                     vSQL = vSQL & " order by areano , tblno "
@@ -183,10 +183,10 @@ Partial Public Class frmTM88
                         vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
 
                         vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(pvOrderPID)
-                        If vPid = "" Then
+                        If vOrderDate = "" Then
                             vSQL = vSQL & "   AND i.OPDate Is Null"
                         Else
-                            vSQL = vSQL & "   AND i.OrderDate = " & QuotDate(vPid)
+                            vSQL = vSQL & "   AND i.OrderDate = " & QuotDate(vOrderDate)
                         End If
                         ' Items whose names end in ".." are excluded from every query.
                         vSQL = vSQL & "   AND Right(i.itemname, 2) <> '..' "
@@ -206,10 +206,10 @@ Partial Public Class frmTM88
                         vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
 
                         vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(pvOrderPID)
-                        If vPid = "" Then
+                        If vOrderDate = "" Then
                             vSQL = vSQL & "   AND i.OPDate Is Null"
                         Else
-                            vSQL = vSQL & "   AND i.OrderDate = " & QuotDate(vPid)
+                            vSQL = vSQL & "   AND i.OrderDate = " & QuotDate(vOrderDate)
                         End If
                         vSQL = vSQL & "   AND Right(i.itemname, 2) <> '..' "
                         If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
@@ -226,10 +226,10 @@ Partial Public Class frmTM88
                         vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
 
                         vSQL = vSQL & " WHERE i.OrderPID = " & QuotStr(pvOrderPID)
-                        If vPid = "" Then
+                        If vOrderDate = "" Then
                             vSQL = vSQL & "   AND i.OPDate Is Null"
                         Else
-                            vSQL = vSQL & "   AND i.OrderDate = " & goFC.QuotDate(vPid)
+                            vSQL = vSQL & "   AND i.OrderDate = " & goFC.QuotDate(vOrderDate)
                         End If
                         vSQL = vSQL & "   AND not ( i.itemname like '%..' ) "
                         If msPrintOrderListAll = "Y" Or pvOrderTime = "" Then
@@ -245,10 +245,10 @@ Partial Public Class frmTM88
                     vSQL = " SELECT *"
                     vSQL = vSQL & " From ORDERI"
                     vSQL = vSQL & " Where OrderPID = " & QuotStr(pvOrderPID)
-                    If vPid = "" Then
+                    If vOrderDate = "" Then
                         vSQL = vSQL & "   AND OPDate Is Null"
                     Else
-                        vSQL = vSQL & "   AND OrderDate = " & goFC.QuotDate(vPid)
+                        vSQL = vSQL & "   AND OrderDate = " & goFC.QuotDate(vOrderDate)
                     End If
                     vSQL = vSQL & "   AND not ( itemname like '%..' )  "
                     ' For these apps, rows with zero or negative quantity are left out before
@@ -277,18 +277,18 @@ Partial Public Class frmTM88
                 If lvOrderIRS.EOF Then Exit Function
 
                 '列印續點作業櫃台點號時，往後加一號
-                vCURDate = ""
+                vCaption = ""
                 vOrderUserID = lvOrderIRS!OrderUserID & ""
                 ' An empty order time means a reprint of the whole order. The header shows the
                 ' order id with 補印明細, and no new slip number is drawn.
                 If pvOrderTime = "" Then
-                    vCURDate = pvOrderPID & " " & _T("補印明細")
+                    vCaption = pvOrderPID & " " & _T("補印明細")
                 Else
                     vOrderPrtDate = ".08"
                     If pvCopy = "" Then
                     Else
                         ' A copy skips number allocation, so reprinting does not use up a sequence
-                        ' number. vCURDate stays empty, and the header line prints without a slip
+                        ' number. vCaption stays empty, and the header line prints without a slip
                         ' number.
                         If pvCopy = "Y" Then GoTo L40
                     End If
@@ -314,9 +314,9 @@ Partial Public Class frmTM88
                         Case "Y"
                             ' With the time mark hidden, only the 3rd and 4th digits of the
                             ' zero-padded sequence are shown. Example: 1234 prints "O34".
-                            vCURDate = _T("點單號") & " - O" & Mid(Format(pODSeq, "0000"), 3, 2)
+                            vCaption = _T("點單號") & " - O" & Mid(Format(pODSeq, "0000"), 3, 2)
                         Case Else
-                            vCURDate = _T("點單號") & " - " & Format(pODSeq, "0000")
+                            vCaption = _T("點單號") & " - " & Format(pODSeq, "0000")
                     End Select
                 End If
 L40:
@@ -333,7 +333,7 @@ L40:
                     WriteLog("CheckPrintQRCode")
                     ' The QR code is sent to the printer before StartDoc, ahead of the slip. On a
                     ' full reprint it is printed even when the check fails.
-                    If CheckPrintQRCode(vPid, pvOrderPID, pvOrderTime) Then
+                    If CheckPrintQRCode(vOrderDate, pvOrderPID, pvOrderTime) Then
                         Call EscMPO_QRCode(vPrinter, .TblName, .ServID, .Remark)
                         vAutoDBX = True
                     Else
@@ -453,11 +453,11 @@ L40:
                             vsp.CtlText = _T("點單時間") & ":" & vTmpMsg & "   " & _T("人員") & ":" & FixLenLeft(vOrderUserID, 6) & vbCrLf
                         End If
                     ElseIf mvPrintOrderNoCustID = "Y" Then
-                        vsp.CtlText = vCURDate & "      " & _T("時間") & ":" & vTmpMsg & vbCrLf
+                        vsp.CtlText = vCaption & "      " & _T("時間") & ":" & vTmpMsg & vbCrLf
                     Else
                         ' No line break is added here, so the customer count continues on the same
                         ' line as the slip number.
-                        vsp.CtlText = vCURDate & ""
+                        vsp.CtlText = vCaption & ""
                         If ValFS(lvOrderH.CustTotal) > 0 Then
                             vsp.CtlText = "     " & _T("客數") & ":" & lvOrderH.CustTotal & vbCrLf
                         Else
@@ -500,8 +500,8 @@ L40:
 
                 vOrderPrtDate = ".18"
                 vOrderSumAmt = 0D
-                V1 = 0
-                V2 = 0
+                vItemCnt = 0
+                vTotQty = 0
                 vFSSEQCount = 0D
 
                 '擺在這不會印一筆點單紀錄為空白問題
@@ -623,24 +623,24 @@ L40:
                         End Select
 
                         vOrderPrtDate = ".23"
-                        ' V1 counts printed lines and V2 sums their quantities. Lines with a
+                        ' vItemCnt counts printed lines and vTotQty sums their quantities. Lines with a
                         ' negative price are not counted. For LY apps, type 0, type 999 and A1
                         ' lines are also left out.
                         If vPrice >= 0 Then
                             If LeftFS(gvCustApp, 2) = "LY" Then
                                 If vTypeNo = 0 Or vTypeNo = 999 Then GoTo L61
                                 If vItemType = "A1" Then GoTo L61
-                                V1 = V1 + 1
-                                V2 = V2 + vQty
+                                vItemCnt = vItemCnt + 1
+                                vTotQty = vTotQty + vQty
                             Else
-                                V1 = V1 + 1
-                                V2 = V2 + vQty
+                                vItemCnt = vItemCnt + 1
+                                vTotQty = vTotQty + vQty
                             End If
                         End If
 L61:
                         ' With AddLine on, a separator is drawn before every line once more than
                         ' one line has been counted.
-                        If V1 > 1 Then
+                        If vItemCnt > 1 Then
                             If mvPrintOrderAddLine = "Y" Then
                                 vsp.CurrentY = vsp.CurrentY + 100
                                 vsp.DrawLine(vsp.MarginLeft, vsp.CurrentY, 2050 + 1450, vsp.CurrentY)
@@ -707,7 +707,7 @@ L61:
                         '加入Order by時間則可分隔開來
                         If vOrderListAll = "Y" Then
                             If vOrderTime = pvOrderTime Then
-                                If V1 = 1 Then
+                                If vItemCnt = 1 Then
                                     '當時間相同且僅一筆品項時，則不加線
                                     vOrderListAll = ""
                                 Else
@@ -748,9 +748,9 @@ L80:
                 vsp.CurrentY = vsp.CurrentY + 50
                 ' LY apps also show the total quantity.
                 If LeftFS(gvCustApp, 2) = "LY" Then
-                    vsp.Paragraph = " <" & _T("共") & V1 & _T("項") & "，數量" & V2 & ">"
+                    vsp.Paragraph = " <" & _T("共") & vItemCnt & _T("項") & "，數量" & vTotQty & ">"
                 Else
-                    vsp.Paragraph = " <" & _T("共") & V1 & _T("項") & ">"
+                    vsp.Paragraph = " <" & _T("共") & vItemCnt & _T("項") & ">"
                 End If
 
                 vOrderPrtDate = ".30"
@@ -787,7 +787,7 @@ L80:
                             ' When not listing all rounds, the totals come from CalcOrderService
                             ' rather than from the printed lines.
                             Dim vDiscAmtTotal As Decimal = 0D
-                            CalcOrderService(vPid, lvOrderH.OrderPID, lvOrderH.AreaNo, lvOrderH.TblNo, lvOrderH.TblName, vServAmtTotal, vOrderSumTotal, vDiscAmtTotal)
+                            CalcOrderService(vOrderDate, lvOrderH.OrderPID, lvOrderH.AreaNo, lvOrderH.TblNo, lvOrderH.TblName, vServAmtTotal, vOrderSumTotal, vDiscAmtTotal)
                             vTmpLine = _T("總消費") & ":#" & FormatFS(vOrderSumTotal, gAmtFmt) & _T("元") & ";"
                             vsp.AddTable(vDetailFormat, "", vTmpLine)
                             If mvCalcService = "Y" Then

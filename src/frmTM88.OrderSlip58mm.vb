@@ -25,7 +25,7 @@ Partial Public Class frmTM88
         Dim lvTime As String
         Dim lvDispSeq As Integer
         Dim lvServType As Object
-        Dim lvItemName, lvItemBarCode As String
+        Dim lvItemName, lvPriceCap As String
         Dim lvItemType As Object
         Dim lvQty, lvAmt As Decimal
         Dim lvSum, lvSumNS As Object
@@ -33,27 +33,27 @@ Partial Public Class frmTM88
         Dim lvSUMSVC As Decimal
         Dim lvPrice As Object
         Dim lvOrderUserID As Object
-        Dim lvPrintOrderLine As Object
+        Dim lvColFmt As Object
         Dim lvRemark As String
         Dim lvPrintTime As Object
         Dim lvDelMark As String
         Dim lvNoSeqNo As String
         Dim lvFileDate As String
         Dim lvFormatStr As Object
-        Dim lvDscAmt As Decimal
+        Dim lvOrderAmt As Decimal
 
         Dim lvServiceRate As Decimal
         Dim lvOrderDate As String
 
         Dim lvBQTotal As Object
-        Dim lvBQAmt As Decimal
+        Dim lvDeductAmt As Decimal
         Dim lvTotalOrderAmt As Decimal
         Dim lvCheckServiceCap As Decimal
 
         ' Set before any exit, so every early Exit Function and the error path return False.
         PrintOrder58S1 = False
 
-        lvDscAmt = 0
+        lvOrderAmt = 0
         lvServiceRate = 0
         lvCheckServiceCap = 0
         lvSUMSVC = 0
@@ -388,19 +388,19 @@ SkipGetNextNo:
             ' and DORRALIO 1520+490+750 = 2760 keep the same total width. The lines are drawn to x
             ' = 2800.
             If msPrintOrderNoAmt = "Y" Then
-                lvPrintOrderLine = "<1990#>675"
+                lvColFmt = "<1990#>675"
                 lvFormatStr = "      " & _T("品名", "") & "#" & _T("數量", "") & ";"
             ElseIf mvPrintOrderAddBox = "Y" Then
                 .LineSpacing = 120
-                lvPrintOrderLine = "<1760#^525#^450"
+                lvColFmt = "<1760#^525#^450"
                 lvFormatStr = "      " & _T("品名", "") & "#" & _T("數量", "") & "#" & _T("確認", "") & ";"
             Else
-                lvPrintOrderLine = "<1580#^490#>690"
-                If gvCustApp = "DORRALIO" Then lvPrintOrderLine = "<1520#^490#>750"
+                lvColFmt = "<1580#^490#>690"
+                If gvCustApp = "DORRALIO" Then lvColFmt = "<1520#^490#>750"
                 lvFormatStr = "      " & _T("品名", "") & "#" & _T("數量", "") & "#" & _T("金額", "") & ";"
             End If
 
-            .AddTable(lvPrintOrderLine, "", lvFormatStr)
+            .AddTable(lvColFmt, "", lvFormatStr)
             .FontBold = False
             .DrawLine(mvXLT, .CurrentY, 2800, .CurrentY)
             .CurrentY = .CurrentY + 20
@@ -419,12 +419,12 @@ SkipGetNextNo:
 
         If msPrintOrderNoAmt = "Y" Then
             ' Rows use the same column widths as the header of their mode.
-            lvPrintOrderLine = "1990#>675"
+            lvColFmt = "1990#>675"
         ElseIf mvPrintOrderAddBox = "Y" Then
-            lvPrintOrderLine = "<1760#^525#^450"
+            lvColFmt = "<1760#^525#^450"
         Else
-            lvPrintOrderLine = "<1580#^490#>690"
-            If gvCustApp = "DORRALIO" Then lvPrintOrderLine = "<1520#^490#>750"
+            lvColFmt = "<1580#^490#>690"
+            If gvCustApp = "DORRALIO" Then lvColFmt = "<1520#^490#>750"
         End If
 
         lvTime = ""
@@ -440,7 +440,7 @@ SkipGetNextNo:
             lvPrice = Val(rs("Price") & "")
             lvAmt = Val(rs("Amt") & "")
 
-            lvItemBarCode = rs("PriceCap") & ""
+            lvPriceCap = rs("PriceCap") & ""
 
             lvRemark = rs("Remark") & ""
 
@@ -468,15 +468,15 @@ SkipGetNextNo:
             ' The PriceCap suffix is dropped for names ending in ")" when it equals either label,
             ' or elsewhere when it equals the 時價 label.
             If lvItemName.EndsWith(")") Then
-                Select Case lvItemBarCode
+                Select Case lvPriceCap
                     Case _T("例", ""), _T("小", "")
                         '例:XXXX 小:XXXX 時間點的
-                        lvItemBarCode = ""
+                        lvPriceCap = ""
                 End Select
             Else
-                If lvItemBarCode = _T("時價", "") Then
+                If lvPriceCap = _T("時價", "") Then
                     '時價的不印
-                    lvItemBarCode = ""
+                    lvPriceCap = ""
                 End If
             End If
 
@@ -541,8 +541,8 @@ SkipGetNextNo:
 
                 If msPrintOrderNoAmt = "Y" Then
                     lvFormatStr = lvItemName
-                    If lvItemBarCode <> "" Then
-                        lvFormatStr = lvFormatStr & "-" & lvItemBarCode
+                    If lvPriceCap <> "" Then
+                        lvFormatStr = lvFormatStr & "-" & lvPriceCap
                     End If
                     ' A zero amount with DelMark "F" (any case) shows the 招待 label instead.
                     If lvAmt = 0 And UCase(lvDelMark) = "F" Then
@@ -551,18 +551,18 @@ SkipGetNextNo:
                     lvFormatStr = lvFormatStr & "#" & lvQty & ";"
                 ElseIf mvPrintOrderAddBox = "Y" Then
                     lvFormatStr = ""
-                    If lvItemBarCode = "" Then
+                    If lvPriceCap = "" Then
                         lvFormatStr = lvFormatStr & lvItemName & "#"
                     Else
-                        lvFormatStr = lvFormatStr & lvItemName & "-" & lvItemBarCode & "#"
+                        lvFormatStr = lvFormatStr & lvItemName & "-" & lvPriceCap & "#"
                     End If
                     lvFormatStr = lvFormatStr & lvQty & "#[ ];"
                 Else
                     lvFormatStr = ""
-                    If lvItemBarCode = "" Then
+                    If lvPriceCap = "" Then
                         lvFormatStr = lvFormatStr & lvItemName & "#"
                     Else
-                        lvFormatStr = lvFormatStr & lvItemName & "-" & lvItemBarCode & "#"
+                        lvFormatStr = lvFormatStr & lvItemName & "-" & lvPriceCap & "#"
                     End If
                     lvFormatStr = lvFormatStr & lvQty & "#"
                     If lvAmt = 0 And UCase(lvDelMark) = "F" Then
@@ -589,7 +589,7 @@ SkipGetNextNo:
                     End If
                 End If
 
-                vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                vsp.AddTable(lvColFmt, "", lvFormatStr)
                 If lvRemark <> "" Then
                     ' Remarks longer than 12 characters, or those in add-line mode, print without
                     ' the arrow.
@@ -614,9 +614,9 @@ ContinueNextCRec:
         vsp.TableBorder = VSPrinter8Lib.TableBorderSettings.tbNone
         vsp.TextAlign = CType(6, VSPrinter8Lib.TextAlignSettings)
         If msPrintOrderTotal = "Y" Then
-            lvPrintOrderLine = ">1350#<1200;"
+            lvColFmt = ">1350#<1200;"
             lvFormatStr = _T("小計", "") & ":" & "#" & FormatFS(lvSum, gAmtFmt) & _T("元", "") & ";"
-            vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+            vsp.AddTable(lvColFmt, "", lvFormatStr)
             If msPrintOrderSVC = "Y" Then
                 ' Example: lvSum 1000, lvSCamt 200, rate 10 -> Int(80 + 0.5) = 80; with mvIsCALL,
                 ' 800*15/100 = 120. Adding 0.5 before Int rounds halves up, e.g. 80.5 -> 81.
@@ -627,33 +627,33 @@ ContinueNextCRec:
                     If mvIsCALL Then lvSUMSVC = Int(((lvSum - lvSCamt) * 15 / 100) + 0.5)
 
                     lvFormatStr = mvPrintCheckServiceCap & ":" & "#" & FormatFS(lvSUMSVC, gAmtFmt) & _T("元", "") & ";"
-                    vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                    vsp.AddTable(lvColFmt, "", lvFormatStr)
                     lvTotalOrderAmt = lvSum + lvSUMSVC
                     lvFormatStr = _T("合計", "") & ":#" & FormatFS(lvTotalOrderAmt, gAmtFmt) & _T("元", "") & ";"
-                    vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                    vsp.AddTable(lvColFmt, "", lvFormatStr)
                 Else
-                    ' lvBQAmt is zeroed before the call. The service, total and deduction printed
-                    ' below are whatever CalcOrderService leaves in lvSUMSVC, lvDscAmt and
-                    ' lvBQAmt.
-                    lvBQAmt = 0
-                    Me.CalcOrderService(lvOrderDate, lvOrderH.OrderPID, lvOrderH.AreaNo, lvOrderH.TblNo, lvOrderH.TblName, lvSUMSVC, lvDscAmt, lvBQAmt)
-                    lvFormatStr = _T("總消費", "") & ":#" & FormatFS(lvDscAmt, gAmtFmt) & _T("元", "") & ";"
-                    vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                    ' lvDeductAmt is zeroed before the call. The service, total and deduction printed
+                    ' below are whatever CalcOrderService leaves in lvSUMSVC, lvOrderAmt and
+                    ' lvDeductAmt.
+                    lvDeductAmt = 0
+                    Me.CalcOrderService(lvOrderDate, lvOrderH.OrderPID, lvOrderH.AreaNo, lvOrderH.TblNo, lvOrderH.TblName, lvSUMSVC, lvOrderAmt, lvDeductAmt)
+                    lvFormatStr = _T("總消費", "") & ":#" & FormatFS(lvOrderAmt, gAmtFmt) & _T("元", "") & ";"
+                    vsp.AddTable(lvColFmt, "", lvFormatStr)
                     ' The grand total below adds lvSUMSVC whether or not this line prints.
                     If mvCalcService = "Y" Then
                         lvFormatStr = mvPrintCheckServiceCap & ":" & "#" & FormatFS(lvSUMSVC, gAmtFmt) & _T("元", "") & ";"
-                        vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                        vsp.AddTable(lvColFmt, "", lvFormatStr)
                     End If
-                    If lvBQAmt <> 0 Then
-                        lvFormatStr = _T("抵扣額", "") & ":#" & FormatFS(lvBQAmt, gAmtFmt) & _T("元", "") & ";"
-                        vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                    If lvDeductAmt <> 0 Then
+                        lvFormatStr = _T("抵扣額", "") & ":#" & FormatFS(lvDeductAmt, gAmtFmt) & _T("元", "") & ";"
+                        vsp.AddTable(lvColFmt, "", lvFormatStr)
                     End If
 
-                    ' lvDscAmt leaves out the NI and NM lines that lvBQAmt carries, so the total is
+                    ' lvOrderAmt leaves out the NI and NM lines that lvDeductAmt carries, so the total is
                     ' the whole order plus service.
-                    lvTotalOrderAmt = lvDscAmt + lvSUMSVC + lvBQAmt
+                    lvTotalOrderAmt = lvOrderAmt + lvSUMSVC + lvDeductAmt
                     lvFormatStr = _T("總金額", "") & ":#" & FormatFS(lvTotalOrderAmt, gAmtFmt) & _T("元", "") & ";"
-                    vsp.AddTable(lvPrintOrderLine, "", lvFormatStr)
+                    vsp.AddTable(lvColFmt, "", lvFormatStr)
                 End If
             End If
         End If

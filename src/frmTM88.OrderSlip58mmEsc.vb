@@ -16,10 +16,10 @@ Partial Public Class frmTM88
         On Error GoTo EH
 
 
-        Dim lvPID As IntPtr, lvErrMsg As String = "", lvPrtLine As String, lvSQL As String, lvRs As FitsRS, lvStr As String = ""
+        Dim lvhPrinter As IntPtr, lvErrMsg As String = "", lvPrtLine As String, lvSQL As String, lvRs As FitsRS, lvStr As String = ""
         PrintOrder58mm = False
 
-        If Not EP_Open(pvPrinter, lvPID) Then
+        If Not EP_Open(pvPrinter, lvhPrinter) Then
             lvErrMsg = _T("無法連接出單機") & ":" & pvPrinter
             WriteLog(lvErrMsg)
             GoTo sExit
@@ -139,13 +139,13 @@ Partial Public Class frmTM88
         ' ESC @ resets the printer to its default modes. The pause gives the printer time before
         ' the next command.
         lvPrtLine = Chr(27) & "@"
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
         Pause(0.5)
         DoEvents()
 
         lvPrtLine = Chr(27) & "a" & Chr(0)
 
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
 
         ' The staff ID is taken from the first item row only, and it decides the header layout
         ' below.
@@ -189,12 +189,12 @@ MAIN:
         ' ESC ! with "0" (0x30) and FS ! with 12 set double width and height for single-byte and
         ' multibyte text in the title.
         lvPrtLine = Chr(27) & "!0"
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
         lvPrtLine = Chr(28) & "!" & Chr(12)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
 
         lvPrtLine = Chr(27) & "a" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
 
 
         Dim lvTblName = ""
@@ -211,7 +211,7 @@ MAIN:
             Select Case Mid(oOrderH.TblName, 1, 2)
                 Case _T("外帶"), _T("外賣")
                     lvPrtLine = "      " & _T("號碼") & ": " & CStr(oOrderH.TblSeq) & "" '【帶出外帶序號】
-                    EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                    EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                 Case Else
             End Select
         End If
@@ -228,33 +228,33 @@ MAIN:
             lvPrtLine = "[" & _T("補印") & "]" & lvPrtLine
         End If
 
-        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '[列印客單序號 (補印時不跳號)]
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '[列印客單序號 (補印時不跳號)]
 
         ' Returns to normal size for the body.
         lvPrtLine = Chr(27) & "!" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
         lvPrtLine = Chr(28) & "!" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
 
-        EP_Put(pvPrinter, lvPID, vbCrLf)
+        EP_Put(pvPrinter, lvhPrinter, vbCrLf)
 
         lvPrtLine = Chr(27) & "a" & Chr(0) '靠左對齊
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
 
         '20140203 新增KP印單顯示桌名 [備註]
         If lvRemark <> "" Then
             lvPrtLine = "    " & lvRemark
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
         End If
 
         ' Without a staff ID, the terminal and the current print time are shown instead of staff
         ' and guest count.
         If lvUserID = "" Then
             lvPrtLine = _T("機台") & ": " & gPOSID
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
 
             lvPrtLine = _T("印單") & ": " & gOPDate & "  " & Format(Now, "HH:mm")
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
         Else
             lvPrtLine = _T("人員") & ": " & FixLenLeft(lvUserID, 8)
             lvPrtLine &= "  " & _T("客數") & ": " & FixLenLeft(CStr(oOrderH.CustTotal), 2)
@@ -264,26 +264,26 @@ MAIN:
                 ' "12:34:56".
                 lvPrtLine &= vbCrLf & _T("時間") & ": " & Mid(pvOrderTime, 1, 5)
             End If
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
         End If
 
         lvPrtLine = "------------------------------"
-        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
 
         ' This optional setting prints items at double height, with line spacing set to 70 dots.
         lvStr = GetSetting("AP7", "KP", "EscP_DH", "")
         If lvStr = "Y" Then
             lvPrtLine = Chr(27) & "!" & Chr(16)
-            EP_Put(pvPrinter, lvPID, lvPrtLine) 'EscP_DH
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine) 'EscP_DH
             lvPrtLine = Chr(28) & "!" & Chr(8)
-            EP_Put(pvPrinter, lvPID, lvPrtLine) 'EscP_DH
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine) 'EscP_DH
             lvPrtLine = Chr(27) & "3F"
-            EP_Put(pvPrinter, lvPID, lvPrtLine) 'EscP_DH
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine) 'EscP_DH
         End If
 
         Dim lvSum = 0, lvCount = 0, lvSumQty = 0, lvOrderTime = ""
-        Dim lvItemName, lvItemType, lvItemLine, lvQty, lvQty_S, lvPriceCap, lvR, lvServType, lvCancelTime, lvTR
-        Dim lvRow, lvSubAmt, lvR_S
+        Dim lvItemName, lvItemType, lvItemLine, lvQty, lvQty_S, lvPriceCap, lvR, lvServType, lvTakeOutMark, lvItemText
+        Dim lvRow, lvSubAmt, lvRemark_S
 
 
         Dim lvOIPrint = msPrintOrderListAll
@@ -306,7 +306,7 @@ MAIN:
             lvServType = lvRs("ServType") & ""
             ' A remark that starts with the takeout word marks the item as takeout, whatever its
             ' stored service type.
-            lvCancelTime = Mid(lvRs("Remark") & "", 1, 2)
+            lvTakeOutMark = Mid(lvRs("Remark") & "", 1, 2)
 
             ' Names ending in ")" drop the size caps 例 and 小 so that no size suffix is printed.
             If lvItemName.EndsWith(")") Then
@@ -316,7 +316,7 @@ MAIN:
                 End Select
             End If
 
-            If lvCancelTime = _T("外帶") Then
+            If lvTakeOutMark = _T("外帶") Then
                 lvServType = _T("外帶")
             End If
 
@@ -329,7 +329,7 @@ MAIN:
                         lvOIPrint = ""
                     Else
                         lvPrtLine = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "
-                        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                         lvOIPrint = ""
                     End If
                 End If
@@ -340,7 +340,7 @@ MAIN:
             Else
                 If lvItemName = "------" Then '虛體單位
                     lvPrtLine = "------------------------------"
-                    EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)  '【ON0079 單身起始橫線】
+                    EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)  '【ON0079 單身起始橫線】
                 Else
                     ' A1/AN/T1/TN rows are shown in parentheses and add nothing to the item count
                     ' or total quantity; all other types add to both.
@@ -401,30 +401,30 @@ MAIN:
                         If fgTmp.Rows <> 1 Then
                             lvRow = fgTmp.FindRow(lvItemName, 1, 0)
                             While lvRow >= 1
-                                lvTR = fgTmp.Item(lvRow, 0)
+                                lvItemText = fgTmp.Item(lvRow, 0)
                                 lvQty_S = fgTmp.Item(lvRow, 1)
                                 lvSubAmt = fgTmp.Item(lvRow, 2)
-                                lvR_S = fgTmp.Item(lvRow, 3)
+                                lvRemark_S = fgTmp.Item(lvRow, 3)
                                 lvAmt_S = fgTmp.Item(lvRow, 4)
                                 lvQty = lvQty - lvQty_S
                                 lvAmt = lvAmt - lvSubAmt
-                                lvTR = lvItemLine & "  x " & lvQty_S
+                                lvItemText = lvItemLine & "  x " & lvQty_S
 
-                                If LenB(lvTR) > 30 Then
-                                    lvPrtLine = FixLenLeft(lvTR, 30)
+                                If LenB(lvItemText) > 30 Then
+                                    lvPrtLine = FixLenLeft(lvItemText, 30)
                                     If msPrintOrderNoAmt <> "Y" Then
                                         lvPrtLine = lvPrtLine & " " & FixLenRight(lvAmt_S, 7)
                                     End If
-                                    EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                                    EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                                 Else
-                                    lvPrtLine = FixLenLeft(lvTR, 30)
+                                    lvPrtLine = FixLenLeft(lvItemText, 30)
                                     If msPrintOrderNoAmt <> "Y" Then
                                         lvPrtLine = lvPrtLine & " " & FixLenRight(lvAmt_S, 7)
                                     End If
-                                    EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                                    EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                                 End If
-                                lvPrtLine = "  -> " & lvR_S
-                                EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                                lvPrtLine = "  -> " & lvRemark_S
+                                EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                                 fgTmp.Item(lvRow, 0) = ""
                                 lvRow = fgTmp.FindRow(lvItemName, 1, 0)
                             End While
@@ -439,18 +439,18 @@ MAIN:
                         If msPrintOrderNoAmt <> "Y" Then
                             lvPrtLine = lvPrtLine & " " & FixLenRight(CStr(lvAmt), 5)
                         End If
-                        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                     Else
                         lvPrtLine = FixLenLeft(lvItemLine, 24)
                         If msPrintOrderNoAmt <> "Y" Then
                             lvPrtLine = lvPrtLine & " " & FixLenRight(lvAmt, 5)
                         End If
-                        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                     End If
 
                     If lvR <> "" Then
                         lvPrtLine = "  -> " & lvR
-                        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+                        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
                     End If
                     lvSum = lvSum + lvAmt
                 End If  '虛體單位
@@ -459,13 +459,13 @@ MAIN:
         End While
 
         lvPrtLine = Chr(27) & "!" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
         lvPrtLine = Chr(28) & "!" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
 
         '[ON0079 單身結束橫線]
         lvPrtLine = "------------------------------"
-        EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
 
         lvPrtLine = "  [" & _T("共計") & lvCount & _T("項") & "] "
         lvPrtLine = FixLenLeft(lvPrtLine, 22)
@@ -480,7 +480,7 @@ MAIN:
         If Not lvRs.EOF Then
             While Not lvRs.EOF
                 lvPrtLine = "    " & lvRs("Dscp") & ""
-                EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+                EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
                 lvRs.MoveNext()
             End While
         End If
@@ -488,31 +488,31 @@ MAIN:
         '決定kp印表時間的顯示與否
         If mvChkLPTRemarkDW = "Y" Then
             lvPrtLine = Chr(27) & "!" & Chr(32)
-            EP_Put(pvPrinter, lvPID, lvPrtLine) '【Size】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine) '【Size】
             lvPrtLine = Chr(28) & "!" & Chr(4)
-            EP_Put(pvPrinter, lvPID, lvPrtLine) '【Size】
-            EP_Put(pvPrinter, lvPID, vbCrLf)
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine) '【Size】
+            EP_Put(pvPrinter, lvhPrinter, vbCrLf)
             lvPrtLine = "" & mvSlipRemark
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
 
             lvPrtLine = "[" & gOPDate & "]"  '印單時間
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf)
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf)
         Else
-            EP_Put(pvPrinter, lvPID, vbCrLf)
+            EP_Put(pvPrinter, lvhPrinter, vbCrLf)
             lvPrtLine = "[" & oOrderH.OrderDate & "]"
             lvPrtLine = lvPrtLine & vbCrLf & mvSlipRemark
-            EP_Put(pvPrinter, lvPID, lvPrtLine & vbCrLf) '【單身】
+            EP_Put(pvPrinter, lvhPrinter, lvPrtLine & vbCrLf) '【單身】
         End If
 
         ' Restoring normal size before the cut means the next job starts at normal size.
         lvPrtLine = Chr(27) & "!" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine) '【Size】
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine) '【Size】
         lvPrtLine = Chr(28) & "!" & Chr(0)
-        EP_Put(pvPrinter, lvPID, lvPrtLine) '【Size】
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine) '【Size】
 
         ' GS V 1 makes a partial cut.
         lvPrtLine = Chr(29) & "V" & Chr(1)
-        EP_Put(pvPrinter, lvPID, lvPrtLine)
+        EP_Put(pvPrinter, lvhPrinter, lvPrtLine)
         DoEvents()
 
         PrintOrder58mm = True
@@ -521,7 +521,7 @@ MAIN:
 sExit:
         ' Close errors must not jump back to EH, which would loop through sExit again.
         On Error Resume Next
-        EP_Close(pvPrinter, lvPID)
+        EP_Close(pvPrinter, lvhPrinter)
         Exit Function
 EH:
         ' The error is logged and the printer is still closed; the result stays False because it

@@ -267,8 +267,8 @@ PrintNo:
             vAmt = Val("" & rs("Amt"))
             Dim oPriceCap As String
             oPriceCap = "" & rs("PriceCap")   '調味&小計大小, Y=Y商品
-            Dim vPriceCap As String
-            vPriceCap = "" & rs("Remark")    '本品項註記
+            Dim vItemNote As String
+            vItemNote = "" & rs("Remark")    '本品項註記
             vOrderTime = "" & rs("OrderTime")
             Dim vServType As String
             vServType = "" & rs("ServType")
@@ -392,8 +392,8 @@ PrintNo:
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd & vbCrLf)
                     End If
                     '備註
-                    If vPriceCap <> "" Then
-                        vCmd = "  -> " & vPriceCap
+                    If vItemNote <> "" Then
+                        vCmd = "  -> " & vItemNote
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd & vbCrLf)
                     End If
                     vTotal = vTotal + vAmt
@@ -436,18 +436,18 @@ PrintNo:
                         vCmd = Chr(28) & "!" & Chr(0)  '字型
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd)
                     Else
-                        Dim vDecutQty1, vDecutPFType1 As Integer
-                        vDecutQty1 = 0
-                        vDecutPFType1 = 0
-                        Call CalcOrderService(vOrderDate, vOrderH.OrderPID, vOrderH.AreaNo, vOrderH.TblNo, vOrderH.TblName, vServiceAmt, vDecutQty1, vDecutPFType1)
+                        Dim vOrderAmt, vDeductAmt As Integer
+                        vOrderAmt = 0
+                        vDeductAmt = 0
+                        Call CalcOrderService(vOrderDate, vOrderH.OrderPID, vOrderH.AreaNo, vOrderH.TblNo, vOrderH.TblName, vServiceAmt, vOrderAmt, vDeductAmt)
 
-                        vCmd = "  " & bmBase._T("總消費", "") & ": " & Format(vDecutQty1, gAmtFmt) & bmBase._T("元", "")
+                        vCmd = "  " & bmBase._T("總消費", "") & ": " & Format(vOrderAmt, gAmtFmt) & bmBase._T("元", "")
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd & vbCrLf)
 
                         vCmd = "  " & mvPrintCheckServiceCap & ": " & Format(vServiceAmt, gAmtFmt) & bmBase._T("元 ", "")
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd & vbCrLf)
-                        If vDecutPFType1 <> 0 Then
-                            vCmd = "  " & bmBase._T("抵扣額", "") & ": " & Format(vDecutPFType1, gAmtFmt) & bmBase._T("元 ", "")
+                        If vDeductAmt <> 0 Then
+                            vCmd = "  " & bmBase._T("抵扣額", "") & ": " & Format(vDeductAmt, gAmtFmt) & bmBase._T("元 ", "")
                             bmBase.EP_Put(pvPrinter, vPHdl, vCmd & vbCrLf)
                         End If
                         vCmd = Chr(27) & "!0"  '字型
@@ -455,7 +455,7 @@ PrintNo:
                         vCmd = Chr(28) & "!" & Chr(12)  '字型
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd)
 
-                        vGrandTotal = vDecutQty1 + vServiceAmt + vDecutPFType1
+                        vGrandTotal = vOrderAmt + vServiceAmt + vDeductAmt
                         vCmd = "    " & bmBase._T("合計", "") & ": " & Format(vGrandTotal, gAmtFmt) & bmBase._T("元", "")
                         bmBase.EP_Put(pvPrinter, vPHdl, vCmd & vbCrLf)
 

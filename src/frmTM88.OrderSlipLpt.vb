@@ -13,7 +13,7 @@ Partial Public Class frmTM88
         Dim rs As FitsRS
         Dim mvMsg As String
         Dim mvPortHandle As IntPtr
-        Dim mvSPC As Object
+        Dim mvLine As Object
         Dim mvAreaPrnt As String
         Dim mvUserID As String
         Dim mvTmp As Object
@@ -27,13 +27,13 @@ Partial Public Class frmTM88
         Dim mvOrderQty As Object
         Dim mvPriceCap As Object
         Dim mvRemark As Object
-        Dim mvListNo As Object
+        Dim mvOrderTime As Object
         Dim mvServType As Object
         Dim mvQty As Object
         Dim mvPrt As String
         Dim mvTblTotalAmt As Object
         Dim mvService As Object
-        Dim mvItemName As Object
+        Dim mvTakeOutMark As Object
         Dim mvItemType1 As Object
         Dim mvOrderRS As ORDERH
         Dim mvOrderPID As Object
@@ -169,16 +169,16 @@ Partial Public Class frmTM88
             GoTo SubExit
         End If
 
-        mvSPC = Chr(&H1B) & "@"
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = Chr(&H1B) & "@"
+        Call bmBase.PortPut(mvPortHandle, mvLine)
         Call bmBase.Pause(0.5)
         Call bmBase.DoEvents()
-        mvSPC = Chr(&H1B) & "a" & Chr(0)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = Chr(&H1B) & "a" & Chr(0)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
 
         mvUserID = rs("UserID") & ""
         If Not pvCopy = "" Then
-            If pvCopy = "Y" Then GoTo L
+            If pvCopy = "Y" Then GoTo BuildHeader
         End If
         If pvOrderTime = "" Then
             mvPrintSNo = bmBase._T("補印明細", "")
@@ -199,12 +199,12 @@ Partial Public Class frmTM88
             End Select
         End If
         '****BuildHeader
-L:
+BuildHeader:
         mvService = 0
-        mvSPC = Chr(&H1B) & "!" & Chr(&H30)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1C) & "!" & Chr(&HC)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = Chr(&H1B) & "!" & Chr(&H30)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1C) & "!" & Chr(&HC)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
 
         mvAreaPrnt = ""
         If Val(mvOrderRS.AreaNo) >= 90 Or mvOrderRS.TblNo = 0 Then
@@ -219,58 +219,58 @@ L:
         If mvPrintTakeOutNo = "Y" Then
             Select Case Mid(mvOrderRS.TblName, 1, 2)
                 Case bmBase._T("外帶", ""), bmBase._T("外賣", "")
-                    mvSPC = "      " & bmBase._T("號碼", "") & ": " & mvOrderRS.TblSeq & ""
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                    mvLine = "      " & bmBase._T("號碼", "") & ": " & mvOrderRS.TblSeq & ""
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
             End Select
         End If
         If msPrintNoSeqNo = "Y" Then
-            mvSPC = bmBase._T("點單", "") & "> " & mvOrderRS.TblName
+            mvLine = bmBase._T("點單", "") & "> " & mvOrderRS.TblName
         Else
             If mvAreaPrnt = "" Then
-                mvSPC = bmBase._T("點單", "") & "> " & mvOrderRS.TblName & " - " & mvOrderRS.TblSeq
+                mvLine = bmBase._T("點單", "") & "> " & mvOrderRS.TblName & " - " & mvOrderRS.TblSeq
             Else
-                mvSPC = bmBase._T("點單", "") & "* " & mvOrderRS.TblName & " - " & mvOrderRS.TblSeq & ""
+                mvLine = bmBase._T("點單", "") & "* " & mvOrderRS.TblName & " - " & mvOrderRS.TblSeq & ""
             End If
             If gvHideTimeMark = "Y" Then
-                mvSPC = bmBase._T("點單", "") & "> " & mvOrderRS.TblName & " " & mvPrintSNo
+                mvLine = bmBase._T("點單", "") & "> " & mvOrderRS.TblName & " " & mvPrintSNo
             End If
         End If
         If pvOrderTime = "" Then
-            mvSPC = "[" & bmBase._T("補印", "") & "]" & mvSPC
+            mvLine = "[" & bmBase._T("補印", "") & "]" & mvLine
         End If
-        Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-        mvSPC = Chr(&H1B) & "!" & Chr(&H0)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1C) & "!" & Chr(&H0)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+        mvLine = Chr(&H1B) & "!" & Chr(&H0)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1C) & "!" & Chr(&H0)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
         Call bmBase.PortPut(mvPortHandle, vbCrLf)
-        mvSPC = ""
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1B) & Chr(32) & Chr(1)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1B) & "3" & Chr(85)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = ""
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1B) & Chr(32) & Chr(1)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1B) & "3" & Chr(85)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
         If Not mvRemark = "" Then
-            mvSPC = "    " & mvRemark
-            Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+            mvLine = "    " & mvRemark
+            Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
         End If
-        mvSPC = ""
+        mvLine = ""
 
-        mvSPC = mvSPC & bmBase._T("員", "") & ": " & bmBase.FixLenLeft(mvUserID, 10)
-        mvSPC = mvSPC & "  " & bmBase._T("客數", "") & ": " & bmBase.FixLenLeft(CStr(mvOrderRS.CustTotal), 2)
+        mvLine = mvLine & bmBase._T("員", "") & ": " & bmBase.FixLenLeft(mvUserID, 10)
+        mvLine = mvLine & "  " & bmBase._T("客數", "") & ": " & bmBase.FixLenLeft(CStr(mvOrderRS.CustTotal), 2)
         If mvPrintOrderNoTime = "Y" Then
         Else
-            mvSPC = mvSPC & "   " & bmBase._T("時間", "") & ": " & Mid(pvOrderTime, 1, 5)
+            mvLine = mvLine & "   " & bmBase._T("時間", "") & ": " & Mid(pvOrderTime, 1, 5)
         End If
 
-        Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+        Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
         '*****字行距2
-        mvSPC = Chr(&H1B) & "3" & Chr(20)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = "---------------------------------------"
-        Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-        mvSPC = Chr(&H1B) & "3" & Chr(70)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = Chr(&H1B) & "3" & Chr(20)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = "---------------------------------------"
+        Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+        mvLine = Chr(&H1B) & "3" & Chr(70)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
 
         '****BuildItemDtl
         mvTmp = 0
@@ -294,9 +294,9 @@ L:
             mvAmt = Val(rs("Amt") & "")
             mvPriceCap = rs("PriceCap") & ""
             mvRemark = rs("Remark") & ""
-            mvListNo = rs("OrderTime") & ""
+            mvOrderTime = rs("OrderTime") & ""
             mvServType = rs("ServType") & ""
-            mvItemName = Mid(rs("Remark") & "", 1, 2)
+            mvTakeOutMark = Mid(rs("Remark") & "", 1, 2)
 
             If mvOrderItemName.EndsWith(")") Then
                 Select Case mvPriceCap
@@ -305,25 +305,25 @@ L:
                 End Select
             End If
 
-            If mvItemName = bmBase._T("外帶", "") Then
+            If mvTakeOutMark = bmBase._T("外帶", "") Then
                 mvServType = bmBase._T("外帶", "")
             End If
             ''以時間出別
             If mvPrt = "Y" Then
-                If mvListNo = pvOrderTime Then
+                If mvOrderTime = pvOrderTime Then
                     If mvItemType1 = 1 Then
                         mvPrt = ""
                     Else
-                        mvSPC = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "
-                        Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                        mvLine = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "
+                        Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                         mvPrt = ""
                     End If
                 End If
             End If
             If mvOrderItemName.EndsWith("-.") Then
             ElseIf mvOrderItemName = "------" Then
-                mvSPC = " ------------------------------"
-                Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                mvLine = " ------------------------------"
+                Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
             Else
                 Select Case mvItemType
                     Case "S1", "SN" '金額不小計,如人工服務費
@@ -378,20 +378,20 @@ L:
                             mvAmt = mvAmt - mvPriceCap1
                             mvTmp1 = mvTxt & "  x " & mvTmp2
                             If bmBase.LenB(mvTmp1) > 30 Then
-                                mvSPC = bmBase.FixLenLeft(mvTmp1, 30)
+                                mvLine = bmBase.FixLenLeft(mvTmp1, 30)
                                 If msPrintOrderNoAmt <> "Y" Then
-                                    mvSPC = mvSPC & " " & bmBase.FixLenRight(mvAmt1, 7)
+                                    mvLine = mvLine & " " & bmBase.FixLenRight(mvAmt1, 7)
                                 End If
-                                Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                                Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                             Else
-                                mvSPC = bmBase.FixLenLeft(mvTmp1, 30)
+                                mvLine = bmBase.FixLenLeft(mvTmp1, 30)
                                 If msPrintOrderNoAmt <> "Y" Then
-                                    mvSPC = mvSPC & " " & bmBase.FixLenRight(mvAmt1, 7)
+                                    mvLine = mvLine & " " & bmBase.FixLenRight(mvAmt1, 7)
                                 End If
-                                Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                                Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                             End If
-                            mvSPC = "  -> " & mvQty
-                            Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                            mvLine = "  -> " & mvQty
+                            Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                             fgTmp(i, 0) = ""
                             i = fgTmp.FindRow(CStr(mvOrderItemName), 1, 0)
                         Loop
@@ -400,22 +400,22 @@ L:
 
                 mvTxt = mvTxt & "  x " & mvOrderQty
                 If bmBase.LenB(mvTxt) > 30 Then
-                    mvSPC = bmBase.FixLenLeft(mvTxt, 30)
+                    mvLine = bmBase.FixLenLeft(mvTxt, 30)
                     If msPrintOrderNoAmt <> "Y" Then
-                        mvSPC = mvSPC & " " & bmBase.FixLenRight(mvAmt, 7)
+                        mvLine = mvLine & " " & bmBase.FixLenRight(mvAmt, 7)
                     End If
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                 Else
-                    mvSPC = bmBase.FixLenLeft(mvTxt, 30)
+                    mvLine = bmBase.FixLenLeft(mvTxt, 30)
                     If msPrintOrderNoAmt <> "Y" Then
-                        mvSPC = mvSPC & " " & bmBase.FixLenRight(mvAmt, 7)
+                        mvLine = mvLine & " " & bmBase.FixLenRight(mvAmt, 7)
                     End If
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                 End If
 
                 If Not mvRemark = "" Then
-                    mvSPC = "  -> " & mvRemark
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                    mvLine = "  -> " & mvRemark
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                 End If
                 mvTmp = mvTmp + mvAmt
             End If
@@ -423,73 +423,73 @@ L:
             rs.MoveNext()
         Loop
 
-        mvSPC = Chr(&H1B) & "3" & Chr(20)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = "---------------------------------------"
-        Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-        mvSPC = Chr(&H1B) & "3" & Chr(70)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = Chr(&H1B) & "3" & Chr(20)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = "---------------------------------------"
+        Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+        mvLine = Chr(&H1B) & "3" & Chr(70)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
 
-        mvSPC = "  [" & bmBase._T("共計", "") & mvItemType1 & bmBase._T("項", "") & "] "
-        mvSPC = bmBase.FixLenLeft(mvSPC, 22)
+        mvLine = "  [" & bmBase._T("共計", "") & mvItemType1 & bmBase._T("項", "") & "] "
+        mvLine = bmBase.FixLenLeft(mvLine, 22)
 
         mvTmp = bmBK3.TrimAmtFS(mvTmp)
         If msPrintOrderTotal = "Y" Then
             If msPrintOrderSVC = "Y" Then
-                mvSPC = "    " & bmBase._T("小計", "") & ": " & Format(mvTmp, gAmtFmt) & bmBase._T("元", "")
-                Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                mvLine = "    " & bmBase._T("小計", "") & ": " & Format(mvTmp, gAmtFmt) & bmBase._T("元", "")
+                Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                 If msPrintOrderListAll = "Y" Then
                     mvService = Int((mvTmp - mvTblTotalAmt) * 10 / 100 + 0.5)
-                    mvSPC = "  " & mvPrintCheckServiceCap & ": " & Format(mvService, gAmtFmt) & bmBase._T("元", "")
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-                    mvSPC = Chr(&H1B) & "!" & Chr(&H30)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
-                    mvSPC = Chr(&H1C) & "!" & Chr(&HC)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
-                    mvSPC = "    " & bmBase._T("合計", "") & ": " & Format(mvTmp + mvService, gAmtFmt) & bmBase._T("元", "")
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-                    mvSPC = Chr(&H1B) & "!" & Chr(&H0)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
-                    mvSPC = Chr(&H1C) & "!" & Chr(&H0)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
+                    mvLine = "  " & mvPrintCheckServiceCap & ": " & Format(mvService, gAmtFmt) & bmBase._T("元", "")
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+                    mvLine = Chr(&H1B) & "!" & Chr(&H30)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
+                    mvLine = Chr(&H1C) & "!" & Chr(&HC)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
+                    mvLine = "    " & bmBase._T("合計", "") & ": " & Format(mvTmp + mvService, gAmtFmt) & bmBase._T("元", "")
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+                    mvLine = Chr(&H1B) & "!" & Chr(&H0)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
+                    mvLine = Chr(&H1C) & "!" & Chr(&H0)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
                 Else
                     mvNoSVCTotalAmt = 0
                     mvVipDiscAmt = 0
                     Call Me.CalcOrderService(mvOrderDate, mvOrderRS.OrderPID, _
                         mvOrderRS.AreaNo, mvOrderRS.TblNo, mvOrderRS.TblName, _
                         mvService, mvNoSVCTotalAmt, mvVipDiscAmt)
-                    mvSPC = "  " & bmBase._T("總消費", "") & ": " & Format(mvNoSVCTotalAmt, gAmtFmt) & bmBase._T("元", "")
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-                    mvSPC = "  " & mvPrintCheckServiceCap & ": " & Format(mvService, gAmtFmt) & bmBase._T("元 ", "")
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                    mvLine = "  " & bmBase._T("總消費", "") & ": " & Format(mvNoSVCTotalAmt, gAmtFmt) & bmBase._T("元", "")
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+                    mvLine = "  " & mvPrintCheckServiceCap & ": " & Format(mvService, gAmtFmt) & bmBase._T("元 ", "")
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                     If mvVipDiscAmt <> 0 Then
-                        mvSPC = "  " & bmBase._T("抵扣額", "") & ": " & Format(mvVipDiscAmt, gAmtFmt) & bmBase._T("元 ", "")
-                        Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                        mvLine = "  " & bmBase._T("抵扣額", "") & ": " & Format(mvVipDiscAmt, gAmtFmt) & bmBase._T("元 ", "")
+                        Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                     End If
-                    mvSPC = Chr(&H1B) & "!" & Chr(&H30)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
-                    mvSPC = Chr(&H1C) & "!" & Chr(&HC)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
+                    mvLine = Chr(&H1B) & "!" & Chr(&H30)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
+                    mvLine = Chr(&H1C) & "!" & Chr(&HC)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
                     mvTxt = mvNoSVCTotalAmt + mvService + mvVipDiscAmt
-                    mvSPC = "    " & bmBase._T("合計", "") & ": " & Format(mvTxt, gAmtFmt) & bmBase._T("元", "")
-                    Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-                    mvSPC = Chr(&H1B) & "!" & Chr(&H0)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
-                    mvSPC = Chr(&H1C) & "!" & Chr(&H0)
-                    Call bmBase.PortPut(mvPortHandle, mvSPC)
+                    mvLine = "    " & bmBase._T("合計", "") & ": " & Format(mvTxt, gAmtFmt) & bmBase._T("元", "")
+                    Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+                    mvLine = Chr(&H1B) & "!" & Chr(&H0)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
+                    mvLine = Chr(&H1C) & "!" & Chr(&H0)
+                    Call bmBase.PortPut(mvPortHandle, mvLine)
                 End If
             Else
-                mvSPC = Chr(&H1B) & "!" & Chr(&H30)
-                Call bmBase.PortPut(mvPortHandle, mvSPC)
-                mvSPC = Chr(&H1C) & "!" & Chr(&HC)
-                Call bmBase.PortPut(mvPortHandle, mvSPC)
+                mvLine = Chr(&H1B) & "!" & Chr(&H30)
+                Call bmBase.PortPut(mvPortHandle, mvLine)
+                mvLine = Chr(&H1C) & "!" & Chr(&HC)
+                Call bmBase.PortPut(mvPortHandle, mvLine)
                 mvTmp = Int(mvTmp)
-                mvSPC = bmBase.FixLenRight(bmBase._T("小計", "") & ":" & Format(mvTmp, gAmtFmt) & bmBase._T("元", ""), 25)
-                Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-                mvSPC = Chr(&H1B) & "!" & Chr(&H0)
-                Call bmBase.PortPut(mvPortHandle, mvSPC)
-                mvSPC = Chr(&H1C) & "!" & Chr(&H0)
-                Call bmBase.PortPut(mvPortHandle, mvSPC)
+                mvLine = bmBase.FixLenRight(bmBase._T("小計", "") & ":" & Format(mvTmp, gAmtFmt) & bmBase._T("元", ""), 25)
+                Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+                mvLine = Chr(&H1B) & "!" & Chr(&H0)
+                Call bmBase.PortPut(mvPortHandle, mvLine)
+                mvLine = Chr(&H1C) & "!" & Chr(&H0)
+                Call bmBase.PortPut(mvPortHandle, mvLine)
             End If
         End If
 
@@ -497,35 +497,35 @@ L:
         rs = goFC.Execute(vSQL, 0)
         If Not rs.EOF Then
             Do While Not rs.EOF
-                mvSPC = "    " & rs("Dscp") & ""
-                Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+                mvLine = "    " & rs("Dscp") & ""
+                Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
                 rs.MoveNext()
             Loop
         End If
         If mvChkLPTRemarkDW = "Y" Then
-            mvSPC = Chr(&H1B) & "!" & Chr(&H20)
-            Call bmBase.PortPut(mvPortHandle, mvSPC)
-            mvSPC = Chr(&H1C) & "!" & Chr(&H4)
-            Call bmBase.PortPut(mvPortHandle, mvSPC)
+            mvLine = Chr(&H1B) & "!" & Chr(&H20)
+            Call bmBase.PortPut(mvPortHandle, mvLine)
+            mvLine = Chr(&H1C) & "!" & Chr(&H4)
+            Call bmBase.PortPut(mvPortHandle, mvLine)
             Call bmBase.PortPut(mvPortHandle, vbCrLf)
 
-            mvSPC = "" & mvSlipRemark
-            Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
-            mvSPC = "[" & gOPDate & "]"
-            Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+            mvLine = "" & mvSlipRemark
+            Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
+            mvLine = "[" & gOPDate & "]"
+            Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
         Else
             Call bmBase.PortPut(mvPortHandle, vbCrLf)
-            mvSPC = "[" & mvOrderRS.OrderDate & "]" & mvSlipRemark
-            Call bmBase.PortPut(mvPortHandle, mvSPC & vbCrLf)
+            mvLine = "[" & mvOrderRS.OrderDate & "]" & mvSlipRemark
+            Call bmBase.PortPut(mvPortHandle, mvLine & vbCrLf)
         End If
-        mvSPC = Chr(&H1B) & "!" & Chr(&H0)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1C) & "!" & Chr(&H0)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1B) & "d" & Chr(&H4)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
-        mvSPC = Chr(&H1D) & "V" & Chr(&H1)
-        Call bmBase.PortPut(mvPortHandle, mvSPC)
+        mvLine = Chr(&H1B) & "!" & Chr(&H0)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1C) & "!" & Chr(&H0)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1B) & "d" & Chr(&H4)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
+        mvLine = Chr(&H1D) & "V" & Chr(&H1)
+        Call bmBase.PortPut(mvPortHandle, mvLine)
         TM_LPTorder = True
 SubExit:
         On Error Resume Next

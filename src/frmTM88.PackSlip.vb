@@ -32,7 +32,7 @@ Partial Public Class frmTM88
         Dim lcQty As Decimal = 0
         Dim ls58mm As String
         Dim ls58mmESC As String
-        Dim lcSubPackAmt As Decimal = 0
+        Dim lcSubPackQty As Decimal = 0
         Dim lsPackPrinter As String
         Dim lcTotalQty As Decimal = 0
         Dim lsAddr As String
@@ -211,7 +211,7 @@ Partial Public Class frmTM88
             End With
             lcTotalAmt = 0
             i = 0
-            lcSubPackAmt = 0
+            lcSubPackQty = 0
             j = 0
             Dim k As Integer = 0
             While lrs.EOF = False
@@ -237,16 +237,16 @@ Partial Public Class frmTM88
                 ' brackets but add nothing, so S1 qty 2 with an A1 qty 2 gives 2 portions.
                 Select Case lvItemType
                     Case "S1", "SN"
-                        lcSubPackAmt = lcSubPackAmt + lvQty
+                        lcSubPackQty = lcSubPackQty + lvQty
                     Case "S2", "SX"
                         lvItemName = " -" & lvItemName
-                        lcSubPackAmt = lcSubPackAmt + lvQty
+                        lcSubPackQty = lcSubPackQty + lvQty
                     Case "A1", "AN"
                         lvItemName = " (" & lvItemName & ")"
                     Case "T1", "TN"
                         lvItemName = " (" & lvItemName & ")"
                     Case Else
-                        lcSubPackAmt = lcSubPackAmt + lvQty
+                        lcSubPackQty = lcSubPackQty + lvQty
                 End Select
                 ' Each row adds to at most one straw counter: DS items or remarks containing "@"
                 ' go to j (big straws), else department B items whose name lacks 袋 go to k (small
@@ -300,7 +300,7 @@ LoopEnd:
                 .FontSize = 14
                 .FontBold = False
                 .CurrentY = .CurrentY + 150
-                ' lcSubPackAmt is overwritten per department, so after this loop it holds only the
+                ' lcSubPackQty is overwritten per department, so after this loop it holds only the
                 ' last department's sum.
                 If mvPackSumKPTYPE = "Y" Then
                     vSQL = " SELECT RefKPTYPE, sum(Qty) as SumQty "
@@ -326,18 +326,18 @@ LoopEnd:
                     Dim lsKPTYPE As String = ""
                     While lrs.EOF = False
                         lvRefKPType = "" & lrs("RefKPType")
-                        lcSubPackAmt = ValFS("" & lrs("SumQTy"))
+                        lcSubPackQty = ValFS("" & lrs("SumQTy"))
                         If GetCodeDscp("KPTYPE", lvRefKPType, lsKPTYPE, "", Nothing) = False Then
                             lsKPTYPE = lvRefKPType & _T("部門", "")
                         End If
-                        lsData = "  " & lsKPTYPE & " : " & lcSubPackAmt & _T("份", "")
+                        lsData = "  " & lsKPTYPE & " : " & lcSubPackQty & _T("份", "")
                         .Paragraph = lsData
                         lrs.MoveNext()
                     End While
                     .Paragraph = FormatFS(Date.Now(), "YYYY/MM/DD")
                 Else
                     ' Item count i and portions both exclude rows skipped by the T2 rule.
-                    .Paragraph = FormatFS(Now(), "MM/DD HH:mm") & " <" & _T("項", "") & i & ", " & _T("份數:", "") & lcSubPackAmt & "> "
+                    .Paragraph = FormatFS(Now(), "MM/DD HH:mm") & " <" & _T("項", "") & i & ", " & _T("份數:", "") & lcSubPackQty & "> "
                 End If
                 If msPrintPackDS = "Y" Then
                     .Paragraph = " <大吸管:" & j & " , 小吸管:" & k & ">"

@@ -179,14 +179,14 @@ Partial Public Class frmTM88
 
                     Dim vListNo, vRemark
                     Dim vItemName, vItemType
-                    Dim vQty, vAmt, vTotalAmt, vSumAmt
+                    Dim vQty, vAmt, vTotQty, vSumAmt
                     Dim vPriceCap
                     Dim LineCount
                     vSumAmt = 0
                     LineCount = 0
-                    vTotalAmt = 0
+                    vTotQty = 0
                     Dim vStr
-                    Dim vTypeNo, vDscp As String
+                    Dim vRefKPType, vDscp As String
 
                     While Not rsOrder.EOF
 
@@ -198,22 +198,22 @@ Partial Public Class frmTM88
                         vPriceCap = rsOrder("PriceCap") & ""
                         vRemark = rsOrder("Remark") & ""
                         LineCount = LineCount + 1
-                        ' vTotalAmt counts portions, not money. Set items (S1/SN, S2/SX) and plain
+                        ' vTotQty counts portions. Set items (S1/SN, S2/SX) and plain
                         ' items add their Qty. Add-ons (A1/AN) and T1/TN lines are shown in
                         ' brackets but not counted. For example, 2 noodles, 1 set component and 1
                         ' add-on give 3.
                         Select Case vItemType
                             Case "S1", "SN"
-                                vTotalAmt = vTotalAmt + vQty
+                                vTotQty = vTotQty + vQty
                             Case "S2", "SX"
                                 vItemName = " -" & vItemName
-                                vTotalAmt = vTotalAmt + vQty
+                                vTotQty = vTotQty + vQty
                             Case "A1", "AN"
                                 vItemName = " (" & vItemName & ")"
                             Case "T1", "TN"
                                 vItemName = " (" & vItemName & ")"
                             Case Else
-                                vTotalAmt = vTotalAmt + vQty
+                                vTotQty = vTotQty + vQty
                         End Select
 
                         vStr = ""
@@ -289,28 +289,28 @@ Partial Public Class frmTM88
                         End If
                         vSQL = vSQL & "  Group By RefKPTYPE "
                         rsOrder = goFC.Execute(vSQL, 0)
-                        vTypeNo = ""
+                        vRefKPType = ""
                         vDscp = ""
                         While Not rsOrder.EOF
-                            vTypeNo = rsOrder("RefKPType") & ""
+                            vRefKPType = rsOrder("RefKPType") & ""
 
 
-                            ' vTotalAmt is overwritten with each department's sum. The overall
+                            ' vTotQty is overwritten with each department's sum. The overall
                             ' count from the loop is not used on this path.
-                            vTotalAmt = ValFS(rsOrder("SumQTy") & "")
+                            vTotQty = ValFS(rsOrder("SumQTy") & "")
                             ' An unknown department code falls back to the code followed by the
                             ' department word.
-                            If GetCodeDscp("KPTYPE", vTypeNo, vDscp, "", Nothing) = False Then
-                                vDscp = vTypeNo & _T("部門", "")
+                            If GetCodeDscp("KPTYPE", vRefKPType, vDscp, "", Nothing) = False Then
+                                vDscp = vRefKPType & _T("部門", "")
                             End If
 
-                            vSendStr = "  " & vDscp & " : " & vTotalAmt & _T("份", "")
+                            vSendStr = "  " & vDscp & " : " & vTotQty & _T("份", "")
 
                             EP_Put(psPackPrinter, mvEPSock, vSendStr & vbNewLine)
                             rsOrder.MoveNext()
                         End While
                     Else
-                        vSendStr = _T("  <共", "") & " " & vTotalAmt & _T("份>", "")
+                        vSendStr = _T("  <共", "") & " " & vTotQty & _T("份>", "")
                         EP_Put(psPackPrinter, mvEPSock, vSendStr & vbNewLine)
                     End If
 
@@ -328,9 +328,9 @@ Partial Public Class frmTM88
                         EP_Put(psPackPrinter, mvEPSock, vSendStr)
                         vSendStr = Chr(28) & "!" & Chr(12)
                         EP_Put(psPackPrinter, mvEPSock, vSendStr)
-                        Dim mvTotal As String
-                        mvTotal = _T("小計:", "")
-                        vSendStr = FixLenRight(mvTotal & FormatFS(vSumAmt, gAmtFmt) & _T("元", ""), PASSTHROUGH)
+                        Dim mvSubTotalCap As String
+                        mvSubTotalCap = _T("小計:", "")
+                        vSendStr = FixLenRight(mvSubTotalCap & FormatFS(vSumAmt, gAmtFmt) & _T("元", ""), PASSTHROUGH)
                         EP_Put(psPackPrinter, mvEPSock, vSendStr & vbNewLine)
 
                         vSendStr = Chr(27) & "!" & Chr(0)

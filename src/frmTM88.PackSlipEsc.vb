@@ -7,11 +7,11 @@ Partial Public Class frmTM88
                 ByVal psOrderTime As String, ByVal psPackPrinter As String) As Boolean
         On Error GoTo ErrExit
         Dim lrRS As FitsRS
-        Dim gsESC As String
+        Dim vLine As String
         Dim lvPrinter As IntPtr
-        Dim vBAmt, vAmt As Object, vQty, vSumQty As Object
-        Dim vNAME, vType, vPrName, vPriceCap, vTel, vFAX, vAddr As Object
-        Dim vRemark, vRemark1 As Object, sEngNames As String
+        Dim vItemCnt, vAmt As Object, vQty, vSumQty As Object
+        Dim vNAME, vType, vPrName, vPriceCap, vAddr1, vTel, vAddr As Object
+        Dim vRemark, vRemark1 As Object, sEscDH As String
         Dim vLNo As Object, vBillAmt As Object
         Dim vRefKPType As String, vRKPTName As String
         Dim sPrtTaxData As String
@@ -21,7 +21,7 @@ Partial Public Class frmTM88
         ' anything.
         If Not EP_Open(psPackPrinter, lvPrinter, 9600, 0) Then
             Call frmMsg.ShowMsg(_T("無法連接出單機", "") & ":" & psPackPrinter, "", False)
-            GoTo lxit
+            GoTo ExitFunc
         End If
 
         If GetSetting("AP7", "KP", "NoBell", "") = "Y" Then
@@ -45,7 +45,7 @@ Partial Public Class frmTM88
             lrRS = goFC.Execute(vSQL, 0)
             If lrRS.EOF Then
                 Call frmMsg.ShowMsg(_T("無法讀取點單資料", "") & psOrderPID, "", False)
-                GoTo lxit
+                GoTo ExitFunc
             End If
 
             .AreaNo = lrRS.Item("AreaNo")
@@ -112,74 +112,74 @@ Partial Public Class frmTM88
             lrRS = goFC.Execute(vSQL, 0)
             ' With no item rows the function returns False before any byte reaches the printer.
             If lrRS.EOF Then
-                GoTo lxit
+                GoTo ExitFunc
             End If
 
             '印出格式重置
-            gsESC = Chr(27) & "@"
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "@"
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
             Call Pause(0.5)
 
             DoEvents()
 
-            gsESC = Chr(27) & "a" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "a" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
             ' ESC ! sizes single-byte text and FS ! sizes double-byte Chinese text. Both are set
             ' so mixed text scales alike, and both are reset to 0 after every enlarged block.
-            gsESC = Chr(27) & "!" & Chr(48)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "!" & Chr(48)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
 
-            gsESC = Chr(28) & "!" & Chr(12)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
-            gsESC = _T("  <打包單>   ", "")
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf & vbCrLf)
+            vLine = Chr(28) & "!" & Chr(12)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
+            vLine = _T("  <打包單>   ", "")
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf & vbCrLf)
             ' The sequence number is hidden when either setting asks for it.
             If msPrintNoSeqNo = "Y" Or gvHideTimeMark = "P" Then
-                gsESC = "  " & .TblName
+                vLine = "  " & .TblName
             Else
-                gsESC = "  " & .TblName & " - " & .TblSeq
+                vLine = "  " & .TblName & " - " & .TblSeq
             End If
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf & vbCrLf)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf & vbCrLf)
 
             ' BillTime takes precedence over Remark, and at most one bracketed line prints.
             If .BillTime <> "" Then
-                gsESC = "  [" & .BillTime & "]"
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                vLine = "  [" & .BillTime & "]"
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
             ElseIf .Remark <> "" Then
-                gsESC = "  [" & .Remark & "]"
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                vLine = "  [" & .Remark & "]"
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
             End If
 
-            gsESC = Chr(27) & "!" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "!" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-            gsESC = Chr(28) & "!" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(28) & "!" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
             Call EP_Put(psPackPrinter, lvPrinter, vbCrLf)
 
             Call EP_SetSpace(psPackPrinter, lvPrinter)
             ' Only the first five characters print, e.g. "12:30" from "12:30:15". An empty order
             ' time prints just the label and matches every time.
-            gsESC = _T("點單時間:", "") & LeftFS(psOrderTime, 5)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
-            gsESC = "---------------------------------------"
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+            vLine = _T("點單時間:", "") & LeftFS(psOrderTime, 5)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
+            vLine = "---------------------------------------"
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
 
 
             ' With EscP_DH set to "Y", item lines print double height in both character sets.
-            sEngNames = GetSetting("AP7", "KP", "EscP_DH", "")
-            If sEngNames = "Y" Then
-                gsESC = Chr(27) & "!" & Chr(16)
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC)
-                gsESC = Chr(28) & "!" & Chr(8)
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            sEscDH = GetSetting("AP7", "KP", "EscP_DH", "")
+            If sEscDH = "Y" Then
+                vLine = Chr(27) & "!" & Chr(16)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine)
+                vLine = Chr(28) & "!" & Chr(8)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine)
             End If
             vBillAmt = 0
-            vBAmt = 0
+            vItemCnt = 0
             vSumQty = 0
 
 
@@ -192,7 +192,7 @@ Partial Public Class frmTM88
                 vAmt = ValFS(lrRS.Item("Amt") & "")
                 vPriceCap = lrRS.Item("PriceCap") & ""
                 vRemark = lrRS.Item("Remark") & ""
-                vBAmt = vBAmt + 1
+                vItemCnt = vItemCnt + 1
                 ' Types A1, AN, T1 and TN are indented in brackets and left out of the total
                 ' count. The department query excludes the same four types, so both counts agree.
                 Select Case vType
@@ -218,33 +218,33 @@ Partial Public Class frmTM88
                     ' Each item line is 39 columns, matching the dashed rule. It is either a
                     ' 3-column quantity, a space and a 35-column name, or a 35-column name and a
                     ' 4-column quantity.
-                    gsESC = FixLenRight(vQty, 3)
-                    gsESC = gsESC & " " & FixLenLeft(vPrName, 35)
+                    vLine = FixLenRight(vQty, 3)
+                    vLine = vLine & " " & FixLenLeft(vPrName, 35)
                 Else
-                    gsESC = vPrName
-                    gsESC = FixLenLeft(gsESC, 35)
-                    gsESC = gsESC & FixLenRight(vQty, 4)
+                    vLine = vPrName
+                    vLine = FixLenLeft(vLine, 35)
+                    vLine = vLine & FixLenRight(vQty, 4)
                 End If
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
 
                 ' The takeaway word is stripped from the remark, and the note line is skipped if
                 ' nothing else is left.
                 vRemark = Replace(vRemark, _T("外帶", ""), "")
                 If vRemark <> "" Then
-                    gsESC = "    *" & vRemark
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                    vLine = "    *" & vRemark
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
                 End If
 
                 vBillAmt = vBillAmt + vAmt
                 lrRS.MoveNext()
             Loop
-            gsESC = Chr(27) & "!" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "!" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-            gsESC = Chr(28) & "!" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
-            gsESC = "---------------------------------------"
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+            vLine = Chr(28) & "!" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
+            vLine = "---------------------------------------"
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
 
 
             ' Amounts are rounded only for the integer format. In mode 2, 123.5 becomes 124;
@@ -257,11 +257,11 @@ Partial Public Class frmTM88
                 End If
             End If
 
-            gsESC = Chr(27) & "!" & Chr(32)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "!" & Chr(32)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-            gsESC = Chr(28) & "!" & Chr(4)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(28) & "!" & Chr(4)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
             ' Here vSumQty is overwritten by each department's sum, so the running total from the
             ' item loop is used only in the else branch. For example, a department code K with no
             ' KPTYPE entry prints as K plus "部門".
@@ -301,47 +301,47 @@ Partial Public Class frmTM88
                         vRKPTName = vRefKPType & _T("部門", "")
                     End If
 
-                    gsESC = "  " & vRKPTName & " : " & vSumQty & _T("份", "")
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                    vLine = "  " & vRKPTName & " : " & vSumQty & _T("份", "")
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
 
                     lrRS.MoveNext()
                 End While
 
             Else
-                gsESC = _T("  <共", "") & " " & vSumQty & _T("份>", "")
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                vLine = _T("  <共", "") & " " & vSumQty & _T("份>", "")
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
             End If
 
 
-            gsESC = Chr(27) & "!" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & "!" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-            gsESC = Chr(28) & "!" & Chr(0)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(28) & "!" & Chr(0)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
             ' ESC 3 sets line spacing in dots, 70 here and 100 before the customer block.
-            gsESC = Chr(27) & Chr(51) & Chr(70)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(27) & Chr(51) & Chr(70)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
             If msPrintOrderTotal = "Y" Then
-                gsESC = Chr(27) & "!" & Chr(48)
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                vLine = Chr(27) & "!" & Chr(48)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-                gsESC = Chr(28) & "!" & Chr(12)
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                vLine = Chr(28) & "!" & Chr(12)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine)
                 ' The subtotal is right-aligned to PASSTHROUGH columns in double-size text.
-                gsESC = FixLenRight(_T("小計:", "") & FormatFS(vBillAmt, gAmtFmt) & _T("元", ""), PASSTHROUGH)
+                vLine = FixLenRight(_T("小計:", "") & FormatFS(vBillAmt, gAmtFmt) & _T("元", ""), PASSTHROUGH)
 
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
-                gsESC = Chr(27) & "!" & Chr(0)
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
+                vLine = Chr(27) & "!" & Chr(0)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-                gsESC = Chr(28) & "!" & Chr(0)
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                vLine = Chr(28) & "!" & Chr(0)
+                Call EP_Put(psPackPrinter, lvPrinter, vLine)
             End If
-            gsESC = ""
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
-            gsESC = Chr(27) & Chr(51) & Chr(100)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = ""
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
+            vLine = Chr(27) & Chr(51) & Chr(100)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
             vRemark1 = ""
             sPrtTaxData = "Y"
@@ -350,11 +350,11 @@ Partial Public Class frmTM88
                 ' with "外送". AreaNo 90 with a nonzero TblNo gets neither the takeaway filter nor
                 ' this block unless the name matches.
                 If ValFS(lrORDERH.AreaNo) >= 91 Or LeftFS(lrORDERH.TblName, 2) = _T("外送", "") Then
-                    vFAX = ""
+                    vTel = ""
                     ' These defaults print a blank address form to fill in by hand when no Cust
-                    ' row matches. vFAX is printed on the phone line, and vTel and vAddr on the
+                    ' row matches. vTel is printed on the phone line, and vAddr1 and vAddr on the
                     ' address line.
-                    vTel = _T(" _______ 路/街", "") & vbCrLf
+                    vAddr1 = _T(" _______ 路/街", "") & vbCrLf
                     vAddr = _T("              號", "") & vbCrLf & _T("               樓", "")
                     vNAME = ""
                     ' For AreaNo 91 or above, the customer is looked up by name equal to TblName.
@@ -366,11 +366,11 @@ Partial Public Class frmTM88
                         lrRS = goFC.Execute(vSQL, 0)
                         If Not lrRS.EOF Then
                             vNAME = lrORDERH.TblName
-                            vFAX = "" & lrRS.Item("Tel1")
-                            If vFAX = "" Then
-                                vFAX = "" & lrRS.Item("Mobile")
+                            vTel = "" & lrRS.Item("Tel1")
+                            If vTel = "" Then
+                                vTel = "" & lrRS.Item("Mobile")
                             End If
-                            vTel = "" & lrRS.Item("BillAddr1")
+                            vAddr1 = "" & lrRS.Item("BillAddr1")
                             vAddr = "" & lrRS.Item("BillAddr2")
                             vRemark1 = "" & lrRS.Item("Remark1")
                         End If
@@ -380,51 +380,51 @@ Partial Public Class frmTM88
                         lrRS = goFC.Execute(vSQL, 0)
                         If Not lrRS.EOF Then
                             vNAME = "" & lrRS.Item("CustName")
-                            vFAX = "" & lrRS.Item("CustNO")
-                            vTel = "" & lrRS.Item("BillAddr1")
+                            vTel = "" & lrRS.Item("CustNO")
+                            vAddr1 = "" & lrRS.Item("BillAddr1")
                             vAddr = "" & lrRS.Item("BillAddr2")
                             vRemark1 = "" & lrRS.Item("Remark1")
                         End If
                     End If
 
-                    gsESC = Chr(27) & "!" & Chr(32)
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                    vLine = Chr(27) & "!" & Chr(32)
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-                    gsESC = Chr(28) & "!" & Chr(4)
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC)
-                    gsESC = _T("客戶：", "") & vNAME
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
-                    gsESC = _T("電話：", "") & vFAX
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
-                    gsESC = _T("地址：", "") & vTel & " " & vAddr
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
-                    gsESC = _T("備註：", "") & vRemark1
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                    vLine = Chr(28) & "!" & Chr(4)
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine)
+                    vLine = _T("客戶：", "") & vNAME
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
+                    vLine = _T("電話：", "") & vTel
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
+                    vLine = _T("地址：", "") & vAddr1 & " " & vAddr
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
+                    vLine = _T("備註：", "") & vRemark1
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
 
-                    gsESC = Chr(27) & "!" & Chr(0)
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                    vLine = Chr(27) & "!" & Chr(0)
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
-                    gsESC = Chr(28) & "!" & Chr(0)
-                    Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+                    vLine = Chr(28) & "!" & Chr(0)
+                    Call EP_Put(psPackPrinter, lvPrinter, vLine)
                 End If
 
             End If
 
             If mvPrintPackRemark1 <> "" Then
-                gsESC = " " & mvPrintPackRemark1 '備註
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                vLine = " " & mvPrintPackRemark1 '備註
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
             End If
             If mvPrintPackRemark2 <> "" Then
-                gsESC = " " & mvPrintPackRemark2 '備註
-                Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+                vLine = " " & mvPrintPackRemark2 '備註
+                Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
             End If
 
-            gsESC = FormatFS(Date.Today, gCalendar)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC & vbCrLf)
+            vLine = FormatFS(Date.Today, gCalendar)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine & vbCrLf)
 
             ' GS V 1 performs a partial cut after the date line.
-            gsESC = Chr(29) & Chr(86) & Chr(1)
-            Call EP_Put(psPackPrinter, lvPrinter, gsESC)
+            vLine = Chr(29) & Chr(86) & Chr(1)
+            Call EP_Put(psPackPrinter, lvPrinter, vLine)
 
 
             Call DoEvents()
@@ -434,14 +434,14 @@ Partial Public Class frmTM88
         End With
 ' Every exit, including errors, passes here so the printer handle is always closed. Resume Next
 ' keeps a failing close from re-entering ErrExit.
-lxit:
+ExitFunc:
         On Error Resume Next
         Call EP_Close(psPackPrinter, lvPrinter)
         Exit Function
 ' The error is logged and the function returns False.
 ErrExit:
         Call ErrorSave("frmTM88_PrintPackESC", "")
-        GoTo lxit
+        GoTo ExitFunc
         Resume Next
     End Function
 

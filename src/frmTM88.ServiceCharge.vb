@@ -13,7 +13,7 @@ Partial Public Class frmTM88
     Public Function CalcOrderService(ByVal pvOPDate As Object, ByVal pvOrderPID As Object, ByVal pvAreaNo As Object, ByVal pvTblNo As Object, ByVal pvTblName As Object, ByRef pvService As Object, ByRef pvOrderAmt As Object, ByRef pvDeductAmt As Object) As Object
         On Error GoTo ErrorHandler
         Dim vRS As FitsRS
-        Dim vTmp As Integer
+        Dim vService As Integer
         Dim vPrice As Object, vAmt As Object
         Dim vItemType As Object
         Dim vOrderAmt As Integer, vNSAmt As Integer, vDeductAmt As Integer
@@ -76,7 +76,7 @@ Partial Public Class frmTM88
             End Select
             vRS.MoveNext()
         Loop
-        vTmp = 0
+        vService = 0
         If mvCalcService = "Y" Then
             Dim vTblType As String
             vTblType = ""
@@ -92,30 +92,30 @@ Partial Public Class frmTM88
                 Case "DS"
                     ' Worked example: order 1000, exempt 200, rate 10 gives Int(800 * 10 * 2 / 100
                     ' + 0.5) = 160. Adding 0.5 before Int rounds halves up for positive amounts.
-                    vTmp = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) * 2 / 100 + 0.5)
+                    vService = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) * 2 / 100 + 0.5)
                 Case "NS"
-                    vTmp = 0
+                    vService = 0
                 Case "BX"
-                    vTmp = Int((vOrderAmt - vNSAmt) * 15 / 100 + 0.5)
+                    vService = Int((vOrderAmt - vNSAmt) * 15 / 100 + 0.5)
                 Case Else
                     ' Table names ending "+S" get double the rate even when the table type is
                     ' unknown.
                     If bmBase.RightFS(pvTblName, 2) = "+S" Then
-                        vTmp = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) * 2 / 100 + 0.5)
+                        vService = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) * 2 / 100 + 0.5)
                     Else
-                        vTmp = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) / 100 + 0.5)
+                        vService = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) / 100 + 0.5)
                     End If
             End Select
         Else
             ' When mvCalcService is not "Y", only "+S" tables are charged, and at the single rate.
             If VB.Right(pvTblName, 2) = "+S" Then
-                vTmp = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) / 100 + 0.5)
+                vService = Int((vOrderAmt - vNSAmt) * Val(mvServiceRate) / 100 + 0.5)
             Else
-                vTmp = 0
+                vService = 0
             End If
         End If
 
-        pvService = vTmp
+        pvService = vService
         pvOrderAmt = vOrderAmt - vDeductAmt
         pvDeductAmt = vDeductAmt
         CalcOrderService = True

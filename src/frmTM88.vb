@@ -285,15 +285,15 @@ Partial Public Class frmTM88
     Public Function PrintToGo(ByVal psPrinter As String, ByVal psCheckNo As String) As Object
         On Error GoTo ErrHand
         Dim strRemark(), ovRemark As String
-        Dim mvIsK88 As String
+        Dim mvIs58mm As String
         Dim msTemp As String
         Dim vRemark As String
         ' The result stays False if any step raises an error. ErrHand logs it and leaves through
         ' PROC_EXIT without reaching the True below.
         PrintToGo = False
-        mvIsK88 = GetSetting("AP7", "KP", "PrintCheck58mm", "")
+        mvIs58mm = GetSetting("AP7", "KP", "PrintCheck58mm", "")
         ' Output to "NIP" always uses the narrow 58mm layout, whatever the setting says.
-        If psPrinter = "NIP" Then mvIsK88 = "Y"
+        If psPrinter = "NIP" Then mvIs58mm = "Y"
         vsp.Device = psPrinter
         vsp.StartDoc()
         vsp.MarginLeft = mvXLT
@@ -309,7 +309,7 @@ Partial Public Class frmTM88
         ' 58mm layout.
         vsp.AddTable(msTemp, "", Format(Now, "MM/dd HH:mm"))
         vsp.FontSize = 12
-        If mvIsK88 = "Y" Then
+        If mvIs58mm = "Y" Then
             vsp.DrawLine(mvXLT, vsp.CurrentY, mvXLT + 2800, vsp.CurrentY)
         Else
             vsp.DrawLine(mvXLT, vsp.CurrentY, mvXLT + mvWidth, vsp.CurrentY)
@@ -322,7 +322,7 @@ Partial Public Class frmTM88
         vsp.CurrentY = vsp.CurrentY + 200
         vsp.FontSize = 12
         vsp.FontBold = False
-        If mvIsK88 = "Y" Then
+        If mvIs58mm = "Y" Then
             vsp.DrawLine(mvXLT, vsp.CurrentY, mvXLT + 2800, vsp.CurrentY)
         Else
             vsp.DrawLine(mvXLT, vsp.CurrentY, mvXLT + mvWidth, vsp.CurrentY)
@@ -371,7 +371,7 @@ ErrHand:
             DoEvents()
 
             Dim MPOUrl As String
-            Dim msOOCode As String
+            Dim msPassCode As String
             Dim msHRemark As String
             Dim msQRCodeRemark As String
             ' If the parameter is missing, a fixed local address is used, so the QR code still
@@ -380,7 +380,7 @@ ErrHand:
                 MPOUrl = "http://192.168.1.101:3030/index.html"
             End If
 
-            msOOCode = pvBNServPassCode
+            msPassCode = pvBNServPassCode
             msHRemark = pvHRemark
             If goFC.GetParamValue("MPO_PrintOpenMsg", msQRCodeRemark) = False Then
                 msQRCodeRemark = ""
@@ -399,8 +399,8 @@ ErrHand:
             ' are, so they must already be URL-safe. For example, table "A 1", pass code "9" and
             ' remark "OT=5" give "...?tblid=A%201&PassCode=9&OT=5".
             Dim url As String = MPOUrl & "?tblid=" & System.Uri.EscapeDataString(pvTblName)
-            If msOOCode <> "" Then
-                url = url & "&PassCode=" & msOOCode
+            If msPassCode <> "" Then
+                url = url & "&PassCode=" & msPassCode
             End If
             If LeftFS(msHRemark, 3) = "OT=" Then
                 url = url & "&" & msHRemark
