@@ -42,17 +42,17 @@ Partial Public Class fmAP220
 
         vInvPrintType = GetSetting("BK3", "IP", "InvPrintType", "")
 
-        vOPDate = CType(fg1.Item(fg1.Row, 0), String)
+        vOPDate = CType(fg1.Item(fg1.Row, FG1_OPDate), String)
 
-        vBillTime = CType(fg1.Item(fg1.Row, 4), String)
-        vCheckNo = CType(fg1.Item(fg1.Row, 3), String)
+        vBillTime = CType(fg1.Item(fg1.Row, FG1_BillTime), String)
+        vCheckNo = CType(fg1.Item(fg1.Row, FG1_CheckNo), String)
 
         vCheckRemark = fg1.Item(fg1.Row, FG1_Remark)
 
-        vDeductAmt = ValFS(CType(fg1.Item(fg1.Row, 10), String))
-        vVIPNo = CType(fg1.Item(fg1.Row, 14), String)
+        vDeductAmt = ValFS(CType(fg1.Item(fg1.Row, FG1_DeductAmt), String))
+        vVIPNo = CType(fg1.Item(fg1.Row, FG1_VIPNo), String)
 
-        vPayTypeCode = CType(fg1.Item(fg1.Row, 13), String)
+        vPayTypeCode = CType(fg1.Item(fg1.Row, fg1_PayType), String)
 
         ' A bill counts as voided if its remark starts with 作廢 or column 10 holds "X".
         If LeftFS(vCheckRemark, 2) = _T("作廢") Or vDeductAmt = "X" Then
@@ -382,12 +382,12 @@ cmdDelete_Click_Error:
         cmdCheckUnVoid.Visible = False
         DoEvents()
 
-        vOPDate = CType(fg1.Item(fg1.Row, 0), String)
+        vOPDate = CType(fg1.Item(fg1.Row, FG1_OPDate), String)
         ' An empty column 0 falls back to the date being viewed.
         If vOPDate = "" Then vOPDate = txtProcDate.Text
 
-        vBillTime = CType(fg1.Item(fg1.Row, 4), String)
-        vCheckNo = CType(fg1.Item(fg1.Row, 3), String)
+        vBillTime = CType(fg1.Item(fg1.Row, FG1_BillTime), String)
+        vCheckNo = CType(fg1.Item(fg1.Row, FG1_CheckNo), String)
 
         vCheckRemark = CType(fg1.Item(fg1.Row, FG1_Remark), String)
         vPosID = CType(fg1.Item(fg1.Row, FG1_POSID), String)
@@ -501,7 +501,7 @@ cmdCheckUnVoid_Click_Error:
             GoTo fg1_DblClick_Exit
         End If
 
-        vCheckNo = CType(fg1.Item(r, 3), String)
+        vCheckNo = CType(fg1.Item(r, FG1_CheckNo), String)
 
         lblMsg.Text = vCheckNo
 
@@ -532,7 +532,7 @@ fg1_DblClick_Error:
 
         If fg1.Rows > 1 Then
             ' The date comes from the first data row, not the selected row.
-            vProcDate = fg1.Item(1, 0)
+            vProcDate = fg1.Item(1, FG1_OPDate)
 
             ' The operating day's file, or a row with no date, is never regenerated here.
             If vProcDate = "" Or vProcDate = gOPDate Then

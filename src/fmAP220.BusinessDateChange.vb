@@ -32,7 +32,7 @@ Partial Public Class fmAP220
 
         ' Only the current row's date is read, and every UPDATE below filters on it, so a selected
         ' bill from another business day matches no rows.
-        vOPDate = CStr(fg1(vRow, 0))
+        vOPDate = CStr(fg1(vRow, FG1_OPDate))
         If vOPDate = "" Or vOPDate = gOPDate Then
             vMsg = _T("當日資料不能修改營業日", "")
             frmMsg.ShowMsg(vMsg, "", False)
@@ -55,9 +55,9 @@ Partial Public Class fmAP220
             vRow = fg1.SelectedRow(vCnt)
 
             vChkCount = vChkCount + 1
-            vCheckNo = CStr(fg1(vRow, 3))
+            vCheckNo = CStr(fg1(vRow, FG1_CheckNo))
             ' Column 11 is summed over the selected rows for the final total.
-            vPaidAmt = vPaidAmt + ValFS(CStr(fg1(vRow, 11)))
+            vPaidAmt = vPaidAmt + ValFS(CStr(fg1(vRow, fg1_CheckAmt)))
 
             ' Each bill gets its own transaction, so bills before a failing one stay moved.
             goFC.BeginTrans()

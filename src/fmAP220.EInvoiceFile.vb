@@ -266,7 +266,7 @@ ErrHandler:
             ' one at a time.
             For vl = 1 To fgINV.Rows - 1
                 If fgINV.IsSelected(vl) = True Then
-                    vlInvNo = fgINV.Item(vl, 2)
+                    vlInvNo = fgINV.Item(vl, FGInv_InvNo)
                     ' The return value is ignored. A failed invoice is reported inside GenInvFile
                     ' and the loop moves on.
                     GenInvFile(vlInvNo)
@@ -304,7 +304,7 @@ ErrHandler:
 
         vlRow = fgINV.Row
         If vlRow >= 1 Then
-            vlInvNo = fgINV.Item(fgINV.Row, 2)
+            vlInvNo = fgINV.Item(fgINV.Row, FGInv_InvNo)
 
             lsFileDate = ""
             lsSQL = "select filedate from invoice where invno = " & QuotStr(vlInvNo, False)
@@ -439,11 +439,11 @@ ErrHandler:
         If vlRow < 1 Or vlRow > fgVCardLog.Rows - 1 Then Exit Sub
         ' With the query's column order, 8 is Remark, 3 CardNo, 2 TxnType, 4 TxnAmt and 1
         ' RefCheckNo, so these variable names do not match the fields they read.
-        vlRemark = fgVCardLog.Item(vlRow, 8)
-        vlTknNo = fgVCardLog.Item(vlRow, 3)
-        vlTxnType = fgVCardLog.Item(vlRow, 2)
-        vlTxnAmt = Val(fgVCardLog.Item(vlRow, 4))
-        vlCheckNo = fgVCardLog.Item(vlRow, 1)
+        vlRemark = fgVCardLog.Item(vlRow, fgVCardLog_Remark)
+        vlTknNo = fgVCardLog.Item(vlRow, fgVCardLog_CardNo)
+        vlTxnType = fgVCardLog.Item(vlRow, fgVCardLog_TxnType)
+        vlTxnAmt = Val(fgVCardLog.Item(vlRow, fgVCardLog_TxnAmt))
+        vlCheckNo = fgVCardLog.Item(vlRow, fgVCardLog_CheckNo)
 
         vlIsCKLP = False
         ' Any PayType code LINECK or 創科支付 switches every refund to CKLP, whichever row is
@@ -551,9 +551,9 @@ ErrHandler:
         vlRow = fgVCardLog.Row
 
         If vlRow < 1 Or vlRow > fgVCardLog.Rows - 1 Then Exit Sub
-        vlTknNo = fgVCardLog.Item(vlRow, 3)
-        vlTxnAmt = Val(fgVCardLog.Item(vlRow, 4))
-        vlCheckNo = fgVCardLog.Item(vlRow, 1)
+        vlTknNo = fgVCardLog.Item(vlRow, fgVCardLog_CardNo)
+        vlTxnAmt = Val(fgVCardLog.Item(vlRow, fgVCardLog_TxnAmt))
+        vlCheckNo = fgVCardLog.Item(vlRow, fgVCardLog_CheckNo)
 
         If FileExists("C:\CTK\CTK.EXE") = False Then
             vlMsg = "未安裝C:\CTK\CTK.exe"
@@ -611,11 +611,11 @@ ErrHandler:
         ' Columns as in cmdVoidLinePay: 8 Remark ("PASS:<TxnID>"), 3 CardNo, 2 TxnType, 4 TxnAmt,
         ' 1 RefCheckNo.
         If vlRow < 1 Or vlRow > fgVCardLog.Rows - 1 Then Exit Sub
-        vlRemark = fgVCardLog.Item(vlRow, 8)
-        vlTknNo = fgVCardLog.Item(vlRow, 3)
-        vlTxnType = fgVCardLog.Item(vlRow, 2)
-        vlTxnAmt = Val(fgVCardLog.Item(vlRow, 4))
-        vlCheckNo = fgVCardLog.Item(vlRow, 1)
+        vlRemark = fgVCardLog.Item(vlRow, fgVCardLog_Remark)
+        vlTknNo = fgVCardLog.Item(vlRow, fgVCardLog_CardNo)
+        vlTxnType = fgVCardLog.Item(vlRow, fgVCardLog_TxnType)
+        vlTxnAmt = Val(fgVCardLog.Item(vlRow, fgVCardLog_TxnAmt))
+        vlCheckNo = fgVCardLog.Item(vlRow, fgVCardLog_CheckNo)
 
         If UCase(LeftFS(vlRemark, 4)) <> "PASS" Then
             vlMsg = "並非IPASS交易"
@@ -754,7 +754,7 @@ ErrHandler:
         vlRow = fgVCardLog.Row
         If vlRow > 0 Then
             ' This is kept so the same row can be selected again after a refund reloads the grid.
-            mvCheckNo = fgVCardLog.Item(vlRow, 1)
+            mvCheckNo = fgVCardLog.Item(vlRow, fgVCardLog_CheckNo)
             vMsg = _T("結帳單號:", "") & mvCheckNo
             lblMsg.Text = vMsg
         End If

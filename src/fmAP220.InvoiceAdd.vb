@@ -17,14 +17,14 @@ Partial Public Class fmAP220
             DisplblMsg(lblMsg, vMsg)
             Exit Sub
         End If
-        vOPDate = fg1(fg1.Row, 0)
-        pvCheckDate = fg1(fg1.Row, 1)
-        pvBillTime = fg1(fg1.Row, 4)
-        pvCheckNo = fg1(fg1.Row, 3)
-        vCheckAmt = fg1(fg1.Row, 11)
-        vPayType = fg1(fg1.Row, 13)
+        vOPDate = fg1(fg1.Row, FG1_OPDate)
+        pvCheckDate = fg1(fg1.Row, FG1_CheckDate)
+        pvBillTime = fg1(fg1.Row, FG1_BillTime)
+        pvCheckNo = fg1(fg1.Row, FG1_CheckNo)
+        vCheckAmt = fg1(fg1.Row, fg1_CheckAmt)
+        vPayType = fg1(fg1.Row, fg1_PayType)
         vPOSID = fg1(fg1.Row, FG1_POSID)
-        vSCharge = ValFS(fg1(fg1.Row, 7))
+        vSCharge = ValFS(fg1(fg1.Row, FG1_Service))
         vMsg = vOPDate & "/" & pvBillTime
         lblMsg.Text = vMsg
         If pvBillTime = "" Then

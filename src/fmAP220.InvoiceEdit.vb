@@ -31,11 +31,11 @@ Partial Public Class fmAP220
             Exit Sub
         End If
         vRowRNo = fgINV(vRow, CLng(0))
-        vInvNo = fgINV(vRow, 2)
-        vCheckNo = fgINV(vRow, 4)
+        vInvNo = fgINV(vRow, FGInv_InvNo)
+        vCheckNo = fgINV(vRow, FGInv_CheckNo)
         vSelPOSID = fgINV(vRow, CLng(14))
         vInvSeq = RightFS(vInvNo, 8)
-        vUserID = fgINV(vRow, 11)
+        vUserID = fgINV(vRow, FGInv_UserID)
         vUpdDate = fgINV(vRow, CLng(16))
         vMsg = _T("選取發票:", "") & vInvNo & vbCrLf
         vMsg = vMsg & _T("確定要將以下的發票資料全部依此號碼編流水號?", "")
@@ -130,7 +130,7 @@ ErrorHandler:
             vRemark = ""
         End If
         vCardType = GetCreditCardType(vCardNo)
-        vTmpRow = fgINV(vRow, 0)
+        vTmpRow = fgINV(vRow, FGInv_RNo)
         vSQL = "UPDATE INVOICE SET Remark = " & QuotStr(vRemark, False)
         vSQL = vSQL & " , CardType = " & QuotStr(vCardType, False)
         vSQL = vSQL & " , UpdDate = " & gGetDate
@@ -179,8 +179,8 @@ ErrorHandler:
             vCardType = ""
             Exit Sub
         End If
-        vRNo = ValFS(fgINV(vRow, 0))
-        vCardNo = fgINV(fgINV.Row, 4)
+        vRNo = ValFS(fgINV(vRow, FGInv_RNo))
+        vCardNo = fgINV(fgINV.Row, FGInv_CheckNo)
         vSQL = "UPDATE INVOICE SET CardType = " & QuotStr(vCardType, False)
         vSQL = vSQL & " , UpdDate = " & gGetDate
         vSQL = vSQL & " WHERE RNo = " & vRNo
@@ -250,10 +250,10 @@ ErrorHandler:
         Dim vTmp As String
         vTmp = ""
         ' Column 4 is read before the input box so it can match the bill's checkno below.
-        vCheckNo = fgINV(vRow, 4)
+        vCheckNo = fgINV(vRow, FGInv_CheckNo)
 
         If frmANumKey.ShowInput2(vTmp, "請輸入統編", "") = False Then Exit Sub
-        vRNo = Convert.ToInt32(ValFS(fgINV(vRow, 0)))
+        vRNo = Convert.ToInt32(ValFS(fgINV(vRow, FGInv_RNo)))
         vSQL = "UPDATE INVOICE SET BNo = " & QuotStr(vTmp, False)
         vSQL = vSQL & " , UpdDate = " & gGetDate
         vSQL = vSQL & " WHERE RNo = " & vRNo
@@ -310,10 +310,10 @@ ErrorHandler:
             DisplblMsg(lblMsg, vMsg, 0)
             Exit Sub
         End If
-        vRNo = fg1(fg1.Row, 0)
-        vTranID = fg1(fg1.Row, 4)
-        vCheckNo = fg1(fg1.Row, 3)
-        vLoyaltyPoint = ValFS(fg1(fg1.Row, 11))
+        vRNo = fg1(fg1.Row, FG1_OPDate)
+        vTranID = fg1(fg1.Row, FG1_BillTime)
+        vCheckNo = fg1(fg1.Row, FG1_CheckNo)
+        vLoyaltyPoint = ValFS(fg1(fg1.Row, fg1_CheckAmt))
         vTmp = ""
         If frmANumKey.ShowInput2(vTmp, _T("請輸入會員編號", ""), "") = True Then
             vSQL = "UPDATE OCHECK SET VIPNo = " & QuotStr(vTmp, False)

@@ -16,9 +16,9 @@ Partial Public Class fmAP220
         If vTmpRow < 1 Then Exit Sub
         ' Column 0 holds RNo, the key used in the WHERE clause. Column 2 holds the invoice number
         ' and column 4 its description.
-        vInvRNo = fgINV.Item(vTmpRow, 0)
-        vInvNo = fgINV.Item(vTmpRow, 2)
-        vCheckNo = fgINV.Item(vTmpRow, 4)
+        vInvRNo = fgINV.Item(vTmpRow, FGInv_RNo)
+        vInvNo = fgINV.Item(vTmpRow, FGInv_InvNo)
+        vCheckNo = fgINV.Item(vTmpRow, FGInv_CheckNo)
         vMsg = _T("發票號碼:") & vInvNo & vbCrLf
         vMsg = vMsg & _T("確定要刪除這筆資料嗎?")
         If frmSure.ShowMsg(vMsg) = False Then GoTo ExitSub
@@ -70,7 +70,7 @@ ErrHand:
         End If
         vNewInvoiceNo = ""
         vOldInvoiceNo = ""
-        vOldInvoiceNo = fgINV.Item(vTmpRow, 2)
+        vOldInvoiceNo = fgINV.Item(vTmpRow, FGInv_InvNo)
         If frmANumKey.ShowInput(vNewInvoiceNo, vOldInvoiceNo) = True Then
             ' Only the length is checked here. Any ten characters are accepted.
             If Len(vNewInvoiceNo) <> 10 Then
@@ -81,12 +81,12 @@ ErrHand:
         Else
             Exit Sub
         End If
-        vInvRNo = fgINV.Item(vTmpRow, 0)
-        vInvNo = fgINV.Item(vTmpRow, 1)
-        vOldInvoiceNo = fgINV.Item(vTmpRow, 2)
-        vInvNoDesc = fgINV.Item(vTmpRow, 4)
-        vOPDate = fgINV.Item(vTmpRow, 11)
-        vCheckNo = fgINV.Item(vTmpRow, 16)
+        vInvRNo = fgINV.Item(vTmpRow, FGInv_RNo)
+        vInvNo = fgINV.Item(vTmpRow, FGInv_DelMark)
+        vOldInvoiceNo = fgINV.Item(vTmpRow, FGInv_InvNo)
+        vInvNoDesc = fgINV.Item(vTmpRow, FGInv_CheckNo)
+        vOPDate = fgINV.Item(vTmpRow, FGInv_UserID)
+        vCheckNo = fgINV.Item(vTmpRow, FGInv_UpdDate)
         'INVOICE
         vSQL = "UPDATE INVOICE SET InvNo = " & QuotStr(vNewInvoiceNo)
         vSQL = vSQL & " , UpdDate = " & gGetDate
@@ -126,16 +126,16 @@ ErrHand:
             DisplblMsg(lblMsg, vMsg)
             Exit Sub
         End If
-        vInvRNo = fgINV.Item(vTmpRow, 0)
-        vInvNo = fgINV.Item(vTmpRow, 1)
-        vOldInvoiceNo = fgINV.Item(vTmpRow, 2)
-        vInvNoDesc = fgINV.Item(vTmpRow, 4)
+        vInvRNo = fgINV.Item(vTmpRow, FGInv_RNo)
+        vInvNo = fgINV.Item(vTmpRow, FGInv_DelMark)
+        vOldInvoiceNo = fgINV.Item(vTmpRow, FGInv_InvNo)
+        vInvNoDesc = fgINV.Item(vTmpRow, FGInv_CheckNo)
         'qty1 0001-9999
         vInvSeq = RightFS(vOldInvoiceNo, 4)
         vInvSeq = ValFS(vInvSeq) - 1
         vNewInvoiceNo = LeftFS(vOldInvoiceNo, 6) & FormatFS(vInvSeq, "0000")
-        vOPDate = fgINV.Item(vTmpRow, 11)
-        vCheckNo = fgINV.Item(vTmpRow, 16)
+        vOPDate = fgINV.Item(vTmpRow, FGInv_UserID)
+        vCheckNo = fgINV.Item(vTmpRow, FGInv_UpdDate)
         'INVOICE
         vSQL = "UPDATE INVOICE SET InvNo = " & QuotStr(vNewInvoiceNo)
         vSQL = vSQL & " , UpdDate = " & gGetDate
@@ -182,16 +182,16 @@ ErrHand:
             DisplblMsg(lblMsg, vMsg)
             Exit Sub
         End If
-        vInvRNo = fgINV.Item(vTmpRow, 0)
-        vInvNo = fgINV.Item(vTmpRow, 1)
-        vOldInvoiceNo = fgINV.Item(vTmpRow, 2)
-        vInvNoDesc = fgINV.Item(vTmpRow, 4)
+        vInvRNo = fgINV.Item(vTmpRow, FGInv_RNo)
+        vInvNo = fgINV.Item(vTmpRow, FGInv_DelMark)
+        vOldInvoiceNo = fgINV.Item(vTmpRow, FGInv_InvNo)
+        vInvNoDesc = fgINV.Item(vTmpRow, FGInv_CheckNo)
         'qty1 0001-9999
         vInvSeq = RightFS(vOldInvoiceNo, 4)
         vInvSeq = ValFS(vInvSeq) + 1
         vNewInvoiceNo = LeftFS(vOldInvoiceNo, 6) & FormatFS(vInvSeq, "0000")
-        vOPDate = fgINV.Item(vTmpRow, 11)
-        vCheckNo = fgINV.Item(vTmpRow, 16)
+        vOPDate = fgINV.Item(vTmpRow, FGInv_UserID)
+        vCheckNo = fgINV.Item(vTmpRow, FGInv_UpdDate)
         'INVOICE
         vSQL = "UPDATE INVOICE SET InvNo = " & QuotStr(vNewInvoiceNo)
         vSQL = vSQL & " , UpdDate = " & gGetDate

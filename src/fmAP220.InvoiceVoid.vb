@@ -22,21 +22,21 @@ Partial Public Class fmAP220
             Exit Sub
         End If
 
-        mvRNO = fgINV.Item(fgINV.Row, 0)
-        mvBDate = fgINV.Item(fgINV.Row, 8)
+        mvRNO = fgINV.Item(fgINV.Row, FGInv_RNo)
+        mvBDate = fgINV.Item(fgINV.Row, FGInv_OPDate)
         ' An empty business-date cell falls back to the processing date box.
         If mvBDate = "" Then
             mvBDate = txtProcDate.Text
         End If
 
-        mvDelMark = fgINV.Item(fgINV.Row, 1)
-        mvINVNO = fgINV.Item(fgINV.Row, 2)
-        mvBNO = fgINV.Item(fgINV.Row, 3)
-        mvCheckNo = fgINV.Item(fgINV.Row, 4)
-        mvInvAmt = fgINV.Item(fgINV.Row, 10)
-        mvUserID = fgINV.Item(fgINV.Row, 11)
-        mvUpdDate = fgINV.Item(fgINV.Row, 16)
-        mvInvoiceID = fgINV.Item(fgINV.Row, 2)
+        mvDelMark = fgINV.Item(fgINV.Row, FGInv_DelMark)
+        mvINVNO = fgINV.Item(fgINV.Row, FGInv_InvNo)
+        mvBNO = fgINV.Item(fgINV.Row, FGInv_BNo)
+        mvCheckNo = fgINV.Item(fgINV.Row, FGInv_CheckNo)
+        mvInvAmt = fgINV.Item(fgINV.Row, FGInv_InvAmt)
+        mvUserID = fgINV.Item(fgINV.Row, FGInv_UserID)
+        mvUpdDate = fgINV.Item(fgINV.Row, FGInv_UpdDate)
+        mvInvoiceID = fgINV.Item(fgINV.Row, FGInv_InvNo)
 
         ' A non-empty value in column 1 marks the invoice as already voided.
         If mvDelMark <> "" Then
@@ -46,7 +46,7 @@ Partial Public Class fmAP220
             GoTo EXIT_SUB
         End If
 
-        mvPOSID = fgINV.Item(fgINV.Row, 14)
+        mvPOSID = fgINV.Item(fgINV.Row, FGInv_POSID)
         If bmBK3.gvUseInvE = "Y" Then
             If Not InvE_CheckPOSID(mvPOSID) Then
                 GoTo EXIT_SUB

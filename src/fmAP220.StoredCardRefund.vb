@@ -57,7 +57,7 @@ Partial Public Class fmAP220
             GoTo ExitSub
         End If
 
-        vRowPOSID = fgVCardLog(rChkRow, 6)
+        vRowPOSID = fgVCardLog(rChkRow, fgVCardLog_POSID)
 
         ' For BRIROVO, column 6 of the log row must match this POS.
         If bmBK3.gvCustApp = "BRIROVO" And bmBK3.gPOSID <> vRowPOSID Then
@@ -66,8 +66,8 @@ Partial Public Class fmAP220
             GoTo ExitSub
         End If
 
-        vTxnType = fgVCardLog(rChkRow, 2)
-        vCheckNo = fgVCardLog(rChkRow, 1)
+        vTxnType = fgVCardLog(rChkRow, fgVCardLog_TxnType)
+        vCheckNo = fgVCardLog(rChkRow, fgVCardLog_CheckNo)
 
         If bmBK3.gvCustApp = "BRIROVO" And CheckOrderIItemName(vCheckNo, "寄") Then
             vMSG = "本交易有寄杯捲或提領, 無法作業, 請與總部聯繫, 當日作廢請使用 POS02 查詢功能作廢"
@@ -85,13 +85,13 @@ Partial Public Class fmAP220
         vPointRef = ""
         Select Case vTxnType
             Case "81"
-                vTemp = fgVCardLog(rChkRow, 8)
+                vTemp = fgVCardLog(rChkRow, fgVCardLog_Remark)
                 vCardRef = vTemp
                 If VoidVCardLog(rChkRow) = False Then GoTo ExitSub
                 ' An 81 row pairs with the row just above it when both rows share the check
                 ' number. That row may be a point (71) or deposit (93) deduction.
                 If rChkRow > 1 Then
-                    vPairCell = fgVCardLog(rChkRow - 1, 1)
+                    vPairCell = fgVCardLog(rChkRow - 1, fgVCardLog_CheckNo)
                     If vPairCell = vCheckNo Then
                         ' Waits 30 seconds, one per step, so the card reader is back on standby
                         ' before a second void is sent.
@@ -101,7 +101,7 @@ Partial Public Class fmAP220
                             bmBase.DoEvents()
                             bmBase.Pause(1)
                         Next
-                        vPairCell = fgVCardLog(rChkRow - 1, 2)
+                        vPairCell = fgVCardLog(rChkRow - 1, fgVCardLog_TxnType)
 
 
                         Select Case vPairCell
@@ -113,21 +113,21 @@ Partial Public Class fmAP220
                                 If frmMsg.ShowMsg(vMSG, "", False) = True Then VoidVCardLog(rChkRow - 1)
                         End Select
 
-                        vTemp = vTemp & "/" & fgVCardLog(rChkRow - 1, 8)
-                        vPointRef = fgVCardLog(rChkRow - 1, 8)
+                        vTemp = vTemp & "/" & fgVCardLog(rChkRow - 1, fgVCardLog_Remark)
+                        vPointRef = fgVCardLog(rChkRow - 1, fgVCardLog_Remark)
                     End If
                 End If
 
             Case "71"
-                vTemp = fgVCardLog(rChkRow, 8)
+                vTemp = fgVCardLog(rChkRow, fgVCardLog_Remark)
                 vPointRef = vTemp
                 If VoidVCardLog(rChkRow) = False Then GoTo ExitSub
                 ' A 71 row pairs with the row just below it when that row is an 81 deduction on
                 ' the same check.
                 If rChkRow < fgVCardLog.Rows - 1 Then
-                    vPairCell = fgVCardLog(rChkRow + 1, 2)
+                    vPairCell = fgVCardLog(rChkRow + 1, fgVCardLog_TxnType)
                     If vPairCell = "81" Then
-                        vPairCell = fgVCardLog(rChkRow + 1, 1)
+                        vPairCell = fgVCardLog(rChkRow + 1, fgVCardLog_CheckNo)
                         If vPairCell = vCheckNo Then
 
                             For i = 1 To 30
@@ -140,8 +140,8 @@ Partial Public Class fmAP220
                             If frmSure.ShowMsg(vMSG, "", True) = True Then
                                 VoidVCardLog(rChkRow + 1)
 
-                                vTemp = vTemp & "/" & fgVCardLog(rChkRow + 1, 8)
-                                vCardRef = fgVCardLog(rChkRow + 1, 8)
+                                vTemp = vTemp & "/" & fgVCardLog(rChkRow + 1, fgVCardLog_Remark)
+                                vCardRef = fgVCardLog(rChkRow + 1, fgVCardLog_Remark)
                             End If
 
                         End If
@@ -435,11 +435,11 @@ ErrHand:
         cmdVoidUPay.Visible = False
         bmBase.DoEvents()
 
-        vCTK_ID = fgVCardLog(OrgRow, 3)
-        vAMT = Val(fgVCardLog(OrgRow, 4))
-        vTxnType = fgVCardLog(OrgRow, 2)
+        vCTK_ID = fgVCardLog(OrgRow, fgVCardLog_CardNo)
+        vAMT = Val(fgVCardLog(OrgRow, fgVCardLog_TxnAmt))
+        vTxnType = fgVCardLog(OrgRow, fgVCardLog_TxnType)
 
-        vCheckNo = fgVCardLog(OrgRow, 1)
+        vCheckNo = fgVCardLog(OrgRow, fgVCardLog_CheckNo)
 
         vSureMsg = "單號:" & vCheckNo & vbCrLf & "金額:" & vAMT & vbCrLf
         vSureMsg = vSureMsg & "確定要發動悠遊付退款?"

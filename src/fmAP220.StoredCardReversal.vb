@@ -9,7 +9,7 @@ Partial Public Class fmAP220
         lvRow = fgINV.Row
         If lvRow < 1 Then GoTo L0
         If lvRow > 0 Then
-            mvCheckNo = fgINV.Item(lvRow, 4)
+            mvCheckNo = fgINV.Item(lvRow, FGInv_CheckNo)
             vMsg = _T("結帳單號:", "") & mvCheckNo
             lblMsg.Text = vMsg
         End If
@@ -17,7 +17,7 @@ Partial Public Class fmAP220
         Dim rsBCR As FitsRS
         Dim lvInvNo As String
         Dim lvSQL As String
-        lvInvNo = fgINV.Item(CInt(lvRow), 2)
+        lvInvNo = fgINV.Item(CInt(lvRow), FGInv_InvNo)
         Dim lvCardNo As String = ""
         lvSQL = "select LineText from InvE"
         lvSQL = lvSQL & " where invno = " & QuotStr(lvInvNo, False)
@@ -43,7 +43,7 @@ L1:
         Dim lvRow As Object
         lvRow = fg2.Row
         If lvRow > 0 Then
-            mvCheckNo = fg2.Item(lvRow, 7)
+            mvCheckNo = fg2.Item(lvRow, FG2_CheckNo)
             ' An empty check number still overwrites mvCheckNo, but the label keeps its previous
             ' text.
             If mvCheckNo <> "" Then
@@ -62,7 +62,7 @@ L1:
         On Error GoTo L1
         ' Rows > 1 ensures at least one data row below the header row.
         If fg1.Rows > 1 AndAlso fg1.Row >= 1 Then
-            mvCheckNo = fg1.Item(fg1.Row, 3)
+            mvCheckNo = fg1.Item(fg1.Row, FG1_CheckNo)
             vMsg = _T("結帳單號:", "") & mvCheckNo
             lblMsg.Text = vMsg
         End If
@@ -92,10 +92,10 @@ L1:
         lvRow = fgINV.Row
         If lvRow < 1 Then GoTo L0
         Dim lvInvNo As String
-        lvInvNo = fgINV.Item(lvRow, 2)
+        lvInvNo = fgINV.Item(lvRow, FGInv_InvNo)
 
         Dim lvCheckNo As String
-        lvCheckNo = fgINV.Item(lvRow, 4)
+        lvCheckNo = fgINV.Item(lvRow, FGInv_CheckNo)
         vSQL = "Select ListNo, LineType, LineText "
         vSQL = vSQL & " FROM InvE Where InvNo = " & QuotStr(lvInvNo, False)
         vSQL = vSQL & " Order By RNo"
@@ -108,8 +108,8 @@ L1:
         If CheckIDE() Then
             Dim lvUBNO As String
             Dim lvTaxAmt As Decimal
-            lvUBNO = fgINV.Item(lvRow, 3)
-            lvTaxAmt = ValFS(fgINV.Item(lvRow, 10))
+            lvUBNO = fgINV.Item(lvRow, FGInv_BNo)
+            lvTaxAmt = ValFS(fgINV.Item(lvRow, FGInv_InvAmt))
             TestSaveInvE(lvInvNo, lvTaxAmt, lvCheckNo, lvUBNO)
         End If
 
@@ -233,7 +233,7 @@ L1:
         End If
 
         Dim lvPOSID As String
-        lvPOSID = fgVCardLog.Item(lvRow, 6)
+        lvPOSID = fgVCardLog.Item(lvRow, fgVCardLog_POSID)
 
         ' Only for BRIROVO must the row come from this POS. Other customers may reverse any
         ' terminal's top-up.
@@ -244,10 +244,10 @@ L1:
         End If
 
         Dim lvTxnCode As Object
-        lvTxnCode = fgVCardLog.Item(lvRow, 2)
+        lvTxnCode = fgVCardLog.Item(lvRow, fgVCardLog_TxnType)
 
         Dim lvCheckNo As String
-        lvCheckNo = fgVCardLog.Item(lvRow, 1)
+        lvCheckNo = fgVCardLog.Item(lvRow, fgVCardLog_CheckNo)
 
         ' Only top-ups (code 86) are reversed here.
         If lvTxnCode <> "86" Then
@@ -379,11 +379,11 @@ L1:
             lvSvcType = UCase(lvSvcType)
         End If
         '  1. 取得交易種類
-        lvTxnCode = fgVCardLog.Item(lvRow, 2)
+        lvTxnCode = fgVCardLog.Item(lvRow, fgVCardLog_TxnType)
         '  2. 設定沖正資料
         SVC_InData.CardType = "82"
         SVC_InData.CouponID = gvSVC_CouponID
-        SVC_InData.CheckNo = fgVCardLog.Item(lvRow, 1)
+        SVC_InData.CheckNo = fgVCardLog.Item(lvRow, fgVCardLog_CheckNo)
         ' The output check number is filled in before ProcSVC, so it holds the check number even
         ' if ProcSVC does not set it.
         SVC_OutData.CheckNo = SVC_InData.CheckNo
@@ -397,7 +397,7 @@ L1:
                 SVC_InData.TransType = "82"
         End Select
         '  3. 找出原交易調閱編號
-        SVC_InData.ROC = fgVCardLog.Item(lvRow, 8)
+        SVC_InData.ROC = fgVCardLog.Item(lvRow, fgVCardLog_Remark)
         ' Without the retrieval number in column 8 no reversal request is sent, and the function
         ' returns False.
         If SVC_InData.ROC = "" Then

@@ -27,13 +27,13 @@ Partial Public Class fmAP220
 
         vRow = fg2.Row
         If vRow < 1 Then GoTo ExitSub
-        vOPDate = fg2(vRow, 14)
-        vSeq = fg2(vRow, 15)
-        vOrderPID = fg2(vRow, 4)
-        vOrderAmt = ValFS(fg2(vRow, 6))
-        vBillTime = fg2(vRow, 8)
-        vRefCheckNo = fg2(vRow, 7)
-        vOrderRemark = fg2(vRow, 11)
+        vOPDate = fg2(vRow, FG2_OPDate)
+        vSeq = fg2(vRow, FG2_RNo)
+        vOrderPID = fg2(vRow, FG2_OrderPID)
+        vOrderAmt = ValFS(fg2(vRow, FG2_OrderAmt))
+        vBillTime = fg2(vRow, FG2_BillTime)
+        vRefCheckNo = fg2(vRow, FG2_CheckNo)
+        vOrderRemark = fg2(vRow, FG2_Remark)
 
         ' A check number means the order is paid. Paid orders are refused here and must go through
         ' check voiding.
@@ -120,8 +120,8 @@ Partial Public Class fmAP220
 
         ' Area and table numbers are concatenated unquoted below, so these grid cells must hold
         ' numeric values.
-        vAreaNo = fg2(fg2.Row, 1)
-        vTblNo = fg2(fg2.Row, 2)
+        vAreaNo = fg2(fg2.Row, FG2_AreaNo)
+        vTblNo = fg2(fg2.Row, FG2_TblNo)
 
         '桌次點單作廢須對TBLINFO入門號減1
         If vOPDate = "" Then
@@ -183,9 +183,9 @@ ErrorHandler:
         vRow = fg2.Row
         ' Row 0 is the fixed header, so only rows 1 to Rows - 1 carry an order.
         If vRow < 1 Or vRow > fg2.Rows - 1 Then GoTo ExitSub
-        vOrderPID = fg2(vRow, 4)
+        vOrderPID = fg2(vRow, FG2_OrderPID)
         ' The date here comes from column 0, while the void handler reads it from column 14.
-        vOPDate = fg2(vRow, 0)
+        vOPDate = fg2(vRow, FG2_OrderDate)
         lblMsg.Text = vOrderPID
         fmQryOrder.QryOrder(vOPDate, vOrderPID)
 ExitSub:

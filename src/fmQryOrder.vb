@@ -94,7 +94,7 @@ ErrorPart:
         For i = 1 To fgOrder.Rows - 1
             ' Column 8 is Remark. A "*>" prefix is the fired mark written by cmdFire_Click, shown
             ' in magenta.
-            If LeftFS(fgOrder(i, 8), 2) = "*>" Then
+            If LeftFS(fgOrder(i, fgOrder_Remark), 2) = "*>" Then
                 fgOrder.Cell(C1.Win.C1FlexGrid.Classic.CellPropertySettings.flexcpBackColor, i, fgOrder_OrderTime, i, fgOrder.Cols - 1) = Color.Magenta
             End If
         Next
@@ -1134,7 +1134,7 @@ ErrorPart:
             If vItemName = "------" Then Continue For
 
             Qty = fgOrder(C1, 5)
-            KPMark = fgOrder(C1, 8)
+            KPMark = fgOrder(C1, fgOrder_Remark)
 
             ' cmdFire adds the "*>" mark only after every slip is printed, so this sees marks from
             ' earlier fires only. With the _T("上菜") caption, rows fired before are left off the
