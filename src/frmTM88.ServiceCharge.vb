@@ -19,7 +19,6 @@ Partial Public Class frmTM88
         Dim vOrderAmt As Integer, vNSAmt As Integer, vDeductAmt As Integer
         Dim vRefKPType As Object
         Dim vRemark As Object
-        Dim vTakeAway As Object
         Dim vServType As Object
 
         ' Any error returns False, and the ByRef outputs are then left unset.
@@ -36,7 +35,6 @@ Partial Public Class frmTM88
         vNSAmt = 0
         vDeductAmt = 0
         vOrderAmt = 0
-        vTakeAway = 0
         Do While Not vRS.EOF
             vServType = ""
             vItemType = vRS("ItemType") & ""
