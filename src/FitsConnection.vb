@@ -337,6 +337,11 @@ ErrHand:
         lsLines = File.ReadAllLines(psFile, System.Text.Encoding.Default)
         If lsLines.Length = 0 Then Exit Function
         lsFields = Split(lsLines(0), ",")
+        ' Each header field is quoted as a column name (lower case, as the schema's unquoted names
+        ' are stored).
+        For liCol = 0 To UBound(lsFields)
+            lsFields(liCol) = """" & Replace(LCase(UnQuot(lsFields(liCol))), """", """""") & """"
+        Next
         lsSQL = "INSERT INTO " & psTable & " (" & Join(lsFields, ",") & ") VALUES ("
         For liCol = 0 To UBound(lsFields)
             lsSQL &= If(liCol > 0, ", ", "") & "@p" & liCol

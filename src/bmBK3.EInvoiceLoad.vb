@@ -41,6 +41,9 @@ Partial Module bmBK3
 
                 vArray = Split(vDtlItem, ",")
                 For i = 0 To UBound(vArray)
+                    ' Each header field is quoted as a column name (lower case, as the schema's
+                    ' unquoted names are stored).
+                    vArray(i) = """" & Replace(LCase(Trim(vArray(i))), """", """""") & """"
                     If i = 0 Then
                         sFieldList = vArray(0)
                     Else
@@ -59,16 +62,17 @@ Partial Module bmBK3
             vArray = Split(vDtlItem, ",")
             For i = 0 To UBound(vArray)
                 If Len(vArray(i)) < 1 Then
-                    vArray(i) = "NULL"
+                    vArray(i) = Nothing
                 End If
+                ' #text# marks a text value; every value goes to the server as a parameter.
                 If LeftFS(vArray(i), 1) = "#" Then
-                    vArray(i) = Replace(vArray(i), "#", "'")
+                    vArray(i) = Mid(vArray(i), 2).TrimEnd("#"c)
                 End If
 
                 If i = 0 Then
-                    sValueList = vArray(0)
+                    sValueList = "@p0"
                 Else
-                    sValueList = sValueList & "," & vArray(i)
+                    sValueList = sValueList & ",@p" & i
                 End If
             Next
 
@@ -78,7 +82,7 @@ Partial Module bmBK3
             vSQL = vSQL & " ( " & sFieldList & " ) "
             vSQL = vSQL & " Values ( " & sValueList & " ) "
 
-            goFC.Execute(vSQL, 0)
+            goFC.Run(vSQL, 0, DirectCast(vArray, Object()))
 
         Loop
         piRecCount = vLineCnt

@@ -44,22 +44,24 @@ Partial Module bmBK3
     End If
 
     sMailType = goFC.Param("AP7MailType")
-    ' An unrecognised type leaves the host empty, and Send then fails into ErrorHand, returning
-    ' False.
+    ' An unrecognised type leaves the account empty, and its password lookup then fails into
+    ' ErrorHand, returning False.
     Select Case sMailType.ToUpper
       Case "CUSTA"
-        sFrom = "service@customer.example" : sPassword = "<SMTP_PASSWORD>"
+        sFrom = "service@customer.example"
         sSMTP = "smtp.customer.example" : iPort = 587 : bEnableSSL = True
       Case "", "AP7"
-        sFrom = "service@maker.example" : sPassword = "<SMTP_PASSWORD>"
+        sFrom = "service@maker.example"
         sSMTP = "mail.maker.example" : iPort = 2525 : bEnableSSL = False
       Case "HINET"
-        sFrom = "service@isp.example" : sPassword = "<SMTP_PASSWORD>"
+        sFrom = "service@isp.example"
         sSMTP = "msa.hinet.net" : iPort = 25 : bEnableSSL = False
       Case "GMAIL"
-        sFrom = "sender@mail.example" : sPassword = "<SMTP_PASSWORD>"
+        sFrom = "sender@mail.example"
         sSMTP = "smtp.gmail.com" : iPort = 587 : bEnableSSL = True
     End Select
+    ' Each sender account's password is a setting (registry AP7\Mail, keyed by the account).
+    sPassword = GetSetting("AP7", "Mail", sFrom, "")
     s = "AP7EMailType: " & sMailType & "=>" & sSMTP
     WriteLog(s)
     oSmtp = New System.Net.Mail.SmtpClient
@@ -124,7 +126,7 @@ ErrorHand:
     End If
 
     Dim sSMTP As String = "smtp.gmail.com", sFrom As String = "sender@mail.example",
-      sPassword As String = "<SMTP_PASSWORD>"
+      sPassword As String = GetSetting("AP7", "Mail", sFrom, "")
     Dim iPort As Integer = 587
     Dim bEnableSSL As Boolean = True
     ' The license check runs before any connection is made. s receives the reason for a failure.
@@ -197,7 +199,7 @@ ErrorHand:
     End If
 
     Dim sSMTP As String = "smtp.gmail.com", sFrom As String = "sender@mail.example",
-      sPassword As String = "<SMTP_PASSWORD>"
+      sPassword As String = GetSetting("AP7", "Mail", sFrom, "")
     Dim iPort As Integer = 587
     Dim bEnableSSL As Boolean = True
     If Not CheckCustReg(gsAP7CID, s) Then

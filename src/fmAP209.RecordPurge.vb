@@ -219,7 +219,10 @@ Err_Renamed:
         ' The FTP test does nothing when CheckIDE returns True.
         If bmBase.CheckIDE = True Then Exit Sub
 
-        vFs = New FitsFTP("203.0.113.10", "ftpuser", "<FTP_PASSWORD>", "Y", "")
+        ' The test connects to the FTP host, account and password of the settings (registry
+        ' BKSENDBHQ\FTP), in passive mode.
+        vFs = New FitsFTP(GetSetting("BKSENDBHQ", "FTP", "FtpHostIP", ""), GetSetting("BKSENDBHQ", "FTP", "FtpUserName", ""), _
+                          GetSetting("BKSENDBHQ", "FTP", "FtpPassword", ""), "Y", "")
         ' A failed Open only shows a message. The later FTP steps still run and report their own
         ' results.
         If vFs.Open() = False Then
