@@ -970,6 +970,7 @@ skipTmrPrint:
                 bmBase.PortPut(vPort, vStr0)
                 vStr0 = Chr(29) & Chr(86) & Chr(1) 'cut paper
                 bmBase.PortPut(vPort, vStr0)
+                TM_LPTCheck = True
 
             End If
         End If

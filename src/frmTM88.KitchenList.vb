@@ -56,7 +56,7 @@ Partial Public Class frmTM88
         ' returned. Nothing below runs, including the bell flag logic.
         Select Case lsI
             Case "Y"
-                Print_KList = Print_KListESC(pvOrderPID, pvOrderTime, pvKPort, pbKPTypeB, Nothing)
+                Print_KList = Print_KListESC(pvOrderPID, pvOrderTime, pvKPort, pbKPTypeB, poFC, psOrderDate)
                 Exit Function
         End Select
 

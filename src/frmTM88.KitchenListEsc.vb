@@ -9,7 +9,7 @@ Partial Public Class frmTM88
     ''' True only after the paper-cut command is sent. Every exit goes through ExitProc, so the
     ''' printer handle is closed even when an error occurs.
     ''' </summary>
-    Public Function Print_KListESC(ByVal pvOrderPID As String, pvOrderTime As String, ByVal pvKPortPrinter As String, Optional ByVal pbKPTypeB As Boolean = False, Optional ByVal poFC As FitsConnection = Nothing) As Boolean
+    Public Function Print_KListESC(ByVal pvOrderPID As String, pvOrderTime As String, ByVal pvKPortPrinter As String, Optional ByVal pbKPTypeB As Boolean = False, Optional ByVal poFC As FitsConnection = Nothing, Optional ByVal psOrderDate As String = "") As Boolean
         Dim mvHandle As IntPtr
         On Error GoTo ErrorProc
         Dim mvErr As String, mvOK As Boolean
@@ -25,6 +25,12 @@ Partial Public Class frmTM88
         Dim mvPriceCap As String
         Dim mvRemark As String
         Dim gvEscP_DH As String = ""
+        ' Without an order date, the rows must belong to the current business date or have none
+        ' yet; with one, they are the order of that order date, as Print_KList reads them. {0} is
+        ' the table alias. poFC, when given, is the connection every query uses.
+        Dim lsDateCond As String = "( {0}OPDate Is Null or {0}OPDate = " & goFC.QuotDate(gOPDate) & ")"
+        If psOrderDate <> "" Then lsDateCond = "{0}OrderDate = " & goFC.QuotDate(psOrderDate)
+        If poFC Is Nothing Then poFC = goFC
 
         mvErr = ""
         mvOK = False
@@ -52,11 +58,8 @@ Partial Public Class frmTM88
             vSQL = " SELECT *"
             vSQL = vSQL & " From ORDERH"
             vSQL = vSQL & " Where OrderPID = " & (QuotStr(pvOrderPID, False))
-            vSQL = vSQL & "   And ( OPDate Is Null"
-            ' The header must belong to the current business date, or have no business date at
-            ' all.
-            vSQL = vSQL & "    or OPDate = " & goFC.QuotDate(gOPDate) & ")"
-            mvRS = goFC.ExecuteSet(vSQL)
+            vSQL = vSQL & "   And " & String.Format(lsDateCond, "")
+            mvRS = poFC.ExecuteSet(vSQL)
             If mvRS.EOF Then
                 mvErr = _T("無法讀取點單資料", "")
                 frmMsg.ShowMsg(mvErr, "", False)
@@ -81,8 +84,7 @@ Partial Public Class frmTM88
 
             vSQL = " SELECT *"
             vSQL = vSQL & " From ORDERI"
-            vSQL = vSQL & " Where ( OPDate Is Null"
-            vSQL = vSQL & "    or OPDate = " & goFC.QuotDate(gOPDate) & ")"
+            vSQL = vSQL & " Where " & String.Format(lsDateCond, "")
             vSQL = vSQL & "   AND OrderPID = " & (QuotStr(pvOrderPID, False))
             If pbKPTypeB = False Then
                 vSQL = vSQL & "   AND ( RefKPType like 'K%' "
@@ -103,23 +105,21 @@ Partial Public Class frmTM88
                 vSQL = vSQL & "   ORDER BY ListNO"
             End If
             ' "Y" replaces the query above with one that merges identical lines, summing Qty and
-            ' Amt. "T" prints lines grouped by TypeNo. Here the drinks filter matches RefKPType
-            ' "B" exactly, not "B%".
+            ' Amt. "T" prints lines grouped by TypeNo.
             If mvSortByType = "Y" Then
                 vSQL = "Select i.TypeNo, i.StoreID, mi.ItemNo, i.ItemName , i.ItemType ,  i.Price , i.PriceCap, i.ServType, i.RefKPType "
                 vSQL = vSQL & " , i.OrderUserID , i.Remark , Sum(Qty) as Qty , sum(Amt) as Amt , Min(i.ListNo) as ListNo "
                 vSQL = vSQL & " From ORDERI i Left Join MenuItem mi "
                 vSQL = vSQL & "   On i.TypeNo = mi.TypeNo and i.Itemname = mi.ItemName "
                 vSQL = vSQL & " WHERE i.OrderPID = " & (QuotStr(pvOrderPID, False))
-                vSQL = vSQL & "   And ( i.OPDate Is Null"
-                vSQL = vSQL & "    or i.OPDate = " & goFC.QuotDate(gOPDate) & ")"
+                vSQL = vSQL & "   And " & String.Format(lsDateCond, "i.")
                 vSQL = vSQL & "   AND i.KPort <>  " & (QuotStr(_T("補單", ""), False))
                 vSQL = vSQL & "   AND NOT ( i.ItemName like '^%' ) "
                 If pbKPTypeB = False Then
                     vSQL = vSQL & "   AND ( i.RefKPType like 'K%' "
                     vSQL = vSQL & "     OR i.RefKPType = 'AK' ) "
                 Else
-                    vSQL = vSQL & "   AND i.RefKPType = 'B'  "
+                    vSQL = vSQL & "   AND i.RefKPType like 'B%'  "
                 End If
                 If pvOrderTime = "" Then
                 Else
@@ -132,15 +132,14 @@ Partial Public Class frmTM88
                 vSQL = "Select i.* "
                 vSQL = vSQL & " From ORDERI i  "
                 vSQL = vSQL & " WHERE i.OrderPID = " & (QuotStr(pvOrderPID, False))
-                vSQL = vSQL & "   And ( i.OPDate Is Null"
-                vSQL = vSQL & "    or i.OPDate = " & goFC.QuotDate(gOPDate) & ")"
+                vSQL = vSQL & "   And " & String.Format(lsDateCond, "i.")
                 vSQL = vSQL & "   AND i.KPort <>  " & (QuotStr(_T("補單", ""), False))
                 vSQL = vSQL & "   AND NOT ( i.ItemName like '^%' ) "
                 If pbKPTypeB = False Then
                     vSQL = vSQL & "   AND ( i.RefKPType like 'K%' "
                     vSQL = vSQL & "     OR i.RefKPType = 'AK' ) "
                 Else
-                    vSQL = vSQL & "   AND i.RefKPType = 'B'  "
+                    vSQL = vSQL & "   AND i.RefKPType like 'B%'  "
                 End If
                 If pvOrderTime = "" Then
                 Else
@@ -149,7 +148,7 @@ Partial Public Class frmTM88
                 vSQL = vSQL & " Order By i.TypeNo, i.ListNo"
             End If
 
-            mvRS = goFC.ExecuteSet(vSQL)
+            mvRS = poFC.ExecuteSet(vSQL)
             ' If there are no matching items, nothing is printed and the function returns False,
             ' but the port is still closed.
             If mvRS.EOF Then

@@ -11,8 +11,9 @@ Partial Public Class frmTM88
 	'======================================================================
 	Public Function PrintKPortShortSize(ByRef pRST As FitsRS, ByVal pvPrintSNo As String, ByVal pvSplitCount As Integer, ByVal pvCustTotal As Integer, ByVal pvKPName As String) As Object
 		' Any runtime error goes to ErrorSave and then resumes at the statement after the one that
-		' failed, so the rest of the slip is still attempted.
+		' failed, so the rest of the slip is still attempted, and the function returns False.
 		On Error GoTo PrintKPortShortSize_Err
+		Dim lbPrintErr As Boolean = False
 		'======================================================================
 		Dim vsOrderPID As Object
 		Dim VSText1 As Object
@@ -424,11 +425,12 @@ PrintKPortShortSize_Tail:
 		
 		vsp.DocName = App.EXEName
 		'--------------------------------------------
-		PrintKPortShortSize = True
+		PrintKPortShortSize = Not lbPrintErr
 		On Error Resume Next
 		Exit Function
 PrintKPortShortSize_Err: 
 		ErrorSave("PrintKPortShortSize", "")
+		lbPrintErr = True
 		Resume Next
 		'--------------------------------------------
 	End Function

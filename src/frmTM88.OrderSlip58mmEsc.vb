@@ -322,10 +322,10 @@ MAIN:
 
             ' In print-all mode, one ~~~ separator goes before the first row of the current round,
             ' so earlier rounds sit above it. Clearing lvOIPrint makes sure it prints at most
-            ' once. It is skipped when exactly one counted item came before.
+            ' once. It is skipped when no counted item came before.
             If lvOIPrint = "Y" Then
                 If lvOrderTime = pvOrderTime Then
-                    If lvCount = 1 Then
+                    If lvCount = 0 Then
                         lvOIPrint = ""
                     Else
                         lvPrtLine = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "

@@ -283,7 +283,7 @@ PrintNo:
             If vItemTakeOut = bmBase._T("外帶", "") Then vServType = bmBase._T("外帶", "")
             If vOnlyOrderTime = "Y" Then
                 If vOrderTime = pvOrderTime Then
-                    If vSumQty = 1 Then
+                    If vSumQty = 0 Then
                         vOnlyOrderTime = ""
                     Else
                         vCmd = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "

@@ -311,7 +311,7 @@ BuildHeader:
             ''以時間出別
             If mvPrt = "Y" Then
                 If mvOrderTime = pvOrderTime Then
-                    If mvItemType1 = 1 Then
+                    If mvItemType1 = 0 Then
                         mvPrt = ""
                     Else
                         mvLine = " ~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~ "

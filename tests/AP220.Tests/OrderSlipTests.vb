@@ -370,6 +370,22 @@ Public Class OrderSlipTests
                 Assert.Contains(If(lvRoute(1) = "Y", "[CUT]", "Device: ORDER1"), lsSlip)
                 AssertOrder(lsSlip, "Q98")
             Next
+            ' printing every round (ESC, 58mm ESC, LPT): a ~~~ line after the one earlier item, none
+            ' above a first round
+            AddItem(lsPID, "11:00:00", "滷蛋", "", 20, 1)
+            Sql("UPDATE ORDERI SET FileDate = FileDate - interval '1 hour' WHERE OrderPID = @p0 AND OrderTime = '11:00:00'", lsPID)
+            WithParam("PrintOrderListAll", "Y",
+                      Sub()
+                          For Each ls58mm In {"", "Y"}
+                              For Each lsTime In {"12:00:00", "11:00:00"}
+                                  Dim lsSlip As String = ""
+                                  WithKP("PrintOrder58mm=" & ls58mm & ";PrintOrderESC=Y", Sub() lsSlip = Slips(Sub() Assert.True(TM().PrintOrderS1(lsPID, lsTime, "ORDER1", ""))))
+                                  Assert.Equal(If(lsTime = "12:00:00", 1, 0), Regex.Matches(lsSlip, "~{4,}").Count)
+                              Next
+                          Next
+                          Dim lsLPT As String = Slips(Sub() Assert.True(TM().TM_LPTorder(lsPID, "12:00:00", "LPT1")))
+                          Assert.Matches("滷蛋[\s\S]*~~~~[\s\S]*牛肉麵", lsLPT)
+                      End Sub)
         Finally
             DropOrder(lsPID)
         End Try
@@ -412,11 +428,17 @@ Public Class OrderSlipTests
                 Assert.Contains(If(lvRoute(0) = "Y", "[CUT]", "Device: KITCHEN1"), lsSlip)
                 AssertOrder(lsSlip, "Q99", False)
             Next
-            ' sorted by type, the merged lines still print whole
+            ' sorted by type, the merged lines still print whole, drinks of a longer type code too
+            Sql("UPDATE ORDERI SET RefKPType = 'B1' WHERE OrderPID = @p0", lsPID)
             Dim lsSorted As String = ""
             WithParam("KPSortByType", "Y", Sub() WithKP("PrintOBESC=Y", Sub() lsSorted = Slips(Sub() Assert.True(TM().Print_KList(lsPID, "12:00:00", "KITCHEN1", True)))))
             Assert.Contains("[CUT]", lsSorted)
             AssertOrder(lsSorted, "Q99", False)
+            ' an order of an earlier day, picked by its order date
+            Dim lsDay As String = Format(CDate(gOPDate).AddDays(-1), "yyyy/MM/dd"), lsDated As String = ""
+            Sql("UPDATE ORDERH SET OPDate = @p1::date, OrderDate = @p1::date WHERE OrderPID = @p0; UPDATE ORDERI SET OPDate = @p1::date, OrderDate = @p1::date WHERE OrderPID = @p0", lsPID, lsDay)
+            WithKP("PrintOBESC=Y", Sub() lsDated = Slips(Sub() Assert.True(TM().Print_KList(lsPID, "12:00:00", "KITCHEN1", True, lsDay))))
+            AssertOrder(lsDated, "Q99", False)
         Finally
             DropOrder(lsPID)
         End Try
@@ -473,7 +495,7 @@ Public Class OrderSlipTests
                 Assert.Matches("(結帳額|總金額|總計):\s*462元", lsSlip)
             Next
             gvCustApp = lsApp
-            Dim lsLPT As String = Slips(Sub() TM().TM_LPTCheck("LPT1", "Q101001"))
+            Dim lsLPT As String = Slips(Sub() Assert.True(TM().TM_LPTCheck("LPT1", "Q101001")))
             AssertOrder(lsLPT, "Q101")
             Assert.Contains("總金額: 462元", lsLPT)
             For Each lsSlip In {Slips(Sub() TM().AVM_PrintCheck("Q101001", "")), Slips(Sub() TM().PrintCheck_K650("Q101001", ""))}
