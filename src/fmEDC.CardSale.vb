@@ -177,7 +177,7 @@ Partial Public Class fmEDC
                             sEDCType = "玉山VF"
                         Else
                             cSourceFile = msECR_PATH & "ECR聯信.DAT"
-                            sEDCType = "玉山VF"
+                            sEDCType = "聯信VF"
                         End If
                         If FileExists(cSourceFile) Then FileCopy(cSourceFile, msECR_PATH & "ECR.DAT")
                     Case Else

@@ -199,7 +199,7 @@ Partial Public Class fmEDC
                             sEDCType = "玉山VF"
                         Else
                             sECRfile = msECR_PATH & "ECR聯信.DAT"
-                            sEDCType = "玉山VF"
+                            sEDCType = "聯信VF"
                         End If
                         If FileExists(sECRfile) Then FileCopy(sECRfile, msECR_PATH & "ECR.DAT")
                     Case Else

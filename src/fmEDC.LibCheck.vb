@@ -407,9 +407,9 @@ ErrorHandler:
                     writeFGLog(fgLog, "ECR_Comm", _T("資料讀取錯誤, STX/ETX.", ""))
                     Exit While
                 Else
-                    ' This drops one more byte than EDC_Read: the byte just before ETX is also
-                    ' cut. For example, STX at 0 and ETX at 10 give the 8 bytes at 1..8.
-                    XStr = System.Text.Encoding.Default.GetString(lbData, (iStx + 1), (iEtx - iStx) - 2)
+                    ' The bytes between STX and ETX, as EDC_Read takes them. For example, STX at 0
+                    ' and ETX at 10 give the 9 bytes at 1..9.
+                    XStr = System.Text.Encoding.Default.GetString(lbData, (iStx + 1), (iEtx - iStx) - 1)
                     Exit While
                 End If
 

@@ -48,6 +48,13 @@ Public Class EdcTests
         ' the types of ECRCOMM.dll (a Windows DLL) end in the error handler
         TestEnv.Answer("frmMsg", "cmdOK")
         Assert.False(loEDC.ProcEDC("中信VF", 2345, lsCard, loData))
+        ' 玉山聯信 with the second bank chosen writes 聯信's request (ECRCOMM.dll then fails)
+        For Each lbECR2 In {False, True}
+            TestEnv.Answer("frmSure", "cmdNo")
+            TestEnv.Answer("frmMsg", "cmdOK")
+            Assert.False(If(lbECR2, loEDC.ProcECR2("玉山聯信", 2345, lsCard, loData), loEDC.ProcEDC("玉山聯信", 2345, lsCard, loData)))
+            Assert.StartsWith("0103", GetFileText(If(lbECR2, "C:\ECR2\in.dat", "C:\ECR\in.dat")))
+        Next
     End Sub
 
     <Fact>
