@@ -458,8 +458,10 @@ Err_Proc:
                 larItem = Split(lvItemLine, ":")
                 lsItemID = larItem(0)
                 lvItemQty = Val(larItem(1) & "")
-                lsTAmt = larItem(3) & ""
-                lvItemPrice = Val(larItem(4) & "")
+                ' An item of name:qty:price alone, which the check above accepts, prints qty x price.
+                lsTAmt = "" : lvItemPrice = lvItemQty * Val(larItem(2) & "")
+                If UBound(larItem) >= 3 Then lsTAmt = larItem(3) & ""
+                If UBound(larItem) >= 4 Then lvItemPrice = Val(larItem(4) & "")
                 lsData = lsItemID
                 If lsTAmt = "NT" Then
                     lsQtyPriceText = "X" & lvItemQty & "  $" & lvItemPrice & "TN"

@@ -22,6 +22,7 @@ Partial Module bmBK3
         Dim lvPayAmt1, lvPayAmt2, lvPayAmt3, lvPayAmt4, lvDeductAmt, lvMiscAmt As String, lvStoreID As String
         Dim lvAmt, lvQty, lvTxnAmt, lvTxnPoint As Object
         Dim lvRNo As Object
+        Dim lbInTrans As Boolean = False
 
         vSQL = "Select * From OCHECK "
         vSQL &= " WHERE CheckNo = " & QuotStr(lvCheckNo, False)
@@ -66,6 +67,9 @@ Partial Module bmBK3
         lvMiscAmt = ValFS(lvData(12))
         lvStoreID = lvStoreID
 
+        ' OCHECK and its orders, items and card logs are restored together or not at all.
+        goFC.BeginTrans()
+        lbInTrans = True
         vSQL = "UPDATE OCHECK SET DelMark = '' "
         vSQL &= " , OrderAmt = " & lvOrderAmt
         vSQL &= " , Service = " & lvService
@@ -102,7 +106,7 @@ Partial Module bmBK3
             If UBound(lvData) < 2 Then
                 vMsg = _T("OrderH備份欄位錯誤.無法復原", "") & vbCrLf & lvTmp
                 frmMsg.ShowMsg(vMsg, "", False)
-                ' Rows already updated, including OCHECK, are not rolled back. The function still
+                ' Rows already updated, including OCHECK, are rolled back, and the function
                 ' returns False.
                 GoTo ExitPro
             End If
@@ -170,11 +174,14 @@ Partial Module bmBK3
             goFC.Execute(vSQL, 0)
             lvRS.MoveNext()
         Loop
+        goFC.CommitTrans()
+        lbInTrans = False
         WriteLog("CheckUnVoid:" & _T("資料復原", "") & _T("單號", "") & ":" & lvCheckNo)
         CheckUnVoid = True
 
 ExitPro:
         On Error Resume Next
+        If lbInTrans Then goFC.RollbackTrans()
         Exit Function
 ErrHandler:
         ErrorProc("fdBK3_CheckUnVoid")

@@ -34,6 +34,7 @@ Partial Module bmBK3
         Dim vService As Object
         Dim vOPDate As Object
         Dim vTblType As Object
+        Dim lbErr As Boolean = False
 
         CalcTblSales = False
         vOPDate = pvOPDate
@@ -192,13 +193,13 @@ Partial Module bmBK3
         pvService = vService
 
 
-        CalcTblSales = True
+        CalcTblSales = Not lbErr
         Exit Function
 
 ErrorHandler:
         Call bmBase.ErrorProc("CalcTblSales")
-        ' Execution resumes at the next statement, so a failed step does not stop the function
-        ' from reaching True.
+        ' Execution resumes at the next statement, and the function returns False.
+        lbErr = True
         Resume Next
     End Function
 

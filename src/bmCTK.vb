@@ -630,11 +630,11 @@ ERR_P:
                         End If
                 End Select
             Case "UPAY"
-                ' ORDERPAY references the returned transaction id; a refund references the
-                ' caller's CheckNo. CardNo ends up as the order number from the reply.
+                ' ORDERPAY references the order number the reply returns; a refund references the
+                ' caller's CheckNo. CardNo ends up as that order number too.
                 If puData.TxnType = "ORDERPAY" Then
                     v_VCARDLOG.TxnType = "悠遊付付款"
-                    v_VCARDLOG.RefCheckNo = puData.CTK_TxnID
+                    v_VCARDLOG.RefCheckNo = puData.OtherPay_ROrderNo
                 Else
                     v_VCARDLOG.TxnType = "悠遊付退款"
                     v_VCARDLOG.RefCheckNo = puData.CheckNo

@@ -115,12 +115,16 @@ Module bmSVC
         ' A zero-amount 93 request sends a blank 12-char amount field.
         If puData.TransType = "93" And ValFS(puData.TransAmt) = 0 Then
             sTxnMsg = sTxnMsg & Space(12)
+        ElseIf puData.TransType = "90" Then
+            ' The no-card query sends the card number in ROC: its first 12 characters fill the
+            ' amount field as they are, and the rest fill the ROC field.
+            sTxnMsg = sTxnMsg & FixLenLeft(Mid(puData.ROC, 1, 12), 12)
         Else
             ' Two "00" decimals follow the whole amount, matching the /100 applied when TransAmt
             ' is read back.
             sTxnMsg = sTxnMsg & FixLenRightWith0(puData.TransAmt, 10) & "00"
         End If
-        sTxnMsg = sTxnMsg & FixLenLeft(Mid(puData.ROC, 1, 12), 12)
+        sTxnMsg = sTxnMsg & FixLenLeft(Mid(puData.ROC, IIf(puData.TransType = "90", 13, 1), 12), 12)
 
         ' Quantity is sent only for 71 and 61. Other types get 10 blanks so later fields keep
         ' their positions.
@@ -926,10 +930,9 @@ ErrHandle:
                 udtIn.CouponID = "ALL"
                 sMsg = "請輸入儲值卡卡號"
                 If frmANumKey.ShowInput2(sQty, sMsg, "") = False Then GoTo EndFunc
-                ' The first 12 chars are converted to Decimal for the amount field, and the rest
-                ' go to ROC. Non-numeric text raises and ends in ErrHandle.
-                udtIn.TransAmt = Mid(sQty, 1, 12)
-                udtIn.ROC = Mid(sQty, 13)
+                ' The whole card number goes in ROC; WriteSVCText splits it over the amount and
+                ' ROC fields.
+                udtIn.ROC = sQty
                 udtIn.TransDate = "99991231"
                 ' The result is not checked; this case reaches ProcOK and returns True either way.
                 If ProcSVC(udtIn, udtOut) = False Then

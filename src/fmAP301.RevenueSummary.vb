@@ -239,12 +239,14 @@ Partial Public Class fmAP301
                 dbItemDiscAmt = ValFS(oRS("mdAmt") & "") : dbItemDiscQty = ValFS(oRS("mdQty") & "")
             End If
 
-            ' Adds each discounted bill as one use, together with its discount amount.
+            ' Adds each discounted bill that is not voided as one use, together with its discount
+            ' amount.
             goFC.SQL = "select count(*) as SumQty" _
              & " , sum(Discount) as sumAmt " _
              & " from ocheck " _
              & " where opdate = " & goFC.QuotDate(psOPDate) _
-             & "   and discount <> 0 "
+             & "   and discount <> 0 " _
+             & "   and delmark <> 'X' "
             oRS = goFC.Execute
             If oRS.EOF = False Then
                 dbDiscAmt = dbDiscAmt + ValFS(oRS("sumAmt") & "")
@@ -484,7 +486,8 @@ Partial Public Class fmAP301
             goFC.SQL = "select remark ,Discount " _
              & " from ocheck " _
              & " where opdate = " & goFC.QuotDate(psOPDate) _
-             & "   and discount <> 0 "
+             & "   and discount <> 0 " _
+             & "   and delmark <> 'X' "
             oRS2 = goFC.Execute
             Do Until oRS2.EOF
 

@@ -347,6 +347,16 @@ Public Class BillTests
             Answers("frmMsg.cmdOK")
             loFm.cmdCheckUnVoid.PerformClick()
             Assert.Contains("本筆帳單沒有作廢, 無法復原", Shown("frmMsg"))
+            ' a line whose backup is broken: nothing is restored, the bill stays voided whole
+            PickRow(loFm.fg1, "J6A", 3)
+            Answers("frmSure.cmdYes")
+            loFm.cmdDelete.PerformClick()
+            Sql("UPDATE ORDERI SET Remark = 'broken' WHERE RefCheckNo = 'J6A'")
+            PickRow(loFm.fg1, "J6A", 3)
+            Answers("frmSure.cmdYes", "frmMsg.cmdOK")
+            loFm.cmdCheckUnVoid.PerformClick()
+            Assert.Contains("OrderI備份欄位錯誤", Shown("frmMsg"))
+            Assert.Equal("X|0|0", Value("SELECT c.DelMark || '|' || c.CheckAmt::int || '|' || h.OrderAmt::int FROM OCHECK c JOIN ORDERH h ON h.CheckNo = c.CheckNo WHERE c.CheckNo = 'J6A'"))
         End Using
     End Sub
 

@@ -100,6 +100,7 @@ Public Class CardLogTests
         Implements IDisposable
         Public ReadOnly Texts As New List(Of String)
         Public Sure As String = "cmdYes"
+        Public Input As String = ""
         Private ReadOnly moTimer As New Timer With {.Interval = 100}
 
         Public Sub New()
@@ -112,6 +113,9 @@ Public Class CardLogTests
                 If loForm.Visible AndAlso (loForm.Name = "frmMsg" OrElse loForm.Name = "frmSure") Then
                     Texts.Add(loForm.Controls.Find("lblMsg", True)(0).Text)
                     CType(loForm.Controls.Find(If(loForm.Name = "frmSure", Sure, "cmdOK"), True)(0), Button).PerformClick()
+                ElseIf loForm.Visible AndAlso TypeOf loForm Is frmANumKey Then
+                    loForm.Controls.Find("txtInput", True)(0).Text = Input
+                    CType(loForm.Controls.Find("cmdOK", True)(0), Button).PerformClick()
                 End If
             Next
         End Sub
@@ -157,6 +161,11 @@ Public Class CardLogTests
                 loForm.cmdVoidLinePay.PerformClick()
                 Assert.Equal("並非LinePay交易|並非付款交易", loDlg.All)
             End Using
+            ' a 悠遊付 payment's row references the order number of its reply, which the refund sends
+            Dim luPay As bmCTK.UDT_CTK
+            luPay.TKAPID = "UPAY" : luPay.TxnType = "ORDERPAY" : luPay.OtherPay_PayInfo = "PAY,U" & lsA : luPay.TxnAmt = 100
+            Assert.True(bmCTK.ProcCTK(luPay, True))
+            Assert.Equal("U" & lsA & "|U" & lsA, Val1("SELECT RefCheckNo || '|' || CardNo FROM VCardLog WHERE RNo = @p0", luPay.VCardLog_RNo))
         Finally
             If loForm IsNot Nothing Then loForm.Dispose()
             Clean(lsA, lsB, lsC)
@@ -190,10 +199,16 @@ Public Class CardLogTests
             Assert.Equal("X", Val1("SELECT DelMark FROM OCHECK WHERE CheckNo = @p0", lsA))
             Assert.Equal("", Val1("SELECT DelMark FROM OCHECK WHERE CheckNo = @p0", lsB))
             Assert.Equal("(none)", Val1("SELECT RNo FROM VCardLog WHERE RefCheckNo = @p0 AND TxnType <> '81'", lsC))
+            ' the balance query of a card not at hand sends its number as typed: the first 12
+            ' characters in the amount field, the rest in ROC
+            Using loDlg As New Dialogs With {.Input = "0012345678901234"}
+                DoSVCCard("無卡查詢餘額", 0, 0, "", "")
+            End Using
+            Assert.Equal("82900012345678901234", Left(File.ReadAllText("C:/ECR/ecr_in.dat"), 20))
         Finally
             If loForm IsNot Nothing Then loForm.Dispose()
             Clean(lsA, lsB, lsC)
-            Sql("DELETE FROM xxPARAM WHERE ParamID = 'SVCTYPE'")
+            Sql("DELETE FROM xxPARAM WHERE ParamID = 'SVCTYPE'; DELETE FROM VCardLog WHERE TxnType = '90'")
         End Try
     End Sub
 

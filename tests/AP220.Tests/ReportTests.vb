@@ -207,6 +207,8 @@ Public Class ReportTests
         Dim lsCustApp As String = gvCustApp
         AddDay("2011/03/08", "R86")
         Sql("INSERT INTO TBLINFO (TblName, TblType) VALUES ('R86A', '內用'), ('R86B', '外帶')")
+        ' a voided bill that kept its discount
+        Sql("INSERT INTO OCHECK (OPDate, CheckDate, CheckNo, BillTime, Discount, DelMark, POSID) VALUES ('2011/03/08', '2011/03/08', 'R863', '14:00:00', 50, 'X', 'WS01')")
         gvCustApp = "LANRAREL"
         Try
             lsDoc = Run(AddressOf Fm("2011/03/08").cmdPrint.PerformClick, lsMsgs)
@@ -218,6 +220,9 @@ Public Class ReportTests
         Assert.Contains("800-0-0=800-0+0=800", lsDoc)
         Assert.Contains("內用 1 300", lsDoc)
         Assert.Contains("外賣 1 500", lsDoc)
+        ' the voided bill's discount is neither a row nor in the total of the discount box
+        Assert.Matches("折扣分析.*\n-.*\n 現金 300", lsDoc)
+        Assert.DoesNotContain("合計 1 50", lsDoc)
     End Sub
 
     <Fact>
