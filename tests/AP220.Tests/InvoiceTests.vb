@@ -292,6 +292,8 @@ Public Class InvoiceTests
     Public Sub ReprintPrintsTheInvoiceOrOnlyTheDetailOfACarrierInvoice()
         Dim lsInv1 As String = NewInv(1), lsInv2 As String = NewInv(2)
         Sql("INSERT INTO InvE (OPDate, InvNo, ListNo, LineType, LineText) VALUES (@p0, @p1, 0, 'CheckNo', @p2), (@p0, @p1, 0, 'CarrierType', '3J0002'), (@p0, @p1, 0, 'CarrierCode', '/ABC+123'), (@p0, @p1, 1, '', '牛肉麵:1:80: :80')", gOPDate, lsInv2, CheckNo(2))
+        ' an invoice issued at another time prints that time, not the time of the reprint
+        Sql("UPDATE INVOICE SET FileDate = '2020-01-02 03:04:05' WHERE InvNo = @p0", lsInv1)
         OpenTab(True)
         Dim ldFrom As Date = Now.AddSeconds(-1)
         Pick(lsInv1)
@@ -306,6 +308,7 @@ Public Class InvoiceTests
         Dim lsPrinted As String = Printed(ldFrom, 2)
         Assert.Contains("電子發票證明聯", lsPrinted)
         Assert.Contains("ZZ-" & Mid(lsInv1, 3), lsPrinted)
+        Assert.Contains("2020-01-02 03:04:05", lsPrinted)
         Assert.Contains("發票號碼:ZZ-" & Mid(lsInv2, 3), lsPrinted)
         Assert.Contains("載具:3J0002 /ABC+123", lsPrinted)
         Pick("")
