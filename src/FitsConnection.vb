@@ -168,6 +168,14 @@ ErrHand:
     End Function
 
     ''' <summary>
+    ''' A column name read from a file, quoted for SQL: lower case, as the schema's unquoted names
+    ''' are stored, so the text can name only a column.
+    ''' </summary>
+    Public Shared Function QuotName(ByVal psName As String) As String
+        Return """" & Replace(LCase(Trim(psName)), """", """""") & """"
+    End Function
+
+    ''' <summary>
     ''' Date literal for SQL: '2024-05-01' (with " HH:mm:ss" when the value has a time of day).
     ''' Empty text gives NULL, the value the code stores for a date not yet set. Text that is no
     ''' date is quoted as it is, for the server to judge.
@@ -337,10 +345,8 @@ ErrHand:
         lsLines = File.ReadAllLines(psFile, System.Text.Encoding.Default)
         If lsLines.Length = 0 Then Exit Function
         lsFields = Split(lsLines(0), ",")
-        ' Each header field is quoted as a column name (lower case, as the schema's unquoted names
-        ' are stored).
         For liCol = 0 To UBound(lsFields)
-            lsFields(liCol) = """" & Replace(LCase(UnQuot(lsFields(liCol))), """", """""") & """"
+            lsFields(liCol) = QuotName(UnQuot(lsFields(liCol)))
         Next
         lsSQL = "INSERT INTO " & psTable & " (" & Join(lsFields, ",") & ") VALUES ("
         For liCol = 0 To UBound(lsFields)

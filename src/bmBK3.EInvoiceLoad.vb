@@ -41,9 +41,7 @@ Partial Module bmBK3
 
                 vArray = Split(vDtlItem, ",")
                 For i = 0 To UBound(vArray)
-                    ' Each header field is quoted as a column name (lower case, as the schema's
-                    ' unquoted names are stored).
-                    vArray(i) = """" & Replace(LCase(Trim(vArray(i))), """", """""") & """"
+                    vArray(i) = FitsConnection.QuotName(vArray(i))
                     If i = 0 Then
                         sFieldList = vArray(0)
                     Else
